@@ -13,11 +13,13 @@ Public Class HDF5Import
     ''' their numbers.
     ''' </summary>
     Public Enum TSType As Integer
+        None = -1
         Instantaneous = 0
         PeriodAverage
     End Enum
 
     Public Enum TransFormType As Integer
+        None = -1
         Mean = 0
         Max
         Min

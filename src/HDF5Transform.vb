@@ -593,6 +593,7 @@ Public Class HDF5Transform
         Return dateArray
     End Function
     Public Enum TransFormType
+        None = -1
         Mean = 0
         Max = 1
         Min = 2
@@ -600,6 +601,7 @@ Public Class HDF5Transform
     Public Enum TSType
         Instantaneous = 0
         PeriodAverage = 1
+        Average = PeriodAverage
     End Enum
     Public Enum AggregationTypes
         atUseHighest = 0

@@ -302,7 +302,7 @@ Module ModHDF5
     End Function
 
     Public Function HDFReadColsInteger(hr As H5Reader, path As String, IntStartCol As Integer, Optional NumberOfCols As Integer = 1) As Integer(,)
-        Dim data(,) As [Integer] = Nothing
+        Dim data(,) As Integer = Nothing
 
         If NumberOfCols = 1 Then
             hr.ReadColumns(path, IntStartCol, data)
@@ -1099,8 +1099,8 @@ Module ModHDF5
                         ' When a type or transform is set and the table starts one interval after
                         ' midnight, such as 01:00 for hourly data, the midnight date is put in
                         ' front of the list.
-                        If (objHDF5Import.InputTimeSeriesValues.TimeSeriesType <> HDF5InputValues.EnumTimeSeriesType.None OrElse
-                            objHDF5Import.InputTimeSeriesValues.TimeSeriesTransformType <> HDF5InputValues.EnumTimeSeriesTransformType.None) AndAlso
+                        If (objHDF5Import.InputTimeSeriesValues.TimeSeriesType <> HDF5Import.TSType.None OrElse
+                            objHDF5Import.InputTimeSeriesValues.TimeSeriesTransformType <> HDF5Import.TransFormType.None) AndAlso
                             lstDateHDFArr(0) = DateAdd(DateInterval.Minute, intervalInMinutes, HDFStartdate) Then
                             Dim dateextendList As List(Of Date) = lstDateHDFArr.ToList
                             dateextendList.Insert(0, HDFStartdate)

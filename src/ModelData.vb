@@ -35,6 +35,10 @@ Partial Public Class ModelData : Implements IDisposable
     Public PlottingPositionMethodFF As QZData.enuPlotPosns
     Public PlottingPositionMethodFD As QZData.enuPlotPosns
     Public ArraysFormat As QZData.enuArraysFormat
+    ''' <summary>The arrays output as DSS records; the same number as QZData.enuArraysFormat.afDSS.</summary>
+    Public Enum enmRMDSSType
+        xRMDSS = EFMEngine.QZData.enuArraysFormat.afDSS
+    End Enum
     Private _mdictMissingDataIdentifiers As IDictionary = Nothing
     Public Sub ReleaseLanguageLock()
         'Make sure the default language isn't locked by anything.
@@ -601,7 +605,7 @@ Partial Public Class ModelData : Implements IDisposable
         ' released, it is set up again from the registry language, using a temporary folder named
         ' by the process ID.
         If IsNothing(ModLanguage.EFM_RM) Then
-            tempFolder = String.Format("{0}PELBENIX", System.IO.Path.GetTempPath())
+            tempFolder = String.Format("{0}GARNEMEX-EFM", System.IO.Path.GetTempPath())
             Dim defaultLanguage = RegistryAccess.GetCurrentLanguage()
             tempFolder = System.IO.Path.Combine(tempFolder, CStr(ModLanguage.MyProcessID))
             If (Not IsNothing(defaultLanguage)) Then
@@ -1181,7 +1185,7 @@ Partial Public Class ModelData : Implements IDisposable
             Dim eltParAttr As Xml.XmlElement
             Dim eltResults As Xml.XmlElement
             Dim eltComboCrit As Xml.XmlElement
-            Dim oComboCrit As ComboToComboRel
+            Dim oComboCrit As ProjComboRel
             Dim intIndex As Integer
             Dim intLayerID As Integer
             Dim oLayer As GeoQueryTag
@@ -1310,7 +1314,7 @@ Partial Public Class ModelData : Implements IDisposable
             If mdictMissingDataIdentifiers IsNot Nothing Then
                 If mdictMissingDataIdentifiers.Count > 0 Then
                     eltX = eltFL.AppendChild(oXML.CreateElement("MissingDataIdentifiers"))
-                    For Each val In mdictMissingDataIdentifiers.Keys
+                    For Each val As Object In mdictMissingDataIdentifiers.Keys
                         If val.ToString.Trim.Length > 0 Then
                             eltPT = oXML.CreateElement("Value")
                             ' The stored number is written, not the original text key. Blank keys
@@ -1468,6 +1472,14 @@ Partial Public Class ModelData : Implements IDisposable
 
         End Try
     End Function
+    ''' <summary>
+    ''' Brings the stored GeoEFM tags and relationships into the document being written, where
+    ''' CurrentFlowRegime and the GeoEFM node lookups of AsXML read them.
+    ''' </summary>
+    Private Sub PushGeoEFMtagsAndRels(ByVal oXML As Xml.XmlDocument)
+        If mGeoEFM.GeoEFMNode Is Nothing Then mGeoEFM.CreateNew()
+        mGeoEFM.GeoEFMNode = oXML.ImportNode(mGeoEFM.GeoEFMNode, True)
+    End Sub
     Public Sub WriteTo(ByVal strFileName As String)
         Dim eltModel As Xml.XmlElement
         Dim objXML As Xml.XmlDocument

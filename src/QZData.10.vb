@@ -747,12 +747,12 @@ Partial Public Class QZData
 
     For intOrder = lngIndexLower To lngIndexUpper
       If Not blnQMissingData Then
-        sngSumQ = sngSumQ + msngQ.Item(intOrder)
+        sngSumQ = sngSumQ + msngQ.Value(intOrder)
       End If
 
       If mblnHasStageData Then
         If Not blnZMissingData Then
-          sngSumZ = sngSumZ + msngZ.Item(intOrder)
+          sngSumZ = sngSumZ + msngZ.Value(intOrder)
         End If
       End If
     Next intOrder

@@ -7,21 +7,6 @@ Imports System.Globalization
 
 Partial Public Class QZData : Implements ICloneable
 
-    Private getCulture As CultureInfo
-    Private msngQ As TimeLineArray
-    Private msngZ As TimeLineArray
-    Private mlngWaterYearBounds() As Integer
-    Private mblnHasStageData As Boolean
-    Private mDataLabel2 As String
-
-    Private meltDump As XmlElement
-
-    Private mblnCheckMissing As Boolean
-    Private mHandleOutOfRange0Or100 As Boolean
-    Private mlngPPuserSetting() As QZData.enuPlotPosns
-    Private mlngFreqUserSetting As QZData.enuFreqCalcTypes
-    Private meltDSSinfo As XmlElement
-    Private mParmSelection As enuParmSelections
 
     Public Structure typDurationSpec : Implements ICloneable
         Public DurationOfInundation As Double
@@ -99,6 +84,14 @@ Partial Public Class QZData : Implements ICloneable
         dcMaximum = 2
         dcUserDefined = 3
         dcMean = 4
+    End Enum
+    ''' <summary>The statistic of a duration trial, numbered as enuDurCompTypes (the calctype it is read from).</summary>
+    Public Enum enuStats
+        MINIMUMS = enuDurCompTypes.dcMinimum
+        MEDIANS = enuDurCompTypes.dcmedian
+        MAXIMUMS = enuDurCompTypes.dcMaximum
+        PERCENTAGES = enuDurCompTypes.dcUserDefined
+        MEANS = enuDurCompTypes.dcMean
     End Enum
     Public Enum enuRecCalcTypes
         rtRising = +1
@@ -189,9 +182,9 @@ Partial Public Class QZData : Implements ICloneable
             dss0.SuppressErrors = True
 
             Dim lngResult As Integer =
-              dss0.ZRRTS(strPathArray, datStartDate.AddMinutes(1), System.Array.ConvertAll(msngQ.DataArray, New Converter(Of Double, Single)(AddressOf modMain.SingleConverter)), strStartTime, strEndTime, 0, lngStatus)
+              dss0.ZRRTSD(strPathArray, datStartDate.AddMinutes(1), msngQ.DataArray, strStartTime, strEndTime, 0, lngStatus)
             strPathArray = "/" & strApartStage & "/" & strBpartStage & "/" & strCpartStage & "//1DAY/" & strFpartStage & "/"
-            lngResult = dss0.ZRRTS(strPathArray, datStartDate.AddMinutes(1), System.Array.ConvertAll(msngZ.DataArray, New Converter(Of Double, Single)(AddressOf modMain.SingleConverter)), strStartTime, strEndTime, 0, lngStatus)
+            lngResult = dss0.ZRRTSD(strPathArray, datStartDate.AddMinutes(1), msngZ.DataArray, strStartTime, strEndTime, 0, lngStatus)
         End Using
         dss0.Dispose()
         dss0 = Nothing
@@ -423,7 +416,6 @@ L0:
 
     End Sub
 
-    Private Shared ReadOnly BaseDate As Date
     ''' <summary>
     ''' Whole days since BaseDate. CInt rounds a fractional day to the nearest integer, with halves
     ''' going to even.

@@ -23,7 +23,7 @@ Partial Public Class QZData
                                 ByVal lstDatesForWindow As List(Of Date), ByVal UseCacheHDF As Boolean, ByVal ArraysHecDssFile As HecLib.HecDssFile,
                                 ByVal WriteHDFToInput As Boolean, ByVal WriteInitialHDFDataToInput As Boolean,
                                 Optional ByRef Dom2DSSin As clsDom2Dss = Nothing)
-        Dim objHDF5Transform As H5Assist.HDF5Transform = New H5Assist.HDF5Transform
+        Dim objHDF5Transform As HDF5Transform = New HDF5Transform
         Dim lstHDFDataFlow As List(Of Double) = New List(Of Double)
         Dim lstHDFDataStage As List(Of Double) = New List(Of Double)
         Dim strUnitsIn As String = ""
@@ -197,7 +197,7 @@ Partial Public Class QZData
 
         ' Daily data that has a transform, or is not an average type, is copied value by value.
         ' Every other case is resampled by ConvertToDaily.
-        If lngINtervalMinutes = 1440 AndAlso (CType(HDF5ImportObj.InputTimeSeriesValues.TimeSeriesTransformType, H5Assist.HDF5Transform.TransFormType) <>
+        If lngINtervalMinutes = 1440 AndAlso (CType(HDF5ImportObj.InputTimeSeriesValues.TimeSeriesTransformType, HDF5Transform.TransFormType) <>
                                                           HDF5Transform.TransFormType.None OrElse
                                                           CType(HDF5ImportObj.InputTimeSeriesValues.TimeSeriesType, HDF5Transform.TSType) <>
                                                             HDF5Transform.TSType.Average) Then
@@ -221,14 +221,14 @@ Partial Public Class QZData
             For lngLoop = lngStartIndex To lngEndIndex
                 If mblnCheckMissing = True Then
                     'flow
-                    msngQ.Item(GetDays(DateAdd(DateInterval.Day, -1, lstDatesForWindow.Item(lngLoop)))) = CheckSetMissingValue(lstHDFDataFlow.Item(lngLoop))
+                    msngQ.Value(GetDays(DateAdd(DateInterval.Day, -1, lstDatesForWindow.Item(lngLoop)))) = CheckSetMissingValue(lstHDFDataFlow.Item(lngLoop))
                     'stage
-                    msngZ.Item(GetDays(DateAdd(DateInterval.Day, -1, lstDatesForWindow.Item(lngLoop)))) = CheckSetMissingValue(lstHDFDataStage.Item(lngLoop))
+                    msngZ.Value(GetDays(DateAdd(DateInterval.Day, -1, lstDatesForWindow.Item(lngLoop)))) = CheckSetMissingValue(lstHDFDataStage.Item(lngLoop))
                 Else
                     'flow
-                    msngQ.Item(GetDays(DateAdd(DateInterval.Day, -1, lstDatesForWindow.Item(lngLoop)))) = lstHDFDataFlow.Item(lngLoop)
+                    msngQ.Value(GetDays(DateAdd(DateInterval.Day, -1, lstDatesForWindow.Item(lngLoop)))) = lstHDFDataFlow.Item(lngLoop)
                     'stage
-                    msngZ.Item(GetDays(DateAdd(DateInterval.Day, -1, lstDatesForWindow.Item(lngLoop)))) = lstHDFDataStage.Item(lngLoop)
+                    msngZ.Value(GetDays(DateAdd(DateInterval.Day, -1, lstDatesForWindow.Item(lngLoop)))) = lstHDFDataStage.Item(lngLoop)
                 End If
             Next
         Else
@@ -292,13 +292,13 @@ Partial Public Class QZData
             For Each dat As Date In dictHDFDailyStage.Keys.ToList
                 If mblnCheckMissing = True Then
                     'flow
-                    msngQ.Item(GetDays(DateAdd(DateInterval.Day, -1, dat))) = CheckSetMissingValue(dictHDFDailyFlow.Item(dat))
+                    msngQ.Value(GetDays(DateAdd(DateInterval.Day, -1, dat))) = CheckSetMissingValue(dictHDFDailyFlow.Item(dat))
                     'stage
-                    msngZ.Item(GetDays(DateAdd(DateInterval.Day, -1, dat))) = CheckSetMissingValue(dictHDFDailyStage.Item(dat))
+                    msngZ.Value(GetDays(DateAdd(DateInterval.Day, -1, dat))) = CheckSetMissingValue(dictHDFDailyStage.Item(dat))
                 Else
                     'flow
-                    msngQ.Item(GetDays(DateAdd(DateInterval.Day, -1, dat))) = dictHDFDailyFlow.Item(dat)
-                    msngZ.Item(GetDays(DateAdd(DateInterval.Day, -1, dat))) = dictHDFDailyStage.Item(dat)
+                    msngQ.Value(GetDays(DateAdd(DateInterval.Day, -1, dat))) = dictHDFDailyFlow.Item(dat)
+                    msngZ.Value(GetDays(DateAdd(DateInterval.Day, -1, dat))) = dictHDFDailyStage.Item(dat)
                 End If
             Next
             ' The unshifted first and last keys are what get written to the XML period and used as
@@ -476,7 +476,7 @@ Partial Public Class QZData
     ''' table, CpartStage repeats the first table's type, so stage output follows whenever that type
     ''' is non-empty.
     ''' </summary>
-    Private Sub SetHDF5DSSInfo(ByRef QzDataIn As QZData, ByRef objHDF As H5Assist.HDF5Import,
+    Private Sub SetHDF5DSSInfo(ByRef QzDataIn As QZData, ByRef objHDF As HDF5Import,
                                 ByVal Bpart As String, ByVal FPart As String,
                                 ByVal datStartDSS As Date, ByVal datEndDSS As Date, Optional ByVal isRatingcurve As Boolean = False)
 
@@ -564,7 +564,7 @@ Partial Public Class QZData
     ''' Throws if the HDF5 import gives no dates.
     ''' </summary>
     Private Sub GetHDF5StartEndDates(ByRef datStart As Date, ByRef datEnd As Date, ByVal objHDF5Import As HDF5Import)
-        Dim objHDF5Transform As H5Assist.HDF5Transform = New H5Assist.HDF5Transform
+        Dim objHDF5Transform As HDF5Transform = New HDF5Transform
 
         Dim lstDates As List(Of Date) = objHDF5Transform.GetDatesHDF5Import(objHDF5Import)
 

@@ -249,7 +249,7 @@ Partial Public Class QZData
                 ' written.
                 If ParmSelection = enuParmSelections.psUseFlow Then
                     If mblnCheckMissing Then
-                        If IsMissingDataNumeric(msngQ.Item(lngIX)) Then
+                        If IsMissingDataNumeric(msngQ.Value(lngIX)) Then
                             eltValue.InnerText = ""
                         Else
                             eltValue.InnerText = msngQ(lngIX).ToString("0.###############", getCulture)
@@ -266,7 +266,7 @@ Partial Public Class QZData
                         eltValue2 = CType(eltSeason.AppendChild(eltSeason.OwnerDocument.CreateElement("value2")), XmlElement)
                         eltValue2.SetAttribute("date", DateTimeHelper.ToString(DateTime.FromOADate(lngIX)))
                         If mblnCheckMissing Then
-                            If IsMissingDataNumeric(msngZ.Item(lngIX)) Then
+                            If IsMissingDataNumeric(msngZ.Value(lngIX)) Then
                                 eltValue2.InnerText = ""
                             Else
                                 eltValue2.InnerText = msngZ(lngIX).ToString("0.###############", getCulture)
@@ -283,7 +283,7 @@ Partial Public Class QZData
                 Else
                     If mblnHasStageData Then
                         If mblnCheckMissing Then
-                            If IsMissingDataNumeric(msngZ.Item(lngIX)) Then
+                            If IsMissingDataNumeric(msngZ.Value(lngIX)) Then
                                 eltValue.InnerText = ""
                             Else
                                 eltValue.InnerText = msngZ(lngIX).ToString("0.###############", getCulture)
@@ -299,7 +299,7 @@ Partial Public Class QZData
                         eltValue2 = CType(eltSeason.AppendChild(eltSeason.OwnerDocument.CreateElement("value2")), XmlElement)
                         eltValue2.SetAttribute("date", DateTimeHelper.ToString(DateTime.FromOADate(lngIX)))
                         If mblnCheckMissing Then
-                            If IsMissingDataNumeric(msngQ.Item(lngIX)) Then
+                            If IsMissingDataNumeric(msngQ.Value(lngIX)) Then
                                 eltValue2.InnerText = ""
                             Else
                                 eltValue2.InnerText = msngQ(lngIX).ToString("0.###############", getCulture)
@@ -345,7 +345,7 @@ Partial Public Class QZData
             ' "beyond" flag marks them apart from in-season days.
             If lngIX > lngSeasonIndex(1) Then eltValue.SetAttribute("beyond", "true")
             If mblnCheckMissing Then
-                If IsMissingDataNumeric(msngQ.Item(lngIX)) Then
+                If IsMissingDataNumeric(msngQ.Value(lngIX)) Then
                     eltValue.InnerText = ""
                 Else
                     eltValue.InnerText = msngQ(lngIX).ToString("0.###############", getCulture)
@@ -358,7 +358,7 @@ Partial Public Class QZData
                 eltValue2.SetAttribute("date", DateTimeHelper.ToString(DateTime.FromOADate(lngIX)))
                 If lngIX > lngSeasonIndex(1) Then eltValue2.SetAttribute("beyond", "true")
                 If mblnCheckMissing Then
-                    If IsMissingDataNumeric(msngZ.Item(lngIX)) Then
+                    If IsMissingDataNumeric(msngZ.Value(lngIX)) Then
                         eltValue2.InnerText = ""
                     Else
                         eltValue2.InnerText = msngZ(lngIX).ToString("0.###############", getCulture)

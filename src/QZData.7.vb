@@ -13,6 +13,7 @@ Partial Public Class QZData
 
 
     Public Function QueryByDurationDays(ByVal DurationDays As Integer, ByVal CalcType As enuDurCalcTypes) As QZ()
+        Dim qzResults() As QZ = Nothing
 
 		Dim lngYearIndex, lngSeasonIndex(1), lngTimeSeriesCount, lngObservationCount As Integer, typQZ As QZ, i, j, lngSeasonLength, lngIndex, lngDays As Integer
 		Dim eltOptions As XmlElement, lngDurationDaysBounds, lngWY As Integer, eltSeason, eltValue As XmlElement
@@ -28,7 +29,7 @@ Partial Public Class QZData
         ' so far.
         lngSeasonIndex(0) = mSeasonBounds(0).AsCalendarDate(mlngWaterYearBounds(0)).ToOADate
         lngSeasonIndex(1) = mSeasonBounds(1).AsCalendarDate(mlngWaterYearBounds(1)).AddDays(DurationDays).ToOADate
-        ReDim QueryByDurationDays(lngSeasonIndex(1) - lngSeasonIndex(0) - DurationDays)
+        ReDim qzResults(lngSeasonIndex(1) - lngSeasonIndex(0) - DurationDays)
         lngObservationCount = (mlngWaterYearBounds(1) - mlngWaterYearBounds(0)) + 1
         If Not IsNothing(meltDump) Then
             eltOptions = meltDump.AppendChild(meltDump.OwnerDocument.CreateElement("options"))
@@ -60,7 +61,7 @@ Partial Public Class QZData
                 ' The start equals the end only when mblnOneDaySeason allows it. A year whose
                 ' season end falls before its start adds nothing and is not recorded as missing.
                 If lngSeasonIndex(1) > lngSeasonIndex(0) Then
-                    ReDim Preserve QueryByDurationDays(lngTimeSeriesCount + lngSeasonLength - 1)
+                    ReDim Preserve qzResults(lngTimeSeriesCount + lngSeasonLength - 1)
                     If Not IsNothing(meltDump) Then
                         QDSeasonDump(lngSeasonIndex, lngWY, DurationDays, eltSeason)
                     End If
@@ -112,7 +113,7 @@ Partial Public Class QZData
                             End If
                             ' The stored date is the first day of the window, not its last.
                             typQZ.CalendarDate = Date.FromOADate(lngSeasonIndex(0) + i - 1)
-                            QueryByDurationDays(lngTimeSeriesCount + (i - 1)) = typQZ
+                            qzResults(lngTimeSeriesCount + (i - 1)) = typQZ
                             typQZ = Nothing
                         Next i
                     Else
@@ -144,7 +145,7 @@ Partial Public Class QZData
                             End If
                             typQZ.CalendarDate = Date.FromOADate(lngIndex)
                             If typQZ.HasMissingDataZ OrElse typQZ.HasMissingDataQ Then GoTo NextX
-                            QueryByDurationDays(lngTimeSeriesCount + i) = typQZ
+                            qzResults(lngTimeSeriesCount + i) = typQZ
                             typQZ = Nothing
                         Next i
                     End If
@@ -154,33 +155,33 @@ Partial Public Class QZData
                             For i = 0 To (lngSeasonLength - 1)
                                 ' Slots that were never filled hold Nothing and get no trial
                                 ' element.
-                                If Not QueryByDurationDays(lngTimeSeriesCount + i) Is Nothing Then
+                                If Not qzResults(lngTimeSeriesCount + i) Is Nothing Then
                                     ' Each trial is inserted ahead of the season's existing
                                     ' children, so trials end up in reverse date order, in front
                                     ' of the values that QDSeasonDump wrote.
                                     eltValue = eltSeason.InsertBefore(eltSeason.OwnerDocument.CreateElement("trial"), eltSeason.FirstChild)
-                                    eltValue.SetAttribute("end", DateTimeHelper.ToString(QueryByDurationDays(lngTimeSeriesCount + i).CalendarDate))
+                                    eltValue.SetAttribute("end", DateTimeHelper.ToString(qzResults(lngTimeSeriesCount + i).CalendarDate))
                                     ' Q is written unless lookup frequency is set and IsFlowLookup
                                     ' is false. In that case the stage value Z is written instead.
                                     If mlngFreqUserSetting <> enuFreqCalcTypes.frqLookup OrElse (mlngFreqUserSetting = enuFreqCalcTypes.frqLookup AndAlso IsFlowLookup) Then
                                         If mblnCheckMissing Then
-                                            If IsMissingDataNumeric(QueryByDurationDays(lngTimeSeriesCount + i).Q) Then
+                                            If IsMissingDataNumeric(qzResults(lngTimeSeriesCount + i).Q) Then
                                                 eltValue.InnerText = ""
                                             Else
-                                                eltValue.InnerText = QueryByDurationDays(lngTimeSeriesCount + i).Q.ToString("0.###############", getCulture)
+                                                eltValue.InnerText = qzResults(lngTimeSeriesCount + i).Q.ToString("0.###############", getCulture)
                                             End If
                                         Else
-                                            eltValue.InnerText = QueryByDurationDays(lngTimeSeriesCount + i).Q.ToString("0.###############", getCulture)
+                                            eltValue.InnerText = qzResults(lngTimeSeriesCount + i).Q.ToString("0.###############", getCulture)
                                         End If
                                     Else
                                         If mblnCheckMissing Then
-                                            If IsMissingDataNumeric(QueryByDurationDays(lngTimeSeriesCount + i).Z) Then
+                                            If IsMissingDataNumeric(qzResults(lngTimeSeriesCount + i).Z) Then
                                                 eltValue.InnerText = ""
                                             Else
-                                                eltValue.InnerText = QueryByDurationDays(lngTimeSeriesCount + i).Z.ToString("0.###############", getCulture)
+                                                eltValue.InnerText = qzResults(lngTimeSeriesCount + i).Z.ToString("0.###############", getCulture)
                                             End If
                                         Else
-                                            eltValue.InnerText = QueryByDurationDays(lngTimeSeriesCount + i).Z.ToString("0.###############", getCulture)
+                                            eltValue.InnerText = qzResults(lngTimeSeriesCount + i).Z.ToString("0.###############", getCulture)
                                         End If
                                     End If
                                     With eltSeason
@@ -192,7 +193,7 @@ Partial Public Class QZData
                     End If
                     lngTimeSeriesCount = lngTimeSeriesCount + lngSeasonLength
                 ElseIf mblnOneDaySeason AndAlso (lngSeasonIndex(1) = lngSeasonIndex(0)) Then
-                    ReDim Preserve QueryByDurationDays(lngTimeSeriesCount + lngSeasonLength - 1)
+                    ReDim Preserve qzResults(lngTimeSeriesCount + lngSeasonLength - 1)
                     'seasonal bounds match on a single day in the timeline.  no transform possible
                     lngDays = DurationDays
                     ' A one-day season is averaged over lngDays, which is shortened to fit the
@@ -251,7 +252,7 @@ Partial Public Class QZData
                                 End If
                             End If
                             typQZ.CalendarDate = Date.FromOADate(lngSeasonIndex(0) + i - 1)
-                            QueryByDurationDays(lngTimeSeriesCount + (i - 1)) = typQZ
+                            qzResults(lngTimeSeriesCount + (i - 1)) = typQZ
                             typQZ = Nothing
                         Next i
                     Else
@@ -282,7 +283,7 @@ Partial Public Class QZData
                                 End If
                             End If
                             typQZ.CalendarDate = Date.FromOADate(lngIndex)
-                            QueryByDurationDays(lngTimeSeriesCount + (i)) = typQZ
+                            qzResults(lngTimeSeriesCount + (i)) = typQZ
                             typQZ = Nothing
                         Next i
                     End If
@@ -290,17 +291,17 @@ Partial Public Class QZData
                         ' nonperiodic season is empty after a duration transform, and 0 after an average. otherwise, it is includes the entire timeline
                         If Not eltSeason Is Nothing Then
                             For i = 0 To (lngSeasonLength - 1)
-                                If Not QueryByDurationDays(lngTimeSeriesCount + i) Is Nothing Then
+                                If Not qzResults(lngTimeSeriesCount + i) Is Nothing Then
                                     eltValue = eltSeason.InsertBefore(eltSeason.OwnerDocument.CreateElement("trial"), eltSeason.FirstChild)
-                                    eltValue.SetAttribute("end", DateTimeHelper.ToString(QueryByDurationDays(lngTimeSeriesCount + i).CalendarDate))
+                                    eltValue.SetAttribute("end", DateTimeHelper.ToString(qzResults(lngTimeSeriesCount + i).CalendarDate))
                                     If mblnCheckMissing Then
-                                        If IsMissingDataNumeric(QueryByDurationDays(lngTimeSeriesCount + i).Q) Then
+                                        If IsMissingDataNumeric(qzResults(lngTimeSeriesCount + i).Q) Then
                                             eltValue.InnerText = ""
                                         Else
-                                            eltValue.InnerText = QueryByDurationDays(lngTimeSeriesCount + i).Q.ToString("0.###############", getCulture)
+                                            eltValue.InnerText = qzResults(lngTimeSeriesCount + i).Q.ToString("0.###############", getCulture)
                                         End If
                                     Else
-                                        eltValue.InnerText = QueryByDurationDays(lngTimeSeriesCount + i).Q.ToString("0.###############", getCulture)
+                                        eltValue.InnerText = qzResults(lngTimeSeriesCount + i).Q.ToString("0.###############", getCulture)
                                     End If
                                     With eltSeason
                                         .AppendChild(.OwnerDocument.CreateTextNode(Environment.NewLine))
@@ -320,6 +321,7 @@ Partial Public Class QZData
 NextX:
         Next lngYearIndex
 
+        Return qzResults
     End Function
 
     ''' <summary>
@@ -327,13 +329,14 @@ NextX:
     ''' meltDump is set, records the inputs, each result and an annual summary.
     ''' </summary>
     Public Function QueryByChange(ByVal Threshold As Double, ByVal Days As Integer, ByVal CalcType As enuRecCalcTypes, ByVal ParmSelection As enuParmSelections) As QZ()
+        Dim qzResults() As QZ = Nothing
 
 		Dim eltOptions, eltResult As XmlElement, lngSeasonIndex(1), lngYearIndex, lngWY As Integer
 
 		mParmSelection = ParmSelection
 		' One slot per water year to start with. The ReDim Preserve for each season trims the
 		' array to the results produced so far.
-		ReDim QueryByChange(mlngWaterYearBounds(1) - mlngWaterYearBounds(0))
+		ReDim qzResults(mlngWaterYearBounds(1) - mlngWaterYearBounds(0))
 
         If Not IsNothing(meltDump) Then
             eltOptions = meltDump.AppendChild(meltDump.OwnerDocument.CreateElement("options"))
@@ -354,7 +357,7 @@ NextX:
         Dim eltValue1 As XmlElement = Nothing
         Dim eltValue2 As XmlElement = Nothing
 
-        For lngYearIndex = 0 To (UBound(QueryByChange) - LBound(QueryByChange))
+        For lngYearIndex = 0 To (UBound(qzResults) - LBound(qzResults))
             lngWY = (mlngWaterYearBounds(0) + lngYearIndex)
 
             For i As Integer = 0 To 1
@@ -367,59 +370,59 @@ NextX:
             If lngSeasonIndex(0) - Days + 1 >= msngQ.GetLowerBound(0) AndAlso lngSeasonIndex(1) <= msngQ.GetUpperBound(0) Then
                 If lngSeasonIndex(1) > lngSeasonIndex(0) Then
 
-                    ReDim Preserve QueryByChange(lngTimeSeriesCount - 1)
+                    ReDim Preserve qzResults(lngTimeSeriesCount - 1)
                     If Not IsNothing(meltDump) Then QCSeasonDump(lngSeasonIndex, lngWY, Days, ParmSelection, eltSeason)
-                    QueryByChange(lngTimeSeriesCount - 1) = ChangeCalc(lngSeasonIndex, Threshold, Days, CalcType, ParmSelection, True, eltSeason)
-                    QueryByChange(lngTimeSeriesCount - 1).StageMeaningful = mblnHasStageData
+                    qzResults(lngTimeSeriesCount - 1) = ChangeCalc(lngSeasonIndex, Threshold, Days, CalcType, ParmSelection, True, eltSeason)
+                    qzResults(lngTimeSeriesCount - 1).StageMeaningful = mblnHasStageData
                 ElseIf mblnOneDaySeason AndAlso lngSeasonIndex(1) = lngSeasonIndex(0) Then
 
-                    ReDim Preserve QueryByChange(lngTimeSeriesCount - 1)
+                    ReDim Preserve qzResults(lngTimeSeriesCount - 1)
                     If Not IsNothing(meltDump) Then QCSeasonDump(lngSeasonIndex, lngWY, Days, ParmSelection, eltSeason)
-                    QueryByChange(lngTimeSeriesCount - 1) = ChangeCalc(lngSeasonIndex, Threshold, Days, CalcType, ParmSelection, True, eltSeason)
-                    QueryByChange(lngTimeSeriesCount - 1).StageMeaningful = mblnHasStageData
+                    qzResults(lngTimeSeriesCount - 1) = ChangeCalc(lngSeasonIndex, Threshold, Days, CalcType, ParmSelection, True, eltSeason)
+                    qzResults(lngTimeSeriesCount - 1).StageMeaningful = mblnHasStageData
                 End If
 
                 If Not IsNothing(meltDump) Then
                     eltResult = eltSeason.InsertBefore(eltSeason.OwnerDocument.CreateElement("result"), eltSeason.FirstChild)
                     eltValue1 = eltResult.AppendChild(eltResult.OwnerDocument.CreateElement("val1"))
-                    eltValue1.SetAttribute("date", DateTimeHelper.ToString(QueryByChange(lngTimeSeriesCount - 1).CalendarDate))
+                    eltValue1.SetAttribute("date", DateTimeHelper.ToString(qzResults(lngTimeSeriesCount - 1).CalendarDate))
                     ' With flow selected, val1 is Q and val2 is Z. With stage selected, val1 is Z
                     ' and val2 is Q.
                     If ParmSelection = enuParmSelections.psUseFlow Then
                         If mblnCheckMissing Then
-                            If QueryByChange(lngTimeSeriesCount - 1).HasMissingDataQ Then
+                            If qzResults(lngTimeSeriesCount - 1).HasMissingDataQ Then
                                 eltValue1.InnerText = ""
                             Else
-                                eltValue1.InnerText = QueryByChange(lngTimeSeriesCount - 1).Q.ToString("0.###############", getCulture)
+                                eltValue1.InnerText = qzResults(lngTimeSeriesCount - 1).Q.ToString("0.###############", getCulture)
                             End If
                         Else
-                            eltValue1.InnerText = QueryByChange(lngTimeSeriesCount - 1).Q.ToString("0.###############", getCulture)
+                            eltValue1.InnerText = qzResults(lngTimeSeriesCount - 1).Q.ToString("0.###############", getCulture)
                         End If
                         If mblnHasStageData Then
                             eltValue2 = eltResult.AppendChild(eltResult.OwnerDocument.CreateElement("val2"))
-                            eltValue2.SetAttribute("date", DateTimeHelper.ToString(QueryByChange(lngTimeSeriesCount - 1).CalendarDate))
+                            eltValue2.SetAttribute("date", DateTimeHelper.ToString(qzResults(lngTimeSeriesCount - 1).CalendarDate))
                             If mblnCheckMissing Then
-                                If QueryByChange(lngTimeSeriesCount - 1).HasMissingDataZ Then
+                                If qzResults(lngTimeSeriesCount - 1).HasMissingDataZ Then
                                     eltValue2.InnerText = ""
                                 Else
-                                    eltValue2.InnerText = QueryByChange(lngTimeSeriesCount - 1).Z.ToString("0.###############", getCulture)
+                                    eltValue2.InnerText = qzResults(lngTimeSeriesCount - 1).Z.ToString("0.###############", getCulture)
                                 End If
                             Else
-                                eltValue2.InnerText = QueryByChange(lngTimeSeriesCount - 1).Z.ToString("0.###############", getCulture)
+                                eltValue2.InnerText = qzResults(lngTimeSeriesCount - 1).Z.ToString("0.###############", getCulture)
                             End If
                         End If
                     ElseIf mblnHasStageData Then
-                        eltValue1.InnerText = QueryByChange(lngTimeSeriesCount - 1).Z.ToString("0.###############", getCulture)
+                        eltValue1.InnerText = qzResults(lngTimeSeriesCount - 1).Z.ToString("0.###############", getCulture)
                         eltValue2 = eltResult.AppendChild(eltResult.OwnerDocument.CreateElement("val2"))
-                        eltValue2.SetAttribute("date", DateTimeHelper.ToString(QueryByChange(lngTimeSeriesCount - 1).CalendarDate))
+                        eltValue2.SetAttribute("date", DateTimeHelper.ToString(qzResults(lngTimeSeriesCount - 1).CalendarDate))
                         If mblnCheckMissing Then
-                            If QueryByChange(lngTimeSeriesCount - 1).HasMissingDataQ Then
+                            If qzResults(lngTimeSeriesCount - 1).HasMissingDataQ Then
                                 eltValue2.InnerText = ""
                             Else
-                                eltValue2.InnerText = QueryByChange(lngTimeSeriesCount - 1).Q.ToString("0.###############", getCulture)
+                                eltValue2.InnerText = qzResults(lngTimeSeriesCount - 1).Q.ToString("0.###############", getCulture)
                             End If
                         Else
-                            eltValue2.InnerText = QueryByChange(lngTimeSeriesCount - 1).Q.ToString("0.###############", getCulture)
+                            eltValue2.InnerText = qzResults(lngTimeSeriesCount - 1).Q.ToString("0.###############", getCulture)
                         End If
                     End If
                 End If
@@ -435,39 +438,40 @@ NextX:
             ' The annual element lists each result with its water year, taken as the first water
             ' year plus the result's position in the array.
             Dim eltAnnual As XmlElement = meltDump.AppendChild(meltDump.OwnerDocument.CreateElement("annual"))
-            For lngYearIndex = 0 To (UBound(QueryByChange) - LBound(QueryByChange))
+            For lngYearIndex = 0 To (UBound(qzResults) - LBound(qzResults))
                 lngWY = (mlngWaterYearBounds(0) + lngYearIndex)
 
                 eltValue1 = eltAnnual.AppendChild(eltAnnual.OwnerDocument.CreateElement("value"))
-                eltValue1.SetAttribute("date", DateTimeHelper.ToString(QueryByChange(lngYearIndex).CalendarDate))
+                eltValue1.SetAttribute("date", DateTimeHelper.ToString(qzResults(lngYearIndex).CalendarDate))
                 eltValue1.SetAttribute("wy", lngWY)
                 If mblnCheckMissing Then
-                    If QueryByChange(lngYearIndex).HasMissingDataQ Then
+                    If qzResults(lngYearIndex).HasMissingDataQ Then
                         eltValue1.InnerText = ""
                     Else
-                        eltValue1.InnerText = QueryByChange(lngYearIndex).Q.ToString("0.###############", getCulture)
+                        eltValue1.InnerText = qzResults(lngYearIndex).Q.ToString("0.###############", getCulture)
                     End If
                 Else
-                    eltValue1.InnerText = QueryByChange(lngYearIndex).Q.ToString("0.###############", getCulture)
+                    eltValue1.InnerText = qzResults(lngYearIndex).Q.ToString("0.###############", getCulture)
                 End If
                 If mblnHasStageData Then
                     eltValue2 = eltAnnual.AppendChild(eltAnnual.OwnerDocument.CreateElement("value2"))
-                    eltValue2.SetAttribute("date", DateTimeHelper.ToString(QueryByChange(lngYearIndex).CalendarDate))
+                    eltValue2.SetAttribute("date", DateTimeHelper.ToString(qzResults(lngYearIndex).CalendarDate))
                     eltValue2.SetAttribute("wy", lngWY)
                     If mblnCheckMissing Then
-                        If QueryByChange(lngYearIndex).HasMissingDataZ Then
+                        If qzResults(lngYearIndex).HasMissingDataZ Then
                             eltValue2.InnerText = ""
                         Else
-                            eltValue2.InnerText = QueryByChange(lngYearIndex).Z.ToString("0.###############", getCulture)
+                            eltValue2.InnerText = qzResults(lngYearIndex).Z.ToString("0.###############", getCulture)
                         End If
                     Else
-                        eltValue2.InnerText = QueryByChange(lngYearIndex).Z.ToString("0.###############", getCulture)
+                        eltValue2.InnerText = qzResults(lngYearIndex).Z.ToString("0.###############", getCulture)
                     End If
                 End If
                 eltAnnual.AppendChild(eltAnnual.OwnerDocument.CreateTextNode(Environment.NewLine))
             Next lngYearIndex
         End If
 
+        Return qzResults
     End Function
 
     ''' <summary>

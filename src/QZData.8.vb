@@ -154,8 +154,8 @@ Partial Public Class QZData
       ' The first trial is the starting candidate and must have been filled. Mean, median and
       ' percent results also take their date from it.
       oQZRet = QZTrial(0).Clone
-      Select Case CType(DurCalcType, enuDurCalcTypes)
-         Case enuDurCalcTypes.rtMaximum, enuDurCalcTypes.rtMinimum
+      Select Case CType(DurCalcType, enuDurCompTypes)
+         Case enuDurCompTypes.dcMaximum, enuDurCompTypes.dcMinimum
             oQZRet = QZTrial(0).Clone
 
             For idx1 As Integer = 2 To QZTrial.GetUpperBound(0) + 1
@@ -166,7 +166,7 @@ Partial Public Class QZData
                If oQZRet Is Nothing Then oQZRet = QZTrial(idx1 - 1).Clone
 
                ' test for maximum or minimum
-               If CType(DurCalcType, enuDurCalcTypes) = enuDurCalcTypes.rtMaximum Then
+               If CType(DurCalcType, enuDurCompTypes) = enuDurCompTypes.dcMaximum Then
                   ' The comparison uses >= and <=, so on ties the later trial wins.
                   blnGreaterThan = QZTrial(idx1 - 1).Q >= oQZRet.Q
                Else
@@ -177,15 +177,15 @@ Partial Public Class QZData
 
             Next
 
-         Case enuDurCalcTypes.rtMean
+         Case enuDurCompTypes.dcMean
             oQZRet = GetMean(QZTrial)
             oQZRet.CalendarDate = QZTrial(0).CalendarDate
 
-         Case enuDurCalcTypes.rtMedian
+         Case enuDurCompTypes.dcmedian
             oQZRet = GetMedian(QZTrial)
             oQZRet.CalendarDate = QZTrial(0).CalendarDate
 
-         Case enuDurCalcTypes.rtPercent
+         Case enuDurCompTypes.dcUserDefined
             oQZRet = GetPercent(QZTrial, DOI.DurUserDefine(1))
             oQZRet.CalendarDate = QZTrial(0).CalendarDate
          Case Else

@@ -91,7 +91,7 @@ Partial Public Class QZData
             ' Created on first read, so the getter never returns Nothing, even after Nothing has
             ' been assigned.
             If _mdictMissingWY Is Nothing Then
-                _mdictMissingWY = New Nwis.SortedDictionary
+                _mdictMissingWY = New EFMEngine.SortedDictionary
             End If
             Return _mdictMissingWY
         End Get

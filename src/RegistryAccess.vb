@@ -171,7 +171,7 @@ Public Class RegistryAccess
         If (reqCompany IsNot Nothing) Then
             reqApplication = reqCompany.OpenSubKey(APPLICATION_NAME, True)
             If reqApplication IsNot Nothing Then
-                reqLanguages = reqApplication.OpenSubKey(LANGUAGES, True)
+                reqLanguages = reqApplication.OpenSubKey(RegistryAccess.LANGUAGES, True)
                 If reqLanguages IsNot Nothing Then
                     reqProgramLanguages = reqLanguages.OpenSubKey(PROGRAMLANGUAGES, True)
                     If reqProgramLanguages IsNot Nothing Then
@@ -482,7 +482,7 @@ Public Class RegistryAccess
                 If reqLanguages IsNot Nothing Then
                     ' CreateSubKey opens CurrentLanguage or makes an empty one, so this read can
                     ' leave a new key behind even when nothing is found.
-                    reqCurrentLanguages = reqLanguages.CreateSubKey(CURRENTLANGUAGE)
+                    reqCurrentLanguages = reqLanguages.CreateSubKey(RegistryAccess.CURRENTLANGUAGE)
                     If reqCurrentLanguages IsNot Nothing Then
                         ' Each running instance reads only the subkey named by its own process ID,
                         ' so two instances can keep different languages at once. Returns Nothing
