@@ -398,7 +398,7 @@ Public Class RegistryAccess
                     If Not IsNothing(reqProgramLanguages) Then
                         For Each SubKeyName As String In reqProgramLanguages.GetSubKeyNames.ToList
                             If SubKeyName <> LASTACTIVEPROGRAMLANGUAGE Then
-                                reqLanguages.DeleteSubKey(SubKeyName, False)
+                                reqProgramLanguages.DeleteSubKeyTree(SubKeyName, False)
                             End If
                         Next
                     End If
@@ -429,7 +429,7 @@ Public Class RegistryAccess
 
             'Deleting "Current Language" entries that are not active.....
             For Each ProcessID As String In CurrentLanguagesProcesses
-                If Not ProcessID.Contains(ProcessID) Then DeleteCurrentLangaugeRegistry(Convert.ToInt32(ProcessID))
+                If Not ProcessIDs.Contains(ProcessID) AndAlso ProcessID <> CStr(MyProcessID) Then DeleteCurrentLangaugeRegistry(Convert.ToInt32(ProcessID))
             Next
         End If
 
