@@ -66,6 +66,17 @@ Public Class LanguageTests
             End Sub)
     End Sub
 
+    <Fact>
+    Public Sub LanguageWithoutCultureTakesTheThreadCulture()
+        Dim plain = WriteLanguage("English (plain)", "None", "00072=Plain report")
+        KeepLanguageState(
+            Sub()
+                RegistryAccess.SetCurrentLanguage(plain)
+                Assert.Equal("Plain report", ReportMenuText(New ModelData))
+                Assert.Equal("en-US", ModLanguage.strCulture)
+            End Sub)
+    End Sub
+
     ' ---- Registry settings ----
 
     <Fact>
@@ -222,7 +233,9 @@ Public Class LanguageTests
         Finally
             RegistryAccess.DeleteCurrentLanguage()
             RegistryAccess.DeleteLastActiveLanguageFromRegistry()
-            If ModLanguage.EFM_RM IsNot Nothing Then ModLanguage.EFM_RM.ReleaseAllResources()
+            ' Writes the default texts again, over any language that took the same culture.
+            ModLanguage.SetGUILanguage(RegistryAccess.GetDefaultLanguageRegistry())
+            ModLanguage.EFM_RM.ReleaseAllResources()
             ModLanguage.EFM_RM = manager
             ModLanguage.strCulture = culture
             Thread.CurrentThread.CurrentCulture = threadCulture
