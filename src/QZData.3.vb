@@ -118,6 +118,11 @@ Partial Public Class QZData
 
                 singval = Date.Parse(templine(0), CultureInfo.InvariantCulture)
 
+                If GetDays(singval) > msngQ.GetUpperBound(0) Then
+                    msngQ.Resize(msngQ.GetUpperBound(0) + 10000)
+                    If mblnHasStageData Then msngZ.Resize(msngQ.GetUpperBound(0) + 10000)
+                End If
+
                 If mblnCheckMissing = True Then
                     msngQ(GetDays(singval)) = CheckSetMissingValue(templine(1))
                     If mblnHasStageData Then msngZ(GetDays(singval)) = CheckSetMissingValue(templine(2))
@@ -127,10 +132,6 @@ Partial Public Class QZData
                     If mblnHasStageData Then msngZ(GetDays(singval)) = Double.Parse(templine(2), myc5)
                 End If
 
-                If GetDays(singval) > msngQ.GetUpperBound(0) Then
-                    msngQ.Resize(msngQ.GetUpperBound(0) + 10000)
-                    If mblnHasStageData Then msngZ.Resize(msngQ.GetUpperBound(0) + 10000)
-                End If
                 textline = SR.ReadLine
                 ' In VB a blank line compares equal to vbNullString, as does end of file, so a
                 ' blank line ends the read even if data follows.
