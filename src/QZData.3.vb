@@ -642,9 +642,8 @@ Partial Public Class QZData
     Private Sub CheckSetMissingData(ByRef sngVal As TimeLineArray, ByRef indexstart As Integer, ByRef indexend As Integer)
 
         For i As Integer = indexstart To indexend
-            ' Keys are compared with the CStr text of the value, so a key must match that
-            ' formatting. For example, "-999" matches -999.0. Matches become -901.
-            If mdictMDI.Contains(CStr(sngVal(i))) Then sngVal(i) = -901
+            ' Keys are compared as numbers, so "-999.0" matches -999. Matches become -901.
+            If IsMissingDataNumeric(sngVal(i)) Then sngVal(i) = -901
         Next
 
     End Sub

@@ -275,4 +275,33 @@ Public Class LoadTests
         Assert.Equal({-901.0, 159, 160}, q.Take(3))
         Assert.Equal({523.0, 524, -901}, q.Skip(365))
     End Sub
+
+    <Fact>
+    Public Sub DssRecordOfAProjectMarksItsMissingValuesAsMissing()
+        ' Flow -999 on 3 Oct 2000 and stage -999 on 5 Oct; the project names -999.0 as missing.
+        Dim input = Path.Combine(WorkFolder, "input.dss")
+        WriteDaily(input, "/RIVER/AT GAUGE/FLOW//1DAY/OBS/", Function(k) If(k = 2, -999, Flow(k)))
+        WriteDaily(input, "/RIVER/AT GAUGE/STAGE//1DAY/OBS/", Function(k) If(k = 4, -999, Stage(k)))
+        Dim projectFile = Path.Combine(WorkFolder, "project.xml")
+        IO.File.WriteAllText(projectFile,
+            "<EFMModel><Version VersionID=""1.0""/><Title>T</Title><Author>A</Author><Description>D</Description>" &
+            "<FileLocations active=""true"" reference=""true"" ID=""1"" is_hdf_import=""false""><Identifier>RIVER</Identifier>" &
+            "<TimeSeriesRecordFile>" & input & "</TimeSeriesRecordFile>" &
+            "<DSSinfo Apart=""RIVER"" Bpart=""AT GAUGE"" Fpart=""OBS"" CpartFlow=""FLOW"" CpartStage=""STAGE"" RatingCurve=""0"" " &
+            "starting=""10/01/2000"" ending=""10/06/2000""/></FileLocations>" &
+            "<Settings UseSI=""0"" CheckMissing=""true"" plotpositionFF=""0"" plotpositionFD=""0"" workingfolder=""" & WorkFolder & """>" &
+            "<MissingDataIdentifiers><Value>-999.0</Value></MissingDataIdentifiers></Settings></EFMModel>")
+        Dim project As New ModelData
+        project.ReadFrom(projectFile)
+        Dim qz = project(1)
+        qz.CheckMissing = project.CheckMissing
+        qz.MissingDataIdentifiers = project.MissingDataIdentifiers
+        qz.OutputSelections(project.OutputSelections)
+        Dim output = Path.Combine(WorkFolder, "out.dss")
+
+        qz.Populate(project.WorkingFolder, output)
+
+        Assert.Equal({100.0, 101, -901, 103, 104, 105}, ReadDaily(output, "/RIVER/AT GAUGE/FLOW//1DAY/OBS/", FirstDay, 6))
+        Assert.Equal({1.0, 1.125, 1.25, 1.375, -901, 1.625}, ReadDaily(output, "/RIVER/AT GAUGE/STAGE//1DAY/OBS/", FirstDay, 6))
+    End Sub
 End Class
