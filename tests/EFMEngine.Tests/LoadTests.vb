@@ -197,12 +197,12 @@ Public Class LoadTests
     Public Sub DssRecordTakesStageFromTheRatingCurve()
         Dim input = Path.Combine(WorkFolder, "input.dss")
         WriteDaily(input, "/RIVER/AT GAUGE/FLOW//1DAY/OBS/", AddressOf Flow)
-        ' Flow 0, 500, 1000 gives stage 2, 7, 9.
+        ' Flow 0, 200, 600, 800 gives stage 2, 4, 8, 9.
         Using dss As New HecDssFile
             Assert.Equal(0, dss.ZOPEN(input))
             Dim status = -1
-            dss.ZSPD("/RIVER/AT GAUGE/FLOW-STAGE/RATING/CURVE/OBS/", 3, 1, 0, "CFS", "UNT", "FEET", "UNT",
-                     {0.0F, 500, 1000, 2, 7, 9}, {"rating"}, 0, status)
+            dss.ZSPD("/RIVER/AT GAUGE/FLOW-STAGE/RATING/CURVE/OBS/", 4, 1, 0, "CFS", "UNT", "FEET", "UNT",
+                     {0.0F, 200, 600, 800, 2, 4, 8, 9}, {"rating"}, 0, status)
             Assert.Equal(0, status)
         End Using
         Dim output = Path.Combine(WorkFolder, "out.dss")
@@ -221,8 +221,8 @@ Public Class LoadTests
         Dim days = qz.QueryPlainDays(False)
         Assert.Equal({#10/15/2000#, #10/15/2001#, #10/15/2002#}, days.Select(Function(d) d.CalendarDate))
         Assert.Equal({114.0, 479, 844}, days.Select(Function(d) d.Q))
-        ' 2 + 114 / 100 = 3.14; 2 + 479 / 100 = 6.79; 7 + 344 / 250 = 8.376.
-        Assert.Equal({3.14, 6.79, 8.376}, days.Select(Function(d) Math.Round(d.Z, 9)))
+        ' 2 + 114 / 100 = 3.14; 4 + 279 / 100 = 6.79; 844 lies above the curve: missing.
+        Assert.Equal({3.14, 6.79, -901}, days.Select(Function(d) Math.Round(d.Z, 9)))
         ' Only flow is written out.
         Assert.Equal({"/RIVER/AT GAUGE/FLOW//1DAY/OBS/"}, Catalogue(output))
     End Sub
@@ -303,5 +303,27 @@ Public Class LoadTests
 
         Assert.Equal({100.0, 101, -901, 103, 104, 105}, ReadDaily(output, "/RIVER/AT GAUGE/FLOW//1DAY/OBS/", FirstDay, 6))
         Assert.Equal({1.0, 1.125, 1.25, 1.375, -901, 1.625}, ReadDaily(output, "/RIVER/AT GAUGE/STAGE//1DAY/OBS/", FirstDay, 6))
+    End Sub
+
+    <Fact>
+    Public Sub TextRecordLoadedAgainReplacesItsEarlierSeries()
+        Dim text = WriteText("flows.txt", ",", True)
+        Dim output = Path.Combine(WorkFolder, "out.dss")
+        Dim arrays = Path.Combine(WorkFolder, "Arrays", "Arrays.dss")
+        Record(text, "starting=""10/01/2000"" ending=""09/30/2003""").Populate(WorkFolder, output)
+        ' The second load gets a catalogue of Arrays.dss made beforehand.
+        Dim dom2dss As New clsDom2Dss
+        Using dss As New HecDssFile
+            Assert.Equal(0, dss.ZOPEN(arrays))
+            dom2dss.HecDssFile = dss
+            dom2dss.FillDSSCatRS(arrays)
+        End Using
+
+        Record(text, "starting=""10/01/2001"" ending=""09/30/2002""").Populate(WorkFolder, output, dom2dss)
+
+        For Each dss In {arrays, output}
+            Assert.Equal(Framed(#10/1/2001#, #9/30/2002#, AddressOf Flow), ReadDaily(dss, "/GAUGE/FLOWS.TXT/FLOW//1DAY/TEXT INPUT/", #9/30/2001#, 367))
+            Assert.Equal(Framed(#10/1/2001#, #9/30/2002#, AddressOf Stage), ReadDaily(dss, "/GAUGE/FLOWS.TXT/STAGE//1DAY/TEXT INPUT/", #9/30/2001#, 367))
+        Next
     End Sub
 End Class
