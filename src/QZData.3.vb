@@ -512,10 +512,11 @@ Partial Public Class QZData
                         Next
                     Else
                         ' With no curve points the record is treated as having no rating curve,
-                        ' and no stage array is built here.
+                        ' so stage is read as a timeline below.
                         mblnRatingCurve = False
                     End If
-                ElseIf mblnHasStageData Then
+                End If
+                If Not mblnRatingCurve AndAlso mblnHasStageData Then
                     ' Stage timeline path. Unlike the rating-curve path, it uses "1DAY" and an
                     ' empty D part.
                     Cpath2 = "/" & myB & "/" & Bpartstage & "/" & Cpartstage & "//1DAY/" & Fpartstage & "/"

@@ -326,4 +326,19 @@ Public Class LoadTests
             Assert.Equal(Framed(#10/1/2001#, #9/30/2002#, AddressOf Stage), ReadDaily(dss, "/GAUGE/FLOWS.TXT/STAGE//1DAY/TEXT INPUT/", #9/30/2001#, 367))
         Next
     End Sub
+
+    <Fact>
+    Public Sub DssRecordWithNoRatingCurveSettingReadsTheStageSeries()
+        ' Shared A, B and F parts and no RatingCurve: no curve is found, so stage is the series.
+        Dim input = Path.Combine(WorkFolder, "input.dss")
+        WriteDaily(input, "/RIVER/AT GAUGE/FLOW//1DAY/OBS/", AddressOf Flow)
+        WriteDaily(input, "/RIVER/AT GAUGE/STAGE//1DAY/OBS/", AddressOf Stage)
+        Dim output = Path.Combine(WorkFolder, "out.dss")
+        Dim qz = Record(input, "Apart=""RIVER"" Bpart=""AT GAUGE"" Fpart=""OBS"" CpartFlow=""FLOW"" CpartStage=""STAGE"" " &
+                        "starting=""10/01/2001"" ending=""09/30/2002""")
+
+        qz.Populate(WorkFolder, output)
+
+        Assert.Equal(Framed(#10/1/2001#, #9/30/2002#, AddressOf Stage), ReadDaily(output, "/RIVER/AT GAUGE/STAGE//1DAY/OBS/", #9/30/2001#, 367))
+    End Sub
 End Class
