@@ -118,6 +118,11 @@ Partial Public Class QZData
 
                 singval = Date.Parse(templine(0), CultureInfo.InvariantCulture)
 
+                If GetDays(singval) > msngQ.GetUpperBound(0) Then
+                    msngQ.Resize(msngQ.GetUpperBound(0) + 10000)
+                    If mblnHasStageData Then msngZ.Resize(msngQ.GetUpperBound(0) + 10000)
+                End If
+
                 If mblnCheckMissing = True Then
                     msngQ(GetDays(singval)) = CheckSetMissingValue(templine(1))
                     If mblnHasStageData Then msngZ(GetDays(singval)) = CheckSetMissingValue(templine(2))
@@ -127,10 +132,6 @@ Partial Public Class QZData
                     If mblnHasStageData Then msngZ(GetDays(singval)) = Double.Parse(templine(2), myc5)
                 End If
 
-                If GetDays(singval) > msngQ.GetUpperBound(0) Then
-                    msngQ.Resize(msngQ.GetUpperBound(0) + 10000)
-                    If mblnHasStageData Then msngZ.Resize(msngQ.GetUpperBound(0) + 10000)
-                End If
                 textline = SR.ReadLine
                 ' In VB a blank line compares equal to vbNullString, as does end of file, so a
                 ' blank line ends the read even if data follows.
@@ -511,10 +512,11 @@ Partial Public Class QZData
                         Next
                     Else
                         ' With no curve points the record is treated as having no rating curve,
-                        ' and no stage array is built here.
+                        ' so stage is read as a timeline below.
                         mblnRatingCurve = False
                     End If
-                ElseIf mblnHasStageData Then
+                End If
+                If Not mblnRatingCurve AndAlso mblnHasStageData Then
                     ' Stage timeline path. Unlike the rating-curve path, it uses "1DAY" and an
                     ' empty D part.
                     Cpath2 = "/" & myB & "/" & Bpartstage & "/" & Cpartstage & "//1DAY/" & Fpartstage & "/"
@@ -641,9 +643,8 @@ Partial Public Class QZData
     Private Sub CheckSetMissingData(ByRef sngVal As TimeLineArray, ByRef indexstart As Integer, ByRef indexend As Integer)
 
         For i As Integer = indexstart To indexend
-            ' Keys are compared with the CStr text of the value, so a key must match that
-            ' formatting. For example, "-999" matches -999.0. Matches become -901.
-            If mdictMDI.Contains(CStr(sngVal(i))) Then sngVal(i) = -901
+            ' Keys are compared as numbers, so "-999.0" matches -999. Matches become -901.
+            If IsMissingDataNumeric(sngVal(i)) Then sngVal(i) = -901
         Next
 
     End Sub
