@@ -497,7 +497,7 @@ Public Class clsDom2Dss
 
                     pnbase.f = "T2 - DIFFERENCE"
                     pnConst = CType(pnbase.Clone(), typPathname)
-                    pnConst.f = String.Format("{0}-{1}", pnbase.f, "-DIF")
+                    pnConst.c = Microsoft.VisualBasic.IIf(mDataLabel1.Length > 60, mDataLabel1.Substring(0, Math.Min(60, mDataLabel1.Length)), mDataLabel1) & "-DIF"
                     WriteDeltas(eltCriterion.GetElementsByTagName("season"), pnConst, lngIStat)
                     If lngIStat <> 0 Then Exit For
 
@@ -1292,7 +1292,7 @@ Public Class clsDom2Dss
         Dim strDeltaElement As String = "value"
         Dim trueStart As Date, trueEnd As Date
 
-        Dim pnT3 As typPathname = typPathname.CreateInstance()
+        Dim pnT3 As typPathname = pnbase
 
         GetTSDates(eltsSeasons, strDeltaElement, trueStart, trueEnd)
         pnT3.c = Microsoft.VisualBasic.IIf(mDataLabel1.Length > 60,
