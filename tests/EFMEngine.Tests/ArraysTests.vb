@@ -38,6 +38,24 @@ Public Class ArraysTests
     End Sub
 
     <Fact>
+    Public Sub RangeLookupReplacesTheStatisticalResultOfAnEarlierRunByRangeAndStatisticalResult()
+        RunArrays(LoadRecord(), MakeCriterion("PEAK", dur:=False, roc:=False, exceed:="50"), QZData.enuArraysFormat.afDSS)
+        Assert.Contains("/RUN1/PEAK/FREQ-FLOW///X2 - STATISTICAL RESULT/", Records("PEAK"))
+
+        ' Flows 150 and 250 lie at 0.5 + 55/100 * 0.25 = 0.6375 and 0.25 + 55/100 * 0.25 = 0.3875.
+        RunArrays(LoadRecord(), MakeCriterion("PEAK", dur:=False, roc:=False, exceed:="50", range:="min=""150"" max=""250"""), QZData.enuArraysFormat.afDSS)
+        Assert.Equal({"/RUN1/PEAK/FLOW//1DAY/T1 - SEASONAL EXTRACTS/", "/RUN1/PEAK/FLOW//1DAY/T2 - SEASONAL RESULTS/",
+                      "/RUN1/PEAK/FREQ-FLOW///X2 - RANGE/", "/RUN1/PEAK/FREQ-FLOW///X3 - STATISTICAL RESULT/",
+                      "/RUN1/PEAK/FREQ-FLOW/2001-2003//X1 - FREQUENCY CURVE/"}, Records("PEAK"))
+        Assert.Equal(D(0.3875, 0.6375, 250, 150), Paired("/RUN1/PEAK/FREQ-FLOW///X2 - RANGE/"))
+        Assert.Equal(D(0.25, 0), Paired("/RUN1/PEAK/FREQ-FLOW///X3 - STATISTICAL RESULT/"))
+
+        RunArrays(LoadRecord(), MakeCriterion("PEAK", dur:=False, roc:=False, exceed:="50"), QZData.enuArraysFormat.afDSS)
+        Assert.Equal({"/RUN1/PEAK/FLOW//1DAY/T1 - SEASONAL EXTRACTS/", "/RUN1/PEAK/FLOW//1DAY/T2 - SEASONAL RESULTS/",
+                      "/RUN1/PEAK/FREQ-FLOW///X2 - STATISTICAL RESULT/", "/RUN1/PEAK/FREQ-FLOW/2001-2003//X1 - FREQUENCY CURVE/"}, Records("PEAK"))
+    End Sub
+
+    <Fact>
     Public Sub DurationRunWritesTrialsAndTheDurationCurveToDssAlone()
         Dim qz = LoadRecord()
         ' Average low over 2 days, 50 % duration: 15 trials (forward 2-day means), 8th of 16 positions.
@@ -190,18 +208,20 @@ Public Class ArraysTests
     ''' <summary>A criterion element as a project file holds it; season 4/1 to 4/5, 2-day duration, 2-day rise of 0.5.</summary>
     Private Shared Function MakeCriterion(name As String, dur As Boolean, roc As Boolean, exceed As String, Optional isFrequency As Boolean = True,
                                           Optional durType As Integer = -1, Optional year As String = "", Optional yearFrom As String = "",
-                                          Optional yearTo As String = "", Optional flowDuration As Double = -901, Optional rocDays As Integer = 2) As Criterion
+                                          Optional yearTo As String = "", Optional flowDuration As Double = -901, Optional rocDays As Integer = 2,
+                                          Optional range As String = "") As Criterion
         Dim specType = If(year <> "", 2, If(yearFrom <> "", 1, 0))
         Dim fdo = (flowDuration <> -901).ToString.ToLower
+        Dim lookup = (flowDuration <> -901 OrElse range <> "").ToString.ToLower
         Dim doc As New XmlDocument
         doc.LoadXml($"<Criterion ID=""1"" Name=""{name}"" active=""true""><Description/><StatisticalQueries>" &
             "<Seasonal Checked=""true""><From>04/01</From><To>04/05</To></Seasonal>" &
             $"<DurationOfInundation Checked=""{dur.ToString.ToLower}""><Days>2</Days><Type>{durType}</Type></DurationOfInundation>" &
             $"<RateOfChange Checked=""{roc.ToString.ToLower}""><Param>Q</Param><Type>1</Type><Value>0.5</Value><Days>{rocDays}</Days></RateOfChange>" &
-            $"<TimeSeriesSpecs Type=""{specType}"" Lookup=""{fdo}"" LookupType=""0"" IsFlowLookup=""true"" IsFlowDurationOption=""{fdo}"">" &
+            $"<TimeSeriesSpecs Type=""{specType}"" Lookup=""{lookup}"" LookupType=""{If(range = "", 0, 2)}"" IsFlowLookup=""true"" IsFlowDurationOption=""{fdo}"">" &
             $"<WaterYearRange><WaterYearFrom>{yearFrom}</WaterYearFrom><WaterYearTo>{yearTo}</WaterYearTo></WaterYearRange><WaterYearIndividual>{year}</WaterYearIndividual>" &
             $"<ExceedanceFreqPct Checked=""{(exceed <> "").ToString.ToLower}"" IsFrequency=""{isFrequency.ToString.ToLower}"">{exceed}</ExceedanceFreqPct>" &
-            $"<PriorCritID>-1</PriorCritID><LookupValue>203.5</LookupValue><FlowDurationOptionValue>{flowDuration.ToString(Inv)}</FlowDurationOptionValue>" &
+            $"<PriorCritID>-1</PriorCritID><LookupValue>203.5</LookupValue><LookupRange {range}/><FlowDurationOptionValue>{flowDuration.ToString(Inv)}</FlowDurationOptionValue>" &
             "</TimeSeriesSpecs></StatisticalQueries><Options><EcoHealthOption>-1</EcoHealthOption><HypoCurve/><Confidence>1</Confidence>" &
             "<HypoCurves/><IndexesSelected/><EcoValueSummation/></Options></Criterion>")
         Dim crit As New Criterion
