@@ -144,7 +144,6 @@ Public Class HDF5Transform
                     Dim i1 As Long
                     Dim i2 As Long
                     i1 = Array.FindIndex(DateIn, Function(s) s = intStartDate)
-                    i2 = Array.FindIndex(DateIn, Function(s) s = intEndDay)
                     If i1 = -1 Then
                         'need this for TransformFromAverageTo...don 't want to drop the first day...
                         If (TimeSeriesType <> TSType.Instantaneous OrElse TranfromType <> TransFormType.Mean) AndAlso DateIn(0) = DateAdd(DateInterval.Minute, MultipleCount, intStartDate) Then
@@ -169,6 +168,7 @@ Public Class HDF5Transform
                             Next
                         End If
                     End If
+                    i2 = Array.FindIndex(DateIn, Function(s) s = intEndDay)
                     If i2 = -1 Then
                         ' The last sample stamped at midnight closes the range when intEndDay
                         ' itself is absent.
