@@ -467,7 +467,7 @@ Module ModHDF5
         For Each lKey As Long In dictAppend.Keys
             Dim dValues() As Double = dictAppend(lKey)
             index = 0
-            arraySize = 0
+            arraySize = -1
             If Not dictAll.ContainsKey(lKey) Then
                 dictAll.Add(lKey, Nothing)
             Else
