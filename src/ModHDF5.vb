@@ -412,11 +412,11 @@ Module ModHDF5
             ElseIf strTableType.ToUpper = "Long".ToUpper Then
                 Dim dataAll(,) As Long = Nothing
                 dataAll = HDFReadRowsLong(hr, strPathToDataset, intStartRow, intNumberofRows)
-                For i As Long = 0 To dataAll.GetUpperBound(1)
+                For i As Long = 0 To dataAll.GetUpperBound(0)
                     Dim keyindex As Long = startIndex + i
-                    Dim tempArr(dataAll.GetUpperBound(0)) As Double
-                    For j As Long = 0 To dataAll.GetUpperBound(0)
-                        tempArr(j) = dataAll(j, i)
+                    Dim tempArr(dataAll.GetUpperBound(1)) As Double
+                    For j As Long = 0 To dataAll.GetUpperBound(1)
+                        tempArr(j) = dataAll(i, j)
                     Next
                     dictformatted.Add(keyindex, tempArr)
                     ReDim tempArr(0)
@@ -426,11 +426,11 @@ Module ModHDF5
             ElseIf strTableType.ToUpper = "Integer".ToUpper Then
                 Dim dataAll(,) As Integer = Nothing
                 dataAll = HDFReadRowsInteger(hr, strPathToDataset, intStartRow, intNumberofRows)
-                For i As Long = 0 To dataAll.GetUpperBound(1)
+                For i As Long = 0 To dataAll.GetUpperBound(0)
                     Dim keyindex As Long = startIndex + i
-                    Dim tempArr(dataAll.GetUpperBound(0)) As Double
-                    For j As Long = 0 To dataAll.GetUpperBound(0)
-                        tempArr(j) = Convert.ToDouble(dataAll(j, i))
+                    Dim tempArr(dataAll.GetUpperBound(1)) As Double
+                    For j As Long = 0 To dataAll.GetUpperBound(1)
+                        tempArr(j) = Convert.ToDouble(dataAll(i, j))
                     Next
                     dictformatted.Add(keyindex, tempArr)
                     ReDim tempArr(0)
