@@ -1094,7 +1094,6 @@ Module ModHDF5
                 ' minutes.
                 If Math.Abs(DateDiff(DateInterval.Minute, lstDateHDFArr(0), lstDateHDFArr(lstDateHDFArr.GetUpperBound(0)))) > 1440 Then
                     Dim start_index As Long = Array.FindIndex(lstDateHDFArr, Function(s As Date) s = HDFStartdate)
-                    Dim end_index As Long = Array.FindIndex(lstDateHDFArr, Function(s As Date) s = HDFEndDate)
                     If start_index = -1 Then
                         ' When a type or transform is set and the table starts one interval after
                         ' midnight, such as 01:00 for hourly data, the midnight date is put in
@@ -1105,6 +1104,7 @@ Module ModHDF5
                             Dim dateextendList As List(Of Date) = lstDateHDFArr.ToList
                             dateextendList.Insert(0, HDFStartdate)
                             lstDateHDFArr = dateextendList.ToArray
+                            start_index = 0
                             dateextendList.Clear()
                             dateextendList = Nothing
                         Else
@@ -1119,6 +1119,7 @@ Module ModHDF5
                     End If
                     ' Without an exact match, the record ends at the last midnight in the table,
                     ' searched from the end.
+                    Dim end_index As Long = Array.FindIndex(lstDateHDFArr, Function(s As Date) s = HDFEndDate)
                     If end_index = -1 Then
                         For index As Long = lstDateHDFArr.GetUpperBound(0) To 0 Step -1
                             If lstDateHDFArr(index).Hour = 0 AndAlso lstDateHDFArr(index).Minute = 0 AndAlso lstDateHDFArr(index).Second = 0 Then
