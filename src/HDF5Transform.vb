@@ -447,9 +447,9 @@ Public Class HDF5Transform
                 countValue = 0
                 For j = i To DateTimesIn.GetUpperBound(0)
                     If DateTimesIn(j) <= dateEnd Then
-                        ' The first sample in the window seeds the minimum instead of the
-                        ' initial 0, so periods with only positive values do not report 0.
-                        If j = i Then
+                        ' The samples up to the first one counted seed the minimum instead of the initial 0,
+                        ' so periods with only positive values, or a missing first sample, report neither 0 nor -901.
+                        If countValue = 0 Then
                             PeriodMin = ValuesIn(j)
                         End If
                         If DateTimesIn(j) > datePrev AndAlso countValue > -901 Then

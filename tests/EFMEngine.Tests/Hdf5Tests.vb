@@ -176,11 +176,12 @@ $"<FileLocations active=""true"" reference=""false"" ID=""5"" is_hdf_import=""tr
         Dim low = t.ConvertToDaily(d.First, d.Last, d, v, HDF5Transform.TransFormType.Min, HDF5Transform.TSType.Instantaneous, missing, False)
         Assert.Equal({21.0, -99}, low.Values)
 
-        ' Told to handle missing data, the transforms leave the -901 out of the day.
-        v(30) = -901
-        Assert.Equal({32.5, (1356 - 50) / 23}, t.TransformFromAverageTo(d, v, 60, 1440, True).Values)
+        ' Told to handle missing data, the transforms leave the -901 out of the day, even as its
+        ' first hour (hours 25 to 48 hold 45 to 68).
+        v(25) = -901 : v(30) = -901
+        Assert.Equal({32.5, (1356 - 45 - 50) / 22}, t.TransformFromAverageTo(d, v, 60, 1440, True).Values)
         Assert.Equal({44.0, 68}, t.TransformFromUseMax(d, v, 60, 1440, True).Values)
-        Assert.Equal({21.0, 45}, t.TransformFromUseMin(d, v, 60, 1440, True).Values)
+        Assert.Equal({21.0, 46}, t.TransformFromUseMin(d, v, 60, 1440, True).Values)
         Assert.Equal({32.0, -901}, t.TransformFromInstantaneousAverageTo(d, v, 60).Values)
     End Sub
 
