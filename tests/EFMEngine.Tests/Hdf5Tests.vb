@@ -389,6 +389,9 @@ $"<FileLocations active=""true"" reference=""false"" ID=""5"" is_hdf_import=""tr
             ModHDF5.HDFAddRowsSingle(w, "/6_R7", New Single(,) {{0, 7}})
         End Using
         ModHDF5.CopyHDFTablesIfExist(db, "R7", "R8", New List(Of String) From {"5", "9"})
+        Using r As New H5Reader(db)
+            Assert.Equal("cached", ModHDF5.HDFGetAttributes(r, "/5_R8")("Note"))
+        End Using
         Dim info = ModHDF5.GetHDFInfo("R8", 1, project, db)
         Assert.Equal({New dValue("0", 1.5), New dValue("1", 2.5)}, info.PairedData)
         Assert.Equal("cfs", info.Attibutes("Units"))
