@@ -349,6 +349,25 @@ $"<FileLocations active=""true"" reference=""false"" ID=""5"" is_hdf_import=""tr
     End Sub
 
     <Fact>
+    Public Sub PopulateFromHDF5RefusesStepsItCannotMakeDaysOf()
+        Dim source = ProjectRecord()
+        Dim q = ModHDF5.GetHDF5QZDATA(source, 0, 0)
+        ModHDF5.SetHDF5DSSInfo(q, q.HDF5ImportObj, "0", "RUN1", Nothing, Nothing)
+        Dim flow = Fill(source.HDF5ImportObj, 0, 0), stage = Fill(source.HDF5ImportObj, 0, 0)
+        Dim populate = Sub(dates As List(Of Date)) q.PopulateFromHDF5(WorkFolder, "", 0, Nothing, flow, stage, dates, False, Nothing, False, False)
+        Dim ex = Assert.Throws(Of Exception)(Sub() populate(New List(Of Date) From {#1/1/2020#, #1/8/2020#}))
+        Assert.Equal(DefaultText("01219") & " 10080.", ex.Message)
+        ' More dates (two linked runs) than values (one run).
+        source.HDF5ImportObj.UseTimeLinkMultipleHDFFiles = True
+        ex = Assert.Throws(Of Exception)(Sub() populate(New HDF5Transform().GetDatesHDF5Import(source.HDF5ImportObj)))
+        Assert.Equal($"{DefaultText("01222")} {DefaultText("01223")} {#1/1/2020#} {#1/3/2020#}.", ex.Message)
+        q.HDF5ImportObj.InputDateAndTimeHDFTableNameColumnRowUseEnd = True
+        q.HDF5ImportObj.InputDateAndTimeHDFTableNameColumnRowEnd = 49
+        ex = Assert.Throws(Of Exception)(Sub() populate(New HDF5Transform().GetDatesHDF5Import(q.HDF5ImportObj)))
+        Assert.Equal(DefaultText("01220") & " 48.", ex.Message)
+    End Sub
+
+    <Fact>
     Public Sub ReadFromCacheReadsThePopulatedDaysBack()
         Dim populated As QZData = Nothing
         Dim source = PopulateLocation1(populated)
