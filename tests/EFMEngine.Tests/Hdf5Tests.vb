@@ -111,7 +111,6 @@ $"<FileLocations active=""true"" reference=""false"" ID=""5"" is_hdf_import=""tr
     Public Sub DatesComeFromTheDateTableOfOneOrOfSeveralTimeLinkedFiles()
         Dim imp = ProjectRecord().HDF5ImportObj
         Dim t As New HDF5Transform
-        imp.InputDateAndTimeHDFTableNameColumnRowUseStart = False
         Dim one = t.GetDatesHDF5Import(imp)
         Assert.Equal(49, one.Count)
         Assert.Equal(#1/1/2020#, one.First)
@@ -136,7 +135,6 @@ $"<FileLocations active=""true"" reference=""false"" ID=""5"" is_hdf_import=""tr
         Dim t As New HDF5Transform
         ' From 06:30 to midnight every 360 minutes: a start off the hour moves one interval on.
         imp.InputDateAndTimeUseHDFTable = False
-        imp.InputDateAndTimeHDFTableNameColumnRowUseStart = False
         Assert.Equal({#1/1/2020 12:30:00 PM#, #1/1/2020 6:30:00 PM#}, t.GetDatesHDF5Import(imp))
 
         ' Rows 2 to 40 of the date table.
