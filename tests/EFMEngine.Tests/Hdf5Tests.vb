@@ -108,6 +108,25 @@ $"<FileLocations active=""true"" reference=""false"" ID=""5"" is_hdf_import=""tr
     End Sub
 
     <Fact>
+    Public Sub SettingsMissingFromOlderProjectFilesTakeTheirDefaults()
+        Dim location = ProjectLocation()
+        Dim import = location.SelectSingleNode("HDF5Import")
+        For Each node In import.SelectNodes("LimitArrays|Input/DateAndTime/HDFTable/ColumnRow|Input/FlowRegimeInputFiles/@*|Input/DateAndTime/SpecifyStartAndEnd/DateTimes/@*|Input/TimeSeriesValues/MissingDataIdentifiers/@enabled").Cast(Of XmlNode).ToList
+            If TypeOf node Is XmlAttribute Then CType(node, XmlAttribute).OwnerElement.RemoveAttribute(node.Name) Else node.ParentNode.RemoveChild(node)
+        Next
+        Dim q As New QZData
+        q.ReadSpecsFrom(location)
+        Dim imp = q.HDF5ImportObj
+        Assert.Equal({True, False, False}, {imp.UseFlowRegimeInputFilesTransitionSkip, imp.LimitArraysOuput, imp.InputTimeSeriesValues.UseMissingDataIdentifiers})
+        Assert.Equal(HDF5Import.TransitionType.First, imp.FlowRegimeInputFilesTransitionType)
+        Assert.Equal(1, imp.FlowRegimeInputFilesNumberOfTimeStepsToSkip)
+        Assert.Equal(0L, imp.InputDateAndTimeHDFTableNameColumnRowStart)
+        Assert.Equal(Date.MinValue, imp.InputSpecifyStartAndEndStarting)
+        Assert.Empty(imp.ListLimitArraysSelectedColsRows)
+        Assert.Equal({Run1, Run2}, imp.FlowRegimeInputFiles)
+    End Sub
+
+    <Fact>
     Public Sub DatesComeFromTheDateTableOfOneOrOfSeveralTimeLinkedFiles()
         Dim imp = ProjectRecord().HDF5ImportObj
         Dim t As New HDF5Transform
