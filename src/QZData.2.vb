@@ -353,7 +353,8 @@ Partial Public Class QZData
 
             ArraysHecDssFile.ZSRTS(strPathname, datStartDataDate, Array.ConvertAll(Of Double, Single)(msngQ.DataArray, AddressOf SingleConverter), strUnits, "PER-AVER", 0, errVal)
 
-            If WriteInitialHDFDataToInput = True Then
+            ' A step of one day would have the daily records' pathnames (E part 1DAY) and overwrite them.
+            If WriteInitialHDFDataToInput = True AndAlso lngINtervalMinutes <> 1440 Then
                 'write the initial data to the hydrographs this is what the original data is read in as
                 strPathname = PathTimeStepFromFlow.ToString
                 ' The trimmed raw-step values are written as instantaneous values starting at the

@@ -342,7 +342,6 @@ $"<FileLocations active=""true"" reference=""false"" ID=""5"" is_hdf_import=""tr
             .InputSpecifyStartAndEndInterval = 1440
             .InputDateAndTimeHDFTableNameColumnRowUseStart = True
             .InputDateAndTimeHDFTableNameColumnRowStart = 1
-            .UseBothInputTimesSeriesTables = False
             .FlowRegimeNaming.UseHDFLabelforSuffix = False
         End With
         Dim q = ModHDF5.GetHDF5QZDATA(source, 2, 8)
@@ -357,12 +356,15 @@ $"<FileLocations active=""true"" reference=""false"" ID=""5"" is_hdf_import=""tr
         Dim arrays = Path.Combine(WorkFolder, "Arrays.dss")
         Using dss As New HecDssFile
             Assert.Equal(0, dss.ZOPEN(arrays))
-            q.PopulateFromHDF5(WorkFolder, "", 8, Nothing, flow, Nothing, dates, False, dss, True, False)
+            q.PopulateFromHDF5(WorkFolder, "", 8, Nothing, flow, flow, dates, False, dss, True, True)
         End Using
         Dim firstDay As Integer
         Assert.Equal({1.0, -901, 3}, DailyArray(q, "msngQ", firstDay))
         Assert.Equal(QZData.GetDays(#1/1/2020#), firstDay)
-        Assert.Equal({1.0, -901, 3}, ReadDss(arrays, "/QA1-5/8/FLOW//1DAY/RUN1/", #1/1/2020 12:01:00 AM#, 3))
+        ' The steps are days, so no step record is written over the daily records.
+        For Each c In {"FLOW", "STAGE"}
+            Assert.Equal({1.0, -901, 3}, ReadDss(arrays, $"/QA1-5/8/{c}//1DAY/RUN1/", #1/1/2020 12:01:00 AM#, 3))
+        Next
     End Sub
 
     <Fact>
