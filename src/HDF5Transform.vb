@@ -144,7 +144,6 @@ Public Class HDF5Transform
                     Dim i1 As Long
                     Dim i2 As Long
                     i1 = Array.FindIndex(DateIn, Function(s) s = intStartDate)
-                    i2 = Array.FindIndex(DateIn, Function(s) s = intEndDay)
                     If i1 = -1 Then
                         'need this for TransformFromAverageTo...don 't want to drop the first day...
                         If (TimeSeriesType <> TSType.Instantaneous OrElse TranfromType <> TransFormType.Mean) AndAlso DateIn(0) = DateAdd(DateInterval.Minute, MultipleCount, intStartDate) Then
@@ -169,6 +168,7 @@ Public Class HDF5Transform
                             Next
                         End If
                     End If
+                    i2 = Array.FindIndex(DateIn, Function(s) s = intEndDay)
                     If i2 = -1 Then
                         ' The last sample stamped at midnight closes the range when intEndDay
                         ' itself is absent.
@@ -447,9 +447,9 @@ Public Class HDF5Transform
                 countValue = 0
                 For j = i To DateTimesIn.GetUpperBound(0)
                     If DateTimesIn(j) <= dateEnd Then
-                        ' The first sample in the window seeds the minimum instead of the
-                        ' initial 0, so periods with only positive values do not report 0.
-                        If j = i Then
+                        ' The samples up to the first one counted seed the minimum instead of the initial 0,
+                        ' so periods with only positive values, or a missing first sample, report neither 0 nor -901.
+                        If countValue = 0 Then
                             PeriodMin = ValuesIn(j)
                         End If
                         If DateTimesIn(j) > datePrev AndAlso countValue > -901 Then

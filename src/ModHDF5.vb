@@ -412,11 +412,11 @@ Module ModHDF5
             ElseIf strTableType.ToUpper = "Long".ToUpper Then
                 Dim dataAll(,) As Long = Nothing
                 dataAll = HDFReadRowsLong(hr, strPathToDataset, intStartRow, intNumberofRows)
-                For i As Long = 0 To dataAll.GetUpperBound(1)
+                For i As Long = 0 To dataAll.GetUpperBound(0)
                     Dim keyindex As Long = startIndex + i
-                    Dim tempArr(dataAll.GetUpperBound(0)) As Double
-                    For j As Long = 0 To dataAll.GetUpperBound(0)
-                        tempArr(j) = dataAll(j, i)
+                    Dim tempArr(dataAll.GetUpperBound(1)) As Double
+                    For j As Long = 0 To dataAll.GetUpperBound(1)
+                        tempArr(j) = dataAll(i, j)
                     Next
                     dictformatted.Add(keyindex, tempArr)
                     ReDim tempArr(0)
@@ -426,11 +426,11 @@ Module ModHDF5
             ElseIf strTableType.ToUpper = "Integer".ToUpper Then
                 Dim dataAll(,) As Integer = Nothing
                 dataAll = HDFReadRowsInteger(hr, strPathToDataset, intStartRow, intNumberofRows)
-                For i As Long = 0 To dataAll.GetUpperBound(1)
+                For i As Long = 0 To dataAll.GetUpperBound(0)
                     Dim keyindex As Long = startIndex + i
-                    Dim tempArr(dataAll.GetUpperBound(0)) As Double
-                    For j As Long = 0 To dataAll.GetUpperBound(0)
-                        tempArr(j) = Convert.ToDouble(dataAll(j, i))
+                    Dim tempArr(dataAll.GetUpperBound(1)) As Double
+                    For j As Long = 0 To dataAll.GetUpperBound(1)
+                        tempArr(j) = Convert.ToDouble(dataAll(i, j))
                     Next
                     dictformatted.Add(keyindex, tempArr)
                     ReDim tempArr(0)
@@ -467,7 +467,7 @@ Module ModHDF5
         For Each lKey As Long In dictAppend.Keys
             Dim dValues() As Double = dictAppend(lKey)
             index = 0
-            arraySize = 0
+            arraySize = -1
             If Not dictAll.ContainsKey(lKey) Then
                 dictAll.Add(lKey, Nothing)
             Else
@@ -1094,7 +1094,6 @@ Module ModHDF5
                 ' minutes.
                 If Math.Abs(DateDiff(DateInterval.Minute, lstDateHDFArr(0), lstDateHDFArr(lstDateHDFArr.GetUpperBound(0)))) > 1440 Then
                     Dim start_index As Long = Array.FindIndex(lstDateHDFArr, Function(s As Date) s = HDFStartdate)
-                    Dim end_index As Long = Array.FindIndex(lstDateHDFArr, Function(s As Date) s = HDFEndDate)
                     If start_index = -1 Then
                         ' When a type or transform is set and the table starts one interval after
                         ' midnight, such as 01:00 for hourly data, the midnight date is put in
@@ -1105,6 +1104,7 @@ Module ModHDF5
                             Dim dateextendList As List(Of Date) = lstDateHDFArr.ToList
                             dateextendList.Insert(0, HDFStartdate)
                             lstDateHDFArr = dateextendList.ToArray
+                            start_index = 0
                             dateextendList.Clear()
                             dateextendList = Nothing
                         Else
@@ -1119,6 +1119,7 @@ Module ModHDF5
                     End If
                     ' Without an exact match, the record ends at the last midnight in the table,
                     ' searched from the end.
+                    Dim end_index As Long = Array.FindIndex(lstDateHDFArr, Function(s As Date) s = HDFEndDate)
                     If end_index = -1 Then
                         For index As Long = lstDateHDFArr.GetUpperBound(0) To 0 Step -1
                             If lstDateHDFArr(index).Hour = 0 AndAlso lstDateHDFArr(index).Minute = 0 AndAlso lstDateHDFArr(index).Second = 0 Then
