@@ -157,7 +157,7 @@ Namespace HecLib
         ''' </summary>
         Public Sub ZSRTS(ByVal pathname As String, ByVal startDate As Date, ByVal values As Single(),
                          ByVal units As String, ByVal dataType As String, ByVal plan As Integer, ByRef status As Integer)
-            Dim key As String = NormalPathname(pathname)
+            Dim key As String = RecordKey(pathname)
             Dim intervalTicks As Long = IntervalOf(key)
             If intervalTicks = 0 Then
                 Report("ZSRTS: " & key & " has no regular interval in its E part (such as 1DAY, 1HOUR or 15MIN).")
@@ -305,12 +305,12 @@ Namespace HecLib
         ''' <summary>True when the open file holds a record of that pathname.</summary>
         Public Function ZDTYPE(ByVal pathname As String) As Boolean
             If Refresh("ZDTYPE") <> StatusOk Then Return False
-            Return mRecords.ContainsKey(NormalPathname(pathname))
+            Return mRecords.ContainsKey(RecordKey(pathname))
         End Function
 
         ''' <summary>Deletes the record of that pathname.</summary>
         Public Sub ZDELET(ByVal pathname As String)
-            Dim key As String = NormalPathname(pathname)
+            Dim key As String = RecordKey(pathname)
             If Refresh("ZDELET") <> StatusOk Then Return
             If Not mRecords.ContainsKey(key) Then
                 Report("ZDELET: no record " & key & ".")
@@ -499,7 +499,7 @@ Namespace HecLib
             units = ""
             dataType = ""
 
-            Dim key As String = NormalPathname(pathname)
+            Dim key As String = RecordKey(pathname)
             Dim intervalTicks As Long = IntervalOf(key)
             If intervalTicks = 0 Then
                 Report(operation & ": " & key & " has no regular interval in its E part (such as 1DAY, 1HOUR or 15MIN).")
@@ -669,6 +669,18 @@ Namespace HecLib
         Private Shared Function NormalPathname(ByVal pathname As String) As String
             If pathname Is Nothing Then Return ""
             Return pathname.Trim().ToUpperInvariant()
+        End Function
+
+        ''' <summary>
+        ''' The name a record is kept under. A regular time series is kept without its D part, which
+        ''' HEC-DSS sets from the dates itself, so it is found whatever D part a caller gives.
+        ''' </summary>
+        Private Shared Function RecordKey(ByVal pathname As String) As String
+            Dim key As String = NormalPathname(pathname)
+            If IntervalOf(key) = 0 Then Return key
+            Dim parts As String() = key.Split("/"c)
+            parts(4) = ""
+            Return String.Join("/", parts)
         End Function
 
         ''' <summary>True for "/A/B/C/D/E/F/": six parts between seven slashes.</summary>
