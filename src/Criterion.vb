@@ -1187,7 +1187,7 @@ Public Class Criterion
         Dim node_counter As Integer = 1
 
         For Each xmlHypoCurve In nodeList
-            If Convert.IsDBNull(xmlHypoCurve.GetAttribute("flowfreq")) Then
+            If Not xmlHypoCurve.HasAttribute("flowfreq") Then
                 dblFlowFreq(node_counter - 1) = Double.Parse(xmlHypoCurve.GetAttribute("flow"), getCulture)
             Else
                 If Not bLookup Then
