@@ -220,4 +220,129 @@ Public Class EcoValueTests
         Assert.Equal({0.25, 0.5, 0.75, 0.9, 0.6, 0.3}, Paired("/SCEN/SPRING/FREQ-SUMMATION SHIFT/2001-2003//EX - TALLY SEASONAL RESULTS/"))
         Assert.DoesNotContain(Catalogue(), Function(p) p.StartsWith("/REF/SPRING/SUMMATION SHIFT/"))
     End Sub
+    ''' <summary>Record 2 has a falling curve of its own; record 3 one given by flowfreq.</summary>
+    Private Const OwnCurves As String =
+        "<HypoCurve ID=""2""><item flow=""0"" value=""1""/><item flow=""100"" value=""0""/></HypoCurve>" &
+        "<HypoCurve ID=""3""><item flowfreq=""0"" value=""0""/><item flowfreq=""100"" value=""2""/></HypoCurve>"
+
+    <Fact>
+    Public Sub ResponseCurveTurnsValuesIntoEcoValues()
+        NewProject(curves:=OwnCurves)
+        Dim rec1 As New QZData With {.TSID = 1}, rec2 As New QZData With {.TSID = 2}, rec3 As New QZData With {.TSID = 3}
+        ' The criterion's curve for a record without one; a record's own curve for the others,
+        ' its flowfreq read as a percent in a frequency lookup.
+        Assert.Equal(0.25, Crit.GetEcoValue(25, rec1, False), 9)
+        Assert.Equal(0.75, Crit.GetEcoValue(25, rec2, False), 9)
+        Assert.Equal(0.5, Crit.GetEcoValue(25, rec3, False), 9)
+        Assert.Equal(0.5, Crit.GetEcoValue(0.25, rec3, True), 9)
+        Dim curves As New HypoCurves
+        curves.SetFromOptions(Crit.HypoCurve, Crit.HypoCurves)
+        Assert.Equal({-901, 2, 3}, curves.bm.Keys)
+        Assert.Equal({100.0, 2.0}, {curves.bm(3)(1).FlowFreq.Value, curves.bm(3)(1).Value.Value})
+
+        ' Without the curve: degrade negates, enhance and no change pass the value on.
+        For Each opt In {(Criterion.enuEcoHealthDelta.ecoHealthDegrade, -25.0), (Criterion.enuEcoHealthDelta.ecoHealthEnhance, 25.0), (Criterion.enuEcoHealthDelta.ecoHealthNoChange, 25.0)}
+            NewProject(option_:=opt.Item1, curves:=OwnCurves)
+            Assert.Equal(opt.Item2, Crit.GetEcoValue(25, rec2, False))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub ValuesOffTheCurveAndCurvesOfOnePointAreRefused()
+        NewProject()
+        Dim rec As New QZData With {.TSID = 1}
+        Assert.StartsWith(DefaultText("01209"), Assert.ThrowsAny(Of Exception)(Function() Crit.GetEcoValue(100.5, rec, False)).Message)
+        Dim pct As Double
+        Assert.StartsWith(DefaultText("01203"), Assert.ThrowsAny(Of Exception)(Function() Crit.EcoHealthResult(50, -1, rec, pct, False)).Message)
+        NewProject(curves:="<HypoCurve ID=""1""><item flow=""0"" value=""0""/></HypoCurve>")
+        Assert.StartsWith(DefaultText("01208"), Assert.ThrowsAny(Of Exception)(Function() Crit.GetEcoValue(0, rec, False)).Message)
+    End Sub
+
+    <Fact>
+    Public Sub ScenarioIsComparedWithTheReferenceUnderEachOption()
+        Dim rec As New QZData With {.TSID = 1}
+        Dim pct As Double
+        ' Result 120 against reference 100 is 20 percent off; on the curve 60 against 80 is 0.6
+        ' against 0.8, 25 percent less.
+        For Each c In {(Criterion.enuEcoHealthDelta.ecoHealthDegrade, 120.0, 100.0, Criterion.enuEcoHealthDelta.ecoHealthDegrade, 20.0),
+                       (Criterion.enuEcoHealthDelta.ecoHealthDegrade, 100.0, 120.0, Criterion.enuEcoHealthDelta.ecoHealthEnhance, 16.666667),
+                       (Criterion.enuEcoHealthDelta.ecoHealthEnhance, 120.0, 100.0, Criterion.enuEcoHealthDelta.ecoHealthEnhance, 20.0),
+                       (Criterion.enuEcoHealthDelta.ecoHealthEnhance, 100.0, 100.0, Criterion.enuEcoHealthDelta.ecoHealthNoChange, 0.0),
+                       (Criterion.enuEcoHealthDelta.ecoHealthNoChange, 120.0, 100.0, Criterion.enuEcoHealthDelta.ecoHealthNoChange, 20.0),
+                       (Criterion.enuEcoHealthDelta.ecoHealthUseCurve, 60.0, 80.0, Criterion.enuEcoHealthDelta.ecoHealthDegrade, 25.0),
+                       (Criterion.enuEcoHealthDelta.ecoHealthUseCurve, 80.0, 60.0, Criterion.enuEcoHealthDelta.ecoHealthEnhance, 33.333333)}
+            NewProject(option_:=c.Item1)
+            pct = -1
+            Assert.Equal(c.Item4, Crit.EcoHealthResult(c.Item2, c.Item3, rec, pct, False))
+            Assert.Equal(c.Item5, pct, 6)
+        Next
+        ' Eco values already worked out: a reference of 0 gives no percent.
+        Assert.Equal(Criterion.enuEcoHealthDelta.ecoHealthDegrade, Crit.ComputeEcoHealthIndexFromEcovalue(0.3, 0.5, pct))
+        Assert.Equal(40.0, pct, 9)
+        Assert.Equal(Criterion.enuEcoHealthDelta.ecoHealthEnhance, Crit.ComputeEcoHealthIndexFromEcovalue(0.5, 0, pct))
+        Assert.Equal(0.0, pct)
+    End Sub
+
+    <Fact>
+    Public Sub SummationTotalsAreWrittenUnderTheGivenIdentifier()
+        NewProject(QZData.enuArraysFormat.afDSS)
+        Dim scen = RunRecord("SCEN", 2, False, AddressOf ScenFlow)
+        Dim seasons = Crit.GetSummationSeasonalSeries(Dumps("SCEN"), Nothing, scen, Project)
+        Assert.Equal(4.5, Crit.ComputeTSSummationTotals("Group", Project, seasons, False), 6)
+        Assert.Equal({1.2, 2.7, 4.5}, Days("/GROUP/SPRING/SUMMATION//1DAY/E - TALLY RESULTS/", #3/3/2001#, 731).Where(Function(v) v <> -901))
+        Assert.Equal({4.5}, Days("/GROUP/SPRING/SUMMATION//1DAY/E - TOTAL/", #3/3/2003#, 1))
+        Assert.Equal({0.25, 0.5, 0.75, 1.8, 1.5, 1.2}, Paired("/GROUP/SPRING/FREQ-SUMMATION/2001-2003//EX - TALLY SEASONAL RESULTS/"))
+    End Sub
+
+    <Fact>
+    Public Sub PairedDataFactorScalesTheSeasonValues()
+        NewProject(QZData.enuArraysFormat.afDSS)
+        Dim scen = RunRecord("SCEN", 2, False, AddressOf ScenFlow)
+        scen.IsUsePairedDataSet = True
+        scen.ValuePairedDataSet = 2
+        Dim seasons = Crit.GetSummationSeasonalSeries(Dumps("SCEN"), Nothing, scen, Project)
+        Assert.Equal({1.2, 1.0, 0.8}, seasons(2002).Values.Select(Function(v) Math.Round(v, 6)))
+        Crit.ComputeTSSummation(Dumps("SCEN"), Nothing, scen, Project, seasons)
+        Assert.Equal(9.0, scen.SummationTotal, 6)
+        scen.ValuePairedDataSet = -901
+        Assert.Equal({0.6, 0.5, 0.4}, Crit.GetSummationSeasonalSeries(Dumps("SCEN"), Nothing, scen, Project)(2002).Values.Select(Function(v) Math.Round(v, 6)))
+    End Sub
+
+    ''' <summary>
+    ''' SUMMATION records need WriteCompArray and an arrays format with DSS (afDSS, the same number
+    ''' as ModelData.enmRMDSSType.xRMDSS, or afBoth), and are not written for a paired data set
+    ''' that reports its totals only; the total is worked out all the same.
+    ''' </summary>
+    <Theory>
+    <InlineData(QZData.enuArraysFormat.afDSS, True, False, True)>
+    <InlineData(QZData.enuArraysFormat.afBoth, True, False, True)>
+    <InlineData(QZData.enuArraysFormat.afXML, True, False, False)>
+    <InlineData(QZData.enuArraysFormat.afBoth, False, False, False)>
+    <InlineData(QZData.enuArraysFormat.afBoth, True, True, False)>
+    Public Sub SummationRecordsNeedWriteCompArrayAndDssFormat(format As QZData.enuArraysFormat, writeCompArray As Boolean, totalsOnly As Boolean, written As Boolean)
+        NewProject(format)
+        Crit.Options(0) = writeCompArray
+        Dim scen = RunRecord("SCEN", 2, False, AddressOf ScenFlow)
+        scen.IsOutputTotalsPairedDataSet = totalsOnly
+        Crit.ComputeTSSummation(Dumps("SCEN"), Nothing, scen, Project, Crit.GetSummationSeasonalSeries(Dumps("SCEN"), Nothing, scen, Project))
+        Assert.Equal(4.5, scen.SummationTotal, 6)
+        Assert.Equal(If(written, 7, 0), Catalogue().Count(Function(p) p.Contains("SUMMATION")))
+    End Sub
+
+    <Fact>
+    Public Sub DeleteSummationsRemovesTheRecordsOfOneRecordAndCriterion()
+        NewProject(QZData.enuArraysFormat.afDSS)
+        Crit.DeleteSummations(Nothing, New QZData With {.TSIdentifier = "SCEN"}, Project)
+        Assert.False(IO.File.Exists(DssFile))
+        Dim ref = RunRecord("REF", 1, True, AddressOf RefFlow)
+        Dim scen = RunRecord("SCEN", 2, False, AddressOf ScenFlow)
+        Crit.ComputeTSSummation(Dumps("REF"), Nothing, ref, Project, Crit.GetSummationSeasonalSeries(Dumps("REF"), Nothing, ref, Project))
+        Crit.ComputeTSSummation(Dumps("SCEN"), Dumps("REF"), scen, Project, Crit.GetSummationSeasonalSeries(Dumps("SCEN"), Dumps("REF"), scen, Project))
+        Assert.Equal(14, Catalogue().Count(Function(p) p.StartsWith("/SCEN/SPRING/") AndAlso p.Contains("SUMMATION")))
+        Crit.DeleteSummations(Dumps("REF"), scen, Project)
+        Dim cat = Catalogue()
+        Assert.DoesNotContain(cat, Function(p) p.StartsWith("/SCEN/") AndAlso p.Contains("SUMMATION"))
+        Assert.Equal(7, cat.Count(Function(p) p.StartsWith("/REF/SPRING/") AndAlso p.Contains("SUMMATION")))
+        Assert.Contains("/SCEN/SPRING/FREQ-FLOW/2001-2003//X1 - FREQUENCY CURVE/", cat)
+    End Sub
 End Class
