@@ -1638,6 +1638,11 @@ Public Class Criterion
                         ' current value comes later.
                         intDayShiftin = CInt(DateAndTime.DateDiff("d", datRefVal, datEcoVal, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1))
                     End If
+                Else
+                    dblEcoValue = -901.0#
+                    dblPercentDeltain = -901.0#
+                    intDayShiftin = -901
+                    dblDayssin = -901.0#
                 End If
                 elmCurrentSeason.SetAttribute("ecovalue", dblEcoValue.ToString(getCulture))
                 elmCurrentSeason.SetAttribute("percent", dblPercentDeltain.ToString(getCulture))
