@@ -72,6 +72,8 @@ Public Class EcoValueTests
         Dim qz As New QZData
         qz.ReadSpecsFrom(doc.DocumentElement)
         qz.OutputSelections(Project.OutputSelections)
+        qz.CheckMissing = True
+        qz.MissingDataIdentifiers = New Hashtable
         qz.Populate(Project.WorkingFolder, "")
         qz.StartArrayDump(False, Project.WorkingFolder, Crit.CriterionName, "")
         Dim results = Crit.Evaluate(qz, "")
@@ -344,5 +346,24 @@ Public Class EcoValueTests
         Assert.DoesNotContain(cat, Function(p) p.StartsWith("/SCEN/") AndAlso p.Contains("SUMMATION"))
         Assert.Equal(7, cat.Count(Function(p) p.StartsWith("/REF/SPRING/") AndAlso p.Contains("SUMMATION")))
         Assert.Contains("/SCEN/SPRING/FREQ-FLOW/2001-2003//X1 - FREQUENCY CURVE/", cat)
+    End Sub
+    <Fact>
+    Public Sub SeasonWithMissingDataHasNoEcoValue()
+        NewProject()
+        Dim ref = RunRecord("REF", 1, True, AddressOf RefFlow)
+        Dim scen = RunRecord("SCEN", 2, False, Function(d) If(d = #3/2/2002#, -901, ScenFlow(d)))
+        Dim eltRef = Arrays(ref), eltScen = Arrays(scen)
+        Crit.ComputeTSEcoValue(eltRef, Nothing, ref, Project)
+        Crit.ComputeTSEcoValue(eltScen, eltRef, scen, Project)
+
+        ' Water year 2002 lacks a day, so its season has no value: no eco value, percent or shift
+        ' (-901), and it stays out of the records and the frequency curves.
+        Dim season = CType(eltScen.SelectSingleNode("season[@wy='2002']"), XmlElement)
+        Assert.Equal("", season.SelectSingleNode("result/val1").InnerText)
+        Assert.Equal({"-901", "-901", "-901"}, {season.GetAttribute("ecovalue"), season.GetAttribute("percent"), season.GetAttribute("timeshift")})
+        Assert.Equal({0.5, 0.7}, Days("/SCEN/SPRING/ECOVALUE//1DAY/E - ECOVALUE/", #3/1/2001#, 731).Where(Function(v) v <> -901))
+        Assert.Equal({25.0, 75.0}, Days("/SCEN/SPRING/ECOVALUE SHIFT//1DAY/E - ECOVALUE SHIFT/", #3/1/2001#, 731).Where(Function(v) v <> -901))
+        Assert.Equal({0.3333, 0.6667, 0.7, 0.5}, Paired("/SCEN/SPRING/FREQ-ECOVALUE/2001-2003//EX - ECOVALUE/"))
+        Assert.Equal({0.3333, 0.6667, 75, 25}, Paired("/SCEN/SPRING/FREQ-ECOVALUE SHIFT/2001-2003//EX - ECOVALUE SHIFT/"))
     End Sub
 End Class
