@@ -33,14 +33,19 @@ Public Class EcoValueTests
 
     ''' <summary>
     ''' A project with the one criterion; exceedance off makes it a plain query (the mean of each
-    ''' season's mean) without frequency analysis.
+    ''' season's mean) without frequency analysis; lookup makes it a frequency lookup of flow 55,
+    ''' its curve then given by flowfreq.
     ''' </summary>
     Private Sub NewProject(Optional format As QZData.enuArraysFormat = QZData.enuArraysFormat.afBoth, Optional exceedance As Boolean = True,
-                           Optional option_ As Criterion.enuEcoHealthDelta = Criterion.enuEcoHealthDelta.ecoHealthUseCurve, Optional curves As String = "")
+                           Optional option_ As Criterion.enuEcoHealthDelta = Criterion.enuEcoHealthDelta.ecoHealthUseCurve, Optional curves As String = "",
+                           Optional lookup As Boolean = False)
         Project = New ModelData With {.WorkingFolder = WorkFolder, .ArraysFormat = format}
         Crit = Project.AddNewCriterion()
         Dim doc As New XmlDocument
-        doc.LoadXml(String.Format(CritXml, exceedance.ToString.ToLower, CInt(option_), curves))
+        Dim text = String.Format(CritXml, exceedance.ToString.ToLower, CInt(option_), curves)
+        If lookup Then text = text.Replace("<TimeSeriesSpecs Type=""0"">", "<TimeSeriesSpecs Type=""0"" Lookup=""true"" LookupType=""0"" IsFlowLookup=""true"">").
+            Replace("<PriorCritID>0</PriorCritID>", "<PriorCritID>0</PriorCritID><LookupValue>55</LookupValue>").Replace("item flow=", "item flowfreq=")
+        doc.LoadXml(text)
         Crit.SetFromXML(doc.DocumentElement)
         Crit.OutputSelections = Project.OutputSelections
     End Sub
@@ -58,7 +63,8 @@ Public Class EcoValueTests
     ''' set from the result before PostArrayDump; gives the record.
     ''' </summary>
     Private Function RunRecord(id As String, tsid As Integer, isRef As Boolean, flow As Func(Of Date, Double)) As QZData
-        Dim file = Path.Combine(WorkFolder, id & ".txt")
+        ' A file of its own each run: Populate leaves the record file open.
+        Dim file = Path.Combine(WorkFolder, id & Dumps.Count & ".txt")
         Dim lines As New List(Of String)
         Dim d = #10/1/2000#
         While d <= #9/30/2003#
@@ -77,7 +83,7 @@ Public Class EcoValueTests
         qz.Populate(Project.WorkingFolder, "")
         qz.StartArrayDump(False, Project.WorkingFolder, Crit.CriterionName, "")
         Dim results = Crit.Evaluate(qz, "")
-        qz.EcoValue = Crit.GetEcoValue(results(0).Q, qz, False)
+        If results(0).Q >= 0 Then qz.EcoValue = Crit.GetEcoValue(results(0).Q, qz, False)
         Dumps(id) = qz.XMLDump()
         qz.CloseArrayDump(Project.WorkingFolder, Crit.AnalysisCode, Project.ArraysFormat, "", Nothing)
         qz.PostArrayDump(Project.WorkingFolder, Crit.CriterionName)
@@ -351,13 +357,17 @@ Public Class EcoValueTests
     Public Sub SeasonWithMissingDataHasNoEcoValue()
         NewProject()
         Dim ref = RunRecord("REF", 1, True, AddressOf RefFlow)
-        Dim scen = RunRecord("SCEN", 2, False, Function(d) If(d = #3/2/2002#, -901, ScenFlow(d)))
-        Dim eltRef = Arrays(ref), eltScen = Arrays(scen)
+        Dim eltRef = Arrays(ref)
         Crit.ComputeTSEcoValue(eltRef, Nothing, ref, Project)
+        Dim scen = RunRecord("SCEN", 2, False, AddressOf ScenFlow)
+        Crit.ComputeTSEcoValue(Arrays(scen), eltRef, scen, Project)
+        scen = RunRecord("SCEN", 2, False, Function(d) If(d = #3/2/2002#, -901, ScenFlow(d)))
+        Dim eltScen = Arrays(scen)
         Crit.ComputeTSEcoValue(eltScen, eltRef, scen, Project)
 
-        ' Water year 2002 lacks a day, so its season has no value: no eco value, percent or shift
-        ' (-901), and it stays out of the records and the frequency curves.
+        ' On the second run water year 2002 lacks a day, so its season has no value: no eco value,
+        ' percent or shift (-901); it stays out of the frequency curves, and the first run's
+        ' records of it are gone.
         Dim season = CType(eltScen.SelectSingleNode("season[@wy='2002']"), XmlElement)
         Assert.Equal("", season.SelectSingleNode("result/val1").InnerText)
         Assert.Equal({"-901", "-901", "-901"}, {season.GetAttribute("ecovalue"), season.GetAttribute("percent"), season.GetAttribute("timeshift")})
@@ -365,5 +375,21 @@ Public Class EcoValueTests
         Assert.Equal({25.0, 75.0}, Days("/SCEN/SPRING/ECOVALUE SHIFT//1DAY/E - ECOVALUE SHIFT/", #3/1/2001#, 731).Where(Function(v) v <> -901))
         Assert.Equal({0.3333, 0.6667, 0.7, 0.5}, Paired("/SCEN/SPRING/FREQ-ECOVALUE/2001-2003//EX - ECOVALUE/"))
         Assert.Equal({0.3333, 0.6667, 75, 25}, Paired("/SCEN/SPRING/FREQ-ECOVALUE SHIFT/2001-2003//EX - ECOVALUE SHIFT/"))
+    End Sub
+    <Fact>
+    Public Sub FrequencyLookupTakesEachYearsFrequencyThroughTheCurve()
+        NewProject(lookup:=True)
+        Dim ref = RunRecord("REF", 1, True, AddressOf RefFlow)
+        Dim scen = RunRecord("SCEN", 2, False, AddressOf ScenFlow)
+        Dim eltRef = Arrays(ref), eltScen = Arrays(scen)
+        Assert.Equal("true", eltScen.SelectSingleNode("freqanalysis/@lookup").Value)
+        Crit.ComputeTSEcoValue(eltRef, Nothing, ref, Project)
+        Crit.ComputeTSEcoValue(eltScen, eltRef, scen, Project)
+
+        ' The years' frequencies, not their values, go through the curve (flowfreq in percent): the
+        ' scenario's 50, 60, 70 rank at 0.75, 0.5, 0.25, the reference's equal 40s at the same.
+        Assert.Equal({"0.75", "0.5", "0.25"}, eltScen.SelectNodes("season/@ecovalue").Cast(Of XmlNode).Select(Function(a) a.Value))
+        Assert.Equal({"0", "0", "0"}, eltScen.SelectNodes("season/@percent").Cast(Of XmlNode).Select(Function(a) a.Value))
+        Assert.Equal({0.25, 0.5, 0.75, 0.75, 0.5, 0.25}, Paired("/SCEN/SPRING/FREQ-ECOVALUE/2001-2003//EX - ECOVALUE/"))
     End Sub
 End Class
