@@ -2252,7 +2252,9 @@ Public Class Criterion
         End With
 
 
-        dictSeasons = GetAllSeasonValuesByName(elmCurrent, sourceQZData, ValueName)
+        ' An analysis code without a value name (every "QP*" code) gives Nothing, so the summation
+        ' methods write nothing.
+        If ValueName <> "" Then dictSeasons = GetAllSeasonValuesByName(elmCurrent, sourceQZData, ValueName)
 
 
         If Not IsNothing(dictSeasons) Then
