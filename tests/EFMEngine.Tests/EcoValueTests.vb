@@ -392,4 +392,31 @@ Public Class EcoValueTests
         Assert.Equal({"0", "0", "0"}, eltScen.SelectNodes("season/@percent").Cast(Of XmlNode).Select(Function(a) a.Value))
         Assert.Equal({0.25, 0.5, 0.75, 0.75, 0.5, 0.25}, Paired("/SCEN/SPRING/FREQ-ECOVALUE/2001-2003//EX - ECOVALUE/"))
     End Sub
+    <Fact>
+    Public Sub PlainQueryHasNothingToSum()
+        NewProject(exceedance:=False)
+        Dim scen = RunRecord("SCEN", 2, False, AddressOf ScenFlow)
+        Dim seasons = Crit.GetSummationSeasonalSeries(Dumps("SCEN"), Nothing, scen, Project)
+        Assert.Null(seasons)
+        Crit.ComputeTSSummation(Dumps("SCEN"), Nothing, scen, Project, seasons)
+        Assert.Equal(-901.0, Crit.ComputeTSSummationTotals("Group", Project, seasons, False))
+        Assert.DoesNotContain(Catalogue(), Function(p) p.Contains("SUMMATION"))
+    End Sub
+
+    <Fact>
+    Public Sub OutputSelectionsLeaveOutEcoValuesAndSummations()
+        NewProject()
+        Project.OutputSelections.Enabled = True
+        Project.OutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherEcovalues).Enabled = False
+        Project.OutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherSummations).Enabled = False
+        Dim ref = RunRecord("REF", 1, True, AddressOf RefFlow)
+        Dim scen = RunRecord("SCEN", 2, False, AddressOf ScenFlow)
+        Crit.ComputeTSEcoValue(Dumps("REF"), Nothing, ref, Project)
+        Crit.ComputeTSEcoValue(Dumps("SCEN"), Dumps("REF"), scen, Project)
+        Crit.ComputeTSSummation(Dumps("SCEN"), Dumps("REF"), scen, Project, Crit.GetSummationSeasonalSeries(Dumps("SCEN"), Dumps("REF"), scen, Project))
+        Dim cat = Catalogue()
+        Assert.DoesNotContain(cat, Function(p) p.Contains("ECOVALUE") OrElse p.Contains("SUMMATION"))
+        Assert.Equal(6, cat.Count(Function(p) p.Contains("DATE")))
+        Assert.Equal(4.5, scen.SummationTotal, 6)
+    End Sub
 End Class
