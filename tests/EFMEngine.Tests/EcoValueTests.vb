@@ -7,7 +7,8 @@ Imports System.Globalization
 ''' Arrays.dss. The criterion: season 1 Mar - 3 Mar, 1-day sustained high duration, response curve
 ''' (flow 0, 0) - (flow 100, 1). In the season the reference flows are 20, 30, 40 every year, so
 ''' each year's value is 40 on 3 Mar; the scenario's are 40 + 10k, 30 + 10k, 20 + 10k in water year
-''' 2000 + k, so its values are 50, 60, 70 on 1 Mar.
+''' 2000 + k, so its values are 50, 60, 70 on 1 Mar. The arrays are read from the arrays
+''' document saved in Arrays, or, where the format writes none, kept from QZData.XMLDump.
 ''' </summary>
 Public Class EcoValueTests
     Inherits EngineTest
@@ -83,7 +84,7 @@ Public Class EcoValueTests
         qz.Populate(Project.WorkingFolder, "")
         qz.StartArrayDump(False, Project.WorkingFolder, Crit.CriterionName, "")
         Dim results = Crit.Evaluate(qz, "")
-        If results(0).Q >= 0 Then qz.EcoValue = Crit.GetEcoValue(results(0).Q, qz, False)
+        qz.EcoValue = Crit.GetEcoValue(results(0).Q, qz, False)
         Dumps(id) = qz.XMLDump()
         qz.CloseArrayDump(Project.WorkingFolder, Crit.AnalysisCode, Project.ArraysFormat, "", Nothing)
         qz.PostArrayDump(Project.WorkingFolder, Crit.CriterionName)
@@ -228,6 +229,7 @@ Public Class EcoValueTests
         Assert.Equal({0.25, 0.5, 0.75, 0.9, 0.6, 0.3}, Paired("/SCEN/SPRING/FREQ-SUMMATION SHIFT/2001-2003//EX - TALLY SEASONAL RESULTS/"))
         Assert.DoesNotContain(Catalogue(), Function(p) p.StartsWith("/REF/SPRING/SUMMATION SHIFT/"))
     End Sub
+
     ''' <summary>Record 2 has a falling curve of its own; record 3 one given by flowfreq.</summary>
     Private Const OwnCurves As String =
         "<HypoCurve ID=""2""><item flow=""0"" value=""1""/><item flow=""100"" value=""0""/></HypoCurve>" &
@@ -353,6 +355,7 @@ Public Class EcoValueTests
         Assert.Equal(7, cat.Count(Function(p) p.StartsWith("/REF/SPRING/") AndAlso p.Contains("SUMMATION")))
         Assert.Contains("/SCEN/SPRING/FREQ-FLOW/2001-2003//X1 - FREQUENCY CURVE/", cat)
     End Sub
+
     <Fact>
     Public Sub SeasonWithMissingDataHasNoEcoValue()
         NewProject()
@@ -376,6 +379,7 @@ Public Class EcoValueTests
         Assert.Equal({0.3333, 0.6667, 0.7, 0.5}, Paired("/SCEN/SPRING/FREQ-ECOVALUE/2001-2003//EX - ECOVALUE/"))
         Assert.Equal({0.3333, 0.6667, 75, 25}, Paired("/SCEN/SPRING/FREQ-ECOVALUE SHIFT/2001-2003//EX - ECOVALUE SHIFT/"))
     End Sub
+
     <Fact>
     Public Sub FrequencyLookupTakesEachYearsFrequencyThroughTheCurve()
         NewProject(lookup:=True)
@@ -392,6 +396,7 @@ Public Class EcoValueTests
         Assert.Equal({"0", "0", "0"}, eltScen.SelectNodes("season/@percent").Cast(Of XmlNode).Select(Function(a) a.Value))
         Assert.Equal({0.25, 0.5, 0.75, 0.75, 0.5, 0.25}, Paired("/SCEN/SPRING/FREQ-ECOVALUE/2001-2003//EX - ECOVALUE/"))
     End Sub
+
     <Fact>
     Public Sub PlainQueryHasNothingToSum()
         NewProject(exceedance:=False)
