@@ -2694,7 +2694,8 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                     Dim dblOUTTallyRes() As Double = New Double(0) {}
                     ' The last tally entry is the running total at the end of this season. It is
-                    ' stored at the day after the season's last date and seeds the next season.
+                    ' stored at the day after the season's last date; the next season starts from
+                    ' the total of the values present, so a missing last day (-901) does not seed it.
                     dblOUTTallyRes(0) = dblOUTTally(UBound(dblOUTTally))
 
                     typDSSinfo.c = "SUMMATION"
@@ -2763,7 +2764,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                     End If
 
                     dblLastDayEndDate = EndDaySeason
-                    dblTotalSummation(0) = dblOUTTallyRes(0)
+                    dblTotalSummation(0) = SummationTallyBySeason(dblValue, dblTotalSummation(0), 0, UBound(dblValue))
                 Next            'season
 
                 ' Written with en-US and up to 15 decimals, so the attribute reads back the same
@@ -2967,7 +2968,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                                     If SummValue(0) <> -901.0# Then
                                         dictSummationsAdjusted.Add(EndDaySeason, SummValue(0))
                                     End If
-                                    dblTotalSummation(0) = dblOUTTallyRes(0)
+                                    dblTotalSummation(0) = SummationTallyBySeason(dblValue, dblTotalSummation(0), 0, UBound(dblValue))
 
                                 End If
                             End If
@@ -3237,7 +3238,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                     End If
 
                     dblLastDayEndDate = EndDaySeason
-                    dblTotalSummation(0) = dblOUTTallyRes(0)
+                    dblTotalSummation(0) = SummationTallyBySeason(dblValue, dblTotalSummation(0), 0, UBound(dblValue))
 
                 Next
 
@@ -3401,7 +3402,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                                     If SummValue(0) <> -901.0# Then
                                         dictSummationsAdjusted.Add(EndDaySeason, SummValue(0))
                                     End If
-                                    dblTotalSummation(0) = dblOUTTallyRes(0)
+                                    dblTotalSummation(0) = SummationTallyBySeason(dblValue, dblTotalSummation(0), 0, UBound(dblValue))
                                 End If
                             End If
                         Next
