@@ -424,4 +424,24 @@ Public Class EcoValueTests
         Assert.Equal(6, cat.Count(Function(p) p.Contains("DATE")))
         Assert.Equal(4.5, scen.SummationTotal, 6)
     End Sub
+    <Fact>
+    Public Sub MissingLastDayOfASeasonLeavesTheRunningTotalWhole()
+        NewProject(QZData.enuArraysFormat.afDSS)
+        Dim ref = RunRecord("REF", 1, True, AddressOf RefFlow)
+        Dim scen = RunRecord("SCEN", 2, False, Function(d) If(d = #3/3/2002#, -901, ScenFlow(d)))
+        Dim seasons = Crit.GetSummationSeasonalSeries(Dumps("SCEN"), Dumps("REF"), scen, Project)
+        Assert.Equal({0.6, 0.5, -901}, seasons(2002).Values.Select(Function(v) Math.Round(v, 6)))
+        Crit.ComputeTSSummation(Dumps("SCEN"), Dumps("REF"), scen, Project, seasons)
+
+        ' 1.2 + (0.6 + 0.5) + 1.8 = 4.1; against the reference 0.3 + (0.4 + 0.2) + 0.9 = 1.8. The
+        ' season without its last day has no season total.
+        Assert.Equal(4.1, scen.SummationTotal, 6)
+        Const S As String = "/SCEN/SPRING/SUMMATION//1DAY/"
+        Assert.Equal({3.0, 3.6, 4.1}, Days(S & "E - TALLY/", #3/1/2003#, 3))
+        Assert.Equal({1.2, 4.1}, Days(S & "E - TALLY RESULTS/", #3/3/2001#, 731).Where(Function(v) v <> -901))
+        Assert.Equal({4.1}, Days(S & "E - TOTAL/", #3/3/2003#, 1))
+        Assert.Equal({1.8}, Days("/SCEN/SPRING/SUMMATION SHIFT//1DAY/E - TOTAL/", #3/3/2003#, 1))
+        Assert.Equal({0.3333, 0.6667, 1.8, 1.2}, Paired("/SCEN/SPRING/FREQ-SUMMATION/2001-2003//EX - TALLY SEASONAL RESULTS/"))
+        Assert.Equal(4.1, Crit.ComputeTSSummationTotals("Group", Project, seasons, False), 6)
+    End Sub
 End Class
