@@ -1,7 +1,8 @@
 ' Stand-in for HEC-DSS file access (HecLib.HecDssFile), written from the library's calls only.
 ' It keeps its records in its own simple file format, not in HEC-DSS: a 16-byte header (the
 ' ASCII text "EFMDSS01" and a generation number), then binary blocks appended one per write or
-' deletion. Replaying the blocks in order gives the records, keyed by upper-case pathname.
+' deletion. Replaying the blocks in order gives the records, keyed by upper-case pathname (a
+' regular time series without its D part).
 Option Strict Off
 
 Imports System.Globalization
