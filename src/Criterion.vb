@@ -1187,7 +1187,7 @@ Public Class Criterion
         Dim node_counter As Integer = 1
 
         For Each xmlHypoCurve In nodeList
-            If Convert.IsDBNull(xmlHypoCurve.GetAttribute("flowfreq")) Then
+            If Not xmlHypoCurve.HasAttribute("flowfreq") Then
                 dblFlowFreq(node_counter - 1) = Double.Parse(xmlHypoCurve.GetAttribute("flow"), getCulture)
             Else
                 If Not bLookup Then
@@ -1638,6 +1638,11 @@ Public Class Criterion
                         ' current value comes later.
                         intDayShiftin = CInt(DateAndTime.DateDiff("d", datRefVal, datEcoVal, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1))
                     End If
+                Else
+                    dblEcoValue = -901.0#
+                    dblPercentDeltain = -901.0#
+                    intDayShiftin = -901
+                    dblDayssin = -901.0#
                 End If
                 elmCurrentSeason.SetAttribute("ecovalue", dblEcoValue.ToString(getCulture))
                 elmCurrentSeason.SetAttribute("percent", dblPercentDeltain.ToString(getCulture))
@@ -2247,7 +2252,9 @@ Public Class Criterion
         End With
 
 
-        dictSeasons = GetAllSeasonValuesByName(elmCurrent, sourceQZData, ValueName)
+        ' An analysis code without a value name (every "QP*" code) gives Nothing, so the summation
+        ' methods write nothing.
+        If ValueName <> "" Then dictSeasons = GetAllSeasonValuesByName(elmCurrent, sourceQZData, ValueName)
 
 
         If Not IsNothing(dictSeasons) Then
@@ -2687,7 +2694,8 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                     Dim dblOUTTallyRes() As Double = New Double(0) {}
                     ' The last tally entry is the running total at the end of this season. It is
-                    ' stored at the day after the season's last date and seeds the next season.
+                    ' stored at the day after the season's last date; the next season starts from
+                    ' the total of the values present, so a missing last day (-901) does not seed it.
                     dblOUTTallyRes(0) = dblOUTTally(UBound(dblOUTTally))
 
                     typDSSinfo.c = "SUMMATION"
@@ -2756,7 +2764,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                     End If
 
                     dblLastDayEndDate = EndDaySeason
-                    dblTotalSummation(0) = dblOUTTallyRes(0)
+                    dblTotalSummation(0) = SummationTallyBySeason(dblValue, dblTotalSummation(0), 0, UBound(dblValue))
                 Next            'season
 
                 ' Written with en-US and up to 15 decimals, so the attribute reads back the same
@@ -2960,7 +2968,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                                     If SummValue(0) <> -901.0# Then
                                         dictSummationsAdjusted.Add(EndDaySeason, SummValue(0))
                                     End If
-                                    dblTotalSummation(0) = dblOUTTallyRes(0)
+                                    dblTotalSummation(0) = SummationTallyBySeason(dblValue, dblTotalSummation(0), 0, UBound(dblValue))
 
                                 End If
                             End If
@@ -3230,7 +3238,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                     End If
 
                     dblLastDayEndDate = EndDaySeason
-                    dblTotalSummation(0) = dblOUTTallyRes(0)
+                    dblTotalSummation(0) = SummationTallyBySeason(dblValue, dblTotalSummation(0), 0, UBound(dblValue))
 
                 Next
 
@@ -3394,7 +3402,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                                     If SummValue(0) <> -901.0# Then
                                         dictSummationsAdjusted.Add(EndDaySeason, SummValue(0))
                                     End If
-                                    dblTotalSummation(0) = dblOUTTallyRes(0)
+                                    dblTotalSummation(0) = SummationTallyBySeason(dblValue, dblTotalSummation(0), 0, UBound(dblValue))
                                 End If
                             End If
                         Next
