@@ -25,13 +25,16 @@ End Namespace
 
 Namespace UpgradeSupport.UpgradeStubs
     Public Class MSXML2_DOMDocument30
-        ''' <summary>The error of parsing the document's text, or Nothing when it parses.</summary>
+        ''' <summary>
+        ''' The error of parsing the document's source (the file it was loaded from, else its text), or
+        ''' Nothing when it parses.
+        ''' </summary>
         Public Shared Function getparseError(ByVal doc As XmlDocument) As Exception
             Try
-                Dim copy As New XmlDocument
-                copy.LoadXml(doc.OuterXml)
+                Dim copy As New XmlDocument With {.XmlResolver = Nothing}
+                If doc.BaseURI <> "" Then copy.Load(doc.BaseURI) Else copy.LoadXml(doc.OuterXml)
                 Return Nothing
-            Catch ex As XmlException
+            Catch ex As Exception
                 Return ex
             End Try
         End Function
