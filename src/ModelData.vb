@@ -1239,7 +1239,7 @@ Partial Public Class ModelData : Implements IDisposable
             ' A value of "1" is taken as never set and replaced by the criterion count plus the
             ' combo count plus one, not by the highest ID. With 3 criteria and 2 combos it becomes
             ' "6".
-            If (CInt(mstrInfo(4)) = 1) Then
+            If (Val(mstrInfo(4)) = 1) Then
                 mstrInfo(4) = CStr(GetMaxCritID())
             End If
 
@@ -1260,7 +1260,7 @@ Partial Public Class ModelData : Implements IDisposable
             ' By now every record has a TSID, and GetNextTSID has moved the counter off "1" if it
             ' handed out any ID. Otherwise the counter is rebuilt as the highest TSID plus one;
             ' TSIDs 2 and 5 give "6".
-            If (CInt(mstrInfo(5)) = 1) Then
+            If (Val(mstrInfo(5)) = 1) Then
                 mstrInfo(5) = CStr(GetMaxTSID())
             End If
 
@@ -1268,7 +1268,7 @@ Partial Public Class ModelData : Implements IDisposable
 
             ' Same rule for tags: "1" becomes the highest tag ID plus one, which is "1" again when
             ' there are no tags.
-            If (CInt(mstrInfo(6)) = 1) Then
+            If (Val(mstrInfo(6)) = 1) Then
                 mstrInfo(6) = CStr(GetMaxProjectTagID())
             End If
             AsXML.AppendChild(oXML.CreateElement("NextProjectTagID")).InnerText = mstrInfo(6)

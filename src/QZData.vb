@@ -228,7 +228,7 @@ Partial Public Class QZData
 
     Public ReadOnly Property Valid() As Boolean
         Get
-            Return TSRecordFile.Length > 0
+            Return Len(TSRecordFile) > 0
         End Get
     End Property
 
