@@ -518,8 +518,7 @@ Public Class Criterion
     End Property
 
     ''' <summary>
-    ''' Only the getter replaces a Nothing entry, such as those left by Initialize. The setter needs
-    ''' the entry to exist.
+    ''' Only the getter replaces a Nothing entry. The setter needs the entry to exist.
     ''' </summary>
     Public Property SeasonalLimit(ByVal index As Integer) As String
         Get
@@ -943,7 +942,7 @@ Public Class Criterion
     ''' </summary>
     Public Sub SetFromXML(ByVal eltCrit As System.Xml.XmlElement)
         Dim strID As Object = eltCrit.GetAttribute("ID")
-        If Convert.IsDBNull(strID) Then
+        If Not eltCrit.HasAttribute("ID") Then
         Else
 
             mintID = CInt(eltCrit.GetAttribute("ID"))
@@ -1094,8 +1093,8 @@ Public Class Criterion
 
         'seasonal limit
         'don't use the seasonal limits
-        mSeasonalLimit(0) = Nothing
-        mSeasonalLimit(1) = Nothing
+        mSeasonalLimit(0) = New MonthDay
+        mSeasonalLimit(1) = New MonthDay
         mblnSeasonLimitWanted = False
 
         mTimeSeriesSpec = Nothing
