@@ -1,3 +1,4 @@
+Imports System.Threading.Tasks
 Imports System.Windows.Forms
 
 ''' <summary>
@@ -16,10 +17,27 @@ Public Class ProjectTests
         Return project
     End Function
 
+    ''' <summary>
+    ''' Runs a job that writes through AsXML on another thread: a failure inside AsXML ends in a message
+    ''' box, which would block the test run forever, so a job that does not return in time fails the test.
+    ''' </summary>
+    Private Shared Function Bounded(Of T)(job As Func(Of T)) As T
+        Dim run = Task.Run(job)
+        Assert.True(run.Wait(TimeSpan.FromSeconds(60)), "AsXML did not return (a message box?)")
+        Return run.Result
+    End Function
+
+    Private Shared Sub Write(project As ModelData, fileName As String)
+        Bounded(Function()
+                    project.WriteTo(fileName)
+                    Return True
+                End Function)
+    End Sub
+
     ''' <summary>Writes the project into the work folder and reads the file into a new project.</summary>
-    Private Function Reload(project As ModelData, Optional name As String = "saved.xml") As ModelData
-        Dim fileName = Path.Combine(WorkFolder, name)
-        project.WriteTo(fileName)
+    Private Function Reload(project As ModelData) As ModelData
+        Dim fileName = Path.Combine(WorkFolder, "saved.xml")
+        Write(project, fileName)
         Return Load(fileName)
     End Function
 
@@ -77,7 +95,7 @@ Public Class ProjectTests
     Public Sub NewProjectIsWrittenAndReadsBackWithItsDefaults()
         Dim first = Path.Combine(WorkFolder, "new.xml")
         Dim project As New ModelData With {.WorkingFolder = WorkFolder}
-        project.WriteTo(first)
+        Write(project, first)
 
         Dim back = Load(first)
         Assert.Equal(1, back.TimeSeriesRecordFileCount)
@@ -91,7 +109,7 @@ Public Class ProjectTests
         Assert.Equal({"ResultsToolStripMenuItem", "ReportToolStripMenuItem", "DataSummaryToolStripMenuItem", "ArraysToolStripMenuItem"}, back.MenuCustom.Menus.Keys.ToArray)
 
         ' What was read back is written again the same.
-        back.WriteTo(Path.Combine(WorkFolder, "again.xml"))
+        Write(back, Path.Combine(WorkFolder, "again.xml"))
         Assert.Equal(Canon(first), Canon(Path.Combine(WorkFolder, "again.xml")))
     End Sub
 
@@ -389,7 +407,7 @@ Public Class ProjectTests
         project.Criterion("Summer stage fall").RateofChangeValue = 0.75
         project.LanguagesCustom.Languages.Clear()
         Dim first = Path.Combine(WorkFolder, "first.xml")
-        project.WriteTo(first)
+        Write(project, first)
 
         Dim back = Load(first)
         Assert.Equal("Lower river, 2005", back.Info(0))
@@ -407,14 +425,14 @@ Public Class ProjectTests
         Assert.True(back.QZData(3).IsHDF5Import)
         ' Everything read back is written again the same, the GeoEFM part too.
         Dim second = Path.Combine(WorkFolder, "second.xml")
-        back.WriteTo(second)
+        Write(back, second)
         Assert.Equal(Canon(first), Canon(second))
     End Sub
 
     <Fact>
     Public Sub GeoEFMPartIsWrittenForEveryRecordAndKeepsItsMaps()
         Dim project = Load(RiverFile)
-        Dim model = project.AsXML(False)
+        Dim model = Bounded(Function() project.AsXML(False))
         Dim regimes = model.SelectNodes("GeoEFM/FlowRegimes/FlowRegime/Identifier").Cast(Of XmlNode).Select(Function(n) n.InnerText).ToArray
         Assert.Equal({"Reference", "Scenario", "Model run"}, regimes)
         Const reference = "GeoEFM/FlowRegimes/FlowRegime[Identifier='Reference']/"
@@ -424,13 +442,13 @@ Public Class ProjectTests
         ' A regime with no stored maps gets empty default nodes.
         Assert.Equal("", model.SelectSingleNode("GeoEFM/FlowRegimes/FlowRegime[Identifier='Scenario']/Relationships/Relationship[@Name='Spring pulse']/Tags/Tag/Filename").InnerText)
         ' Written twice in one session, the part comes out the same.
-        Assert.Equal(Canon(DirectCast(model.SelectSingleNode("GeoEFM"), XmlElement)), Canon(DirectCast(project.AsXML(False).SelectSingleNode("GeoEFM"), XmlElement)))
+        Assert.Equal(Canon(DirectCast(model.SelectSingleNode("GeoEFM"), XmlElement)), Canon(DirectCast(Bounded(Function() project.AsXML(False)).SelectSingleNode("GeoEFM"), XmlElement)))
     End Sub
 
     <Fact>
     Public Sub CurrentModelDocIsTheProjectWithTheReportStyleSheet()
         Dim project = Load(RiverFile)
-        Dim text = project.MakeCurrentModelDoc("brief.xsl")
+        Dim text = Bounded(Function() project.MakeCurrentModelDoc("brief.xsl"))
         Dim doc As New XmlDocument
         doc.LoadXml(text)
         Dim styleSheet = doc.ChildNodes.OfType(Of XmlProcessingInstruction).Single(Function(p) p.Name = "xml-stylesheet")
@@ -442,7 +460,7 @@ Public Class ProjectTests
         Dim current = Path.Combine(WorkFolder, "current.xml")
         File.WriteAllText(current, text)
         Dim written = Path.Combine(WorkFolder, "written.xml")
-        project.WriteTo(written)
+        Write(project, written)
         Assert.Equal(Canon(written), Canon(current))
         Assert.Equal(Names(project.CriterionNames), Names(Load(current).CriterionNames))
     End Sub
