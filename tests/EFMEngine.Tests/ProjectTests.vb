@@ -291,6 +291,14 @@ Public Class ProjectTests
     <Fact>
     Public Sub ReadFromLoadsEveryPartOfTheFile()
         Dim project = Load(RiverFile)
+        AssertRiverParts(project)
+        ' The older layout with one duration Type gives the compute pair of that type (checked above);
+        ' the type itself is not written back, only that pair.
+        Assert.Equal(QZData.enuDurCalcTypes.dtSustainedLow, project.Criterion("Low flow frequency").DurCalcType)
+    End Sub
+
+    ''' <summary>One value of each part of river.xml.</summary>
+    Private Shared Sub AssertRiverParts(project As ModelData)
         Assert.Equal("Lower river", project.Info(0))
         Assert.Equal("Reach 2", project.Info(3))
 
@@ -325,14 +333,18 @@ Public Class ProjectTests
         Assert.Equal(QZData.enuRecCalcTypes.rtFalling, fall.RateOfChangeCalcType)
         Assert.Equal(0.25, fall.RateofChangeValue)
         Assert.Equal("2003", fall.TimeSeriesSpec.WaterYearTo)
-        ' The older layout with one duration Type gives the compute pair of that type.
+        ' The older IsSingleValueLookup attribute stands for LookupType.
+        Assert.Equal(TimeSeriesSpec.enuLookupType.luTableOfValues, fall.TimeSeriesSpec.LookupType)
         Dim low = project.Criterion("Low flow frequency")
         Assert.False(low.Active)
-        Assert.Equal(QZData.enuDurCalcTypes.dtSustainedLow, low.DurCalcType)
         Assert.Equal(QZData.enuDurCompTypes.dcMaximum, low.DurComputeType(0))
         Assert.Equal(QZData.enuDurCompTypes.dcMinimum, low.DurComputeType(1))
         Assert.Equal(TimeSeriesSpec.enuTsSpecType.tsIndividual, low.TimeSeriesSpec.SpecType)
         Assert.Equal("35.5", low.TimeSeriesSpec.TableLookupValues(2))
+        Assert.Equal(60.0, low.TimeSeriesSpec.LookupRange.Max.Value)
+        Assert.Equal(5.0, low.TimeSeriesSpec.TableLRangeValues(2).Min.Value)
+        Assert.False(low.TimeSeriesSpec.TableLRangeValues(2).Max.HasValue)
+        Assert.Equal(25.0, low.TimeSeriesSpec.FlowDurationOptionValue)
         Assert.Equal(1, low.EcoValueSummationType)
 
         Assert.Equal("Field survey 2004", project.ConfTrackDesc.InnerText)
@@ -394,6 +406,20 @@ Public Class ProjectTests
     <Fact>
     Public Sub WrittenProjectReadsBackTheSame()
         Dim project = Load(RiverFile)
+        Dim first = Path.Combine(WorkFolder, "first.xml")
+        Write(project, first)
+
+        Dim back = Load(first)
+        AssertRiverParts(back)
+        ' Everything read back is written again the same, the GeoEFM part too.
+        Dim second = Path.Combine(WorkFolder, "second.xml")
+        Write(back, second)
+        Assert.Equal(Canon(first), Canon(second))
+    End Sub
+
+    <Fact>
+    Public Sub SettingsAreChangedAndWritten()
+        Dim project = Load(RiverFile)
         project.Info(0) = "Lower river, 2005"
         project.UseSI = True
         project.CheckMissing = False
@@ -404,29 +430,21 @@ Public Class ProjectTests
         project.OutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.ExceedanceCurves).Enabled = True
         project.ParseOutput = False
         project.ConfTrackDesc.InnerText = "Survey repeated"
-        project.Criterion("Summer stage fall").RateofChangeValue = 0.75
         project.LanguagesCustom.Languages.Clear()
-        Dim first = Path.Combine(WorkFolder, "first.xml")
-        Write(project, first)
 
-        Dim back = Load(first)
+        Dim back = Reload(project)
         Assert.Equal("Lower river, 2005", back.Info(0))
         Assert.True(back.UseSI)
         Assert.False(back.CheckMissing)
         Assert.Equal(QZData.enuArraysFormat.afXML, back.ArraysFormat)
         Assert.Equal(QZData.enuPlotPosns.ppGumbel, back.PlottingPositionMethodFF)
         Assert.Equal(WorkFolder, back.WorkingFolder)
-        Assert.Equal(-999.0, back.MissingDataIdentifiers("-999"))
+        Assert.Equal({-999.0, -902.5, -901.0}, back.MissingDataIdentifiers.Values.Cast(Of Double).OrderBy(Function(v) v).ToArray)
         Assert.True(back.OutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.ExceedanceCurves).Enabled)
         Assert.False(back.ParseOutput)
         Assert.Equal("Survey repeated", back.ConfTrackDesc.InnerText)
-        Assert.Equal(0.75, back.Criterion("Summer stage fall").RateofChangeValue)
+        ' No language, no Languages part.
         Assert.Empty(back.LanguagesCustom.Languages)
-        Assert.True(back.QZData(3).IsHDF5Import)
-        ' Everything read back is written again the same, the GeoEFM part too.
-        Dim second = Path.Combine(WorkFolder, "second.xml")
-        Write(back, second)
-        Assert.Equal(Canon(first), Canon(second))
     End Sub
 
     <Fact>
