@@ -157,10 +157,14 @@ Public Class ProjectTests
         Assert.Equal("Scenario", project.GetTSName(2))
         project.ReferenceTimeSeriesRecord = 2
         project.TimeSeriesDelete(3)
-        Assert.Equal({"Reference", "Scenario", "Dry scenario"}, Identifiers(project))
+        ' A renamed record keeps its GeoEFM maps when they are renamed with it.
+        project.TimeSeriesIdentifier(1) = "Baseline"
+        project.GeoEFMData.RenameElements("FlowRegime", "Reference", "Baseline")
+        Assert.Equal({"Baseline", "Scenario", "Dry scenario"}, Identifiers(project))
 
         Dim back = Reload(project)
-        Assert.Equal({"Reference", "Scenario", "Dry scenario"}, Identifiers(back))
+        Assert.Equal({"Baseline", "Scenario", "Dry scenario"}, Identifiers(back))
+        Assert.Equal("marsh_ref.shp", GeoText(back, "FlowRegimes/FlowRegime[Identifier='Baseline']/Relationships/Relationship/Tags/Tag/Filename"))
         Assert.Equal(2, back.ReferenceTimeSeriesRecord)
         Assert.Equal("dry.txt", back.TimeSeriesRecordFile(3))
         Assert.True(back.TimeSeriesRecordActive(3))
