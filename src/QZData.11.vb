@@ -311,9 +311,9 @@ Partial Public Class QZData
                 intSortCount = intSortCount + 1
                 ReDim Preserve sortedQ(intSortCount - 1)
                 ReDim Preserve sortedZ(intSortCount - 1)
-                lsInput.Add(New QZ() With {.Q = msngQ(intRunCount), .Z = msngZ(intRunCount), .StageMeaningful = mblnHasStageData})
+                lsInput.Add(New QZ() With {.Q = msngQ(intRunCount), .Z = If(mblnHasStageData, msngZ(intRunCount), 0), .StageMeaningful = mblnHasStageData})
                 sortedQ(intSortCount - 1) = msngQ(intRunCount)
-                sortedZ(intSortCount - 1) = msngZ(intRunCount)
+                If mblnHasStageData Then sortedZ(intSortCount - 1) = msngZ(intRunCount)
             End If
         Next
         ' Every lookup below uses pIndex(k) - 1 into sortedQ, so pIndex holds 1-based positions
@@ -472,7 +472,7 @@ Partial Public Class QZData
                 ReDim Preserve sortedQ(intSortCount - 1)
                 ReDim Preserve sortedZ(intSortCount - 1)
                 sortedQ(intSortCount - 1) = msngQ(intRunCount)
-                sortedZ(intSortCount - 1) = msngZ(intRunCount)
+                If mblnHasStageData Then sortedZ(intSortCount - 1) = msngZ(intRunCount)
             End If
         Next
         Dim pIndex(intSortCount - 1) As Integer
