@@ -364,10 +364,10 @@ NextX:
                 lngSeasonIndex(i) = mSeasonBounds(i).AsCalendarDate(lngWY).ToOADate
             Next
 
-            ' The change calculation looks back Days - 1 days before the season starts, so those
-            ' days must be on record. Example: Days = 5 needs the record to begin by season start
-            ' - 4.
-            If lngSeasonIndex(0) - Days + 1 >= msngQ.GetLowerBound(0) AndAlso lngSeasonIndex(1) <= msngQ.GetUpperBound(0) Then
+            ' The record must begin by season start - (Days - 1), and ChangeCalc's last window, which
+            ' starts on the season's last day, runs Days - 1 days past it, so those days must be on
+            ' record too. Example: Days = 5 needs data from season start - 4 to season end + 4.
+            If lngSeasonIndex(0) - Days + 1 >= msngQ.GetLowerBound(0) AndAlso lngSeasonIndex(1) + Days - 1 <= msngQ.GetUpperBound(0) Then
                 If lngSeasonIndex(1) > lngSeasonIndex(0) Then
 
                     ReDim Preserve qzResults(lngTimeSeriesCount - 1)
