@@ -1,0 +1,247 @@
+Imports System.Globalization
+
+''' <summary>
+''' Criterion.Evaluate against records loaded from small text files (date,flow[,stage]). Numbers
+''' are worked out by hand from the record formulas given in each test.
+''' </summary>
+Public Class EvaluateTests
+    Inherits EngineTest
+
+    Private Shared ReadOnly Inv As CultureInfo = CultureInfo.InvariantCulture
+
+    ''' <summary>Writes a daily record from first to last and loads it as the calling program does.</summary>
+    Private Function Load(first As Date, last As Date, flow As Func(Of Date, Double), Optional stage As Func(Of Date, Double) = Nothing) As QZData
+        Dim file = Path.Combine(WorkFolder, "rec.txt")
+        Dim lines As New List(Of String)
+        Dim d = first
+        While d <= last
+            lines.Add(d.ToString("M/d/yyyy", Inv) & "," & flow(d).ToString(Inv) & If(stage Is Nothing, "", "," & stage(d).ToString(Inv)))
+            d = d.AddDays(1)
+        End While
+        IO.File.WriteAllLines(file, lines)
+        Dim doc As New XmlDocument
+        doc.LoadXml($"<FileLocations active=""true"" ID=""1""><Identifier>REC</Identifier><TimeSeriesRecordFile>{file}</TimeSeriesRecordFile>" &
+                    $"<DSSinfo starting=""{first.ToString("M/d/yyyy", Inv)}"" ending=""{last.ToString("M/d/yyyy", Inv)}"" /></FileLocations>")
+        Dim data As New QZData
+        data.ReadSpecsFrom(doc.DocumentElement)
+        data.OutputSelections(New OutputSelections)
+        data.SetPPGenConst()
+        data.SetPlotPostionOptions(QZData.enuPlotPosns.ppWeibull, QZData.enuPlotPosns.ppWeibull)
+        data.Populate(WorkFolder, "")
+        Return data
+    End Function
+
+    ''' <summary>
+    ''' A criterion as read from a project file. span: TimeSeriesSpecs attributes and children
+    ''' beyond the defaults; season "" for none.
+    ''' </summary>
+    Private Shared Function Crit(Optional spanType As Integer = 0, Optional yearFrom As String = "", Optional yearTo As String = "", Optional yearOne As String = "",
+                                 Optional exceed As String = Nothing, Optional isFreq As Boolean = True,
+                                 Optional seasonFrom As String = "", Optional seasonTo As String = "",
+                                 Optional duration As String = "", Optional change As String = "",
+                                 Optional lookup As String = "") As Criterion
+        Dim x = "<Criterion ID=""1"" Name=""C1"" active=""true""><Description/><StatisticalQueries>" &
+            $"<Seasonal Checked=""{(seasonFrom <> "").ToString.ToLower}""><From>{seasonFrom}</From><To>{seasonTo}</To></Seasonal>" &
+            If(duration = "", "<DurationOfInundation Checked=""false""><Days>0</Days><ComputeType><Type>2</Type><UserDefinedValue>0</UserDefinedValue></ComputeType>" &
+                "<ComputeTypeValues><Type>2</Type><UserDefinedValue>0</UserDefinedValue></ComputeTypeValues></DurationOfInundation>",
+                "<DurationOfInundation Checked=""true"">" & duration & "</DurationOfInundation>") &
+            If(change = "", "<RateOfChange Checked=""false""><Param>Q</Param><Type>1</Type><Value>0</Value><Days>1</Days></RateOfChange>",
+                "<RateOfChange Checked=""true"">" & change & "</RateOfChange>") &
+            $"<TimeSeriesSpecs Type=""{spanType}"" {lookup}><WaterYearRange><WaterYearFrom>{yearFrom}</WaterYearFrom><WaterYearTo>{yearTo}</WaterYearTo></WaterYearRange>" &
+            $"<WaterYearIndividual>{yearOne}</WaterYearIndividual><ExceedanceFreqPct Checked=""{(exceed IsNot Nothing).ToString.ToLower}"" IsFrequency=""{isFreq.ToString.ToLower}"">{exceed}</ExceedanceFreqPct>" &
+            "<PriorCritID>-1</PriorCritID></TimeSeriesSpecs></StatisticalQueries>" &
+            "<Options><EcoHealthOption>1</EcoHealthOption><HypoCurve/><Confidence>1</Confidence><IndexesSelected/></Options></Criterion>"
+        Dim doc As New XmlDocument
+        doc.LoadXml(x)
+        Dim c As New Criterion
+        c.SetFromXML(doc.DocumentElement)
+        Return c
+    End Function
+
+    ''' <summary>WY 2001-2003: flow = day of the water year (1..365), plus 1000 per year after 2001.</summary>
+    Private Function ThreeYears() As QZData
+        Return Load(#10/1/2000#, #9/30/2003#, Function(d) DayOfWY(d) + 1000 * (WY(d) - 2001))
+    End Function
+
+    Private Shared Function WY(d As Date) As Integer
+        Return If(d.Month >= 10, d.Year + 1, d.Year)
+    End Function
+
+    Private Shared Function DayOfWY(d As Date) As Integer
+        Return CInt((d - New Date(WY(d) - 1, 9, 30)).TotalDays)
+    End Function
+
+    ''' <summary>WY 2002 (with WY 2001 and 2003 around it): 0 except 1..7 March 2002 = 5, 1, 9, 3, 7, 2, 8.</summary>
+    Private Function MarchWeek(Optional stage As Boolean = False) As QZData
+        Dim week = {5.0, 1, 9, 3, 7, 2, 8}
+        Dim f As Func(Of Date, Double) = Function(d) If(d >= #3/1/2002# AndAlso d <= #3/7/2002#, week((d - #3/1/2002#).Days), 0)
+        Return Load(#10/1/2000#, #9/30/2003#, f, If(stage, Function(d) f(d) / 10 + 100, Nothing))
+    End Function
+
+    ''' <summary>A DurationOfInundation body: days, then the statistic in each window and the one over the windows.</summary>
+    Private Shared Function Dur(days As Integer, inWindow As Integer, overWindows As Integer, Optional pctIn As Double = 0, Optional pctOver As Double = 0) As String
+        Return $"<Days>{days}</Days><ComputeType><Type>{inWindow}</Type><UserDefinedValue>{pctIn}</UserDefinedValue></ComputeType>" &
+               $"<ComputeTypeValues><Type>{overWindows}</Type><UserDefinedValue>{pctOver}</UserDefinedValue></ComputeTypeValues>"
+    End Function
+
+    Private Shared ReadOnly DurMeanMax As String = Dur(3, 4, 2)
+
+    Private Shared Function Change(param As String, type As Integer, value As Double, days As Integer) As String
+        Return $"<Param>{param}</Param><Type>{type}</Type><Value>{value.ToString(Inv)}</Value><Days>{days}</Days>"
+    End Function
+
+    <Fact>
+    Public Sub PlainMeanOfOneWaterYear()
+        Dim c = Crit(spanType:=2, yearOne:="2002")
+        Dim r = c.Evaluate(ThreeYears(), "")
+        Assert.Equal("QPEN", c.AnalysisCode)
+        ' mean of 1001..1365
+        Assert.Equal(1183.0, r.Single.Q)
+        Dim dump = c.GetSummaryDataDump
+        Assert.Equal("1", dump.SelectSingleNode("Relationship/@validwy").Value)
+        Assert.Equal("2002", dump.SelectSingleNode("Relationship/IndividualWaterYear/@wy").Value)
+    End Sub
+
+    <Fact>
+    Public Sub PlainPeakAtExceedanceFrequency()
+        ' annual peaks 365, 1365, 2365; 40 % exceedance, Weibull: rank 4 * 0.6 = 2.4 from the smallest
+        Dim c = Crit(exceed:="40")
+        Dim r = c.Evaluate(ThreeYears(), "")
+        Assert.Equal("QPEF", c.AnalysisCode)
+        Assert.Equal(1765.0, r.Single.Q, 6)
+    End Sub
+
+    <Fact>
+    Public Sub DurationOfOneSeason()
+        ' 3-day windows from 1..5 March 2002: means 5, 13/3, 19/3, 4, 17/3; the largest is 19/3
+        Dim c = Crit(spanType:=2, yearOne:="2002", seasonFrom:="03/01", seasonTo:="03/05", duration:=DurMeanMax)
+        Dim r = c.Evaluate(MarchWeek(), "")
+        Assert.Equal("QDEN", c.AnalysisCode)
+        Assert.Equal(19 / 3, r.Single.Q, 9)
+    End Sub
+
+    <Fact>
+    Public Sub DurationDaysAtExceedanceDuration()
+        ' 3-day means dated 1..5 March: 5, 13/3, 19/3, 4, 17/3; 40 % of the time exceeded, Weibull:
+        ' rank 6 * 0.6 = 3.6 between 5 and 17/3
+        Dim c = Crit(spanType:=2, yearOne:="2002", exceed:="40", isFreq:=False, seasonFrom:="03/01", seasonTo:="03/05",
+                     duration:="<Days>3</Days><Type>257</Type>")
+        Dim r = c.Evaluate(MarchWeek(), "")
+        Assert.Equal("QDED", c.AnalysisCode)
+        Assert.Equal(5 + 0.6 * (17 / 3 - 5), r.Single.Q, 9)
+    End Sub
+
+    <Fact>
+    Public Sub RateOfChangeInOneSeason()
+        ' 2-day falls Q(d) - Q(d+1) from 5 March back: 5, -4, 6 (3 March): the result is the day after, 4 March
+        Dim c = Crit(spanType:=2, yearOne:="2002", seasonFrom:="03/01", seasonTo:="03/05",
+                     change:="<Param>Q</Param><Type>-1</Type><Value>5.5</Value><Days>2</Days>")
+        Dim r = c.Evaluate(MarchWeek(), "")
+        Assert.Equal("QCENPQ", c.AnalysisCode)
+        Assert.Equal(3.0, r.Single.Q)
+    End Sub
+
+    <Fact>
+    Public Sub DurationAndChangeInOneSeason()
+        Dim c = Crit(spanType:=2, yearOne:="2002", seasonFrom:="03/01", seasonTo:="03/05", duration:=DurMeanMax,
+                     change:=Change("Q", 1, 1.8, 2))
+        Dim r = c.Evaluate(MarchWeek(), "")
+        Assert.Equal("QBENPQ", c.AnalysisCode)
+        ' 3-day means starting 1..6 March: 5, 13/3, 19/3, 4, 17/3, 10/3; going back from 5 March the
+        ' first rise over 1.8 is 2 March to 3 March, so the result is the mean starting 3 March
+        Assert.Equal(19 / 3, r.Single.Q, 9)
+    End Sub
+
+    <Theory>
+    <InlineData(0, 0, 2, 0, 3.0)>
+    <InlineData(2, 0, 0, 0, 7.0)>
+    <InlineData(4, 0, 0, 0, 4.0)>
+    <InlineData(1, 0, 4, 0, 5.0)>
+    <InlineData(0, 0, 1, 0, 2.0)>
+    <InlineData(3, 40, 2, 0, 7.8)>
+    <InlineData(4, 0, 3, 40, 5.4)>
+    Public Sub DurationStatistics(inWindow As Integer, pctIn As Double, overWindows As Integer, pctOver As Double, expected As Double)
+        ' windows 1..5 March: (5,1,9) (1,9,3) (9,3,7) (3,7,2) (7,2,8); 40 % exceeded, Weibull, of 3
+        ' values is rank 2.4 from the smallest, of 5 values rank 3.6
+        Dim c = Crit(spanType:=2, yearOne:="2002", seasonFrom:="03/01", seasonTo:="03/05", duration:=Dur(3, inWindow, overWindows, pctIn, pctOver))
+        Assert.Equal(expected, c.Evaluate(MarchWeek(), "").Single.Q, 9)
+    End Sub
+
+    <Theory>
+    <InlineData(-1, 5.5, 3.0)>
+    <InlineData(-1, 6.5, 5.0)>
+    <InlineData(1, 5.5, 9.0)>
+    <InlineData(0, 5.5, 3.0)>
+    <InlineData(0, 6.5, 9.0)>
+    Public Sub RateOfChangeTypes(type As Integer, threshold As Double, expected As Double)
+        ' Q(d) - Q(d+1) from 5 March back to 1 March: 5, -4, 6, -8, 4; none found gives 1 March
+        Dim c = Crit(spanType:=2, yearOne:="2002", seasonFrom:="03/01", seasonTo:="03/05", change:=Change("Q", type, threshold, 2))
+        Assert.Equal(expected, c.Evaluate(MarchWeek(), "").Single.Q)
+    End Sub
+
+    <Fact>
+    Public Sub RateOfChangeOverTheWholeRecord()
+        ' September of each water year: rises of 1 a day, so no fall over 0.5 and each year gives its
+        ' first day, 1 September: 336, 1336; WY 2003 lacks 1 October 2003 for its last window.
+        ' 50 % exceeded, Weibull: rank 1.5 of 2
+        Dim c = Crit(exceed:="50", seasonFrom:="09/01", seasonTo:="09/30", change:=Change("Q", -1, 0.5, 2))
+        Dim r = c.Evaluate(ThreeYears(), "")
+        Assert.Equal("QCEFPQ", c.AnalysisCode)
+        Assert.Equal(836.0, r.Single.Q, 9)
+        Assert.Equal("2003", c.GetSummaryDataDump.SelectSingleNode("Relationship/@missingwy").Value)
+    End Sub
+
+    <Theory>
+    <InlineData(QZData.enuPlotPosns.ppWeibull, 2.4)>
+    <InlineData(QZData.enuPlotPosns.ppMedAsym, 2.34)>
+    <InlineData(QZData.enuPlotPosns.ppNormal, 2.325)>
+    <InlineData(QZData.enuPlotPosns.ppGumbel, 2.312)>
+    <InlineData(QZData.enuPlotPosns.ppBeard, 2.3)>
+    <InlineData(QZData.enuPlotPosns.ppDiscrete, 2.2)>
+    <InlineData(QZData.enuPlotPosns.ppCalifornia, 2.8)>
+    <InlineData(QZData.enuPlotPosns.ppMedian, 0)>
+    Public Sub ExceedanceFrequencyPlottingPositions(pp As QZData.enuPlotPosns, rank As Double)
+        ' peaks 365, 1365, 2365 at 40 %: rank b + (4 - 2b) * 0.6 from the smallest, California 1 + 3 * 0.6
+        If pp = QZData.enuPlotPosns.ppMedian Then
+            Dim d = 0.5 ^ (1 / 3)
+            rank = (2 * 0.6 + 4 * d - 3) / (2 * d - 1)
+        End If
+        Dim data = ThreeYears()
+        data.SetPlotPostionOptions(pp, QZData.enuPlotPosns.ppWeibull)
+        Dim r = Crit(exceed:="40").Evaluate(data, "")
+        Assert.Equal(365 + (rank - 1) * 1000, r.Single.Q, 6)
+    End Sub
+
+    <Fact>
+    Public Sub ExceedanceMeanOption()
+        Dim c = Crit(exceed:="-50")
+        Assert.Equal(1365.0, c.Evaluate(ThreeYears(), "").Single.Q, 9)
+    End Sub
+
+    <Fact>
+    Public Sub PlainAtExceedanceDuration()
+        ' daily flows of WY 2002, 1001..1365; 40 % of the time exceeded, Weibull duration: rank 366 * 0.6 = 219.6
+        Dim data = ThreeYears()
+        data.SetPlotPostionOptions(QZData.enuPlotPosns.ppDiscrete, QZData.enuPlotPosns.ppWeibull)
+        Dim c = Crit(spanType:=2, yearOne:="2002", exceed:="40", isFreq:=False)
+        Dim r = c.Evaluate(data, "")
+        Assert.Equal("QPED", c.AnalysisCode)
+        Assert.Equal(1219.6, r.Single.Q, 6)
+    End Sub
+
+    <Theory>
+    <InlineData("", "", 0, "", "", "", 0, 1183.0, "")>
+    <InlineData("", "", 1, "2002", "2003", "", 0, 1683.0, "")>
+    <InlineData("", "", 3, "", "", "", 2003, 2183.0, "")>
+    <InlineData("03/01", "06/30", 1, "2001", "2002", "", 0, 712.5, "")>
+    <InlineData("09/15", "10/15", 0, "", "", "", 0, 72680 / 62, "2003")>
+    <InlineData("03/01", "03/01", 0, "", "", "", 0, 1152.0, "")>
+    Public Sub PlainMeanOverSeasonAndSpan(seasonFrom As String, seasonTo As String, spanType As Integer, yearFrom As String, yearTo As String, yearOne As String,
+                                          prior As Integer, expected As Double, missing As String)
+        Dim c = Crit(spanType:=spanType, yearFrom:=yearFrom, yearTo:=yearTo, yearOne:=yearOne, seasonFrom:=seasonFrom, seasonTo:=seasonTo)
+        c.PriorCritResultWaterYear = prior
+        Dim r = c.Evaluate(ThreeYears(), "")
+        Assert.Equal(expected, r.Single.Q, 9)
+        Assert.Equal(missing, c.GetSummaryDataDump.SelectSingleNode("Relationship/@missingwy").Value)
+    End Sub
+End Class
