@@ -286,16 +286,16 @@ Partial Public Class QZData
                                         If jReverse < iSorted Then
                                             If Math.Abs(oQZcopy(index(jReverse - 1) - 1).Q - oQZall.Item(0).Q) < Math.Abs(oQZcopy(index(jReverse) - 1).Q - oQZall.Item(0).Q) Then
                                                 oQZall.Item(0).CalendarDate = oQZcopy(index(jReverse - 1) - 1).CalendarDate ' Preserve current rating period endpoint.
-                                                oQZall.Item(0).Z = InterpRatingCurve(msngRCQ, msngRCZ, oQZall.Item(0).Q) ' For consistency; not needed.
+                                                If mblnHasStageData Then oQZall.Item(0).Z = InterpRatingCurve(msngRCQ, msngRCZ, oQZall.Item(0).Q) ' For consistency; not needed.
                                                 oXMLelement2 = oQZall.Item(0).AsXML2("value") ' Mean data
                                             Else
                                                 oQZall.Item(0).CalendarDate = oQZcopy(index(jReverse) - 1).CalendarDate ' Preserve actual date of plot.
-                                                oQZall.Item(0).Z = InterpRatingCurve(msngRCQ, msngRCZ, oQZall.Item(0).Q) ' For consistency; not needed.
+                                                If mblnHasStageData Then oQZall.Item(0).Z = InterpRatingCurve(msngRCQ, msngRCZ, oQZall.Item(0).Q) ' For consistency; not needed.
                                                 oXMLelement2 = oQZall.Item(0).AsXML2("value") ' Mean data
                                             End If
                                         Else
                                             oQZall.Item(0).CalendarDate = oQZcopy(index(jReverse - 1) - 1).CalendarDate ' Preserve current rating period endpoint.
-                                            oQZall.Item(0).Z = InterpRatingCurve(msngRCQ, msngRCZ, oQZall.Item(0).Q) ' For consistency; not needed.
+                                            If mblnHasStageData Then oQZall.Item(0).Z = InterpRatingCurve(msngRCQ, msngRCZ, oQZall.Item(0).Q) ' For consistency; not needed.
                                             oXMLelement2 = oQZall.Item(0).AsXML2("value") ' Mean data
                                         End If
 
