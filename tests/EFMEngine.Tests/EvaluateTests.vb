@@ -10,8 +10,9 @@ Public Class EvaluateTests
     Private Shared ReadOnly Inv As CultureInfo = CultureInfo.InvariantCulture
 
     ''' <summary>Writes a daily record from first to last and loads it as the calling program does.</summary>
-    Private Function Load(first As Date, last As Date, flow As Func(Of Date, Double), Optional stage As Func(Of Date, Double) = Nothing) As QZData
-        Dim file = Path.Combine(WorkFolder, "rec.txt")
+    Private Function Load(first As Date, last As Date, flow As Func(Of Date, Double), Optional stage As Func(Of Date, Double) = Nothing,
+                          Optional name As String = "rec.txt", Optional dump As Boolean = True) As QZData
+        Dim file = Path.Combine(WorkFolder, name)
         Dim lines As New List(Of String)
         Dim d = first
         While d <= last
@@ -28,6 +29,13 @@ Public Class EvaluateTests
         data.SetPPGenConst()
         data.SetPlotPostionOptions(QZData.enuPlotPosns.ppWeibull, QZData.enuPlotPosns.ppWeibull)
         data.Populate(WorkFolder, "")
+        If stage IsNot Nothing Then
+            Using dss As New HecLib.HecDssFile
+                dss.ZOPEN(Path.Combine(WorkFolder, "Arrays", "Arrays.dss"))
+                data.ComputeRatingCurve(dss, "")
+            End Using
+        End If
+        If dump Then data.StartArrayDump(False, WorkFolder, "C1", "")
         Return data
     End Function
 
@@ -39,7 +47,7 @@ Public Class EvaluateTests
                                  Optional exceed As String = Nothing, Optional isFreq As Boolean = True,
                                  Optional seasonFrom As String = "", Optional seasonTo As String = "",
                                  Optional duration As String = "", Optional change As String = "",
-                                 Optional lookup As String = "") As Criterion
+                                 Optional lookup As String = "", Optional lookupBody As String = "") As Criterion
         Dim x = "<Criterion ID=""1"" Name=""C1"" active=""true""><Description/><StatisticalQueries>" &
             $"<Seasonal Checked=""{(seasonFrom <> "").ToString.ToLower}""><From>{seasonFrom}</From><To>{seasonTo}</To></Seasonal>" &
             If(duration = "", "<DurationOfInundation Checked=""false""><Days>0</Days><ComputeType><Type>2</Type><UserDefinedValue>0</UserDefinedValue></ComputeType>" &
@@ -49,7 +57,7 @@ Public Class EvaluateTests
                 "<RateOfChange Checked=""true"">" & change & "</RateOfChange>") &
             $"<TimeSeriesSpecs Type=""{spanType}"" {lookup}><WaterYearRange><WaterYearFrom>{yearFrom}</WaterYearFrom><WaterYearTo>{yearTo}</WaterYearTo></WaterYearRange>" &
             $"<WaterYearIndividual>{yearOne}</WaterYearIndividual><ExceedanceFreqPct Checked=""{(exceed IsNot Nothing).ToString.ToLower}"" IsFrequency=""{isFreq.ToString.ToLower}"">{exceed}</ExceedanceFreqPct>" &
-            "<PriorCritID>-1</PriorCritID></TimeSeriesSpecs></StatisticalQueries>" &
+            "<PriorCritID>-1</PriorCritID>" & lookupBody & "</TimeSeriesSpecs></StatisticalQueries>" &
             "<Options><EcoHealthOption>1</EcoHealthOption><HypoCurve/><Confidence>1</Confidence><IndexesSelected/></Options></Criterion>"
         Dim doc As New XmlDocument
         doc.LoadXml(x)
@@ -59,8 +67,19 @@ Public Class EvaluateTests
     End Function
 
     ''' <summary>WY 2001-2003: flow = day of the water year (1..365), plus 1000 per year after 2001.</summary>
-    Private Function ThreeYears() As QZData
-        Return Load(#10/1/2000#, #9/30/2003#, Function(d) DayOfWY(d) + 1000 * (WY(d) - 2001))
+    Private Function ThreeYears(Optional stageBase As Double = Double.NaN, Optional name As String = "rec.txt", Optional dump As Boolean = True) As QZData
+        Dim f As Func(Of Date, Double) = Function(d) DayOfWY(d) + 1000 * (WY(d) - 2001)
+        Return Load(#10/1/2000#, #9/30/2003#, f, If(Double.IsNaN(stageBase), Nothing, Function(d) stageBase + f(d) / 10), name, dump)
+    End Function
+
+    ''' <summary>The error number and message Evaluate raises.</summary>
+    Private Shared Function Raised(c As Criterion, data As QZData) As Tuple(Of Integer, String)
+        Try
+            c.Evaluate(data, "")
+        Catch ex As Exception
+            Return Tuple.Create(Err.Number, ex.Message)
+        End Try
+        Return Tuple.Create(0, "")
     End Function
 
     Private Shared Function WY(d As Date) As Integer
@@ -243,5 +262,99 @@ Public Class EvaluateTests
         Dim r = c.Evaluate(ThreeYears(), "")
         Assert.Equal(expected, r.Single.Q, 9)
         Assert.Equal(missing, c.GetSummaryDataDump.SelectSingleNode("Relationship/@missingwy").Value)
+    End Sub
+    <Theory>
+    <InlineData(0, "1865", "", 0.375, Double.NaN)>
+    <InlineData(1, "", "<LookupValues><LookupValue ID=""1"" Value=""865"" /></LookupValues>", 0.625, Double.NaN)>
+    <InlineData(2, "", "<LookupRange min=""865"" max=""1865"" />", 0.625, 0.375)>
+    <InlineData(3, "", "<LookupRanges><LookupRange ID=""1"" min=""365"" max=""2365"" /></LookupRanges>", 0.75, 0.25)>
+    Public Sub FlowLookups(type As Integer, value As String, body As String, freq As Double, freq2 As Double)
+        ' peaks 365, 1365, 2365 exceeded (Weibull) 3/4, 2/4, 1/4 of the years; record ID 1
+        Dim c = Crit(exceed:="", lookup:=$"Lookup=""true"" LookupType=""{type}""", lookupBody:=$"<LookupValue>{value}</LookupValue>" & body)
+        Dim r = c.Evaluate(ThreeYears(), "")
+        Assert.Equal("QPEF", c.AnalysisCode)
+        Assert.Equal(freq, r(0).Freq, 9)
+        If Not Double.IsNaN(freq2) Then Assert.Equal(freq2, r(1).Freq, 9)
+        Assert.Equal(If(Double.IsNaN(freq2), 1, 2), r.Count)
+    End Sub
+
+    <Fact>
+    Public Sub StageLookup()
+        ' peak stages 100 + Q / 10: 136.5, 236.5, 336.5
+        Dim c = Crit(exceed:="", lookup:="Lookup=""true"" LookupType=""0"" IsFlowLookup=""false""", lookupBody:="<LookupValue>286.5</LookupValue>")
+        Dim r = c.Evaluate(ThreeYears(100), "")
+        Assert.Equal("QPEFPZ", c.AnalysisCode)
+        Assert.Equal(0.375, r.Single.Freq, 9)
+        Assert.Equal(1865.0, r.Single.Q, 9)
+    End Sub
+
+    <Theory>
+    <InlineData(3000, False, 0.0, "01238")>
+    <InlineData(100, False, 1.0, "01239")>
+    <InlineData(3000, True, 0.0, "0")>
+    <InlineData(100, True, 1.0, "100")>
+    Public Sub LookupOutOfRange(value As Double, handle As Boolean, freq As Double, text As String)
+        Dim data = ThreeYears()
+        Dim c = Crit(exceed:="", lookup:=$"Lookup=""true"" HandleOutOfRange0Or100=""{handle.ToString.ToLower}""", lookupBody:=$"<LookupValue>{value}</LookupValue>")
+        Assert.Equal(freq, c.Evaluate(data, "").Single.Freq)
+        Assert.True(data.blnReverseLookupErr)
+        Assert.Equal(If(handle, text, DefaultText(text)), data.strReverseLookupErr)
+    End Sub
+
+    <Fact>
+    Public Sub ExceedanceTakesStageFromTheRatingCurveInArraysDss()
+        ' peak 1765 at 40 % (see ExceedanceFrequencyPlottingPositions); stage 100 + Q / 10
+        Dim r = Crit(exceed:="40").Evaluate(ThreeYears(100), "")
+        Assert.Equal(276.5, r.Single.Z, 4)
+        ' a second record of the same name and dates, with other stages, reads the stored curve back
+        r = Crit(exceed:="40").Evaluate(ThreeYears(500, "rec2.txt"), "")
+        Assert.Equal(276.5, r.Single.Z, 4)
+    End Sub
+
+    <Fact>
+    Public Sub RateOfChangeOfStage()
+        ' stage 100 + Q / 10 falls 0.5, -0.4, 0.6 from 5 March back: 4 March, Q 3, stage 100.3
+        Dim c = Crit(spanType:=2, yearOne:="2002", seasonFrom:="03/01", seasonTo:="03/05", change:=Change("Z", -1, 0.55, 2))
+        Dim r = c.Evaluate(MarchWeek(True), "")
+        Assert.Equal("QCENPZ", c.AnalysisCode)
+        Assert.Equal(100.3, r.Single.Z, 9)
+        Assert.Equal(3.0, r.Single.Q, 4)
+    End Sub
+
+    <Theory>
+    <InlineData(3, "", "", "", 700, "01198")>
+    <InlineData(2, "", "", "", 705, "01199")>
+    <InlineData(2, "2010", "duration", "", 710, "01201")>
+    <InlineData(0, "", "", "abc", 713, "01200")>
+    Public Sub EvaluateErrors(spanType As Integer, yearOne As String, query As String, exceed As String, number As Integer, text As String)
+        Dim c = Crit(spanType:=spanType, yearOne:=yearOne, duration:=If(query = "", "", DurMeanMax), exceed:=If(exceed = "", Nothing, exceed))
+        ' without an array dump: with one, the annual dump of the duration query meets the empty year first
+        Assert.Equal(Tuple.Create(number, DefaultText(text)), Raised(c, ThreeYears(dump:=False)))
+    End Sub
+
+    <Theory>
+    <InlineData(0, "")>
+    <InlineData(1, "")>
+    <InlineData(2, "max=""1""")>
+    <InlineData(3, "")>
+    Public Sub LookupWithoutItsValueRaises715(type As Integer, range As String)
+        Dim c = Crit(exceed:="", lookup:=$"Lookup=""true"" LookupType=""{type}""", lookupBody:=$"<LookupValue></LookupValue><LookupRange {range} />")
+        Assert.Equal(Tuple.Create(715, "n/a"), Raised(c, ThreeYears()))
+    End Sub
+
+    <Theory>
+    <InlineData(2, False, True, True, "", "01204")>
+    <InlineData(2, True, False, True, "", "01205")>
+    <InlineData(3, False, False, True, "", "01205")>
+    <InlineData(0, False, True, False, "", "01206")>
+    <InlineData(1, False, True, Nothing, "", "01207")>
+    <InlineData(0, True, False, Nothing, "", "01207")>
+    <InlineData(2, True, False, False, "03/01", "01205")>
+    <InlineData(2, False, False, False, "03/01", "01205")>
+    Public Sub InvalidCombinationsRaise930(spanType As Integer, duration As Boolean, roc As Boolean, isFreq As Boolean?, oneDay As String, text As String)
+        Dim c = Crit(spanType:=spanType, yearOne:="2002", yearFrom:="2001", yearTo:="2002", exceed:=If(isFreq.HasValue, "50", Nothing), isFreq:=isFreq.GetValueOrDefault,
+                     seasonFrom:=oneDay, seasonTo:=oneDay, duration:=If(duration, DurMeanMax, ""), change:=If(roc, Change("Q", -1, 1, 2), ""))
+        c.PriorCritResultWaterYear = 2002
+        Assert.Equal(Tuple.Create(930, DefaultText(text)), Raised(c, ThreeYears()))
     End Sub
 End Class
