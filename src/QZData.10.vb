@@ -499,7 +499,7 @@ Partial Public Class QZData
           noerror = False
           lngRankResult = lngN
           sngFreqResult = 1 'pp limits at 1.0 in california PP method
-          result = oQZ(lngRanked(lngN)).Clone
+          result = oQZ(lngRanked(lngN - 1) - 1).Clone
           If mblnHasStageData Then result.Z = InterpRatingCurve(msngRCQ, msngRCZ, result.Q)
           Err.Raise(7108, , EFM_RM.GetString("01238"))
         Else
@@ -526,7 +526,7 @@ Partial Public Class QZData
           noerror = False
           lngRankResult = lngN
           sngFreqResult = MedianPPFreq(lngN, lngN)
-          result = oQZ(lngRanked(lngN)).Clone
+          result = oQZ(lngRanked(lngN - 1) - 1).Clone
           If mblnHasStageData Then result.Z = InterpRatingCurve(msngRCQ, msngRCZ, result.Q)
           Err.Raise(7108, , EFM_RM.GetString("01238"))
         Else
