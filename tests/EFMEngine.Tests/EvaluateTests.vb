@@ -357,4 +357,16 @@ Public Class EvaluateTests
         c.PriorCritResultWaterYear = 2002
         Assert.Equal(Tuple.Create(930, DefaultText(text)), Raised(c, ThreeYears()))
     End Sub
+    <Theory>
+    <InlineData(QZData.enuPlotPosns.ppWeibull, "10", "01238")>
+    <InlineData(QZData.enuPlotPosns.ppWeibull, "90", "01239")>
+    <InlineData(QZData.enuPlotPosns.ppCalifornia, "30", "01238")>
+    <InlineData(QZData.enuPlotPosns.ppMedian, "10", "01238")>
+    <InlineData(QZData.enuPlotPosns.ppMedian, "90", "01239")>
+    Public Sub ExceedanceBeyondTheRecordRaises7108(pp As QZData.enuPlotPosns, exceed As String, text As String)
+        ' 3 peaks: the wanted rank falls outside 1..3
+        Dim data = ThreeYears()
+        data.SetPlotPostionOptions(pp, QZData.enuPlotPosns.ppWeibull)
+        Assert.Equal(Tuple.Create(7108, DefaultText(text)), Raised(Crit(exceed:=exceed), data))
+    End Sub
 End Class
