@@ -91,14 +91,13 @@ Partial Public Class QZData
                     mdictMissingWY.Add(lngWY, Nothing)
                 End If
             Else
-                ' Only the bound check above uses lngDays here. The dump and the calculation
-                ' receive the requested duration unchanged.
+                ' The dump and the calculation use lngDays, the length the bound check passed.
                 If lngSeasonIndex(1) > lngSeasonIndex(0) Then
                     ReDim Preserve objDispatch(ix)
                     If Not IsNothing(meltDump) Then
-                        QDSeasonDump(lngSeasonIndex, lngWY, CType(objDOI.DurationOfInundation, Integer), eltSeason)
+                        QDSeasonDump(lngSeasonIndex, lngWY, lngDays, eltSeason)
                     End If
-                    objDispatch(ix) = DurationCalc(lngSeasonIndex, CType(objDOI.DurationOfInundation, Integer), objDOI, eltSeason)
+                    objDispatch(ix) = DurationCalc(lngSeasonIndex, lngDays, objDOI, eltSeason)
                     objDispatch(ix).StageMeaningful = mblnHasStageData
                 ElseIf mblnOneDaySeason AndAlso lngSeasonIndex(1) = lngSeasonIndex(0) Then
                     ReDim Preserve objDispatch(ix)

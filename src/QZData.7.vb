@@ -45,8 +45,8 @@ Partial Public Class QZData
                 lngSeasonIndex(i) = mSeasonBounds(i).AsCalendarDate(lngWY).ToOADate
             Next i
             ' A 366-day duration means a full year, so it becomes 365 when the calendar year of
-            ' lngWY + 1 is not a leap year. Only the bounds check uses this; the window loops
-            ' still use DurationDays.
+            ' lngWY + 1 is not a leap year. The bounds check and the windows of a season longer
+            ' than a day use this length.
             If DurationDays = 366 Then
                 lngDurationDaysBounds = IIf(IsLeapYear(mSeasonBounds(0).AsCalendarYear(lngWY + 1)), 366, 365)
             Else
@@ -63,7 +63,7 @@ Partial Public Class QZData
                 If lngSeasonIndex(1) > lngSeasonIndex(0) Then
                     ReDim Preserve qzResults(lngTimeSeriesCount + lngSeasonLength - 1)
                     If Not IsNothing(meltDump) Then
-                        QDSeasonDump(lngSeasonIndex, lngWY, DurationDays, eltSeason)
+                        QDSeasonDump(lngSeasonIndex, lngWY, lngDurationDaysBounds, eltSeason)
                     End If
                     ' DurationDays was raised from 0 to 1 above, so this else branch runs only for
                     ' a negative DurationDays.
@@ -73,7 +73,7 @@ Partial Public Class QZData
                             typQZ.StageMeaningful = mblnHasStageData
                             typQZ.Q = 0
                             If mblnHasStageData Then typQZ.Z = 0
-                            For j = 0 To DurationDays - 1
+                            For j = 0 To lngDurationDaysBounds - 1
                                 ' Each output day i starts a window of DurationDays days running
                                 ' forward from that day. Example: with the season starting on day
                                 ' S, i = 1 and DurationDays = 3 read days S, S+1 and S+2.
@@ -107,9 +107,9 @@ Partial Public Class QZData
                             Next j
                             ' The window sum becomes a mean. Example: flows of 10, 20 and 30 over
                             ' 3 days give 20.
-                            If Not typQZ.HasMissingDataQ Then typQZ.Q = typQZ.Q / DurationDays
+                            If Not typQZ.HasMissingDataQ Then typQZ.Q = typQZ.Q / lngDurationDaysBounds
                             If mblnHasStageData Then
-                                If Not typQZ.HasMissingDataZ Then typQZ.Z = typQZ.Z / DurationDays
+                                If Not typQZ.HasMissingDataZ Then typQZ.Z = typQZ.Z / lngDurationDaysBounds
                             End If
                             ' The stored date is the first day of the window, not its last.
                             typQZ.CalendarDate = Date.FromOADate(lngSeasonIndex(0) + i - 1)
