@@ -11,7 +11,7 @@ Public Class EvaluateTests
 
     ''' <summary>Writes a daily record from first to last and loads it as the calling program does.</summary>
     Private Function Load(first As Date, last As Date, flow As Func(Of Date, Double), Optional stage As Func(Of Date, Double) = Nothing,
-                          Optional name As String = "rec.txt", Optional dump As Boolean = True) As QZData
+                          Optional name As String = "rec.txt", Optional dump As Boolean = True, Optional checkMissing As Boolean = False) As QZData
         Dim file = Path.Combine(WorkFolder, name)
         Dim lines As New List(Of String)
         Dim d = first
@@ -26,6 +26,8 @@ Public Class EvaluateTests
         Dim data As New QZData
         data.ReadSpecsFrom(doc.DocumentElement)
         data.OutputSelections(New OutputSelections)
+        data.CheckMissing = checkMissing
+        data.MissingDataIdentifiers = New SortedDictionary
         data.SetPPGenConst()
         data.SetPlotPostionOptions(QZData.enuPlotPosns.ppWeibull, QZData.enuPlotPosns.ppWeibull)
         data.Populate(WorkFolder, "")
@@ -368,5 +370,30 @@ Public Class EvaluateTests
         Dim data = ThreeYears()
         data.SetPlotPostionOptions(pp, QZData.enuPlotPosns.ppWeibull)
         Assert.Equal(Tuple.Create(7108, DefaultText(text)), Raised(Crit(exceed:=exceed), data))
+    End Sub
+    <Fact>
+    Public Sub MeanLeavesOutAWaterYearWithMissingData()
+        ' WY 2001 mean 183; WY 2002 holds a -901 on 1 March 2002
+        Dim data As New QZData
+        Dim c = Crit(spanType:=1, yearFrom:="2001", yearTo:="2002")
+        Dim r = c.Evaluate(Load(#10/1/2000#, #9/30/2003#, Function(d) If(d = #3/1/2002#, -901, DayOfWY(d) + 1000 * (WY(d) - 2001)), checkMissing:=True), "")
+        Assert.Equal(183.0, r.Single.Q, 9)
+        Assert.Equal("2002", c.GetSummaryDataDump.SelectSingleNode("Relationship/@missingwy").Value)
+    End Sub
+
+    ''' <summary>
+    ''' A 366-day duration is a full year: 365 days when the year after the season start is not a
+    ''' leap year. Season 1 September to 1 October, windows of 365 days starting 1 September + k
+    ''' (k = 0..30); in WY 2002 their means are (766795 + 1000 k) / 365, in WY 2001 (401795 + 1000 k) / 365.
+    ''' </summary>
+    <Fact>
+    Public Sub FullYearDurationEndingWithTheRecord()
+        ' 50 % of the time exceeded among 31 windows, Weibull: rank 16, k = 15
+        Dim c = Crit(spanType:=2, yearOne:="2002", exceed:="50", isFreq:=False, seasonFrom:="09/01", seasonTo:="10/01", duration:="<Days>366</Days><Type>256</Type>")
+        Assert.Equal(781795 / 365, c.Evaluate(ThreeYears(), "").Single.Q, 9)
+        ' mean of the window means per year: k = 15; WY 2003 runs past the record; 50 % of two years
+        c = Crit(exceed:="50", seasonFrom:="09/01", seasonTo:="10/01", duration:=Dur(366, 4, 4))
+        Assert.Equal((416795 + 781795) / 730, c.Evaluate(ThreeYears(name:="rec2.txt"), "").Single.Q, 9)
+        Assert.Equal("2003", c.GetSummaryDataDump.SelectSingleNode("Relationship/@missingwy").Value)
     End Sub
 End Class
