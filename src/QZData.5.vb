@@ -565,7 +565,7 @@ Partial Public Class QZData
       'overlap sometimes in some years due to low flow duration periods in May and June.
 
       If lngSeasonIndex(0) - Days + 1 >= Me.msngQ.GetLowerBound(0) AndAlso
-         lngSeasonIndex(1) + DurationDays - 1 <= Me.msngQ.GetUpperBound(0) Then
+         lngSeasonIndex(1) + Days - 1 + DurationDays - 1 <= Me.msngQ.GetUpperBound(0) Then
 
         If lngSeasonIndex(1) > lngSeasonIndex(0) Then
 
