@@ -396,4 +396,15 @@ Public Class EvaluateTests
         Assert.Equal((416795 + 781795) / 730, c.Evaluate(ThreeYears(name:="rec2.txt"), "").Single.Q, 9)
         Assert.Equal("2003", c.GetSummaryDataDump.SelectSingleNode("Relationship/@missingwy").Value)
     End Sub
+    <Fact>
+    Public Sub DurationAndChangeOverTheWholeRecord()
+        ' 3-day means from 1..29 September rise 1 a day, so no fall over 0.5: each year gives the mean
+        ' starting 1 September, 337 and 1337; in WY 2003 the window from 29 September runs past the
+        ' record. 50 % exceeded, Weibull: rank 1.5 of 2
+        Dim c = Crit(exceed:="50", seasonFrom:="09/01", seasonTo:="09/28", duration:=Dur(3, 4, 2), change:=Change("Q", -1, 0.5, 2))
+        Dim r = c.Evaluate(ThreeYears(), "")
+        Assert.Equal("QBEFPQ", c.AnalysisCode)
+        Assert.Equal(837.0, r.Single.Q, 9)
+        Assert.Equal("2003", c.GetSummaryDataDump.SelectSingleNode("Relationship/@missingwy").Value)
+    End Sub
 End Class
