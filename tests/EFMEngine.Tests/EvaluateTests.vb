@@ -280,14 +280,17 @@ Public Class EvaluateTests
         Assert.Equal(If(Double.IsNaN(freq2), 1, 2), r.Count)
     End Sub
 
-    <Fact>
-    Public Sub StageLookup()
+    <Theory>
+    <InlineData(0, "286.5", "", 0.375, Double.NaN)>
+    <InlineData(2, "", "<LookupRange min=""186.5"" max=""286.5"" />", 0.625, 0.375)>
+    Public Sub StageLookups(type As Integer, value As String, body As String, freq As Double, freq2 As Double)
         ' peak stages 100 + Q / 10: 136.5, 236.5, 336.5
-        Dim c = Crit(exceed:="", lookup:="Lookup=""true"" LookupType=""0"" IsFlowLookup=""false""", lookupBody:="<LookupValue>286.5</LookupValue>")
+        Dim c = Crit(exceed:="", lookup:=$"Lookup=""true"" LookupType=""{type}"" IsFlowLookup=""false""", lookupBody:=$"<LookupValue>{value}</LookupValue>" & body)
         Dim r = c.Evaluate(ThreeYears(100), "")
         Assert.Equal("QPEFPZ", c.AnalysisCode)
-        Assert.Equal(0.375, r.Single.Freq, 9)
-        Assert.Equal(1865.0, r.Single.Q, 9)
+        Assert.Equal(freq, r(0).Freq, 9)
+        Assert.Equal((r(0).Z - 100) * 10, r(0).Q, 6)
+        If Not Double.IsNaN(freq2) Then Assert.Equal(freq2, r(1).Freq, 9)
     End Sub
 
     <Theory>
@@ -406,5 +409,11 @@ Public Class EvaluateTests
         Assert.Equal("QBEFPQ", c.AnalysisCode)
         Assert.Equal(837.0, r.Single.Q, 9)
         Assert.Equal("2003", c.GetSummaryDataDump.SelectSingleNode("Relationship/@missingwy").Value)
+    End Sub
+    <Fact>
+    Public Sub OneDaySeasonDurationFitsTheMonth()
+        ' a 29-day duration from 1 February is February itself: 28 days in 2002, flows 1124..1151
+        Dim c = Crit(spanType:=2, yearOne:="2002", seasonFrom:="02/01", seasonTo:="02/01", duration:=Dur(29, 4, 2))
+        Assert.Equal(1137.5, c.Evaluate(ThreeYears(), "").Single.Q, 9)
     End Sub
 End Class
