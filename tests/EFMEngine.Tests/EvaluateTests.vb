@@ -416,4 +416,17 @@ Public Class EvaluateTests
         Dim c = Crit(spanType:=2, yearOne:="2002", seasonFrom:="02/01", seasonTo:="02/01", duration:=Dur(29, 4, 2))
         Assert.Equal(1137.5, c.Evaluate(ThreeYears(), "").Single.Q, 9)
     End Sub
+    <Theory>
+    <InlineData(False, "01239")>
+    <InlineData(True, "62.5")>
+    Public Sub RangeLookupPartlyOutOfRange(handle As Boolean, text As String)
+        ' 100 lies below every peak (100 %), 1865 is exceeded 37.5 % of the years: spread 62.5
+        Dim data = ThreeYears()
+        Dim c = Crit(exceed:="", lookup:=$"Lookup=""true"" LookupType=""2"" HandleOutOfRange0Or100=""{handle.ToString.ToLower}""",
+                     lookupBody:="<LookupRange min=""100"" max=""1865"" />")
+        Dim r = c.Evaluate(data, "")
+        Assert.Equal({1.0, 0.375}, r.Select(Function(q) q.Freq))
+        Assert.Equal(62.5, data.sngReverseLookupErr, 9)
+        Assert.Equal(If(handle, text, DefaultText(text)), data.strReverseLookupErr)
+    End Sub
 End Class
