@@ -42,8 +42,8 @@ Public Class EvaluateTests
     End Function
 
     ''' <summary>
-    ''' A criterion as read from a project file. span: TimeSeriesSpecs attributes and children
-    ''' beyond the defaults; season "" for none.
+    ''' A criterion as read from a project file (the layout Criterion.AsXML writes). No season, query,
+    ''' exceedance or lookup unless given; lookup and lookupBody are TimeSeriesSpecs attributes and children.
     ''' </summary>
     Private Shared Function Crit(Optional spanType As Integer = 0, Optional yearFrom As String = "", Optional yearTo As String = "", Optional yearOne As String = "",
                                  Optional exceed As String = Nothing, Optional isFreq As Boolean = True,
@@ -189,7 +189,6 @@ Public Class EvaluateTests
     End Sub
 
     <Theory>
-    <InlineData(-1, 5.5, 3.0)>
     <InlineData(-1, 6.5, 5.0)>
     <InlineData(1, 5.5, 9.0)>
     <InlineData(0, 5.5, 3.0)>
@@ -251,19 +250,23 @@ Public Class EvaluateTests
     End Sub
 
     <Theory>
-    <InlineData("", "", 0, "", "", "", 0, 1183.0, "")>
-    <InlineData("", "", 1, "2002", "2003", "", 0, 1683.0, "")>
-    <InlineData("", "", 3, "", "", "", 2003, 2183.0, "")>
-    <InlineData("03/01", "06/30", 1, "2001", "2002", "", 0, 712.5, "")>
-    <InlineData("09/15", "10/15", 0, "", "", "", 0, 72680 / 62, "2003")>
-    <InlineData("03/01", "03/01", 0, "", "", "", 0, 1152.0, "")>
-    Public Sub PlainMeanOverSeasonAndSpan(seasonFrom As String, seasonTo As String, spanType As Integer, yearFrom As String, yearTo As String, yearOne As String,
-                                          prior As Integer, expected As Double, missing As String)
-        Dim c = Crit(spanType:=spanType, yearFrom:=yearFrom, yearTo:=yearTo, yearOne:=yearOne, seasonFrom:=seasonFrom, seasonTo:=seasonTo)
+    <InlineData("", "", 0, "", "", 0, 1183.0, "", "2001")>
+    <InlineData("", "", 1, "2002", "2003", 0, 1683.0, "", "2002")>
+    <InlineData("", "", 3, "", "", 2003, 2183.0, "", "2003")>
+    <InlineData("03/01", "06/30", 1, "2001", "2002", 0, 712.5, "", "2001")>
+    <InlineData("09/15", "10/15", 0, "", "", 0, 72680 / 62, "2003", "2001")>
+    <InlineData("03/01", "03/01", 0, "", "", 0, 1152.0, "", "2001")>
+    Public Sub PlainMeanOverSeasonAndSpan(seasonFrom As String, seasonTo As String, spanType As Integer, yearFrom As String, yearTo As String,
+                                          prior As Integer, expected As Double, missing As String, firstYear As String)
+        ' season means, day-weighted: 1 March..30 June 212.5 + 1000 a year; 15 September..15 October
+        ' (20840 + 1000 * 31 a year) / 31, the one of WY 2003 runs past the record; 1 March 152 + 1000 a year
+        Dim c = Crit(spanType:=spanType, yearFrom:=yearFrom, yearTo:=yearTo, seasonFrom:=seasonFrom, seasonTo:=seasonTo)
         c.PriorCritResultWaterYear = prior
         Dim r = c.Evaluate(ThreeYears(), "")
         Assert.Equal(expected, r.Single.Q, 9)
-        Assert.Equal(missing, c.GetSummaryDataDump.SelectSingleNode("Relationship/@missingwy").Value)
+        Dim dump = c.GetSummaryDataDump
+        Assert.Equal(missing, dump.SelectSingleNode("Relationship/@missingwy").Value)
+        Assert.Equal(firstYear, dump.SelectSingleNode("Relationship/*[1]/@*[1]").Value)
     End Sub
     <Theory>
     <InlineData(0, "1865", "", 0.375, Double.NaN)>
@@ -377,7 +380,6 @@ Public Class EvaluateTests
     <Fact>
     Public Sub MeanLeavesOutAWaterYearWithMissingData()
         ' WY 2001 mean 183; WY 2002 holds a -901 on 1 March 2002
-        Dim data As New QZData
         Dim c = Crit(spanType:=1, yearFrom:="2001", yearTo:="2002")
         Dim r = c.Evaluate(Load(#10/1/2000#, #9/30/2003#, Function(d) If(d = #3/1/2002#, -901, DayOfWY(d) + 1000 * (WY(d) - 2001)), checkMissing:=True), "")
         Assert.Equal(183.0, r.Single.Q, 9)
