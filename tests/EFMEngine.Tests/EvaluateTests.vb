@@ -174,9 +174,6 @@ Public Class EvaluateTests
     End Sub
 
     <Theory>
-    <InlineData(0, 0, 2, 0, 3.0)>
-    <InlineData(2, 0, 0, 0, 7.0)>
-    <InlineData(4, 0, 0, 0, 4.0)>
     <InlineData(1, 0, 4, 0, 5.0)>
     <InlineData(0, 0, 1, 0, 2.0)>
     <InlineData(3, 40, 2, 0, 7.8)>
@@ -185,6 +182,17 @@ Public Class EvaluateTests
         ' windows 1..5 March: (5,1,9) (1,9,3) (9,3,7) (3,7,2) (7,2,8); 40 % exceeded, Weibull, of 3
         ' values is rank 2.4 from the smallest, of 5 values rank 3.6
         Dim c = Crit(spanType:=2, yearOne:="2002", seasonFrom:="03/01", seasonTo:="03/05", duration:=Dur(3, inWindow, overWindows, pctIn, pctOver))
+        Assert.Equal(expected, c.Evaluate(MarchWeek(), "").Single.Q, 9)
+    End Sub
+
+    <Theory>
+    <InlineData(QZData.enuDurCalcTypes.dtSustainedHigh, 3.0)>
+    <InlineData(QZData.enuDurCalcTypes.dtSustainedLow, 7.0)>
+    <InlineData(QZData.enuDurCalcTypes.dtAverageHigh, 19 / 3)>
+    <InlineData(QZData.enuDurCalcTypes.dtAverageLow, 4.0)>
+    Public Sub DurationCalcTypesOfTheProjectFile(type As QZData.enuDurCalcTypes, expected As Double)
+        ' the same windows as DurationStatistics: largest minimum, smallest maximum, largest and smallest mean
+        Dim c = Crit(spanType:=2, yearOne:="2002", seasonFrom:="03/01", seasonTo:="03/05", duration:=$"<Days>3</Days><Type>{CInt(type)}</Type>")
         Assert.Equal(expected, c.Evaluate(MarchWeek(), "").Single.Q, 9)
     End Sub
 
