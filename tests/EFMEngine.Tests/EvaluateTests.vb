@@ -264,10 +264,18 @@ Public Class EvaluateTests
     <InlineData("03/01", "06/30", 1, "2001", "2002", 0, 712.5, "", "2001")>
     <InlineData("09/15", "10/15", 0, "", "", 0, 72680 / 62, "2003", "2001")>
     <InlineData("03/01", "03/01", 0, "", "", 0, 1152.0, "", "2001")>
+    <InlineData("10/05", "12/01", 0, "", "", 0, 1033.5, "", "2001")>
+    <InlineData("11/01", "03/31", 0, "", "", 0, 1107.0, "", "2001")>
+    <InlineData("12/01", "11/01", 0, "", "", 0, 530864 / 672, "2003", "2001")>
+    <InlineData("06/01", "02/01", 0, "", "", 0, 583798 / 492, "2003", "2001")>
+    <InlineData("11/01", "11/01", 0, "", "", 0, 1032.0, "", "2001")>
     Public Sub PlainMeanOverSeasonAndSpan(seasonFrom As String, seasonTo As String, spanType As Integer, yearFrom As String, yearTo As String,
                                           prior As Integer, expected As Double, missing As String, firstYear As String)
-        ' season means, day-weighted: 1 March..30 June 212.5 + 1000 a year; 15 September..15 October
-        ' (20840 + 1000 * 31 a year) / 31, the one of WY 2003 runs past the record; 1 March 152 + 1000 a year
+        ' day-weighted season means, k = WY - 2001: 1 March..30 June 212.5 + 1000 k; 15 September..
+        ' 15 October (20840 + 31000 k) / 31; 1 March 152 + 1000 k; 5 October..1 December 33.5 + 1000 k;
+        ' 1 November..31 March 107 + 1000 k; 1 December..1 November (97432 + 336000 k) / 336;
+        ' 1 June..1 February (168899 + 246000 k) / 246; 1 November 32 + 1000 k. Seasons reaching
+        ' past 30 September 2003 leave WY 2003 missing.
         Dim c = Crit(spanType:=spanType, yearFrom:=yearFrom, yearTo:=yearTo, seasonFrom:=seasonFrom, seasonTo:=seasonTo)
         c.PriorCritResultWaterYear = prior
         Dim r = c.Evaluate(ThreeYears(), "")
