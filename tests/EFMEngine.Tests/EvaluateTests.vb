@@ -428,11 +428,14 @@ Public Class EvaluateTests
         Assert.Equal(837.0, r.Single.Q, 9)
         Assert.Equal("2003", c.GetSummaryDataDump.SelectSingleNode("Relationship/@missingwy").Value)
     End Sub
-    <Fact>
-    Public Sub OneDaySeasonDurationFitsTheMonth()
-        ' a 29-day duration from 1 February is February itself: 28 days in 2002, flows 1124..1151
-        Dim c = Crit(spanType:=2, yearOne:="2002", seasonFrom:="02/01", seasonTo:="02/01", duration:=Dur(29, 4, 2))
-        Assert.Equal(1137.5, c.Evaluate(ThreeYears(), "").Single.Q, 9)
+    <Theory>
+    <InlineData("02/01", 29, 1137.5)>
+    <InlineData("10/01", 366, 1183.0)>
+    Public Sub OneDaySeasonDurationFitsTheMonthOrYear(day As String, days As Integer, expected As Double)
+        ' 29 days from 1 February is February itself: 28 days in 2002, flows 1124..1151; 366 days
+        ' from 1 October 2001 is WY 2002, 365 days, flows 1001..1365
+        Dim c = Crit(spanType:=2, yearOne:="2002", seasonFrom:=day, seasonTo:=day, duration:=Dur(days, 4, 2))
+        Assert.Equal(expected, c.Evaluate(ThreeYears(), "").Single.Q, 9)
     End Sub
     <Theory>
     <InlineData(False, "01239")>
