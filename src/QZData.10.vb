@@ -495,7 +495,7 @@ Partial Public Class QZData
           sngProbability(1) = lngLowerBracketingRank + 1
           sngQ(0) = lngLowerBracketingRank / lngN
           sngQ(1) = (lngLowerBracketingRank + 1) / lngN
-        ElseIf lngLowerBracketingRank = lngN Then
+        ElseIf lngLowerBracketingRank >= lngN Then
           noerror = False
           lngRankResult = lngN
           sngFreqResult = 1 'pp limits at 1.0 in california PP method
@@ -558,7 +558,7 @@ Partial Public Class QZData
           Else
             Err.Raise(7108, , EFM_RM.GetString("01239"))
           End If
-        ElseIf lngLowerBracketingRank = lngN Then
+        ElseIf lngLowerBracketingRank >= lngN Then
           noerror = False
           lngRankResult = lngN
           sngFreqResult = (lngN - sngB) / (lngN + 1 - 2 * sngB)
