@@ -383,6 +383,8 @@ Public Class EvaluateTests
     End Sub
     <Theory>
     <InlineData(QZData.enuPlotPosns.ppWeibull, "10", "01238")>
+    <InlineData(QZData.enuPlotPosns.ppWeibull, "0", "01238")>
+    <InlineData(QZData.enuPlotPosns.ppCalifornia, "0", "01238")>
     <InlineData(QZData.enuPlotPosns.ppWeibull, "90", "01239")>
     <InlineData(QZData.enuPlotPosns.ppCalifornia, "30", "01238")>
     <InlineData(QZData.enuPlotPosns.ppMedian, "10", "01238")>
