@@ -253,6 +253,7 @@ Partial Public Class QZData
       blnReverseLookupErr = True
       sngReverseLookupErr = 100
       strReverseLookupErr = EFM_RM.GetString("01239")
+      sngFreqResult = 1
       result = New QZ
       result.Q = -901
       result.Z = sngStageRequested
