@@ -313,13 +313,17 @@ Public Class EvaluateTests
     End Sub
 
     <Theory>
-    <InlineData(3000, False, 0.0, "01238")>
-    <InlineData(100, False, 1.0, "01239")>
-    <InlineData(3000, True, 0.0, "0")>
-    <InlineData(100, True, 1.0, "100")>
-    Public Sub LookupOutOfRange(value As Double, handle As Boolean, freq As Double, text As String)
-        Dim data = ThreeYears()
-        Dim c = Crit(exceed:="", lookup:=$"Lookup=""true"" HandleOutOfRange0Or100=""{handle.ToString.ToLower}""", lookupBody:=$"<LookupValue>{value}</LookupValue>")
+    <InlineData(True, 3000, False, 0.0, "01238")>
+    <InlineData(True, 100, False, 1.0, "01239")>
+    <InlineData(True, 3000, True, 0.0, "0")>
+    <InlineData(True, 100, True, 1.0, "100")>
+    <InlineData(False, 400, False, 0.0, "01238")>
+    <InlineData(False, 10, False, 1.0, "01239")>
+    Public Sub LookupOutOfRange(flow As Boolean, value As Double, handle As Boolean, freq As Double, text As String)
+        ' peaks 365, 1365, 2365, stages 136.5, 236.5, 336.5: above all never exceeded, below all always
+        Dim data = ThreeYears(100)
+        Dim c = Crit(exceed:="", lookup:=$"Lookup=""true"" IsFlowLookup=""{flow.ToString.ToLower}"" HandleOutOfRange0Or100=""{handle.ToString.ToLower}""",
+                     lookupBody:=$"<LookupValue>{value}</LookupValue>")
         Assert.Equal(freq, c.Evaluate(data, "").Single.Freq)
         Assert.True(data.blnReverseLookupErr)
         Assert.Equal(If(handle, text, DefaultText(text)), data.strReverseLookupErr)
