@@ -456,4 +456,16 @@ Public Class EvaluateTests
         Assert.Equal(62.5, data.sngReverseLookupErr, 9)
         Assert.Equal(If(handle, text, DefaultText(text)), data.strReverseLookupErr)
     End Sub
+    <Theory>
+    <InlineData("40", 1.2, 100.12)>
+    <InlineData("-50", 1.0, 100.1)>
+    Public Sub StageChangeOverTheWholeRecord(exceed As String, q As Double, z As Double)
+        ' per year, stage 100 + Q / 10 from 1..5 March: 100, 100.3 (see RateOfChangeOfStage), 100;
+        ' 40 %, Weibull: rank 2.4; or the mean. Flow comes back through the rating curve.
+        Dim c = Crit(exceed:=exceed, seasonFrom:="03/01", seasonTo:="03/05", change:=Change("Z", -1, 0.55, 2))
+        Dim r = c.Evaluate(MarchWeek(True), "")
+        Assert.Equal("QCEFPZ", c.AnalysisCode)
+        Assert.Equal(z, r.Single.Z, 6)
+        Assert.Equal(q, r.Single.Q, 4)
+    End Sub
 End Class
