@@ -242,6 +242,7 @@ Public Class EvaluateTests
 
     <Fact>
     Public Sub ExceedanceMeanOption()
+        ' -50 % asks for the mean of the peaks 365, 1365, 2365
         Dim c = Crit(exceed:="-50")
         Assert.Equal(1365.0, c.Evaluate(ThreeYears(), "").Single.Q, 9)
     End Sub
@@ -271,7 +272,7 @@ Public Class EvaluateTests
     <InlineData("11/01", "11/01", 0, "", "", 0, 1032.0, "", "2001")>
     Public Sub PlainMeanOverSeasonAndSpan(seasonFrom As String, seasonTo As String, spanType As Integer, yearFrom As String, yearTo As String,
                                           prior As Integer, expected As Double, missing As String, firstYear As String)
-        ' day-weighted season means, k = WY - 2001: 1 March..30 June 212.5 + 1000 k; 15 September..
+        ' day-weighted season means, k = WY - 2001: whole water year 183 + 1000 k; 1 March..30 June 212.5 + 1000 k; 15 September..
         ' 15 October (20840 + 31000 k) / 31; 1 March 152 + 1000 k; 5 October..1 December 33.5 + 1000 k;
         ' 1 November..31 March 107 + 1000 k; 1 December..1 November (97432 + 336000 k) / 336;
         ' 1 June..1 February (168899 + 246000 k) / 246; 1 November 32 + 1000 k. Seasons reaching
@@ -284,6 +285,7 @@ Public Class EvaluateTests
         Assert.Equal(missing, dump.SelectSingleNode("Relationship/@missingwy").Value)
         Assert.Equal(firstYear, dump.SelectSingleNode("Relationship/*[1]/@*[1]").Value)
     End Sub
+
     <Theory>
     <InlineData(0, "1865", "", 0.375, Double.NaN)>
     <InlineData(1, "", "<LookupValues><LookupValue ID=""1"" Value=""865"" /></LookupValues>", 0.625, Double.NaN)>
