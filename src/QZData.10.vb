@@ -253,6 +253,7 @@ Partial Public Class QZData
       blnReverseLookupErr = True
       sngReverseLookupErr = 100
       strReverseLookupErr = EFM_RM.GetString("01239")
+      sngFreqResult = 1
       result = New QZ
       result.Q = -901
       result.Z = sngStageRequested
@@ -495,11 +496,11 @@ Partial Public Class QZData
           sngProbability(1) = lngLowerBracketingRank + 1
           sngQ(0) = lngLowerBracketingRank / lngN
           sngQ(1) = (lngLowerBracketingRank + 1) / lngN
-        ElseIf lngLowerBracketingRank = lngN Then
+        ElseIf lngLowerBracketingRank >= lngN Then
           noerror = False
           lngRankResult = lngN
           sngFreqResult = 1 'pp limits at 1.0 in california PP method
-          result = oQZ(lngRanked(lngN)).Clone
+          result = oQZ(lngRanked(lngN - 1) - 1).Clone
           If mblnHasStageData Then result.Z = InterpRatingCurve(msngRCQ, msngRCZ, result.Q)
           Err.Raise(7108, , EFM_RM.GetString("01238"))
         Else
@@ -526,7 +527,7 @@ Partial Public Class QZData
           noerror = False
           lngRankResult = lngN
           sngFreqResult = MedianPPFreq(lngN, lngN)
-          result = oQZ(lngRanked(lngN)).Clone
+          result = oQZ(lngRanked(lngN - 1) - 1).Clone
           If mblnHasStageData Then result.Z = InterpRatingCurve(msngRCQ, msngRCZ, result.Q)
           Err.Raise(7108, , EFM_RM.GetString("01238"))
         Else
@@ -558,7 +559,7 @@ Partial Public Class QZData
           Else
             Err.Raise(7108, , EFM_RM.GetString("01239"))
           End If
-        ElseIf lngLowerBracketingRank = lngN Then
+        ElseIf lngLowerBracketingRank >= lngN Then
           noerror = False
           lngRankResult = lngN
           sngFreqResult = (lngN - sngB) / (lngN + 1 - 2 * sngB)
