@@ -609,19 +609,8 @@ Public Class HDF5Transform
         atUseAverage = 2
     End Enum
     Public Sub New()
-        ' Resources are loaded only when EFM_RM is still unset. The culture comes from the
-        ' stored language setting, or else from the "Language" registry value with the current
-        ' culture as its default.
-        If IsNothing(EFM_RM) Then
-            Dim myLanguage As String = String.Format("{0}GARNEMEX-EFM", Path.GetTempPath)
-            Dim tmp As clsLanguage = RegistryAccess.GetCurrentLanguage()
-            myLanguage = Path.Combine(myLanguage, MyProcessID)
-            If Not IsNothing(tmp) Then
-                ModLanguage.strCulture = tmp.LanguageCulture
-            Else
-                ModLanguage.strCulture = RegistryAccess.GetStringRegistryValue("Language", ModLanguage.strCulture)
-            End If
-            SetLanguage(ModLanguage.strCulture, myLanguage)
-        End If
+        ' Resources are set up, when EFM_RM is still unset, as every class sets them up, with the
+        ' language fall-back.
+        CheckSetEFM_RM()
     End Sub
 End Class

@@ -600,21 +600,9 @@ Partial Public Class ModelData : Implements IDisposable
         Dim eltFLlist As Xml.XmlNodeList
         Dim eltTS As Xml.XmlElement
         Dim eltVersion As Xml.XmlElement
-        Dim tempFolder As String
         ' Loading needs the resource manager for its error texts and default menu names. If it was
-        ' released, it is set up again from the registry language, using a temporary folder named
-        ' by the process ID.
-        If IsNothing(ModLanguage.EFM_RM) Then
-            tempFolder = String.Format("{0}GARNEMEX-EFM", System.IO.Path.GetTempPath())
-            Dim defaultLanguage = RegistryAccess.GetCurrentLanguage()
-            tempFolder = System.IO.Path.Combine(tempFolder, CStr(ModLanguage.MyProcessID))
-            If (Not IsNothing(defaultLanguage)) Then
-                ModLanguage.strCulture = defaultLanguage.LanguageCulture
-            Else
-                ModLanguage.strCulture = RegistryAccess.GetStringRegistryValue("Language", ModLanguage.strCulture)
-            End If
-            ModLanguage.SetLanguage(ModLanguage.strCulture, tempFolder)
-        End If
+        ' released, it is set up again as every class sets it up, with the language fall-back.
+        ModLanguage.CheckSetEFM_RM()
         Dim doc As New Xml.XmlDocument
         ' With no resolver, Load does not fetch external DTDs or entities the file refers to.
         doc.XmlResolver = Nothing

@@ -67,6 +67,29 @@ Public Class LanguageTests
     End Sub
 
     <Fact>
+    Public Sub ProjectReadAndHDF5TransformFallBackWhenTheCurrentLanguageFileIsGone()
+        Dim french = WriteLanguage("Français", "fr-FR", "00072=Par défaut")
+        Dim german = WriteLanguage("Deutsch", "de-DE", "00072=Standard-Bericht")
+        Dim projectFile = Path.Combine(WorkFolder, "plain.xml")
+        File.WriteAllText(projectFile, "<Model><Version VersionID=""1""/><Title>T</Title><Author>A</Author><Description>D</Description>" &
+            "<Settings UseSI=""0"" plotpositionFF=""0"" plotpositionFD=""0""/></Model>")
+        KeepLanguageState(
+            Sub()
+                RegistryAccess.SetCurrentLanguage(french)
+                RegistryAccess.SetLastActiveLanguageRegistry(german)
+                File.Delete(french.LanguageFile)
+                Dim project As New ModelData
+                project.ReleaseLanguageLock()
+                project.ReadFrom(projectFile)
+                Assert.Equal("Standard-Bericht", ReportMenuText(project))
+
+                project.ReleaseLanguageLock()
+                Dim transform As New HDF5Transform
+                Assert.Equal("Standard-Bericht", ModLanguage.EFM_RM.GetString("00072"))
+            End Sub)
+    End Sub
+
+    <Fact>
     Public Sub LanguageWithoutCultureTakesTheThreadCulture()
         Dim plain = WriteLanguage("English (plain)", "None", "00072=Plain report")
         KeepLanguageState(
