@@ -526,7 +526,7 @@ Public Class HDF5Import
         eltNode = xmlDoc.CreateElement("AssociateWithGroup")
         eltNode.SetAttribute("enabled", Me.FlowRegimeNaming.AssociateWithGroup.ToString.ToLower)
         eltNode.SetAttribute("group_id", Me.FlowRegimeNaming.AssociateWithGroupID.ToString.ToLower)
-        eltNode.SetAttribute("group_name", Me.FlowRegimeNaming.AssociateWithGroupName.ToString.ToLower)
+        eltNode.SetAttribute("group_name", Me.FlowRegimeNaming.AssociateWithGroupName.ToString)
         eltFlowRegimeNaming.AppendChild(eltNode.CloneNode(True))
 
         xmlElt.AppendChild(eltFlowRegimeNaming.CloneNode(True))

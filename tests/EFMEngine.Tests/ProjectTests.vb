@@ -320,6 +320,8 @@ Public Class ProjectTests
         Assert.Equal("/Results/Stage", run.HDF5ImportObj.InputTimesSeriesTables(1).Name)
         Assert.Equal(New Date(2001, 9, 30), run.HDF5ImportObj.InputSpecifyStartAndEndEnding)
         Assert.Equal({"-9999"}, run.HDF5ImportObj.InputTimeSeriesValues.MissingDataIdentifiers.ToArray)
+        ' The import names the project's group with its case.
+        Assert.Equal("Scenarios", run.HDF5ImportObj.FlowRegimeNaming.AssociateWithGroupName)
 
         Dim pulse = project.Criterion("Spring pulse")
         Assert.True(pulse.Active)
