@@ -620,7 +620,10 @@ Partial Public Class QZData
                             hdssout.ZSRTS(Cpath1, mystartdate.AddDays(1), Array.ConvertAll(Of Double, Single)(msngQ.DataArray, AddressOf modMain.SingleConverter), myUnits, "PER-AVER", 0, ifltab)
                             If Not mblnRatingCurve Then
                                 If mblnHasStageData Then
+                                    .A = myB
+                                    .B = Bpartstage
                                     .C = Cpartstage
+                                    .F = Fpartstage
                                     dom2out.PurgeTSData(mytspathname, mystartdate, myenddate)
                                     'FILL UP STAGE PART Z(order by RecordNumber)
                                     Cpath2 = "/" & myB & "/" & Bpartstage & "/" & Cpartstage & "//1DAY/" & Fpartstage & "/"

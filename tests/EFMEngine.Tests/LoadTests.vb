@@ -194,6 +194,21 @@ Public Class LoadTests
     End Sub
 
     <Fact>
+    Public Sub DssRecordLoadedAgainPurgesTheStageSeriesItWroteUnderTheStageParts()
+        Dim input = Path.Combine(WorkFolder, "input.dss")
+        WriteDaily(input, "/MILL CREEK/AT WEIR/FLOW//1DAY/GAGED/", AddressOf Flow)
+        WriteDaily(input, "/MILLPOND/POOL/ELEV//1DAY/COMPUTED/", AddressOf Stage)
+        Dim output = Path.Combine(WorkFolder, "out.dss")
+        Dim parts = "ApartFlow=""MILL CREEK"" BpartFlow=""AT WEIR"" CpartFlow=""FLOW"" FpartFlow=""GAGED"" " &
+                    "ApartStage=""MILLPOND"" BpartStage=""POOL"" CpartStage=""ELEV"" FpartStage=""COMPUTED"" RatingCurve=""0"" "
+        Record(input, parts & "starting=""10/01/2000"" ending=""09/30/2002""").Populate(WorkFolder, output)
+
+        Record(input, parts & "starting=""10/01/2001"" ending=""09/30/2002""").Populate(WorkFolder, output)
+
+        Assert.Equal(Enumerable.Repeat(-901.0, 365).Concat({Stage(365)}), ReadDaily(output, "/MILLPOND/POOL/ELEV//1DAY/COMPUTED/", FirstDay, 366))
+    End Sub
+
+    <Fact>
     Public Sub DssRecordTakesStageFromTheRatingCurve()
         Dim input = Path.Combine(WorkFolder, "input.dss")
         WriteDaily(input, "/RIVER/AT GAUGE/FLOW//1DAY/OBS/", AddressOf Flow)
