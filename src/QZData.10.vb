@@ -69,6 +69,10 @@ Partial Public Class QZData
 
   Private Function ReverseLookup(ByRef oQZData() As QZ, ByRef lngRanked() As Integer, ByVal lngN As Integer, ByRef lngRank As Integer, ByRef sngFreqResult As Double, ByRef PPChoice As enuPlotPosnSelection, ByRef sngB As Double) As QZ
     Dim result As QZ = Nothing
+    ' Error state is cleared first so flags left by an earlier lookup are not read as this one's result.
+    strReverseLookupErr = ""
+    Me.blnReverseLookupErr = False
+    Me.sngReverseLookupErr = -901
 
     If IsFlowLookup Then
       result = ReverseLookupFlow(oQZData, lngRanked, lngN, lngRank, sngFreqResult, PPChoice, sngB, msngFlowStageRequested)

@@ -332,6 +332,17 @@ Public Class EvaluateTests
     End Sub
 
     <Fact>
+    Public Sub InRangeLookupAfterAnOutOfRangeOneReportsNoLookupError()
+        Dim data = ThreeYears()
+        Crit(exceed:="", lookup:="Lookup=""true""", lookupBody:="<LookupValue>3000</LookupValue>").Evaluate(data, "")
+        Assert.True(data.blnReverseLookupErr)
+
+        Dim r = Crit(exceed:="", lookup:="Lookup=""true""", lookupBody:="<LookupValue>1865</LookupValue>").Evaluate(data, "")
+        Assert.Equal(0.375, r.Single.Freq, 9)
+        Assert.Equal((False, "", -901.0), (data.blnReverseLookupErr, data.strReverseLookupErr, data.sngReverseLookupErr))
+    End Sub
+
+    <Fact>
     Public Sub ExceedanceTakesStageFromTheRatingCurveInArraysDss()
         ' peak 1765 at 40 % (see ExceedanceFrequencyPlottingPositions); stage 100 + Q / 10
         Dim r = Crit(exceed:="40").Evaluate(ThreeYears(100), "")
