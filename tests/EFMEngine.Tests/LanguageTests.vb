@@ -53,23 +53,6 @@ Public Class LanguageTests
     Public Sub MissingLanguageFileFallsBackToLastActiveThenDefault()
         Dim french = WriteLanguage("Français", "fr-FR", "00072=Par défaut")
         Dim german = WriteLanguage("Deutsch", "de-DE", "00072=Standard-Bericht")
-        KeepLanguageState(
-            Sub()
-                RegistryAccess.SetCurrentLanguage(french)
-                RegistryAccess.SetLastActiveLanguageRegistry(german)
-                File.Delete(french.LanguageFile)
-                Assert.Equal("Standard-Bericht", ReportMenuText(New ModelData))
-
-                File.Delete(german.LanguageFile)
-                Assert.Equal(DefaultText("00072"), ReportMenuText(New ModelData))
-                Assert.Equal("en-US", Thread.CurrentThread.CurrentUICulture.Name)
-            End Sub)
-    End Sub
-
-    <Fact>
-    Public Sub ProjectReadAndHDF5TransformFallBackWhenTheCurrentLanguageFileIsGone()
-        Dim french = WriteLanguage("Français", "fr-FR", "00072=Par défaut")
-        Dim german = WriteLanguage("Deutsch", "de-DE", "00072=Standard-Bericht")
         Dim projectFile = Path.Combine(WorkFolder, "plain.xml")
         File.WriteAllText(projectFile, "<Model><Version VersionID=""1""/><Title>T</Title><Author>A</Author><Description>D</Description>" &
             "<Settings UseSI=""0"" plotpositionFF=""0"" plotpositionFD=""0""/></Model>")
@@ -79,13 +62,18 @@ Public Class LanguageTests
                 RegistryAccess.SetLastActiveLanguageRegistry(german)
                 File.Delete(french.LanguageFile)
                 Dim project As New ModelData
+                Assert.Equal("Standard-Bericht", ReportMenuText(project))
+                ' Reading a project and making an HDF5Transform set the texts up by the same rules.
                 project.ReleaseLanguageLock()
                 project.ReadFrom(projectFile)
                 Assert.Equal("Standard-Bericht", ReportMenuText(project))
-
                 project.ReleaseLanguageLock()
                 Dim transform As New HDF5Transform
                 Assert.Equal("Standard-Bericht", ModLanguage.EFM_RM.GetString("00072"))
+
+                File.Delete(german.LanguageFile)
+                Assert.Equal(DefaultText("00072"), ReportMenuText(New ModelData))
+                Assert.Equal("en-US", Thread.CurrentThread.CurrentUICulture.Name)
             End Sub)
     End Sub
 
