@@ -1224,7 +1224,7 @@ Public Class Criterion
         Dim count As Integer = 1
         Do
             count += 1
-        Loop Until (dblFlowFreq(count - 1) > dblFlowFreqResult) OrElse (count = node_counter)
+        Loop Until (dblFlowFreq(count - 1) > dblFlowFreqResult) OrElse (count = node_counter - 1)
         dblX(0) = dblFlowFreq(count - 2)
         dblX(1) = dblFlowFreq(count - 1)
         dblY(0) = dblEcoVal(count - 2)
@@ -1234,7 +1234,7 @@ Public Class Criterion
         count = 1
         Do
             count += 1
-        Loop Until (dblFlowFreq(count - 1) > dblFlowFreqRef) OrElse (count = node_counter)
+        Loop Until (dblFlowFreq(count - 1) > dblFlowFreqRef) OrElse (count = node_counter - 1)
         dblX(0) = dblFlowFreq(count - 2)
         dblX(1) = dblFlowFreq(count - 1)
         dblY(0) = dblEcoVal(count - 2)
@@ -1509,7 +1509,7 @@ Public Class Criterion
         Dim count As Integer = 1
         Do
             count += 1
-        Loop Until (dblFlowFreq(count - 1) > dblFlowFreqResult) OrElse (count = node_counter)
+        Loop Until (dblFlowFreq(count - 1) > dblFlowFreqResult) OrElse (count = node_counter - 1)
         dblX(0) = dblFlowFreq(count - 2)
         dblX(1) = dblFlowFreq(count - 1)
         dblY(0) = dblEcoVal(count - 2)

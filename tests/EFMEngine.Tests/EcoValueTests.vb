@@ -245,6 +245,8 @@ Public Class EcoValueTests
         Assert.Equal(0.75, Crit.GetEcoValue(25, rec2, False), 9)
         Assert.Equal(0.5, Crit.GetEcoValue(25, rec3, False), 9)
         Assert.Equal(0.5, Crit.GetEcoValue(0.25, rec3, True), 9)
+        ' A value on the curve's last point takes the last segment.
+        Assert.Equal(1.0, Crit.GetEcoValue(100, rec1, False), 9)
         Dim curves As New HypoCurves
         curves.SetFromOptions(Crit.HypoCurve, Crit.HypoCurves)
         Assert.Equal({-901, 2, 3}, curves.bm.Keys)
@@ -280,7 +282,9 @@ Public Class EcoValueTests
                        (Criterion.enuEcoHealthDelta.ecoHealthEnhance, 100.0, 100.0, Criterion.enuEcoHealthDelta.ecoHealthNoChange, 0.0),
                        (Criterion.enuEcoHealthDelta.ecoHealthNoChange, 120.0, 100.0, Criterion.enuEcoHealthDelta.ecoHealthNoChange, 20.0),
                        (Criterion.enuEcoHealthDelta.ecoHealthUseCurve, 60.0, 80.0, Criterion.enuEcoHealthDelta.ecoHealthDegrade, 25.0),
-                       (Criterion.enuEcoHealthDelta.ecoHealthUseCurve, 80.0, 60.0, Criterion.enuEcoHealthDelta.ecoHealthEnhance, 33.333333)}
+                       (Criterion.enuEcoHealthDelta.ecoHealthUseCurve, 80.0, 60.0, Criterion.enuEcoHealthDelta.ecoHealthEnhance, 33.333333),
+                       (Criterion.enuEcoHealthDelta.ecoHealthUseCurve, 100.0, 50.0, Criterion.enuEcoHealthDelta.ecoHealthEnhance, 100.0),
+                       (Criterion.enuEcoHealthDelta.ecoHealthUseCurve, 50.0, 100.0, Criterion.enuEcoHealthDelta.ecoHealthDegrade, 50.0)}
             NewProject(option_:=c.Item1)
             pct = -1
             Assert.Equal(c.Item4, Crit.EcoHealthResult(c.Item2, c.Item3, rec, pct, False))
