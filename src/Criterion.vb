@@ -2642,6 +2642,8 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                 For Each indSeason As Integer In dictSeasons.Keys
                     Dim dictCurSeason As SortedDictionary(Of Date, Double) = dictSeasons(indSeason)
+                    ' A season without values (no events that year) has nothing to store or add.
+                    If dictCurSeason.Count = 0 Then Continue For
                     ' Every stored series starts one day after the first date key and ends one day
                     ' after the last, the same one-day shift PostEcoDump applies to val1 dates.
                     Dim StartDaySeason As Date = dictCurSeason.First.Key.AddDays(1)
@@ -3148,6 +3150,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                 For Each indSeason As Integer In dictSeasons.Keys
                     Dim dictCurSeason As SortedDictionary(Of Date, Double) = dictSeasons(indSeason)
+                    If dictCurSeason.Count = 0 Then Continue For
                     Dim StartDaySeason As Date = dictCurSeason.First.Key.AddDays(1)
                     Dim EndDaySeason As Date = dictCurSeason.Last.Key.AddDays(1)
                     Dim dblValue() As Double = New Double() {}

@@ -35,17 +35,20 @@ Public Class EcoValueTests
     ''' <summary>
     ''' A project with the one criterion; exceedance off makes it a plain query (the mean of each
     ''' season's mean) without frequency analysis; lookup makes it a frequency lookup of flow 55,
-    ''' its curve then given by flowfreq.
+    ''' its curve then given by flowfreq; change makes it a rate of change instead of a duration:
+    ''' each day's rise to the next, none over 100.
     ''' </summary>
     Private Sub NewProject(Optional format As QZData.enuArraysFormat = QZData.enuArraysFormat.afBoth, Optional exceedance As Boolean = True,
                            Optional option_ As Criterion.enuEcoHealthDelta = Criterion.enuEcoHealthDelta.ecoHealthUseCurve, Optional curves As String = "",
-                           Optional lookup As Boolean = False)
+                           Optional lookup As Boolean = False, Optional change As Boolean = False)
         Project = New ModelData With {.WorkingFolder = WorkFolder, .ArraysFormat = format}
         Crit = Project.AddNewCriterion()
         Dim doc As New XmlDocument
         Dim text = String.Format(CritXml, exceedance.ToString.ToLower, CInt(option_), curves)
         If lookup Then text = text.Replace("<TimeSeriesSpecs Type=""0"">", "<TimeSeriesSpecs Type=""0"" Lookup=""true"" LookupType=""0"" IsFlowLookup=""true"">").
             Replace("<PriorCritID>0</PriorCritID>", "<PriorCritID>0</PriorCritID><LookupValue>55</LookupValue>").Replace("item flow=", "item flowfreq=")
+        If change Then text = text.Replace("<DurationOfInundation Checked=""true"">", "<DurationOfInundation Checked=""false"">").
+            Replace("<RateOfChange Checked=""false""><Param>Q</Param><Type>0</Type><Value>0</Value><Days>0</Days>", "<RateOfChange Checked=""true""><Param>Q</Param><Type>1</Type><Value>100</Value><Days>2</Days>")
         doc.LoadXml(text)
         Crit.SetFromXML(doc.DocumentElement)
         Crit.OutputSelections = Project.OutputSelections
@@ -447,5 +450,20 @@ Public Class EcoValueTests
         Assert.Equal({1.8}, Days("/SCEN/SPRING/SUMMATION SHIFT//1DAY/E - TOTAL/", #3/3/2003#, 1))
         Assert.Equal({0.3333, 0.6667, 1.8, 1.2}, Paired("/SCEN/SPRING/FREQ-SUMMATION/2001-2003//EX - TALLY SEASONAL RESULTS/"))
         Assert.Equal(4.1, Crit.ComputeTSSummationTotals("Group", Project, seasons, False), 6)
+    End Sub
+
+    <Fact>
+    Public Sub SeasonWithoutValuesIsLeftOutOfTheSummation()
+        NewProject(QZData.enuArraysFormat.afDSS, change:=True)
+        Dim scen = RunRecord("SCEN", 2, False, Function(d) If(d = #3/2/2002#, -901, ScenFlow(d)))
+        Dim seasons = Crit.GetSummationSeasonalSeries(Dumps("SCEN"), Nothing, scen, Project)
+        Crit.ComputeTSSummation(Dumps("SCEN"), Nothing, scen, Project, seasons)
+
+        ' Rises 25, 10, 10 in 2001 and 45, 10, 10 in 2003; water year 2002 lacks a day, so its
+        ' season has none and is left out: 0.45 + 0.65 = 1.1.
+        Assert.Empty(seasons(2002))
+        Assert.Equal(1.1, scen.SummationTotal, 6)
+        Assert.Equal({0.45, 1.1}, Days("/SCEN/SPRING/SUMMATION//1DAY/E - TALLY RESULTS/", #3/3/2001#, 731).Where(Function(v) v <> -901))
+        Assert.Equal(1.1, Crit.ComputeTSSummationTotals("Group", Project, seasons, False), 6)
     End Sub
 End Class
