@@ -2451,6 +2451,7 @@ Public Class clsDom2Dss
             If EltName = "average" Or EltName = "peak" Then
 
                 dblDisValue = -901.0
+                eltDisPoint = Nothing
 
                 If eltSeason.SelectSingleNode(EltName) IsNot Nothing Then
                     eltDisPoint = DirectCast(eltSeason.SelectSingleNode(EltName), Xml.XmlElement)
