@@ -3344,6 +3344,7 @@ Public Class clsDom2Dss
                 mDatTable.EndLoadData()
 
             Catch ex As Exception
+                If Not IsNothing(reader) Then reader.Close()
                 Throw New Exception("Error vbObjectError + DSSErrors.dssCatalogIssue  in " & strSourceTable)
             End Try
 
