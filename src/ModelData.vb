@@ -1224,9 +1224,8 @@ Partial Public Class ModelData : Implements IDisposable
             AsXML.AppendChild(oXML.CreateElement("Description")).InnerText = mstrInfo(2)
             AsXML.AppendChild(oXML.CreateElement("Location")).InnerText = mstrInfo(3)
 
-            ' A value of "1" is taken as never set and replaced by the criterion count plus the
-            ' combo count plus one, not by the highest ID. With 3 criteria and 2 combos it becomes
-            ' "6".
+            ' A value of "1" is taken as never set and replaced by the highest criterion or combo
+            ' ID plus one.
             If (Val(mstrInfo(4)) = 1) Then
                 mstrInfo(4) = CStr(GetMaxCritID())
             End If
@@ -1623,14 +1622,18 @@ Partial Public Class ModelData : Implements IDisposable
         mstrInfo(6) = CStr(intNextID)
     End Sub
     Public Function GetMaxCritID() As Integer
-        Dim iCritCount As Integer
-        Dim iComboCount As Integer
-
-        iCritCount = mcolCriteria.Count()
-        iComboCount = mcolComboRelationships.Count()
-        ' Counts entries rather than reading IDs: 2 criteria and 1 combo give 4 whatever IDs they
-        ' carry.
-        GetMaxCritID = iCritCount + iComboCount + 1
+        Dim oCrit As Criterion
+        Dim oCombo As ProjComboRel
+        GetMaxCritID = 0
+        ' Criteria and combos share one counter, so the highest ID of either list is taken: IDs 1,
+        ' 2 and 7 give 8, whatever the count.
+        For Each oCrit In mcolCriteria.Values
+            If oCrit.ID > GetMaxCritID Then GetMaxCritID = oCrit.ID
+        Next
+        For Each oCombo In mcolComboRelationships.Values
+            If oCombo.ID > GetMaxCritID Then GetMaxCritID = oCombo.ID
+        Next
+        GetMaxCritID = GetMaxCritID + 1
     End Function
     Public Function GetMaxComboID() As Integer
         Dim oCombo As ProjComboRel

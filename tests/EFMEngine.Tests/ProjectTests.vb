@@ -389,6 +389,16 @@ Public Class ProjectTests
     End Sub
 
     <Fact>
+    Public Sub FileWithoutCriterionCounterIsWrittenWithTheCounterPastTheHighestID()
+        Dim text = File.ReadAllText(RiverFile).Replace("<NextCriterionID>5</NextCriterionID>", "").Replace("<Criterion ID=""3""", "<Criterion ID=""7""")
+        Dim fileName = Path.Combine(WorkFolder, "nocounter.xml")
+        File.WriteAllText(fileName, text)
+
+        ' Criteria 1, 2 and 7 and combo 4: a new criterion after saving takes 8.
+        Assert.Equal(8, Reload(Load(fileName)).GetNextCritID())
+    End Sub
+
+    <Fact>
     Public Sub ReadFromRaisesItsOwnErrorForAFileItCannotRead()
         Dim broken = Path.Combine(WorkFolder, "broken.xml")
         File.WriteAllText(broken, "<EFMModel><Title>Lower river</Title>")
