@@ -1453,9 +1453,10 @@ Partial Public Class ModelData : Implements IDisposable
             End If
 
         Catch e As Exception
-            ' On failure the user sees the message, and whatever was built so far, or Nothing, is
-            ' returned to the caller.
+            ' On failure the user sees the message and the error goes on to the caller, so no
+            ' partial document is written.
             System.Windows.Forms.MessageBox.Show(Err.Description, System.Windows.Forms.Application.ProductName)
+            Throw
 
         End Try
     End Function
