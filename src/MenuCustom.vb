@@ -48,6 +48,7 @@ Public Class MenuCustom
                 eltMenu.AppendChild(xmldoc.ImportNode(subMenu.AsXML(), True))
             Next
         Catch [ex] As Exception
+            Throw
         End Try
         Return eltMenu
     End Function
