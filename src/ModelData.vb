@@ -1304,9 +1304,9 @@ Partial Public Class ModelData : Implements IDisposable
                     For Each val As Object In mdictMissingDataIdentifiers.Keys
                         If val.ToString.Trim.Length > 0 Then
                             eltPT = oXML.CreateElement("Value")
-                            ' The stored number is written, not the original text key. Blank keys
-                            ' are skipped.
-                            eltPT.InnerText = mdictMissingDataIdentifiers(val)
+                            ' The stored number is written in en-US form, as it is read back, not
+                            ' the original text key. Blank keys are skipped.
+                            eltPT.InnerText = Convert.ToString(mdictMissingDataIdentifiers(val), getCulture)
                             eltX.AppendChild(eltPT)
                         End If
                     Next

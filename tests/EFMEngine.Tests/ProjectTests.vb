@@ -464,6 +464,23 @@ Public Class ProjectTests
     End Sub
 
     <Fact>
+    Public Sub MissingDataValuesReadBackTheSameWhenWrittenUnderADecimalComma()
+        Dim project = Load(RiverFile)
+        Dim fileName = Path.Combine(WorkFolder, "comma.xml")
+        Bounded(Function()
+                    Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+                    Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+                    Try
+                        project.WriteTo(fileName)
+                    Finally
+                        Threading.Thread.CurrentThread.CurrentCulture = culture
+                    End Try
+                    Return True
+                End Function)
+        Assert.Equal({-902.5, -901.0}, Load(fileName).MissingDataIdentifiers.Values.Cast(Of Double).OrderBy(Function(v) v).ToArray)
+    End Sub
+
+    <Fact>
     Public Sub GeoEFMPartIsWrittenForEveryRecordAndKeepsItsMaps()
         Dim project = Load(RiverFile)
         Dim model = Bounded(Function() project.AsXML(False))
