@@ -34,7 +34,7 @@ Public Class SortedDictionary
     End Sub
     Public Overrides Function Clone() As Object
         Dim d As EFMEngine.SortedDictionary = New EFMEngine.SortedDictionary()
-        For Each key As Object In MyBase.Keys
+        For Each key As Object In keyList
             d.Add(key, MyBase.Item(key))
         Next
         Return d

@@ -329,7 +329,7 @@ Public Class TimeSeriesSpec
                 .TableLookupValues.Add(id, TableLookupValues(id))
             Next
             For Each id As Integer In TableLRangeValues.Keys
-                .TableLRangeValues.Add(id, TableLRangeValues(id))
+                .TableLRangeValues.Add(id, CType(TableLRangeValues(id).Clone, Range))
             Next
             .FlowDurationOptionValue = FlowDurationOptionValue
         End With

@@ -102,9 +102,8 @@ Public Class OutputSelections
 
             .OutputSelection.Clear()
             For Each objOutSelection As OutputSelection In Me.OutputSelection
-                ' Adds the same item instances, so changing Enabled on the clone also changes the
-                ' original.
-                .OutputSelection.Add(objOutSelection)
+                ' Adds copies of the items, so changing Enabled on the clone leaves the original.
+                .OutputSelection.Add(CType(objOutSelection.Clone, OutputSelection))
             Next
 
         End With

@@ -290,6 +290,23 @@ Public Class ProjectTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ClonedPartsShareNothingWithTheProjectAndKeepTheirOrder()
+        Dim project = Load(RiverFile)
+        Dim spec = DirectCast(project.Criterion("Low flow frequency").TimeSeriesSpec.Clone(), TimeSeriesSpec)
+        spec.TableLRangeValues(1).Max = 70
+        Assert.Equal(60.0, project.Criterion("Low flow frequency").TimeSeriesSpec.TableLRangeValues(1).Max.Value)
+        Dim selections = DirectCast(project.OutputSelections.Clone(), OutputSelections)
+        selections.OutputSelection(0).Enabled = False
+        Assert.True(project.OutputSelections.OutputSelection(0).Enabled)
+        ' The missing-data values keep the order they were added in.
+        For Each key In {"-7", "-99", "-1", "-12345"}
+            project.MissingDataIdentifiers.Add(key, CDbl(key))
+        Next
+        Dim copy = DirectCast(DirectCast(project.MissingDataIdentifiers, ICloneable).Clone(), IDictionary)
+        Assert.Equal({"-901", "-902.5", "-7", "-99", "-1", "-12345"}, copy.Keys.Cast(Of String).ToArray)
+    End Sub
+
     ' ---- reading a project file ----
 
     <Fact>
