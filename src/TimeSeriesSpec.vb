@@ -272,10 +272,10 @@ Public Class TimeSeriesSpec
             ' Only bounds present in the file are set. Absent ones keep whatever LookupRange
             ' already held.
             If xelt.HasAttribute("min") Then
-                LookupRange.Min = Double.Parse(xelt.GetAttribute("min"), NumberStyles.Number, getCulture)
+                LookupRange.Min = Double.Parse(xelt.GetAttribute("min"), NumberStyles.Number Or NumberStyles.AllowExponent, getCulture)
             End If
             If xelt.HasAttribute("max") Then
-                LookupRange.Max = Double.Parse(xelt.GetAttribute("max"), NumberStyles.Number, getCulture)
+                LookupRange.Max = Double.Parse(xelt.GetAttribute("max"), NumberStyles.Number Or NumberStyles.AllowExponent, getCulture)
             End If
         End If
         If Not IsNothing(elt.SelectSingleNode("LookupValues")) Then
@@ -291,16 +291,16 @@ Public Class TimeSeriesSpec
             For Each xelt In elt.SelectNodes("LookupRanges/LookupRange")
                 Dim lrg As New Range
                 If xelt.HasAttribute("min") Then
-                    lrg.Min = Double.Parse(xelt.GetAttribute("min"), NumberStyles.Number, getCulture)
+                    lrg.Min = Double.Parse(xelt.GetAttribute("min"), NumberStyles.Number Or NumberStyles.AllowExponent, getCulture)
                 End If
                 If xelt.HasAttribute("max") Then
-                    lrg.Max = Double.Parse(xelt.GetAttribute("max"), NumberStyles.Number, getCulture)
+                    lrg.Max = Double.Parse(xelt.GetAttribute("max"), NumberStyles.Number Or NumberStyles.AllowExponent, getCulture)
                 End If
                 TableLRangeValues.Add(CInt(xelt.GetAttribute("ID")), CType(lrg.Clone, Range))
             Next
         End If
         If Not IsNothing(elt.SelectSingleNode("FlowDurationOptionValue")) Then
-            FlowDurationOptionValue = Double.Parse(elt.SelectSingleNode("FlowDurationOptionValue").InnerText, NumberStyles.Number, getCulture)
+            FlowDurationOptionValue = Double.Parse(elt.SelectSingleNode("FlowDurationOptionValue").InnerText, NumberStyles.Number Or NumberStyles.AllowExponent, getCulture)
         End If
     End Sub
 
