@@ -178,22 +178,22 @@ Module ModLanguage
 
         Try
             'https://msdn.microsoft.com/en-us/library/system.resources.resourcewriter(v=vs.110).aspx
-            Dim rw As IResourceWriter = New ResourceWriter(strResourceName)
+            Using rw As IResourceWriter = New ResourceWriter(strResourceName)
 
-            'Add Resources
-            While srtemplate.Peek <> -1
-                Dim strAll As String = Trim(srtemplate.ReadLine())
-                ' Lines starting with "#" or ";" and lines without "=" are skipped; the limit of 2
-                ' keeps later "=" in the value, so "A=x=y" gives key "A" and value "x=y".
-                If Left(strAll, 1) <> "#" AndAlso Left(strAll, 1) <> ";" AndAlso strAll.Contains("=") Then
-                    Dim ary() As String = Split(strAll, "=", 2)
-                    ' A duplicate key makes ResourceWriter throw an ArgumentException.
-                    rw.AddResource(ary(0), ary(1))
-                End If
+                'Add Resources
+                While srtemplate.Peek <> -1
+                    Dim strAll As String = Trim(srtemplate.ReadLine())
+                    ' Lines starting with "#" or ";" and lines without "=" are skipped; the limit of 2
+                    ' keeps later "=" in the value, so "A=x=y" gives key "A" and value "x=y".
+                    If Left(strAll, 1) <> "#" AndAlso Left(strAll, 1) <> ";" AndAlso strAll.Contains("=") Then
+                        Dim ary() As String = Split(strAll, "=", 2)
+                        ' A duplicate key makes ResourceWriter throw an ArgumentException.
+                        rw.AddResource(ary(0), ary(1))
+                    End If
 
-            End While
+                End While
 
-            rw.Close()
+            End Using
         Catch ex As Exception
             Throw ex
         Finally
@@ -214,12 +214,13 @@ Module ModLanguage
         Dim strStartupPath As String = Application.StartupPath
         Dim strDefaultLanguageFilePath As String = String.Format("{0}\{1}", strStartupPath, strDefaultLanguageFile)
         Dim srOrigTranslate As StreamReader = New System.IO.StreamReader(TemplateFile)
-        Dim srDefaultTranslate As StreamReader = New System.IO.StreamReader(strDefaultLanguageFilePath)
+        Dim srDefaultTranslate As StreamReader = Nothing
 
         Dim dicDefResources As New Dictionary(Of String, String)
         Dim dicExistingResources As New Dictionary(Of String, String)
         Dim dicMissingResources As New Dictionary(Of String, String)
         Try
+            srDefaultTranslate = New System.IO.StreamReader(strDefaultLanguageFilePath)
             While srDefaultTranslate.Peek <> -1
                 Dim strAll As String = Trim(srDefaultTranslate.ReadLine())
                 If Left(strAll, 1) <> "#" AndAlso Left(strAll, 1) <> ";" AndAlso strAll.Contains("=") Then
@@ -273,7 +274,7 @@ Module ModLanguage
             Throw ex
         Finally
             ' Both readers are closed whether writing succeeded or threw.
-            srDefaultTranslate.Close()
+            If srDefaultTranslate IsNot Nothing Then srDefaultTranslate.Close()
             srDefaultTranslate = Nothing
             srOrigTranslate.Close()
             srOrigTranslate = Nothing
