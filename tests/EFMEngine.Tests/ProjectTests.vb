@@ -290,6 +290,23 @@ Public Class ProjectTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ClonedPartsShareNothingWithTheProjectAndKeepTheirOrder()
+        Dim project = Load(RiverFile)
+        Dim spec = DirectCast(project.Criterion("Low flow frequency").TimeSeriesSpec.Clone(), TimeSeriesSpec)
+        spec.TableLRangeValues(1).Max = 70
+        Assert.Equal(60.0, project.Criterion("Low flow frequency").TimeSeriesSpec.TableLRangeValues(1).Max.Value)
+        Dim selections = DirectCast(project.OutputSelections.Clone(), OutputSelections)
+        selections.OutputSelection(0).Enabled = False
+        Assert.True(project.OutputSelections.OutputSelection(0).Enabled)
+        ' The missing-data values keep the order they were added in.
+        For Each key In {"-7", "-99", "-1", "-12345"}
+            project.MissingDataIdentifiers.Add(key, CDbl(key))
+        Next
+        Dim copy = DirectCast(DirectCast(project.MissingDataIdentifiers, ICloneable).Clone(), IDictionary)
+        Assert.Equal({"-901", "-902.5", "-7", "-99", "-1", "-12345"}, copy.Keys.Cast(Of String).ToArray)
+    End Sub
+
     ' ---- reading a project file ----
 
     <Fact>
@@ -389,6 +406,16 @@ Public Class ProjectTests
     End Sub
 
     <Fact>
+    Public Sub FileWithoutCriterionCounterIsWrittenWithTheCounterPastTheHighestID()
+        Dim text = File.ReadAllText(RiverFile).Replace("<NextCriterionID>5</NextCriterionID>", "").Replace("<Criterion ID=""3""", "<Criterion ID=""7""")
+        Dim fileName = Path.Combine(WorkFolder, "nocounter.xml")
+        File.WriteAllText(fileName, text)
+
+        ' Criteria 1, 2 and 7 and combo 4: a new criterion after saving takes 8.
+        Assert.Equal(8, Reload(Load(fileName)).GetNextCritID())
+    End Sub
+
+    <Fact>
     Public Sub ReadFromRaisesItsOwnErrorForAFileItCannotRead()
         Dim broken = Path.Combine(WorkFolder, "broken.xml")
         File.WriteAllText(broken, "<EFMModel><Title>Lower river</Title>")
@@ -451,6 +478,23 @@ Public Class ProjectTests
         Assert.Equal("Survey repeated", back.ConfTrackDesc.InnerText)
         ' No language, no Languages part.
         Assert.Empty(back.LanguagesCustom.Languages)
+    End Sub
+
+    <Fact>
+    Public Sub MissingDataValuesReadBackTheSameWhenWrittenUnderADecimalComma()
+        Dim project = Load(RiverFile)
+        Dim fileName = Path.Combine(WorkFolder, "comma.xml")
+        Bounded(Function()
+                    Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+                    Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+                    Try
+                        project.WriteTo(fileName)
+                    Finally
+                        Threading.Thread.CurrentThread.CurrentCulture = culture
+                    End Try
+                    Return True
+                End Function)
+        Assert.Equal({-902.5, -901.0}, Load(fileName).MissingDataIdentifiers.Values.Cast(Of Double).OrderBy(Function(v) v).ToArray)
     End Sub
 
     <Fact>
