@@ -176,27 +176,29 @@ Module ModLanguage
             EFM_RM.ReleaseAllResources()
         End If
 
+        Dim rw As IResourceWriter = Nothing
         Try
             'https://msdn.microsoft.com/en-us/library/system.resources.resourcewriter(v=vs.110).aspx
-            Using rw As IResourceWriter = New ResourceWriter(strResourceName)
+            rw = New ResourceWriter(strResourceName)
 
-                'Add Resources
-                While srtemplate.Peek <> -1
-                    Dim strAll As String = Trim(srtemplate.ReadLine())
-                    ' Lines starting with "#" or ";" and lines without "=" are skipped; the limit of 2
-                    ' keeps later "=" in the value, so "A=x=y" gives key "A" and value "x=y".
-                    If Left(strAll, 1) <> "#" AndAlso Left(strAll, 1) <> ";" AndAlso strAll.Contains("=") Then
-                        Dim ary() As String = Split(strAll, "=", 2)
-                        ' A duplicate key makes ResourceWriter throw an ArgumentException.
-                        rw.AddResource(ary(0), ary(1))
-                    End If
+            'Add Resources
+            While srtemplate.Peek <> -1
+                Dim strAll As String = Trim(srtemplate.ReadLine())
+                ' Lines starting with "#" or ";" and lines without "=" are skipped; the limit of 2
+                ' keeps later "=" in the value, so "A=x=y" gives key "A" and value "x=y".
+                If Left(strAll, 1) <> "#" AndAlso Left(strAll, 1) <> ";" AndAlso strAll.Contains("=") Then
+                    Dim ary() As String = Split(strAll, "=", 2)
+                    ' A duplicate key makes ResourceWriter throw an ArgumentException.
+                    rw.AddResource(ary(0), ary(1))
+                End If
 
-                End While
+            End While
 
-            End Using
         Catch ex As Exception
             Throw ex
         Finally
+            ' The writer is closed even when a repeated key made AddResource throw.
+            If rw IsNot Nothing Then rw.Close()
             srtemplate.Close()
             srtemplate = Nothing
         End Try
