@@ -380,6 +380,7 @@ Partial Public Class QZData
         Dim lngPPID As Long
         Dim sngValue As Double
         Dim sngPPValue As Double
+        Dim lsInput As New System.Collections.Generic.List(Of QZ)
         ReDim sortedQ(-1)
         ReDim sortedZ(-1)
 
@@ -393,6 +394,7 @@ Partial Public Class QZData
                 ReDim Preserve sortedZ(intSortCount - 1)
                 sortedQ(intSortCount - 1) = QZTrial(intRunCount).Q
                 sortedZ(intSortCount - 1) = QZTrial(intRunCount).Z
+                lsInput.Add(QZTrial(intRunCount))
             End If
         Next
 
@@ -419,7 +421,9 @@ Partial Public Class QZData
         msngExceedence = 1 - sngPercent / 100
         ' Only the discrete setting takes its constant here; every other setting passes 0.
         If mlngPPuserSetting(1) = enuPlotPosns.ppDiscrete Then dbleA = msngPPGenConst(mlngPPuserSetting(1)) Else dbleA = 0
-        objQZPercent = ComputePP(enuPlotPosnSelection.ppsUseDuration, QZTrial, pIndex, intSortCount, msngExceedence, sngPPValue, intUbound, dbleA, lngPPID, sngValue)
+        ' Only the kept trials in lsInput are passed, so pIndex and intSortCount line up with the
+        ' array ComputePP receives.
+        objQZPercent = ComputePP(enuPlotPosnSelection.ppsUseDuration, lsInput.ToArray, pIndex, intSortCount, msngExceedence, sngPPValue, intUbound, dbleA, lngPPID, sngValue)
         Return objQZPercent
 
     End Function

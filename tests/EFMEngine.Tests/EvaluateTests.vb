@@ -185,6 +185,16 @@ Public Class EvaluateTests
         Assert.Equal(expected, c.Evaluate(MarchWeek(), "").Single.Q, 9)
     End Sub
 
+    <Fact>
+    Public Sub PercentOverWindowsLeavesOutAMissingWindow()
+        ' 1-day maxima 1..5 March 2002: 5, 1, -901, 3, 7; without the -901, 30 % exceeded, Weibull:
+        ' rank 5 * 0.7 = 3.5 of 1, 3, 5, 7
+        Dim week = {5.0, 1, -901, 3, 7}
+        Dim data = Load(#10/1/2000#, #9/30/2003#, Function(d) If(d >= #3/1/2002# AndAlso d <= #3/5/2002#, week((d - #3/1/2002#).Days), 0))
+        Dim c = Crit(spanType:=2, yearOne:="2002", seasonFrom:="03/01", seasonTo:="03/05", duration:=Dur(1, 2, 3, 0, 30))
+        Assert.Equal(6.0, c.Evaluate(data, "").Single.Q, 9)
+    End Sub
+
     <Theory>
     <InlineData(QZData.enuDurCalcTypes.dtSustainedHigh, 3.0)>
     <InlineData(QZData.enuDurCalcTypes.dtSustainedLow, 7.0)>
