@@ -524,10 +524,10 @@ Partial Public Class QZData
           noerror = False
           lngRankResult = 1
           sngFreqResult = MedianPPFreq(lngN, 1)
-          result = oQZ(lngRanked(1)).Clone
+          result = oQZ(lngRanked(0) - 1).Clone
           If mblnHasStageData Then result.Z = InterpRatingCurve(msngRCQ, msngRCZ, result.Q)
           Err.Raise(7108, , EFM_RM.GetString("01239"))
-        ElseIf lngLowerBracketingRank = lngN Then
+        ElseIf lngLowerBracketingRank >= lngN Then
           noerror = False
           lngRankResult = lngN
           sngFreqResult = MedianPPFreq(lngN, lngN)

@@ -423,6 +423,13 @@ Public Class EvaluateTests
         Assert.Equal(Tuple.Create(7108, DefaultText(text)), Raised(Crit(exceed:=exceed), data))
     End Sub
     <Fact>
+    Public Sub MedianExceedanceBelowTwoPeaksRaises7108()
+        ' WY 2001-2002: 2 peaks; 90 % under the median position is rank 0.53, below rank 1
+        Dim data = ThreeYears()
+        data.SetPlotPostionOptions(QZData.enuPlotPosns.ppMedian, QZData.enuPlotPosns.ppWeibull)
+        Assert.Equal(Tuple.Create(7108, DefaultText("01239")), Raised(Crit(spanType:=1, yearFrom:="2001", yearTo:="2002", exceed:="90"), data))
+    End Sub
+    <Fact>
     Public Sub MeanLeavesOutAWaterYearWithMissingData()
         ' WY 2001 mean 183; WY 2002 holds a -901 on 1 March 2002
         Dim c = Crit(spanType:=1, yearFrom:="2001", yearTo:="2002")
