@@ -317,11 +317,11 @@ Partial Public Class QZData
                             ' .. consider ZCROSS in the conversion?
 
                             If Not bAlreadyProcessed Then
-                                ' Rank r sits at sort position iSorted - r, so index(iSorted -
-                                ' oRank(k)) - 1 below is the record value at the lookup rank. The
-                                ' lookup row goes in front of the current row only when the
-                                ' requested value is at least that value.
-                                If ((iSorted - jReverse + 1) = oRank(0) OrElse (IsRangeLookup AndAlso (iSorted - jReverse + 1) = oRank(1))) Then
+                                ' The lookup rank is that of the nearer record value, so the
+                                ' lookup row goes in front of the first row, from the rank's row
+                                ' on, whose value the requested value reaches: the rank's row
+                                ' itself or the one after it.
+                                If ((iSorted - jReverse + 1) >= oRank(0) OrElse (IsRangeLookup AndAlso (iSorted - jReverse + 1) >= oRank(1))) Then
 
                                     If IsRangeLookup Then
                                         ' bLowRangeAdded tracks the Max bound (item 1) and
@@ -329,13 +329,13 @@ Partial Public Class QZData
                                         ' pairing in every branch.
                                         If Not (bLowRangeAdded) AndAlso Not ((iSorted - jReverse + 1) < oRank(1)) Then
                                             If IsFlowLookup Then
-                                                If (iSorted - oRank(1)) <= oRank.Count - 1 AndAlso msngRangeFlowStageRequested.Max >= CDbl(oQZcopy(index(iSorted - oRank(1)) - 1).Q) OrElse (iSorted - oRank(1)) > oRank.Count - 1 Then
+                                                If (iSorted - oRank(1)) <= index.GetUpperBound(0) AndAlso msngRangeFlowStageRequested.Max >= CDbl(.Q) OrElse (iSorted - oRank(1)) > index.GetUpperBound(0) Then
                                                     BuildLookupValue(oQZall.Item(1), elNewFreq, msngRangeFlowStageRequested.Max, "q")
 
                                                     bLowRangeAdded = True
                                                 End If
                                             Else
-                                                If (iSorted - oRank(1)) <= oRank.Count - 1 AndAlso msngRangeFlowStageRequested.Max >= oQZcopy(index(iSorted - oRank(1)) - 1).Z OrElse (iSorted - oRank(1)) > oRank.Count - 1 Then
+                                                If (iSorted - oRank(1)) <= index.GetUpperBound(0) AndAlso msngRangeFlowStageRequested.Max >= .Z OrElse (iSorted - oRank(1)) > index.GetUpperBound(0) Then
                                                     BuildLookupValue(oQZall.Item(1), elNewFreq, msngRangeFlowStageRequested.Max, "z")
 
                                                     bLowRangeAdded = True
@@ -344,16 +344,14 @@ Partial Public Class QZData
                                         End If
                                         If Not (bHighRangeAdded) AndAlso Not ((iSorted - jReverse + 1) < oRank(0)) Then
                                             If IsFlowLookup Then
-                                                ' A rank of 0 is accepted without comparing, which
-                                                ' also keeps index(iSorted) from being read past its
-                                                ' end.
-                                                If (oRank(0) <> 0) AndAlso (msngRangeFlowStageRequested.Min >= CDbl(oQZcopy(index(iSorted - oRank(0)) - 1).Q)) OrElse (oRank(0) = 0) Then
+                                                ' A rank of 0 is accepted without comparing.
+                                                If (oRank(0) <> 0) AndAlso (msngRangeFlowStageRequested.Min >= CDbl(.Q)) OrElse (oRank(0) = 0) Then
                                                     BuildLookupValue(oQZall.Item(0), elNewFreq, msngRangeFlowStageRequested.Min, "q")
 
                                                     bHighRangeAdded = True
                                                 End If
                                             Else
-                                                If (oRank(0) <> 0) AndAlso (msngRangeFlowStageRequested.Min >= CDbl(oQZcopy(index(iSorted - oRank(0)) - 1).Z)) OrElse (oRank(0) = 0) Then
+                                                If (oRank(0) <> 0) AndAlso (msngRangeFlowStageRequested.Min >= CDbl(.Z)) OrElse (oRank(0) = 0) Then
                                                     BuildLookupValue(oQZall.Item(0), elNewFreq, msngRangeFlowStageRequested.Min, "z")
 
                                                     bHighRangeAdded = True
@@ -370,15 +368,14 @@ Partial Public Class QZData
                                     Else
                                         If IsFlowLookup Then
                                             ' Non-range lookup: the row is added once the
-                                            ' requested value reaches the record value at
-                                            ' oRank(0).
-                                            If msngFlowStageRequested >= CDbl(oQZcopy(index(iSorted - oRank(0)) - 1).Q) Then
+                                            ' requested value reaches the current row's value.
+                                            If msngFlowStageRequested >= CDbl(.Q) Then
                                                 BuildLookupValue(oQZall.Item(0), elNewFreq, msngFlowStageRequested, "q")
 
                                                 bAlreadyProcessed = True
                                             End If
                                         Else
-                                            If msngFlowStageRequested >= CDbl(oQZcopy(index(iSorted - oRank(0)) - 1).Z) Then
+                                            If msngFlowStageRequested >= CDbl(.Z) Then
                                                 BuildLookupValue(oQZall.Item(0), elNewFreq, msngFlowStageRequested, "z")
 
                                                 bAlreadyProcessed = True
@@ -626,19 +623,19 @@ Partial Public Class QZData
                 Dim sQZtype As String = IIf(IsFlowLookup, "q", "z")
                 If index.Count > 1 Then
 
-                    If (msngRangeFlowStageRequested.Max < oQZcopy(index(1) - 1).Q AndAlso IsRangeLookup AndAlso IsFlowLookup) OrElse _
-                        (msngRangeFlowStageRequested.Max < oQZcopy(index(1) - 1).Z AndAlso IsRangeLookup AndAlso Not (IsFlowLookup)) _
+                    If (msngRangeFlowStageRequested.Max < oQZcopy(index(0) - 1).Q AndAlso IsRangeLookup AndAlso IsFlowLookup) OrElse _
+                        (msngRangeFlowStageRequested.Max < oQZcopy(index(0) - 1).Z AndAlso IsRangeLookup AndAlso Not (IsFlowLookup)) _
                     Then
                         BuildLookupValueErr(oQZall.Item(1), elNewFreq, msngRangeFlowStageRequested.Max, sQZtype)
                     Else
 
                         ' Min is checked only when Max is not below the record value.
-                        If (msngRangeFlowStageRequested.Min < oQZcopy(index(1) - 1).Q AndAlso IsRangeLookup AndAlso IsFlowLookup) OrElse _
-                            (msngRangeFlowStageRequested.Min < oQZcopy(index(1) - 1).Z AndAlso IsRangeLookup AndAlso Not (IsFlowLookup)) _
+                        If (msngRangeFlowStageRequested.Min < oQZcopy(index(0) - 1).Q AndAlso IsRangeLookup AndAlso IsFlowLookup) OrElse _
+                            (msngRangeFlowStageRequested.Min < oQZcopy(index(0) - 1).Z AndAlso IsRangeLookup AndAlso Not (IsFlowLookup)) _
                         Then
                             BuildLookupValueErr(oQZall.Item(0), elNewFreq, msngRangeFlowStageRequested.Min, sQZtype)
-                        ElseIf (msngFlowStageRequested < oQZcopy(index(1) - 1).Q AndAlso Not (IsRangeLookup) AndAlso IsFlowLookup) OrElse _
-                        (msngFlowStageRequested < oQZcopy(index(1) - 1).Z AndAlso Not (IsRangeLookup) AndAlso Not (IsFlowLookup)) _
+                        ElseIf (msngFlowStageRequested < oQZcopy(index(0) - 1).Q AndAlso Not (IsRangeLookup) AndAlso IsFlowLookup) OrElse _
+                        (msngFlowStageRequested < oQZcopy(index(0) - 1).Z AndAlso Not (IsRangeLookup) AndAlso Not (IsFlowLookup)) _
                         Then
                             BuildLookupValueErr(oQZall.Item(0), elNewFreq, msngFlowStageRequested, sQZtype)
                         End If

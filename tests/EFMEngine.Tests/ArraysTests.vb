@@ -55,6 +55,16 @@ Public Class ArraysTests
                       "/RUN1/PEAK/FREQ-FLOW///X2 - STATISTICAL RESULT/", "/RUN1/PEAK/FREQ-FLOW/2001-2003//X1 - FREQUENCY CURVE/"}, Records("PEAK"))
     End Sub
 
+    <Theory>
+    <InlineData("min=""180"" max=""400""", "400 305 205 180 105")>
+    <InlineData("min=""130"" max=""230""", "305 230 205 130 105")>
+    <InlineData("min=""130"" max=""280""", "305 280 205 130 105")>
+    Public Sub RangeLookupRowsSitAmongThePeaksOnce(range As String, rows As String)
+        ' Peaks 105, 205, 305; each bound's row goes in front of the first peak it reaches, 400 above them all.
+        RunArrays(LoadRecord(), MakeCriterion("PEAK", dur:=False, roc:=False, exceed:="50", range:=range), QZData.enuArraysFormat.afXML)
+        Assert.Equal(rows, String.Join(" ", Texts(CriterionElement("PEAK"), "freqanalysis/value/q")))
+    End Sub
+
     <Fact>
     Public Sub DurationRunWritesTrialsAndTheDurationCurveToDssAlone()
         Dim qz = LoadRecord()
