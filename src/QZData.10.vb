@@ -312,10 +312,10 @@ Partial Public Class QZData
           result.Q = InterpFreq(sngZValues, sngQValues, sngStageRequested)
 
           ' The nearer neighbour supplies the rank and the calendar date.
-          If (sngStageRequested - sngZValues(0)) > (sngZValues(1) - sngStageRequested) Then
-            'closer to the upper stage
+          If (sngStageRequested - sngZValues(0)) < (sngZValues(1) - sngStageRequested) Then
+            'closer to the lower stage
             lngRank = lngRank - 1
-            result.CalendarDate = oQZData(lngRanked(intOrderUpper - 1) - 1).CalendarDate
+            result.CalendarDate = oQZData(lngRanked(intOrderLower - 1) - 1).CalendarDate
           End If
 
           ' Turns the ascending rank into a descending one (rank 1 = largest). For N = 10,
@@ -440,10 +440,10 @@ Partial Public Class QZData
           result.Z = InterpFreq(sngQValues, sngZValues, sngFlowRequested)
 
           ' The nearer neighbour supplies the rank and the calendar date.
-          If (sngFlowRequested - sngQValues(0)) > (sngQValues(1) - sngFlowRequested) Then
-            'closer to the upper flow
+          If (sngFlowRequested - sngQValues(0)) < (sngQValues(1) - sngFlowRequested) Then
+            'closer to the lower flow
             lngRank = lngRank - 1
-            result.CalendarDate = oQZData(lngRanked(intOrderUpper - 1) - 1).CalendarDate
+            result.CalendarDate = oQZData(lngRanked(intOrderLower - 1) - 1).CalendarDate
           End If
 
           lngRank = lngN - lngRank + 1

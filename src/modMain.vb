@@ -303,7 +303,7 @@ Module modMain
 						sngFreqResult = InterpFreq(sngQZin, sngFreq, sngFlowRequested)
 						ReverseLookupValues = sngFreqResult
 						' The reported rank is that of the nearer bracketing flow.
-						If sngFlowRequested - sngQZin(0) > sngQZin(1) - sngFlowRequested Then
+						If sngFlowRequested - sngQZin(0) < sngQZin(1) - sngFlowRequested Then
 							lngRank = lngRank - 1
 						End If
 						lngRank = lngN - lngRank + 1

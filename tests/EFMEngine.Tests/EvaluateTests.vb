@@ -325,6 +325,29 @@ Public Class EvaluateTests
     End Sub
 
     <Theory>
+    <InlineData(True, "1565", "2", 2002)>
+    <InlineData(True, "1965", "1", 2003)>
+    <InlineData(False, "256.5", "2", 2002)>
+    <InlineData(False, "296.5", "1", 2003)>
+    Public Sub LookupTakesRankAndDateOfTheNearerPeak(flow As Boolean, value As String, rank As String, year As Integer)
+        ' peaks 365, 1365, 2365 on 30 September, stages 136.5, 236.5, 336.5: ranks 3, 2, 1
+        Dim c = Crit(exceed:="", lookup:=$"Lookup=""true"" IsFlowLookup=""{flow.ToString.ToLower}""", lookupBody:=$"<LookupValue>{value}</LookupValue>")
+        Dim r = c.Evaluate(ThreeYears(100), "").Single
+        Assert.Equal(rank, r.AsXML2("value", True).GetAttribute("rank"))
+        Assert.Equal(New Date(year, 9, 30), r.CalendarDate.Date)
+    End Sub
+
+    <Theory>
+    <InlineData(120, 3)>
+    <InlineData(180, 2)>
+    Public Sub ReverseLookupValuesTakesTheRankOfTheNearerValue(value As Double, rank As Integer)
+        ' 100, 200, 300 are ranked 3, 2, 1 from the largest
+        Dim r = 0, freq = 0.0
+        modMain.ReverseLookupValues({300.0, 100, 200}, {2, 3, 1}, 3, r, freq, QZData.enuPlotPosns.ppWeibull, 0, value, False)
+        Assert.Equal(rank, r)
+    End Sub
+
+    <Theory>
     <InlineData(True, 3000, False, 0.0, "01238")>
     <InlineData(True, 100, False, 1.0, "01239")>
     <InlineData(True, 3000, True, 0.0, "0")>
