@@ -118,6 +118,8 @@ Partial Public Class QZData
           blnRangeError = True
           sngRangeError_MinFlow = CDbl(ex.Message)
           strRangeError = strReverseLookupErr
+        Else
+          Throw
         End If
       End Try
       ' Cleared between the two ends so a flag from the minimum is not read as a flag from the
@@ -140,6 +142,8 @@ Partial Public Class QZData
           sngRangeError_MaxFlow = CDbl(ex.Message)
           strRangeError = strReverseLookupErr
           strRangeError = ex.Message
+        Else
+          Throw
         End If
       End Try
 
@@ -156,6 +160,8 @@ Partial Public Class QZData
           blnRangeError = True
           sngRangeError_MinFlow = CDbl(ex.Message)
           strRangeError = ex.Message
+        Else
+          Throw
         End If
       End Try
       blnReverseLookupErr = False
@@ -175,6 +181,8 @@ Partial Public Class QZData
           blnRangeError = True
           sngRangeError_MaxFlow = CDbl(ex.Message)
           strRangeError = ex.Message
+        Else
+          Throw
         End If
       End Try
     End If
