@@ -118,6 +118,8 @@ Partial Public Class QZData
           blnRangeError = True
           sngRangeError_MinFlow = CDbl(ex.Message)
           strRangeError = strReverseLookupErr
+        Else
+          Throw
         End If
       End Try
       ' Cleared between the two ends so a flag from the minimum is not read as a flag from the
@@ -140,6 +142,8 @@ Partial Public Class QZData
           sngRangeError_MaxFlow = CDbl(ex.Message)
           strRangeError = strReverseLookupErr
           strRangeError = ex.Message
+        Else
+          Throw
         End If
       End Try
 
@@ -156,6 +160,8 @@ Partial Public Class QZData
           blnRangeError = True
           sngRangeError_MinFlow = CDbl(ex.Message)
           strRangeError = ex.Message
+        Else
+          Throw
         End If
       End Try
       blnReverseLookupErr = False
@@ -175,6 +181,8 @@ Partial Public Class QZData
           blnRangeError = True
           sngRangeError_MaxFlow = CDbl(ex.Message)
           strRangeError = ex.Message
+        Else
+          Throw
         End If
       End Try
     End If
@@ -312,10 +320,10 @@ Partial Public Class QZData
           result.Q = InterpFreq(sngZValues, sngQValues, sngStageRequested)
 
           ' The nearer neighbour supplies the rank and the calendar date.
-          If (sngStageRequested - sngZValues(0)) > (sngZValues(1) - sngStageRequested) Then
-            'closer to the upper stage
+          If (sngStageRequested - sngZValues(0)) < (sngZValues(1) - sngStageRequested) Then
+            'closer to the lower stage
             lngRank = lngRank - 1
-            result.CalendarDate = oQZData(lngRanked(intOrderUpper - 1) - 1).CalendarDate
+            result.CalendarDate = oQZData(lngRanked(intOrderLower - 1) - 1).CalendarDate
           End If
 
           ' Turns the ascending rank into a descending one (rank 1 = largest). For N = 10,
@@ -440,10 +448,10 @@ Partial Public Class QZData
           result.Z = InterpFreq(sngQValues, sngZValues, sngFlowRequested)
 
           ' The nearer neighbour supplies the rank and the calendar date.
-          If (sngFlowRequested - sngQValues(0)) > (sngQValues(1) - sngFlowRequested) Then
-            'closer to the upper flow
+          If (sngFlowRequested - sngQValues(0)) < (sngQValues(1) - sngFlowRequested) Then
+            'closer to the lower flow
             lngRank = lngRank - 1
-            result.CalendarDate = oQZData(lngRanked(intOrderUpper - 1) - 1).CalendarDate
+            result.CalendarDate = oQZData(lngRanked(intOrderLower - 1) - 1).CalendarDate
           End If
 
           lngRank = lngN - lngRank + 1
@@ -524,10 +532,10 @@ Partial Public Class QZData
           noerror = False
           lngRankResult = 1
           sngFreqResult = MedianPPFreq(lngN, 1)
-          result = oQZ(lngRanked(1)).Clone
+          result = oQZ(lngRanked(0) - 1).Clone
           If mblnHasStageData Then result.Z = InterpRatingCurve(msngRCQ, msngRCZ, result.Q)
           Err.Raise(7108, , EFM_RM.GetString("01239"))
-        ElseIf lngLowerBracketingRank = lngN Then
+        ElseIf lngLowerBracketingRank >= lngN Then
           noerror = False
           lngRankResult = lngN
           sngFreqResult = MedianPPFreq(lngN, lngN)

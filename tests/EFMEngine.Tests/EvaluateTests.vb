@@ -185,6 +185,16 @@ Public Class EvaluateTests
         Assert.Equal(expected, c.Evaluate(MarchWeek(), "").Single.Q, 9)
     End Sub
 
+    <Fact>
+    Public Sub PercentOverWindowsLeavesOutAMissingWindow()
+        ' 1-day maxima 1..5 March 2002: 5, 1, -901, 3, 7; without the -901, 30 % exceeded, Weibull:
+        ' rank 5 * 0.7 = 3.5 of 1, 3, 5, 7
+        Dim week = {5.0, 1, -901, 3, 7}
+        Dim data = Load(#10/1/2000#, #9/30/2003#, Function(d) If(d >= #3/1/2002# AndAlso d <= #3/5/2002#, week((d - #3/1/2002#).Days), 0))
+        Dim c = Crit(spanType:=2, yearOne:="2002", seasonFrom:="03/01", seasonTo:="03/05", duration:=Dur(1, 2, 3, 0, 30))
+        Assert.Equal(6.0, c.Evaluate(data, "").Single.Q, 9)
+    End Sub
+
     <Theory>
     <InlineData(QZData.enuDurCalcTypes.dtSustainedHigh, 3.0)>
     <InlineData(QZData.enuDurCalcTypes.dtSustainedLow, 7.0)>
@@ -315,6 +325,29 @@ Public Class EvaluateTests
     End Sub
 
     <Theory>
+    <InlineData(True, "1565", "2", 2002)>
+    <InlineData(True, "1965", "1", 2003)>
+    <InlineData(False, "256.5", "2", 2002)>
+    <InlineData(False, "296.5", "1", 2003)>
+    Public Sub LookupTakesRankAndDateOfTheNearerPeak(flow As Boolean, value As String, rank As String, year As Integer)
+        ' peaks 365, 1365, 2365 on 30 September, stages 136.5, 236.5, 336.5: ranks 3, 2, 1
+        Dim c = Crit(exceed:="", lookup:=$"Lookup=""true"" IsFlowLookup=""{flow.ToString.ToLower}""", lookupBody:=$"<LookupValue>{value}</LookupValue>")
+        Dim r = c.Evaluate(ThreeYears(100), "").Single
+        Assert.Equal(rank, r.AsXML2("value", True).GetAttribute("rank"))
+        Assert.Equal(New Date(year, 9, 30), r.CalendarDate.Date)
+    End Sub
+
+    <Theory>
+    <InlineData(120, 3)>
+    <InlineData(180, 2)>
+    Public Sub ReverseLookupValuesTakesTheRankOfTheNearerValue(value As Double, rank As Integer)
+        ' 100, 200, 300 are ranked 3, 2, 1 from the largest
+        Dim r = 0, freq = 0.0
+        modMain.ReverseLookupValues({300.0, 100, 200}, {2, 3, 1}, 3, r, freq, QZData.enuPlotPosns.ppWeibull, 0, value, False)
+        Assert.Equal(rank, r)
+    End Sub
+
+    <Theory>
     <InlineData(True, 3000, False, 0.0, "01238")>
     <InlineData(True, 100, False, 1.0, "01239")>
     <InlineData(True, 3000, True, 0.0, "0")>
@@ -411,6 +444,13 @@ Public Class EvaluateTests
         Dim data = ThreeYears()
         data.SetPlotPostionOptions(pp, QZData.enuPlotPosns.ppWeibull)
         Assert.Equal(Tuple.Create(7108, DefaultText(text)), Raised(Crit(exceed:=exceed), data))
+    End Sub
+    <Fact>
+    Public Sub MedianExceedanceBelowTwoPeaksRaises7108()
+        ' WY 2001-2002: 2 peaks; 90 % under the median position is rank 0.53, below rank 1
+        Dim data = ThreeYears()
+        data.SetPlotPostionOptions(QZData.enuPlotPosns.ppMedian, QZData.enuPlotPosns.ppWeibull)
+        Assert.Equal(Tuple.Create(7108, DefaultText("01239")), Raised(Crit(spanType:=1, yearFrom:="2001", yearTo:="2002", exceed:="90"), data))
     End Sub
     <Fact>
     Public Sub MeanLeavesOutAWaterYearWithMissingData()
