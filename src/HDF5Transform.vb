@@ -261,6 +261,12 @@ Public Class HDF5Transform
                 If Prev = -901 Then
                     PeriodVal = -901
                 End If
+            ElseIf DateTimesIn(i) > dateEnd Then
+                ' No sample falls in this window (a gap): it stays -901, and so does the next
+                ' window, whose opening sample is missing.
+                sortedDictMean.Add(dateEnd, -901)
+                PeriodVal = -901
+                cur = -901
             End If
             For j = i To DateTimesIn.GetUpperBound(0)
                 If DateTimesIn(j) <= dateEnd Then
@@ -282,6 +288,8 @@ Public Class HDF5Transform
                     Exit For
                 End If
             Next
+            ' A sample past dateEnd (after a gap) is not used yet, so Next comes back to it.
+            If i <= DateTimesIn.GetUpperBound(0) AndAlso DateTimesIn(i) > dateEnd Then i = i - 1
             If PeriodVal <> -901 Then
                 ' Prev is the previous period's closing sample, reused here as this period's
                 ' opening sample; lastDay holds only the interior samples.
@@ -353,6 +361,14 @@ Public Class HDF5Transform
                 datePrev = dateEnd
                 dateEnd = DateTime(StartDate, TimeCounter, NewIntervalInMinutes, True)
                 TimeCounter = TimeCounter + 1
+            ElseIf DateTimesIn(i) > dateEnd Then
+                ' No sample falls in this window (a gap): it stays -901, and sample i is looked at
+                ' again for the next window.
+                sortedDictMean.Add(dateEnd, -901)
+                datePrev = dateEnd
+                dateEnd = DateTime(StartDate, TimeCounter, NewIntervalInMinutes, True)
+                TimeCounter = TimeCounter + 1
+                i = i - 1
             End If
         Next
         Return sortedDictMean
@@ -413,6 +429,14 @@ Public Class HDF5Transform
                 datePrev = dateEnd
                 dateEnd = DateTime(StartDate, TimeCounter, NewIntervalInMinutes, True)
                 TimeCounter = TimeCounter + 1
+            ElseIf DateTimesIn(i) > dateEnd Then
+                ' No sample falls in this window (a gap): it stays -901, and sample i is looked at
+                ' again for the next window.
+                sortedDictMax.Add(dateEnd, -901)
+                datePrev = dateEnd
+                dateEnd = DateTime(StartDate, TimeCounter, NewIntervalInMinutes, True)
+                TimeCounter = TimeCounter + 1
+                i = i - 1
             End If
         Next
         Return sortedDictMax
@@ -473,6 +497,14 @@ Public Class HDF5Transform
                 datePrev = dateEnd
                 dateEnd = DateTime(StartDate, TimeCounter, NewIntervalInMinutes, True)
                 TimeCounter = TimeCounter + 1
+            ElseIf DateTimesIn(i) > dateEnd Then
+                ' No sample falls in this window (a gap): it stays -901, and sample i is looked at
+                ' again for the next window.
+                sortedDictMney.Add(dateEnd, -901)
+                datePrev = dateEnd
+                dateEnd = DateTime(StartDate, TimeCounter, NewIntervalInMinutes, True)
+                TimeCounter = TimeCounter + 1
+                i = i - 1
             End If
         Next
         Return sortedDictMney

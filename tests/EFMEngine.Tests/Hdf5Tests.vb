@@ -203,6 +203,21 @@ $"<FileLocations active=""true"" reference=""false"" ID=""5"" is_hdf_import=""tr
     End Sub
 
     <Fact>
+    Public Sub ADayWithoutSamplesIsMissingInEveryTransform()
+        ' Location 0 as in ConvertToDailyGivesEachDayItsMeanMaximumOrMinimum, the second day moved one day on.
+        Dim t As New HDF5Transform
+        Dim d = Dates(Run1), v = Column(Run1, "/Results/Flow", 0)
+        Dim gap = d.Take(25).Concat(d.Skip(25).Select(Function(x) x.AddDays(1))).ToArray
+        Dim result = t.TransformFromInstantaneousAverageTo(gap, v, 60)
+        Assert.Equal({#1/2/2020#, #1/3/2020#, #1/4/2020#}, result.Keys)
+        ' Instantaneous means also miss the day after, which has no opening sample at midnight.
+        Assert.Equal({22.0, -901, -901}, result.Values)
+        Assert.Equal({22.5, -901, 46.5}, t.TransformFromAverageTo(gap, v, 60).Values)
+        Assert.Equal({34.0, -901, 58}, t.TransformFromUseMax(gap, v, 60).Values)
+        Assert.Equal({11.0, -901, 35}, t.TransformFromUseMin(gap, v, 60).Values)
+    End Sub
+
+    <Fact>
     Public Sub SeriesStartingOneStepAfterMidnightKeepsItsFirstDayForPeriodValues()
         Dim t As New HDF5Transform
         Dim d = Dates(Run1).Skip(1).ToArray, v = Column(Run1, "/Results/Flow", 0).Skip(1).ToArray
