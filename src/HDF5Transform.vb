@@ -44,11 +44,11 @@ Public Class HDF5Transform
         Try
 
 
-            ' Intervals up to a day are not rounded; the date just moves forward by
-            ' lngInterval minutes. Any other value outside the four cases leaves the result at
-            ' Date.MinValue.
+            ' Intervals up to a day go to the next whole multiple of lngInterval minutes after
+            ' midnight, so 00:30 with 60 gives 01:00 and a date on a boundary moves a full
+            ' interval. Any other value outside the four cases leaves the result at Date.MinValue.
             If lngInterval <= 1440 Then
-                DateSnapped = DateAdd(DateInterval.Minute, lngInterval, dat)
+                DateSnapped = DateAdd(DateInterval.Minute, (Int(dat.TimeOfDay.TotalMinutes / lngInterval) + 1) * lngInterval, dat.Date)
             ElseIf lngInterval = 10080 Then 'weekly
                 ' Weekday counts Sunday as 1, so 8 - Weekday adds 1 to 7 days and lands on the
                 ' following Sunday. A Sunday input moves a full week.
@@ -113,8 +113,9 @@ Public Class HDF5Transform
             DateTime = DateAdd(DateInterval.Minute, lngInterval * lngIndex, datStart)
         End If
         If SnapToInterval = True Then
-            ' Snapping moves the result one more interval: sub-daily intervals add lngInterval
-            ' minutes again, and monthly goes to the first of the following month.
+            ' Snapping moves the result to the next interval boundary: a sub-daily result on a
+            ' boundary moves lngInterval minutes again, and monthly goes to the first of the
+            ' following month.
             Return DateSnapped(DateTime, lngInterval)
         Else
             Return DateTime
@@ -134,8 +135,8 @@ Public Class HDF5Transform
             ' of StartDate.
             Dim intStartDate As Date = Date.Parse(StartDate.ToString("MM/dd/yyyy 00:00:00", culture), culture) 'going to get rid of hours, minutes, and seconds ...pad part of 24 hours clock.
             Dim intEndDay As Date = EndDate
-            ' Any nonzero hour, minute or second counts as True. DateSnapped with 1440 adds
-            ' one day and keeps the time of day.
+            ' Any nonzero hour, minute or second counts as True. DateSnapped with 1440 moves
+            ' to the midnight that ends the day of EndDate.
             If EndDate.Minute + EndDate.Second + EndDate.Hour Then intEndDay = DateSnapped(EndDate, 1440)
             If DateIn.GetUpperBound(0) > 0 Then
                 ' Series spanning a day or less are not converted, and the empty dictionary is
@@ -247,6 +248,8 @@ Public Class HDF5Transform
         ' then S+3 (counter 2, snapped).
         Dim dateEnd As Date = DateTime(StartDate, TimeCounter, NewIntervalInMinutes, False)
         For i As Long = 0 To DateTimesIn.GetUpperBound(0)  'For each date and value in the native data
+            ' Samples before the first window, which starts at the next midnight, are passed over.
+            If DateTimesIn(i) < StartDate Then Continue For
             ' Unlike the period-average transforms, a sample exactly at datePrev also opens
             ' the window, so the starting midnight sample becomes the first opening value.
             If DateTimesIn(i) >= datePrev AndAlso DateTimesIn(i) <= dateEnd Then
@@ -515,7 +518,7 @@ Public Class HDF5Transform
     ''' </summary>
     Private Function GetTimeArrayFromStartEndDateInterval(datStart As Date, datEnd As Date, interval As Long) As List(Of Date)
         Dim startDate As Date
-        ' A start with a nonzero minute is moved one interval forward by DateSnapped.
+        ' A start with a nonzero minute is moved forward to the next interval boundary by DateSnapped.
         If datStart.Minute = 0 Then
             startDate = datStart
         Else

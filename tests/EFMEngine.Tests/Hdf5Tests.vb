@@ -152,9 +152,9 @@ $"<FileLocations active=""true"" reference=""false"" ID=""5"" is_hdf_import=""tr
     Public Sub DatesComeFromStartEndAndIntervalAndAreTrimmedToTheRowRange()
         Dim imp = ProjectRecord().HDF5ImportObj
         Dim t As New HDF5Transform
-        ' From 06:30 to midnight every 360 minutes: a start off the hour moves one interval on.
+        ' From 06:30 to midnight every 360 minutes: a start off the hour moves on to the next boundary.
         imp.InputDateAndTimeUseHDFTable = False
-        Assert.Equal({#1/1/2020 12:30:00 PM#, #1/1/2020 6:30:00 PM#}, t.GetDatesHDF5Import(imp))
+        Assert.Equal({#1/1/2020 12:00:00 PM#, #1/1/2020 6:00:00 PM#, #1/2/2020#}, t.GetDatesHDF5Import(imp))
 
         ' Rows 2 to 40 of the date table.
         imp.InputDateAndTimeUseHDFTable = True
@@ -178,6 +178,8 @@ $"<FileLocations active=""true"" reference=""false"" ID=""5"" is_hdf_import=""tr
         Assert.Equal(expect(22.5, 46.5), daily(HDF5Transform.TransFormType.Mean, HDF5Transform.TSType.PeriodAverage))
         Assert.Equal(expect(34, 58), daily(HDF5Transform.TransFormType.Max, HDF5Transform.TSType.Instantaneous))
         Assert.Equal(expect(11, 35), daily(HDF5Transform.TransFormType.Min, HDF5Transform.TSType.PeriodAverage))
+        ' An end at noon closes at the midnight ending its day.
+        Assert.Equal({22.5}, t.ConvertToDaily(d.First, #1/1/2020 12:00:00 PM#, d, v, HDF5Transform.TransFormType.Mean, HDF5Transform.TSType.PeriodAverage).Values)
         Dim ex = Assert.Throws(Of Exception)(Function() daily(HDF5Transform.TransFormType.None, HDF5Transform.TSType.Instantaneous))
         Assert.Equal(DefaultText("01212") & ".", ex.Message)
     End Sub
@@ -224,6 +226,9 @@ $"<FileLocations active=""true"" reference=""false"" ID=""5"" is_hdf_import=""tr
         Assert.Equal({22.5, 46.5}, t.ConvertToDaily(d.First, d.Last, d, v, HDF5Transform.TransFormType.Mean, HDF5Transform.TSType.PeriodAverage).Values)
         ' Instantaneous means need the value at midnight, so the first day is dropped.
         Assert.Equal({46.0}, t.ConvertToDaily(d.First, d.Last, d, v, HDF5Transform.TransFormType.Mean, HDF5Transform.TSType.Instantaneous).Values)
+        ' Called on such a series, the transforms start their days at the next midnight.
+        Assert.Equal({#1/3/2020#}, t.TransformFromAverageTo(d, v, 60).Keys)
+        Assert.Equal({46.0}, t.TransformFromInstantaneousAverageTo(d, v, 60).Values)
 
         ' The period shown for such an import runs from its first to its last whole day.
         Dim imp = ProjectRecord().HDF5ImportObj
