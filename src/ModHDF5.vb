@@ -1134,6 +1134,10 @@ Module ModHDF5
                     If end_index >= start_index AndAlso start_index > -1 AndAlso end_index > -1 Then
                         ReDim HDFdatesRange(CInt(end_index - start_index))
                         Array.Copy(lstDateHDFArr, start_index, HDFdatesRange, 0, end_index - start_index + 1)
+                    Else
+                        ' With no midnight step to start and end on, the period shown stays the
+                        ' table's first to last date.
+                        Exit Sub
                     End If
                     StartDate = HDFdatesRange.First
                     ' Daily data moves both ends back one day, so 01/02 to 01/31 is shown as 01/01

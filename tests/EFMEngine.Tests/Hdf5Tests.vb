@@ -237,6 +237,13 @@ $"<FileLocations active=""true"" reference=""false"" ID=""5"" is_hdf_import=""tr
         Dim first As Date, last As Date
         ModHDF5.GetHDF5StartEndDatesForDisplay(first, last, imp)
         Assert.Equal({#1/1/2020#, #1/2/2020#}, {first, last})
+        ' Six-hourly dates from 01:00 (the first trimmed) have no midnight: the period shown is their
+        ' first to last date.
+        imp.InputDateAndTimeUseHDFTable = False
+        imp.InputSpecifyStartAndEndStarting = #1/1/2020 1:00:00 AM#
+        imp.InputSpecifyStartAndEndEnding = #1/3/2020#
+        ModHDF5.GetHDF5StartEndDatesForDisplay(first, last, imp)
+        Assert.Equal({#1/1/2020 7:00:00 AM#, #1/2/2020 7:00:00 PM#}, {first, last})
     End Sub
 
     <Fact>
