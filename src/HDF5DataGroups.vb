@@ -117,7 +117,7 @@ Public Class CompoundFlowRegime
             Me.IsReportParts = _
             Boolean.Parse(xmlCompoundFlowRegimes.GetAttribute("report_parts"))
 
-            If xmlEcoValueSummation.HasAttribute("multivariate_analysis") = True Then
+            If xmlCompoundFlowRegimes.HasAttribute("multivariate_analysis") = True Then
                 Me.IsMultivariateAnalysis = _
                 Boolean.Parse(xmlCompoundFlowRegimes.GetAttribute("multivariate_analysis"))
                 Me.MultivariateAnalysis.AsXML(xmlCompoundFlowRegimes)

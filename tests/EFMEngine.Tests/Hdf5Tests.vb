@@ -108,6 +108,18 @@ $"<FileLocations active=""true"" reference=""false"" ID=""5"" is_hdf_import=""tr
     End Sub
 
     <Fact>
+    Public Sub CompoundFlowRegimesLoadTheirMultivariateAnalysis()
+        Dim doc As New XmlDocument
+        doc.LoadXml("<EcoValueSummation><CompoundFlowRegimes apply_paired_dataset=""true"" output_totals=""false"" report_parts=""false"" multivariate_analysis=""true"">
+<MultivariateAnalysis numerical_method=""2""><Pairings><FlowRegime ID_FR=""1""><Pairing ID_FR=""2"" ID_Rel=""3""/></FlowRegime></Pairings></MultivariateAnalysis></CompoundFlowRegimes></EcoValueSummation>")
+        Dim regimes As New CompoundFlowRegime
+        regimes.AsXML(doc.DocumentElement)
+        Assert.True(regimes.IsMultivariateAnalysis)
+        Assert.Equal(MultivariateAnalysis.NumericalMethodType.Mean, regimes.MultivariateAnalysis.NumricalMethod)
+        Assert.Equal(3, regimes.MultivariateAnalysis.Pairings.FlowRegimes(1)(2))
+    End Sub
+
+    <Fact>
     Public Sub SettingsMissingFromOlderProjectFilesTakeTheirDefaults()
         Dim location = ProjectLocation()
         Dim import = location.SelectSingleNode("HDF5Import")
