@@ -128,11 +128,11 @@ Module ModHDF5
 
         hr.ReadRows(path, IntStartCol, 1, data)
 
-        Dim UB As Integer = data.GetUpperBound(0)
+        Dim UB As Integer = data.GetUpperBound(1)
         Dim dataout(UB) As Single
 
         For i As Integer = 0 To UB
-            dataout(i) = data(i, 0)
+            dataout(i) = data(0, i)
         Next
         Return dataout
     End Function

@@ -273,6 +273,9 @@ $"<FileLocations active=""true"" reference=""false"" ID=""5"" is_hdf_import=""tr
         dict = Fill(imp, 1, 2)
         Assert.Equal({1L, 2L}, dict.Keys)
         Assert.Equal({0.25, 1.25}, dict(1))
+        Using r As New H5Reader(Run1)
+            Assert.Equal({0.25F, 1.25F}, ModHDF5.HDFReadRowSingle(r, "/Results/Stage", 1))
+        End Using
 
         ' Long and Integer tables, 2 x 3: row r, column c holds 10r + c + 1.
         For Each type In {"Long", "Integer"}
