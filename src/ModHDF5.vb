@@ -609,9 +609,9 @@ Module ModHDF5
                     End If
                 End If
             Catch e As Exception
-                ' The inner exception text is stored as the data type, so the dataset still
-                ' appears in the catalogue.
-                oElmntScenarioName.SetAttribute("data_type", e.InnerException.ToString)
+                ' The inner exception text (the exception's own when it has none) is stored as
+                ' the data type, so the dataset still appears in the catalogue.
+                oElmntScenarioName.SetAttribute("data_type", If(e.InnerException, e).ToString)
             End Try
 
             oElmntScenarioName.SetAttribute("rows", Rows(0))
