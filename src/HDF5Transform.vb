@@ -129,8 +129,8 @@ Public Class HDF5Transform
             Dim culture As CultureInfo = CultureInfo.CreateSpecificCulture("en-US")
             Dim MultipleCount As Long
             ' The native interval is taken from the first two samples only, so DateIn must
-            ' hold at least two regularly spaced dates.
-            MultipleCount = Math.Abs(DateDiff(DateInterval.Minute, DateIn(1), DateIn(0)))
+            ' hold regularly spaced dates; with fewer than two nothing is converted.
+            If DateIn.GetUpperBound(0) > 0 Then MultipleCount = Math.Abs(DateDiff(DateInterval.Minute, DateIn(1), DateIn(0)))
             ' Formatting and parsing with the same en-US culture keeps only the calendar day
             ' of StartDate.
             Dim intStartDate As Date = Date.Parse(StartDate.ToString("MM/dd/yyyy 00:00:00", culture), culture) 'going to get rid of hours, minutes, and seconds ...pad part of 24 hours clock.
