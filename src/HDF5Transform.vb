@@ -542,10 +542,13 @@ Public Class HDF5Transform
         If File.Exists(pathToFile) Then
             Dim hr As New H5Reader(pathToFile)
             Dim datesFromFile() As String
-            datesFromFile = HDRReadOneDDatasetString(hr, InputDateAndTimeHDFTableName)
-            ' The reader is released before parsing, so a parse failure does not leave the
-            ' file open.
-            hr.Dispose()
+            ' The reader is released before parsing, and also when the read fails, so neither
+            ' leaves the file open.
+            Try
+                datesFromFile = HDRReadOneDDatasetString(hr, InputDateAndTimeHDFTableName)
+            Finally
+                hr.Dispose()
+            End Try
             hr = Nothing
             Dim toConvert As List(Of String) = datesFromFile.ToList()
             ' Date.Parse uses the current culture, so the stored strings must be in a format
