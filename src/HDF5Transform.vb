@@ -44,11 +44,11 @@ Public Class HDF5Transform
         Try
 
 
-            ' Intervals up to a day are not rounded; the date just moves forward by
-            ' lngInterval minutes. Any other value outside the four cases leaves the result at
-            ' Date.MinValue.
+            ' Intervals up to a day go to the next whole multiple of lngInterval minutes after
+            ' midnight, so 00:30 with 60 gives 01:00 and a date on a boundary moves a full
+            ' interval. Any other value outside the four cases leaves the result at Date.MinValue.
             If lngInterval <= 1440 Then
-                DateSnapped = DateAdd(DateInterval.Minute, lngInterval, dat)
+                DateSnapped = DateAdd(DateInterval.Minute, (Int(dat.TimeOfDay.TotalMinutes / lngInterval) + 1) * lngInterval, dat.Date)
             ElseIf lngInterval = 10080 Then 'weekly
                 ' Weekday counts Sunday as 1, so 8 - Weekday adds 1 to 7 days and lands on the
                 ' following Sunday. A Sunday input moves a full week.
@@ -113,8 +113,9 @@ Public Class HDF5Transform
             DateTime = DateAdd(DateInterval.Minute, lngInterval * lngIndex, datStart)
         End If
         If SnapToInterval = True Then
-            ' Snapping moves the result one more interval: sub-daily intervals add lngInterval
-            ' minutes again, and monthly goes to the first of the following month.
+            ' Snapping moves the result to the next interval boundary: a sub-daily result on a
+            ' boundary moves lngInterval minutes again, and monthly goes to the first of the
+            ' following month.
             Return DateSnapped(DateTime, lngInterval)
         Else
             Return DateTime
@@ -128,14 +129,14 @@ Public Class HDF5Transform
             Dim culture As CultureInfo = CultureInfo.CreateSpecificCulture("en-US")
             Dim MultipleCount As Long
             ' The native interval is taken from the first two samples only, so DateIn must
-            ' hold at least two regularly spaced dates.
-            MultipleCount = Math.Abs(DateDiff(DateInterval.Minute, DateIn(1), DateIn(0)))
+            ' hold regularly spaced dates; with fewer than two nothing is converted.
+            If DateIn.GetUpperBound(0) > 0 Then MultipleCount = Math.Abs(DateDiff(DateInterval.Minute, DateIn(1), DateIn(0)))
             ' Formatting and parsing with the same en-US culture keeps only the calendar day
             ' of StartDate.
             Dim intStartDate As Date = Date.Parse(StartDate.ToString("MM/dd/yyyy 00:00:00", culture), culture) 'going to get rid of hours, minutes, and seconds ...pad part of 24 hours clock.
             Dim intEndDay As Date = EndDate
-            ' Any nonzero hour, minute or second counts as True. DateSnapped with 1440 adds
-            ' one day and keeps the time of day.
+            ' Any nonzero hour, minute or second counts as True. DateSnapped with 1440 moves
+            ' to the midnight that ends the day of EndDate.
             If EndDate.Minute + EndDate.Second + EndDate.Hour Then intEndDay = DateSnapped(EndDate, 1440)
             If DateIn.GetUpperBound(0) > 0 Then
                 ' Series spanning a day or less are not converted, and the empty dictionary is
@@ -247,6 +248,8 @@ Public Class HDF5Transform
         ' then S+3 (counter 2, snapped).
         Dim dateEnd As Date = DateTime(StartDate, TimeCounter, NewIntervalInMinutes, False)
         For i As Long = 0 To DateTimesIn.GetUpperBound(0)  'For each date and value in the native data
+            ' Samples before the first window, which starts at the next midnight, are passed over.
+            If DateTimesIn(i) < StartDate Then Continue For
             ' Unlike the period-average transforms, a sample exactly at datePrev also opens
             ' the window, so the starting midnight sample becomes the first opening value.
             If DateTimesIn(i) >= datePrev AndAlso DateTimesIn(i) <= dateEnd Then
@@ -261,6 +264,12 @@ Public Class HDF5Transform
                 If Prev = -901 Then
                     PeriodVal = -901
                 End If
+            ElseIf DateTimesIn(i) > dateEnd Then
+                ' No sample falls in this window (a gap): it stays -901, and so does the next
+                ' window, whose opening sample is missing.
+                sortedDictMean.Add(dateEnd, -901)
+                PeriodVal = -901
+                cur = -901
             End If
             For j = i To DateTimesIn.GetUpperBound(0)
                 If DateTimesIn(j) <= dateEnd Then
@@ -282,6 +291,8 @@ Public Class HDF5Transform
                     Exit For
                 End If
             Next
+            ' A sample past dateEnd (after a gap) is not used yet, so Next comes back to it.
+            If i <= DateTimesIn.GetUpperBound(0) AndAlso DateTimesIn(i) > dateEnd Then i = i - 1
             If PeriodVal <> -901 Then
                 ' Prev is the previous period's closing sample, reused here as this period's
                 ' opening sample; lastDay holds only the interior samples.
@@ -353,6 +364,14 @@ Public Class HDF5Transform
                 datePrev = dateEnd
                 dateEnd = DateTime(StartDate, TimeCounter, NewIntervalInMinutes, True)
                 TimeCounter = TimeCounter + 1
+            ElseIf DateTimesIn(i) > dateEnd Then
+                ' No sample falls in this window (a gap): it stays -901, and sample i is looked at
+                ' again for the next window.
+                sortedDictMean.Add(dateEnd, -901)
+                datePrev = dateEnd
+                dateEnd = DateTime(StartDate, TimeCounter, NewIntervalInMinutes, True)
+                TimeCounter = TimeCounter + 1
+                i = i - 1
             End If
         Next
         Return sortedDictMean
@@ -413,6 +432,14 @@ Public Class HDF5Transform
                 datePrev = dateEnd
                 dateEnd = DateTime(StartDate, TimeCounter, NewIntervalInMinutes, True)
                 TimeCounter = TimeCounter + 1
+            ElseIf DateTimesIn(i) > dateEnd Then
+                ' No sample falls in this window (a gap): it stays -901, and sample i is looked at
+                ' again for the next window.
+                sortedDictMax.Add(dateEnd, -901)
+                datePrev = dateEnd
+                dateEnd = DateTime(StartDate, TimeCounter, NewIntervalInMinutes, True)
+                TimeCounter = TimeCounter + 1
+                i = i - 1
             End If
         Next
         Return sortedDictMax
@@ -473,6 +500,14 @@ Public Class HDF5Transform
                 datePrev = dateEnd
                 dateEnd = DateTime(StartDate, TimeCounter, NewIntervalInMinutes, True)
                 TimeCounter = TimeCounter + 1
+            ElseIf DateTimesIn(i) > dateEnd Then
+                ' No sample falls in this window (a gap): it stays -901, and sample i is looked at
+                ' again for the next window.
+                sortedDictMney.Add(dateEnd, -901)
+                datePrev = dateEnd
+                dateEnd = DateTime(StartDate, TimeCounter, NewIntervalInMinutes, True)
+                TimeCounter = TimeCounter + 1
+                i = i - 1
             End If
         Next
         Return sortedDictMney
@@ -483,7 +518,7 @@ Public Class HDF5Transform
     ''' </summary>
     Private Function GetTimeArrayFromStartEndDateInterval(datStart As Date, datEnd As Date, interval As Long) As List(Of Date)
         Dim startDate As Date
-        ' A start with a nonzero minute is moved one interval forward by DateSnapped.
+        ' A start with a nonzero minute is moved forward to the next interval boundary by DateSnapped.
         If datStart.Minute = 0 Then
             startDate = datStart
         Else
@@ -507,10 +542,13 @@ Public Class HDF5Transform
         If File.Exists(pathToFile) Then
             Dim hr As New H5Reader(pathToFile)
             Dim datesFromFile() As String
-            datesFromFile = HDRReadOneDDatasetString(hr, InputDateAndTimeHDFTableName)
-            ' The reader is released before parsing, so a parse failure does not leave the
-            ' file open.
-            hr.Dispose()
+            ' The reader is released before parsing, and also when the read fails, so neither
+            ' leaves the file open.
+            Try
+                datesFromFile = HDRReadOneDDatasetString(hr, InputDateAndTimeHDFTableName)
+            Finally
+                hr.Dispose()
+            End Try
             hr = Nothing
             Dim toConvert As List(Of String) = datesFromFile.ToList()
             ' Date.Parse uses the current culture, so the stored strings must be in a format

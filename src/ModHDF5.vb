@@ -128,11 +128,11 @@ Module ModHDF5
 
         hr.ReadRows(path, IntStartCol, 1, data)
 
-        Dim UB As Integer = data.GetUpperBound(0)
+        Dim UB As Integer = data.GetUpperBound(1)
         Dim dataout(UB) As Single
 
         For i As Integer = 0 To UB
-            dataout(i) = data(i, 0)
+            dataout(i) = data(0, i)
         Next
         Return dataout
     End Function
@@ -609,9 +609,9 @@ Module ModHDF5
                     End If
                 End If
             Catch e As Exception
-                ' The inner exception text is stored as the data type, so the dataset still
-                ' appears in the catalogue.
-                oElmntScenarioName.SetAttribute("data_type", e.InnerException.ToString)
+                ' The inner exception text (the exception's own when it has none) is stored as
+                ' the data type, so the dataset still appears in the catalogue.
+                oElmntScenarioName.SetAttribute("data_type", If(e.InnerException, e).ToString)
             End Try
 
             oElmntScenarioName.SetAttribute("rows", Rows(0))
@@ -1134,6 +1134,10 @@ Module ModHDF5
                     If end_index >= start_index AndAlso start_index > -1 AndAlso end_index > -1 Then
                         ReDim HDFdatesRange(CInt(end_index - start_index))
                         Array.Copy(lstDateHDFArr, start_index, HDFdatesRange, 0, end_index - start_index + 1)
+                    Else
+                        ' With no midnight step to start and end on, the period shown stays the
+                        ' table's first to last date.
+                        Exit Sub
                     End If
                     StartDate = HDFdatesRange.First
                     ' Daily data moves both ends back one day, so 01/02 to 01/31 is shown as 01/01

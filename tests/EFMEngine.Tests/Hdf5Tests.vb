@@ -108,6 +108,18 @@ $"<FileLocations active=""true"" reference=""false"" ID=""5"" is_hdf_import=""tr
     End Sub
 
     <Fact>
+    Public Sub CompoundFlowRegimesLoadTheirMultivariateAnalysis()
+        Dim doc As New XmlDocument
+        doc.LoadXml("<EcoValueSummation><CompoundFlowRegimes apply_paired_dataset=""true"" output_totals=""false"" report_parts=""false"" multivariate_analysis=""true"">
+<MultivariateAnalysis numerical_method=""2""><Pairings><FlowRegime ID_FR=""1""><Pairing ID_FR=""2"" ID_Rel=""3""/></FlowRegime></Pairings></MultivariateAnalysis></CompoundFlowRegimes></EcoValueSummation>")
+        Dim regimes As New CompoundFlowRegime
+        regimes.AsXML(doc.DocumentElement)
+        Assert.True(regimes.IsMultivariateAnalysis)
+        Assert.Equal(MultivariateAnalysis.NumericalMethodType.Mean, regimes.MultivariateAnalysis.NumricalMethod)
+        Assert.Equal(3, regimes.MultivariateAnalysis.Pairings.FlowRegimes(1)(2))
+    End Sub
+
+    <Fact>
     Public Sub SettingsMissingFromOlderProjectFilesTakeTheirDefaults()
         Dim location = ProjectLocation()
         Dim import = location.SelectSingleNode("HDF5Import")
@@ -152,9 +164,9 @@ $"<FileLocations active=""true"" reference=""false"" ID=""5"" is_hdf_import=""tr
     Public Sub DatesComeFromStartEndAndIntervalAndAreTrimmedToTheRowRange()
         Dim imp = ProjectRecord().HDF5ImportObj
         Dim t As New HDF5Transform
-        ' From 06:30 to midnight every 360 minutes: a start off the hour moves one interval on.
+        ' From 06:30 to midnight every 360 minutes: a start off the hour moves on to the next boundary.
         imp.InputDateAndTimeUseHDFTable = False
-        Assert.Equal({#1/1/2020 12:30:00 PM#, #1/1/2020 6:30:00 PM#}, t.GetDatesHDF5Import(imp))
+        Assert.Equal({#1/1/2020 12:00:00 PM#, #1/1/2020 6:00:00 PM#, #1/2/2020#}, t.GetDatesHDF5Import(imp))
 
         ' Rows 2 to 40 of the date table.
         imp.InputDateAndTimeUseHDFTable = True
@@ -178,6 +190,8 @@ $"<FileLocations active=""true"" reference=""false"" ID=""5"" is_hdf_import=""tr
         Assert.Equal(expect(22.5, 46.5), daily(HDF5Transform.TransFormType.Mean, HDF5Transform.TSType.PeriodAverage))
         Assert.Equal(expect(34, 58), daily(HDF5Transform.TransFormType.Max, HDF5Transform.TSType.Instantaneous))
         Assert.Equal(expect(11, 35), daily(HDF5Transform.TransFormType.Min, HDF5Transform.TSType.PeriodAverage))
+        ' An end at noon closes at the midnight ending its day.
+        Assert.Equal({22.5}, t.ConvertToDaily(d.First, #1/1/2020 12:00:00 PM#, d, v, HDF5Transform.TransFormType.Mean, HDF5Transform.TSType.PeriodAverage).Values)
         Dim ex = Assert.Throws(Of Exception)(Function() daily(HDF5Transform.TransFormType.None, HDF5Transform.TSType.Instantaneous))
         Assert.Equal(DefaultText("01212") & ".", ex.Message)
     End Sub
@@ -203,12 +217,30 @@ $"<FileLocations active=""true"" reference=""false"" ID=""5"" is_hdf_import=""tr
     End Sub
 
     <Fact>
+    Public Sub ADayWithoutSamplesIsMissingInEveryTransform()
+        ' Location 0 as in ConvertToDailyGivesEachDayItsMeanMaximumOrMinimum, the second day moved one day on.
+        Dim t As New HDF5Transform
+        Dim d = Dates(Run1), v = Column(Run1, "/Results/Flow", 0)
+        Dim gap = d.Take(25).Concat(d.Skip(25).Select(Function(x) x.AddDays(1))).ToArray
+        Dim result = t.TransformFromInstantaneousAverageTo(gap, v, 60)
+        Assert.Equal({#1/2/2020#, #1/3/2020#, #1/4/2020#}, result.Keys)
+        ' Instantaneous means also miss the day after, which has no opening sample at midnight.
+        Assert.Equal({22.0, -901, -901}, result.Values)
+        Assert.Equal({22.5, -901, 46.5}, t.TransformFromAverageTo(gap, v, 60).Values)
+        Assert.Equal({34.0, -901, 58}, t.TransformFromUseMax(gap, v, 60).Values)
+        Assert.Equal({11.0, -901, 35}, t.TransformFromUseMin(gap, v, 60).Values)
+    End Sub
+
+    <Fact>
     Public Sub SeriesStartingOneStepAfterMidnightKeepsItsFirstDayForPeriodValues()
         Dim t As New HDF5Transform
         Dim d = Dates(Run1).Skip(1).ToArray, v = Column(Run1, "/Results/Flow", 0).Skip(1).ToArray
         Assert.Equal({22.5, 46.5}, t.ConvertToDaily(d.First, d.Last, d, v, HDF5Transform.TransFormType.Mean, HDF5Transform.TSType.PeriodAverage).Values)
         ' Instantaneous means need the value at midnight, so the first day is dropped.
         Assert.Equal({46.0}, t.ConvertToDaily(d.First, d.Last, d, v, HDF5Transform.TransFormType.Mean, HDF5Transform.TSType.Instantaneous).Values)
+        ' Called on such a series, the transforms start their days at the next midnight.
+        Assert.Equal({#1/3/2020#}, t.TransformFromAverageTo(d, v, 60).Keys)
+        Assert.Equal({46.0}, t.TransformFromInstantaneousAverageTo(d, v, 60).Values)
 
         ' The period shown for such an import runs from its first to its last whole day.
         Dim imp = ProjectRecord().HDF5ImportObj
@@ -217,6 +249,13 @@ $"<FileLocations active=""true"" reference=""false"" ID=""5"" is_hdf_import=""tr
         Dim first As Date, last As Date
         ModHDF5.GetHDF5StartEndDatesForDisplay(first, last, imp)
         Assert.Equal({#1/1/2020#, #1/2/2020#}, {first, last})
+        ' Six-hourly dates from 01:00 (the first trimmed) have no midnight: the period shown is their
+        ' first to last date.
+        imp.InputDateAndTimeUseHDFTable = False
+        imp.InputSpecifyStartAndEndStarting = #1/1/2020 1:00:00 AM#
+        imp.InputSpecifyStartAndEndEnding = #1/3/2020#
+        ModHDF5.GetHDF5StartEndDatesForDisplay(first, last, imp)
+        Assert.Equal({#1/1/2020 7:00:00 AM#, #1/2/2020 7:00:00 PM#}, {first, last})
     End Sub
 
     <Fact>
@@ -234,6 +273,9 @@ $"<FileLocations active=""true"" reference=""false"" ID=""5"" is_hdf_import=""tr
         dict = Fill(imp, 1, 2)
         Assert.Equal({1L, 2L}, dict.Keys)
         Assert.Equal({0.25, 1.25}, dict(1))
+        Using r As New H5Reader(Run1)
+            Assert.Equal({0.25F, 1.25F}, ModHDF5.HDFReadRowSingle(r, "/Results/Stage", 1))
+        End Using
 
         ' Long and Integer tables, 2 x 3: row r, column c holds 10r + c + 1.
         For Each type In {"Long", "Integer"}
