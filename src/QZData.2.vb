@@ -202,7 +202,10 @@ Partial Public Class QZData
                                                           CType(HDF5ImportObj.InputTimeSeriesValues.TimeSeriesType, HDF5Transform.TSType) <>
                                                             HDF5Transform.TSType.Average) Then
             ' Each value stamped at date D is stored at day D-1. With a start of Jan 2 and an end
-            ' of Jan 11, the arrays hold 10 days, from Jan 1 to Jan 10.
+            ' of Jan 11, the arrays hold 10 days, from Jan 1 to Jan 10. A stored period that is no
+            ' window date starts at the first window date in it and ends at the last one in it.
+            datStartDataDate = lstDatesForWindow.Find(Function(d) d >= datStartDataDate)
+            datEndDataDate = lstDatesForWindow.FindLast(Function(d) d <= datEndDataDate)
             Dim dHDFStartDate As Date = DateAdd(DateInterval.Day, -1, datStartDataDate)
             Dim dHDFEndDate As Date = DateAdd(DateInterval.Day, -1, datEndDataDate)
             Dim lngStartIndex As Integer
@@ -212,9 +215,7 @@ Partial Public Class QZData
             msngQ = New TimeLineArray(CInt((dHDFEndDate - dHDFStartDate).TotalDays + 1), GetDays(dHDFStartDate))
             msngZ = New TimeLineArray(CInt((dHDFEndDate - dHDFStartDate).TotalDays + 1), GetDays(dHDFStartDate))
 
-            ' IndexOf gives -1 unless the "starting" and "ending" dates match a window date
-            ' exactly, including the time of day. The loop also assumes value i of the trimmed
-            ' lists belongs to window date i.
+            ' The loop assumes value i of the trimmed lists belongs to window date i.
             lngStartIndex = lstDatesForWindow.IndexOf(datStartDataDate)
             lngEndIndex = lstDatesForWindow.IndexOf(datEndDataDate)
 
