@@ -31,13 +31,14 @@ Partial Public Class QZData
 #Region "Methods"
 
     Public Function Clone() As Object Implements ICloneable.Clone
-        ' MemberwiseClone copies field references, so arrays, time lines, ranges and dictionaries
-        ' start out shared with this instance. Only the summary and dump XML and the HDF5 import
-        ' object are replaced with copies below.
+        ' MemberwiseClone copies field references, so arrays, time lines and ranges start out
+        ' shared with this instance. Only the two dictionaries, the summary and dump XML and the
+        ' HDF5 import object are replaced with copies below.
         Dim retQZData As QZData = DirectCast(Me.MemberwiseClone, QZData)
         With retQZData
-            ' Existing keys are assigned rather than added, because IDictionary.Add throws on a
-            ' duplicate key.
+            ' The clone gets dictionaries of its own, filled from this instance's. Existing keys are
+            ' assigned rather than added, because IDictionary.Add throws on a duplicate key.
+            .mdictMissingWY = Nothing
             If Me._mdictMissingWY IsNot Nothing Then
                 For Each kMissing As Object In Me._mdictMissingWY.Keys
                     If Not .mdictMissingWY.Contains(kMissing) Then
@@ -53,6 +54,7 @@ Partial Public Class QZData
             End If
             If Not IsNothing(Me.meltDump) Then .meltDump = CType(meltDump.CloneNode(True), System.Xml.XmlElement)
             If Me.mdictMDI IsNot Nothing Then
+                .mdictMDI = New Hashtable
                 For Each kMissing As Object In Me.mdictMDI.Keys
                     If Not .mdictMDI.Contains(kMissing) Then
                         .mdictMDI.Add(kMissing, Me.mdictMDI(kMissing))

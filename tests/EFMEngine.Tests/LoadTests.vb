@@ -343,6 +343,18 @@ Public Class LoadTests
     End Sub
 
     <Fact>
+    Public Sub CloneOfARecordHasMissingWaterYearsAndIdentifiersOfItsOwn()
+        Dim qz = Record(WriteText("flows.txt", ",", False), "starting=""10/01/2000"" ending=""09/30/2003""", True)
+        qz.mdictMissingWY.Add(2001, Nothing)
+        qz.MissingDataIdentifiers = New Hashtable From {{"-999", "-999"}}
+
+        Dim copy = CType(qz.Clone(), QZData)
+        copy.mdictMissingWY.Clear()
+
+        Assert.Equal({2001}, qz.mdictMissingWY.Keys.Cast(Of Integer))
+    End Sub
+
+    <Fact>
     Public Sub DssRecordWithNoRatingCurveSettingReadsTheStageSeries()
         ' Shared A, B and F parts and no RatingCurve: no curve is found, so stage is the series.
         Dim input = Path.Combine(WorkFolder, "input.dss")
