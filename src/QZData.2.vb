@@ -308,11 +308,10 @@ Partial Public Class QZData
             datEndDataDate = dictHDFDailyFlow.Keys.Last
         End If
 
-        ' Passing False sets the optional String parameter to "False". This is not "1", so the D
-        ' and E parts are not rewritten, and RatingCurve becomes "False", which CBool reads back
-        ' as False next time.
+        ' The rating-curve setting read above is stored back as "true" or "false", which CBool
+        ' reads back the same next time. This is not "1", so the D and E parts are not rewritten.
         SetDSSInfo(strApartFlow, strApartStage, strBPartFlowIn, strBPartStageIn,
-                   strCPartFlowIn, strCPartStageIn, strFPartFlowIn, strFPartStageIn, strDPartStage, strEPartStage, datStartDataDate, datEndDataDate, False)
+                   strCPartFlowIn, strCPartStageIn, strFPartFlowIn, strFPartStageIn, strDPartStage, strEPartStage, datStartDataDate, datEndDataDate, mblnRatingCurve.ToString.ToLower)
 
         'initialize the output paths
         PathDailyFlow = clsDom2Dss.typPathname.CreateInstance()

@@ -366,13 +366,14 @@ $"<FileLocations active=""true"" reference=""false"" ID=""5"" is_hdf_import=""tr
             Assert.Equal({1.0, -901, 3}, ReadDss(arrays, $"/QA1-5/8/{c}//1DAY/RUN1/", #1/1/2020 12:01:00 AM#, 3))
         Next
         ' The period stored as shown, 01/01 to 01/03, is a day before the window dates: it starts at
-        ' the first window date in it.
+        ' the first window date in it. The stored rating-curve setting stays.
         Dim first As Date, last As Date
         ModHDF5.GetHDF5StartEndDatesForDisplay(first, last, q.HDF5ImportObj)
-        ModHDF5.SetHDF5DSSInfo(q, q.HDF5ImportObj, "8", "RUN1", first, last)
+        ModHDF5.SetHDF5DSSInfo(q, q.HDF5ImportObj, "8", "RUN1", first, last, True)
         q.PopulateFromHDF5(WorkFolder, "", 8, Nothing, flow, flow, dates, False, Nothing, False, False)
         Assert.Equal({1.0, -901}, DailyArray(q, "msngQ", firstDay))
         Assert.Equal(QZData.GetDays(#1/1/2020#), firstDay)
+        Assert.Equal("true", q.DSSInfo.GetAttribute("RatingCurve"))
     End Sub
 
     <Fact>
