@@ -276,6 +276,19 @@ Public Class LoadTests
     End Sub
 
     <Fact>
+    Public Sub TextRecordFileIsFreeAfterALoadThatEndsOrFails()
+        Dim text = WriteText("flows.txt", ",", False)
+        Record(text, "starting=""10/01/2000"" ending=""09/30/2003""").Populate(WorkFolder, "")
+        Using IO.File.Open(text, FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+        End Using
+        ' A flow that is no number stops the read.
+        IO.File.WriteAllLines(text, {"10/1/2000,1", "10/2/2000,x"})
+        Assert.ThrowsAny(Of FormatException)(Sub() Record(text, "starting=""10/01/2000"" ending=""10/02/2000""").Populate(WorkFolder, ""))
+        Using IO.File.Open(text, FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TextRecordOfACenturyLoadsItsLastYear()
         ' Water years 1901 to 2000: 36525 days, more than the 30000 the reader starts with.
         Dim start As New Date(1900, 10, 1)
