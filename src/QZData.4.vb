@@ -292,7 +292,9 @@ Partial Public Class QZData
                                 DSSanwser = System.Windows.Forms.MessageBox.Show(String.Format("{0}", "HEC-DSS output file cannot be opened. It may be necessary to restart the application."), String.Format("{0}", "HEC-DSS access error"), System.Windows.Forms.MessageBoxButtons.AbortRetryIgnore)
 
                                 If (DSSanwser = System.Windows.Forms.DialogResult.Abort) Then meltDump = Nothing : Exit Sub ' If abort then exit sub
-                                If (DSSanwser = System.Windows.Forms.DialogResult.Retry) Then Retry = False ' Otherwise retry
+                                ' Otherwise retry: the file is opened again unless it is open, and the
+                                ' catalog is checked again at the top of the loop.
+                                If (DSSanwser = System.Windows.Forms.DialogResult.Retry) Then Retry = False : DSSFlag = If(.Ifltab(0) = 6, 0, .ZOPEN(WorkingDSSfile & "\Arrays.dss"))
                             End If
                         Loop While (Retry = False)
 
