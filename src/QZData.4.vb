@@ -330,8 +330,8 @@ Partial Public Class QZData
                     ' "15.03.2010" under de-DE. Values that do not parse are left unchanged.
                     If Not threadCI.Equals(engCI) Then
                         If Not IsNothing(meltDump.SelectSingleNode("result")) Then
-                            ' Only the first result element is converted here and in the season
-                            ' loop.
+                            ' Only the first result element is converted here; the season loop
+                            ' converts each season's own result.
                             Dim eXML As XmlElement = meltDump.SelectSingleNode("result")
                             Dim sDate As String
                             Dim d As New DateTime
@@ -346,8 +346,8 @@ Partial Public Class QZData
 
 
                             For Each seasonXML As XmlElement In meltDump.SelectNodes("season")
-                                Dim resultXml As XmlElement = meltDump.SelectSingleNode("result")
-                                If resultXml.HasAttribute("date") Then
+                                Dim resultXml As XmlElement = seasonXML.SelectSingleNode("result")
+                                If resultXml IsNot Nothing AndAlso resultXml.HasAttribute("date") Then
                                     sDate = resultXml.GetAttribute("date")
                                     If DateTime.TryParseExact(sDate, String.Format("M{0}d{0}yyyy", threadCI.DateTimeFormat.DateSeparator), engCI,
                                                               Globalization.DateTimeStyles.None, d) Then
