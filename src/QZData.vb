@@ -282,7 +282,7 @@ Partial Public Class QZData
     Public WriteOnly Property LookupValue() As Double
         Set(ByVal Value As Double)
             msngFlowStageRequested = Value
-            If Math.Abs(msngFlowStageRequested) < 0 Then msngFlowStageRequested = 0
+            If Math.Abs(msngFlowStageRequested) < 0.01 Then msngFlowStageRequested = 0
         End Set
     End Property
 
