@@ -481,7 +481,8 @@ Partial Public Class QZData
             Try
                 docArrays.Load(PathName)
             Catch
-
+                ' A file that cannot be read has no result to update: its error is passed on.
+                Throw
             End Try
 
             Dim eCritXML As XmlElement = Nothing
