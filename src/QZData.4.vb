@@ -292,7 +292,9 @@ Partial Public Class QZData
                                 DSSanwser = System.Windows.Forms.MessageBox.Show(String.Format("{0}", "HEC-DSS output file cannot be opened. It may be necessary to restart the application."), String.Format("{0}", "HEC-DSS access error"), System.Windows.Forms.MessageBoxButtons.AbortRetryIgnore)
 
                                 If (DSSanwser = System.Windows.Forms.DialogResult.Abort) Then meltDump = Nothing : Exit Sub ' If abort then exit sub
-                                If (DSSanwser = System.Windows.Forms.DialogResult.Retry) Then Retry = False ' Otherwise retry
+                                ' Otherwise retry: the file is opened again unless it is open, and the
+                                ' catalog is checked again at the top of the loop.
+                                If (DSSanwser = System.Windows.Forms.DialogResult.Retry) Then Retry = False : DSSFlag = If(.Ifltab(0) = 6, 0, .ZOPEN(WorkingDSSfile & "\Arrays.dss"))
                             End If
                         Loop While (Retry = False)
 
@@ -328,8 +330,8 @@ Partial Public Class QZData
                     ' "15.03.2010" under de-DE. Values that do not parse are left unchanged.
                     If Not threadCI.Equals(engCI) Then
                         If Not IsNothing(meltDump.SelectSingleNode("result")) Then
-                            ' Only the first result element is converted here and in the season
-                            ' loop.
+                            ' Only the first result element is converted here; the season loop
+                            ' converts each season's own result.
                             Dim eXML As XmlElement = meltDump.SelectSingleNode("result")
                             Dim sDate As String
                             Dim d As New DateTime
@@ -344,8 +346,8 @@ Partial Public Class QZData
 
 
                             For Each seasonXML As XmlElement In meltDump.SelectNodes("season")
-                                Dim resultXml As XmlElement = meltDump.SelectSingleNode("result")
-                                If resultXml.HasAttribute("date") Then
+                                Dim resultXml As XmlElement = seasonXML.SelectSingleNode("result")
+                                If resultXml IsNot Nothing AndAlso resultXml.HasAttribute("date") Then
                                     sDate = resultXml.GetAttribute("date")
                                     If DateTime.TryParseExact(sDate, String.Format("M{0}d{0}yyyy", threadCI.DateTimeFormat.DateSeparator), engCI,
                                                               Globalization.DateTimeStyles.None, d) Then
@@ -479,7 +481,8 @@ Partial Public Class QZData
             Try
                 docArrays.Load(PathName)
             Catch
-
+                ' A file that cannot be read has no result to update: its error is passed on.
+                Throw
             End Try
 
             Dim eCritXML As XmlElement = Nothing
