@@ -37,6 +37,7 @@ Partial Public Class QZData
     ''' </summary>
     Private Sub ReadTextFile(ByVal WorkingFolder As String, ByVal OutputDssFile As String, Optional ByRef Dom2DSSin As clsDom2Dss = Nothing)
 
+        Dim SR As StreamReader = Nothing
         Try
 
             Dim singval As DateTime
@@ -62,85 +63,84 @@ Partial Public Class QZData
                     myenddate = Date.Parse(.GetAttribute("ending"), CultureInfo.InvariantCulture)
                 End If
             End With
-            Using SR As StreamReader = File.OpenText(Me.TSRecordFile)
-                Dim textline As String = SR.ReadLine
+            SR = File.OpenText(Me.TSRecordFile)
+            Dim textline As String = SR.ReadLine
+            i = i + 1
+            ' texttype 0 is whitespace-delimited, 1 is comma, 2 is tab. The tab test runs second,
+            ' so a line holding both commas and tabs is read as tab-delimited.
+            If InStr(textline, ",") >= 1 Then texttype = 1
+            If InStr(textline, Convert.ToChar(vbTab)) >= 1 Then texttype = 2
+
+            'Check reading of Stage data
+            mblnHasStageData = False
+            Dim j As Integer = 2
+            If texttype = 0 Then
+                ' The first line alone decides the layout for the whole file. Exactly three fields
+                ' turn stage on, and j then caps every later Split at three fields.
+                If getcsvfromspace(textline).Split(","c).GetUpperBound(0) = 2 Then
+                    mblnHasStageData = True
+                    j = 3
+                End If
+            ElseIf texttype = 1 Then
+                If textline.Split(","c).GetUpperBound(0) = 2 Then
+                    mblnHasStageData = True
+                    j = 3
+                End If
+            Else
+                If textline.Split(vbTab).GetUpperBound(0) = 2 Then
+                    mblnHasStageData = True
+                    j = 3
+                End If
+            End If
+            mDataLabel1 = "FLOW"
+            If mblnHasStageData Then mDataLabel2 = "STAGE"
+
+            'MAKE MANY QUICK CHECKS AGAINST FIRST LINE
+            If texttype = 0 Then
+                ' The first line's date fixes the base day for both arrays.
+                startingd = Date.Parse(Split(getcsvfromspace(textline), ",", j)(0), CultureInfo.InvariantCulture)
+            ElseIf texttype = 1 Then
+                startingd = Date.Parse(Split(textline, ",", j)(0), CultureInfo.InvariantCulture)
+            Else
+                startingd = Date.Parse(Split(textline, vbTab, j)(0), CultureInfo.InvariantCulture)
+            End If
+            ' Starts with room for 30000 days. The loop grows it in steps of 10000.
+            msngQ = New TimeLineArray(30000, GetDays(startingd))
+            If mblnHasStageData Then msngZ = New TimeLineArray(30000, GetDays(startingd))
+
+            Do
+                If texttype = 0 Then
+                    templine = Split(getcsvfromspace(textline), ",", j)
+                ElseIf texttype = 1 Then
+                    templine = Split(textline, ",", j)
+                Else
+                    templine = Split(textline, vbTab, j)
+                End If
+
+                singval = Date.Parse(templine(0), CultureInfo.InvariantCulture)
+
+                If GetDays(singval) > msngQ.GetUpperBound(0) Then
+                    msngQ.Resize(msngQ.GetUpperBound(0) + 10000)
+                    If mblnHasStageData Then msngZ.Resize(msngQ.GetUpperBound(0) + 10000)
+                End If
+
+                If mblnCheckMissing = True Then
+                    msngQ(GetDays(singval)) = CheckSetMissingValue(templine(1))
+                    If mblnHasStageData Then msngZ(GetDays(singval)) = CheckSetMissingValue(templine(2))
+                Else
+                    ' en-US parsing fixes the decimal point as "." whatever the machine culture.
+                    msngQ(GetDays(singval)) = Double.Parse(templine(1), myc5)
+                    If mblnHasStageData Then msngZ(GetDays(singval)) = Double.Parse(templine(2), myc5)
+                End If
+
+                textline = SR.ReadLine
+                ' In VB a blank line compares equal to vbNullString, as does end of file, so a
+                ' blank line ends the read even if data follows.
+                If textline = vbNullString Then
+                    Exit Do
+                End If
                 i = i + 1
-                ' texttype 0 is whitespace-delimited, 1 is comma, 2 is tab. The tab test runs second,
-                ' so a line holding both commas and tabs is read as tab-delimited.
-                If InStr(textline, ",") >= 1 Then texttype = 1
-                If InStr(textline, Convert.ToChar(vbTab)) >= 1 Then texttype = 2
-
-                'Check reading of Stage data
-                mblnHasStageData = False
-                Dim j As Integer = 2
-                If texttype = 0 Then
-                    ' The first line alone decides the layout for the whole file. Exactly three fields
-                    ' turn stage on, and j then caps every later Split at three fields.
-                    If getcsvfromspace(textline).Split(","c).GetUpperBound(0) = 2 Then
-                        mblnHasStageData = True
-                        j = 3
-                    End If
-                ElseIf texttype = 1 Then
-                    If textline.Split(","c).GetUpperBound(0) = 2 Then
-                        mblnHasStageData = True
-                        j = 3
-                    End If
-                Else
-                    If textline.Split(vbTab).GetUpperBound(0) = 2 Then
-                        mblnHasStageData = True
-                        j = 3
-                    End If
-                End If
-                mDataLabel1 = "FLOW"
-                If mblnHasStageData Then mDataLabel2 = "STAGE"
-
-                'MAKE MANY QUICK CHECKS AGAINST FIRST LINE
-                If texttype = 0 Then
-                    ' The first line's date fixes the base day for both arrays.
-                    startingd = Date.Parse(Split(getcsvfromspace(textline), ",", j)(0), CultureInfo.InvariantCulture)
-                ElseIf texttype = 1 Then
-                    startingd = Date.Parse(Split(textline, ",", j)(0), CultureInfo.InvariantCulture)
-                Else
-                    startingd = Date.Parse(Split(textline, vbTab, j)(0), CultureInfo.InvariantCulture)
-                End If
-                ' Starts with room for 30000 days. The loop grows it in steps of 10000.
-                msngQ = New TimeLineArray(30000, GetDays(startingd))
-                If mblnHasStageData Then msngZ = New TimeLineArray(30000, GetDays(startingd))
-
-                Do
-                    If texttype = 0 Then
-                        templine = Split(getcsvfromspace(textline), ",", j)
-                    ElseIf texttype = 1 Then
-                        templine = Split(textline, ",", j)
-                    Else
-                        templine = Split(textline, vbTab, j)
-                    End If
-
-                    singval = Date.Parse(templine(0), CultureInfo.InvariantCulture)
-
-                    If GetDays(singval) > msngQ.GetUpperBound(0) Then
-                        msngQ.Resize(msngQ.GetUpperBound(0) + 10000)
-                        If mblnHasStageData Then msngZ.Resize(msngQ.GetUpperBound(0) + 10000)
-                    End If
-
-                    If mblnCheckMissing = True Then
-                        msngQ(GetDays(singval)) = CheckSetMissingValue(templine(1))
-                        If mblnHasStageData Then msngZ(GetDays(singval)) = CheckSetMissingValue(templine(2))
-                    Else
-                        ' en-US parsing fixes the decimal point as "." whatever the machine culture.
-                        msngQ(GetDays(singval)) = Double.Parse(templine(1), myc5)
-                        If mblnHasStageData Then msngZ(GetDays(singval)) = Double.Parse(templine(2), myc5)
-                    End If
-
-                    textline = SR.ReadLine
-                    ' In VB a blank line compares equal to vbNullString, as does end of file, so a
-                    ' blank line ends the read even if data follows.
-                    If textline = vbNullString Then
-                        Exit Do
-                    End If
-                    i = i + 1
-                Loop
-            End Using
+            Loop
             ' Trims the arrays to the days from the first line's date through the last line's
             ' date, inclusive. For example, 1 Jan to 31 Jan keeps 31 entries. The last line's date
             ' is taken as the end of the record.
@@ -332,6 +332,9 @@ Partial Public Class QZData
 
         Catch ex As Exception
             Throw ex
+        Finally
+            ' The record file is closed whether the read ended or failed.
+            If SR IsNot Nothing Then SR.Close()
         End Try
     End Sub
 #End Region
