@@ -415,11 +415,12 @@ Partial Public Class QZData
 
               If Not IsNothing(meltDump) Then
                   If Not IsNothing(eltSeason) Then
+                      ' The season's one day, just copied, is both its peak and its mean.
                       If FindPeak = True Then
-                          eltValue = myQZs(lngWY).AsXML2("peak", False)
+                          eltValue = myQZs(lngFN).AsXML2("peak", False)
                           eltValue.RemoveAttribute("wy")
                       Else
-                          eltValue = myQZs(lngWY).AsXML2("average", False)
+                          eltValue = myQZs(lngFN).AsXML2("average", False)
                       End If
                       eltSeason.InsertBefore(meltDump.OwnerDocument.ImportNode(eltValue, True), eltSeason.FirstChild)
                   End If
@@ -452,20 +453,21 @@ Partial Public Class QZData
 
           Next
 
+              ' The season's peak or mean is for the dump alone; the daily values stay as copied.
               If FindPeak = True Then
-                  myQZs(lngWY) = Me.GetExtremum(lngSeasonIndex(0), lngSeasonIndex(1), True)
+                  newQZ = Me.GetExtremum(lngSeasonIndex(0), lngSeasonIndex(1), True)
               Else
                   'find ave
-                  myQZs(lngWY) = Me.GetMeans(lngSeasonIndex(0), lngSeasonIndex(1))
+                  newQZ = Me.GetMeans(lngSeasonIndex(0), lngSeasonIndex(1))
               End If
 
               If Not IsNothing(meltDump) Then
                   If eltSeason Is Nothing = False Then
                       If FindPeak = True Then
-                          eltValue = myQZs(lngWY).AsXML2("peak", False)
+                          eltValue = newQZ.AsXML2("peak", False)
                           eltValue.RemoveAttribute("wy")
                       Else
-                          eltValue = myQZs(lngWY).AsXML2("average", False)
+                          eltValue = newQZ.AsXML2("average", False)
                       End If
                       eltSeason.InsertBefore(meltDump.OwnerDocument.ImportNode(eltValue, True), eltSeason.FirstChild)
                   End If

@@ -456,6 +456,25 @@ Public Class EvaluateTests
         Dim c = Crit(spanType:=2, yearOne:="2002", seasonFrom:=day, seasonTo:=day, duration:=Dur(days, 4, 2))
         Assert.Equal(expected, c.Evaluate(ThreeYears(), "").Single.Q, 9)
     End Sub
+    <Fact>
+    Public Sub PlainDaysKeepEachDailyValue()
+        ' every day of WY 2001 to 2003, flow = day of the water year + 1000 per year after 2001
+        Dim data = ThreeYears(dump:=False)
+        data.ClearBounds()
+        Dim r = data.QueryPlainDays(True)
+        Assert.Equal(3 * 365, r.Length)
+        Assert.Equal({1.0, 2, 3, 4}, r.Take(4).Select(Function(q) q.Q))
+    End Sub
+    <Fact>
+    Public Sub PlainDaysOfAOneDaySeasonWithTheArrayDump()
+        ' 1 March of each water year: 152 + 1000 k
+        Dim data = ThreeYears()
+        data.ClearBounds()
+        Dim day As New MonthDay
+        day.SetMonthDay("03/01")
+        data.SetSeasonBounds(day, day.Clone)
+        Assert.Equal({152.0, 1152, 2152}, data.QueryPlainDays(True).Select(Function(q) q.Q))
+    End Sub
     <Theory>
     <InlineData(False, "01239")>
     <InlineData(True, "62.5")>
