@@ -215,6 +215,10 @@ Partial Public Class QZData
                     eltSeason.InsertBefore(Me.meltDump.OwnerDocument.ImportNode(eltValue, True), eltSeason.FirstChild)
                 End If
             End If
+        Else
+          ' A season whose end is not after its start, with one-day seasons off, is not calculated
+          ' and takes no slot.
+          Continue For
         End If
 
         lngFN = lngFN + 1
@@ -599,6 +603,10 @@ Partial Public Class QZData
 
                 myQZs(lngFN - 1).StageMeaningful = Me.mblnHasStageData
 
+        Else
+          ' A season whose end is not after its start, with one-day seasons off, is not calculated
+          ' and takes no slot.
+          Continue For
         End If
 
         If Not IsNothing(meltDump) Then

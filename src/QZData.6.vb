@@ -119,6 +119,10 @@ Partial Public Class QZData
                     End If
                     objDispatch(ix) = DurationCalc(lngSeasonIndex, lngDays, objDOI, eltSeason)
                     objDispatch(ix).StageMeaningful = mblnHasStageData
+                Else
+                    ' A season whose end is not after its start, with one-day seasons off, is not
+                    ' calculated and takes no slot.
+                    Continue For
                 End If
 
                 If Not IsNothing(meltDump) Then

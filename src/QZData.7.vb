@@ -380,6 +380,10 @@ NextX:
                     If Not IsNothing(meltDump) Then QCSeasonDump(lngSeasonIndex, lngWY, Days, ParmSelection, eltSeason)
                     qzResults(lngTimeSeriesCount - 1) = ChangeCalc(lngSeasonIndex, Threshold, Days, CalcType, ParmSelection, True, eltSeason)
                     qzResults(lngTimeSeriesCount - 1).StageMeaningful = mblnHasStageData
+                Else
+                    ' A season whose end is not after its start, with one-day seasons off, is not
+                    ' calculated and takes no slot.
+                    Continue For
                 End If
 
                 If Not IsNothing(meltDump) Then

@@ -456,6 +456,19 @@ Public Class EvaluateTests
         Dim c = Crit(spanType:=2, yearOne:="2002", seasonFrom:=day, seasonTo:=day, duration:=Dur(days, 4, 2))
         Assert.Equal(expected, c.Evaluate(ThreeYears(), "").Single.Q, 9)
     End Sub
+    <Theory>
+    <InlineData("", "", 152.0)>
+    <InlineData("dur", "", 153.0)>
+    <InlineData("", "roc", 151.0)>
+    <InlineData("dur", "roc", 152.0)>
+    Public Sub SeasonEndingOnItsStartDayInANonLeapYearIsLeftOut(dur As String, roc As String, expected As Double)
+        ' flow = day of the water year, WY 2003 to 2005; 28 to 29 February is one day in 2003 and 2005,
+        ' so only 2004 counts (-50 % asks for the mean over the years): peak 152 (29 February), largest
+        ' 3-day mean 153, no fall over 0.5 from 28 February (151), or the 3-day mean starting 28 February (152)
+        Dim c = Crit(exceed:="-50", seasonFrom:="02/28", seasonTo:="02/29", duration:=If(dur = "", "", DurMeanMax),
+                     change:=If(roc = "", "", Change("Q", -1, 0.5, 2)))
+        Assert.Equal(expected, c.Evaluate(Load(#10/1/2002#, #9/30/2005#, Function(d) DayOfWY(d)), "").Single.Q, 9)
+    End Sub
     <Fact>
     Public Sub PlainDaysKeepEachDailyValue()
         ' every day of WY 2001 to 2003, flow = day of the water year + 1000 per year after 2001
