@@ -231,6 +231,10 @@ Partial Public Class QZData
 
     Next
 
+    ' With no season calculated, the peaks are one empty entry, which the caller reports as no
+    ' result.
+    If lngFN = 1 Then ReDim myQZs(0)
+
     If FindPeak = False Then
       ' When no season contributed, both the sum and the count are zero, so the Double division
       ' yields NaN rather than raising an error.
@@ -252,13 +256,14 @@ Partial Public Class QZData
         meltDump.SetAttribute("missingwy", Me.GetAllMissingWY())
       End If
 
-      ' The annual block follows all season blocks, with one value per element of the returned
-      ' array.
+      ' The annual block follows all season blocks, with one value per calculated peak, or the
+      ' single mean.
       eltAverage = CType(meltDump.AppendChild(Me.meltDump.OwnerDocument.CreateElement("annual")), System.Xml.XmlElement)
 
-      For lngWY = 1 To myQZs.GetUpperBound(0) + 1
+      For lngWY = 1 To If(FindPeak, lngFN - 1, 1)
 
-        lngWY2 = CInt(lngWY) + mlngWaterYearBounds(0) - 1
+        ' The array holds calculated seasons only, so a peak takes the water year of its date.
+        lngWY2 = If(FindPeak, GetWYFromQZ(myQZs(lngWY - 1)), lngWY + mlngWaterYearBounds(0) - 1)
 
         eltValue = CType(eltAverage.AppendChild(eltAverage.OwnerDocument.CreateElement("value")), System.Xml.XmlElement)
         ' The annual value is dated the day after the season's last day.
@@ -691,6 +696,10 @@ Partial Public Class QZData
 
     Next
 
+    ' With no season calculated, the result is one empty entry, which the caller reports as no
+    ' result.
+    If lngFN = 1 Then ReDim myQZs(0)
+
     Dim strMissingWY As String = ""
 
     If Not IsNothing(meltDump) Then
@@ -721,7 +730,10 @@ Partial Public Class QZData
 
       For lngWY = 0 To myQZs.GetUpperBound(0)
 
-        lngWY2 = mlngWaterYearBounds(0) + lngWY
+        ' The array holds calculated seasons only, so each result takes the water year of its
+        ' date; the one empty entry left when none was calculated is not listed.
+        If myQZs(lngWY) Is Nothing Then Exit For
+        lngWY2 = GetWYFromQZ(myQZs(lngWY))
 
         eltValue = CType(eltAnnual.AppendChild(eltAnnual.OwnerDocument.CreateElement("value")), System.Xml.XmlElement)
         eltValue.SetAttribute("date",

@@ -51,7 +51,7 @@ Partial Public Class QZData
         If objDOI.DurationOfInundation = 0 Then objDOI.DurationOfInundation = 1
 
         ' ReDim Preserve later trims this to the years actually calculated. If no year is
-        ' calculated, the array keeps this length with empty entries.
+        ' calculated, it becomes one empty entry after the loop.
         ReDim objDispatch(mlngWaterYearBounds(1) - mlngWaterYearBounds(0))
 
         If Not IsNothing(meltDump) Then
@@ -167,16 +167,21 @@ Partial Public Class QZData
             End If
         Next
 
+        ' With no year calculated, the result is one empty entry, which the caller reports as no
+        ' result.
+        If ix = 0 Then ReDim objDispatch(0)
+
         eltAnnual = Nothing
         If Not IsNothing(meltDump) Then
             ' The annual section repeats each result with its water year as a flat list after all
             ' season sections.
             eltAnnual = CType(meltDump.AppendChild(meltDump.OwnerDocument.CreateElement("annual")), XmlElement)
 
-            For lngIndex = 0 To objDispatch.GetUpperBound(0)
-                lngWY = mlngWaterYearBounds(0) + lngIndex
+            ' The array holds calculated years only, so each result takes the water year of its date.
+            For lngIndex = 0 To ix - 1
+                lngWY = GetWYFromQZ(objDispatch(lngIndex))
                 eltValueQ = CType(eltAnnual.AppendChild(eltAnnual.OwnerDocument.CreateElement("value")), XmlElement)
-                ' An empty entry in the result array is reported here with the localized resource
+                ' An empty entry in the result array would be reported with the localized resource
                 ' message rather than as a null reference.
                 Try
                     eltValueQ.SetAttribute("date", DateTimeHelper.ToString(objDispatch(lngIndex).CalendarDate))

@@ -335,7 +335,7 @@ NextX:
 
 		mParmSelection = ParmSelection
 		' One slot per water year to start with. The ReDim Preserve for each season trims the
-		' array to the results produced so far.
+		' array to the results produced so far; with none, it becomes one empty entry below.
 		ReDim qzResults(mlngWaterYearBounds(1) - mlngWaterYearBounds(0))
 
         If Not IsNothing(meltDump) Then
@@ -438,12 +438,16 @@ NextX:
             End If
         Next lngYearIndex
 
+        ' With no season calculated, the result is one empty entry, which the caller reports as no
+        ' result.
+        If lngTimeSeriesCount = 1 Then ReDim qzResults(0)
+
         If Not IsNothing(meltDump) Then
-            ' The annual element lists each result with its water year, taken as the first water
-            ' year plus the result's position in the array.
+            ' The annual element lists each calculated result with the water year of its date, as
+            ' the array holds calculated seasons only.
             Dim eltAnnual As XmlElement = meltDump.AppendChild(meltDump.OwnerDocument.CreateElement("annual"))
-            For lngYearIndex = 0 To (UBound(qzResults) - LBound(qzResults))
-                lngWY = (mlngWaterYearBounds(0) + lngYearIndex)
+            For lngYearIndex = 0 To lngTimeSeriesCount - 2
+                lngWY = GetWYFromQZ(qzResults(lngYearIndex))
 
                 eltValue1 = eltAnnual.AppendChild(eltAnnual.OwnerDocument.CreateElement("value"))
                 eltValue1.SetAttribute("date", DateTimeHelper.ToString(qzResults(lngYearIndex).CalendarDate))

@@ -85,6 +85,17 @@ Public Class ArraysTests
         Assert.Equal(D(-901, 205, -901), Days("/RUN1/SUST/FLOW//1DAY/T3 - SEASONAL RESULTS/", #4/4/2002#, 3))
     End Sub
 
+    <Theory>
+    <InlineData(False, False)>
+    <InlineData(True, False)>
+    <InlineData(False, True)>
+    <InlineData(True, True)>
+    Public Sub AnnualValuesOfARangeStartingBeforeTheRecordCarryTheirOwnWaterYears(dur As Boolean, roc As Boolean)
+        ' Water years 2000 to 2003: the 2000 season lies before the record, so 2001 to 2003 are calculated.
+        RunArrays(LoadRecord(), MakeCriterion("WY", dur, roc, exceed:="50", durType:=256, yearFrom:="2000", yearTo:="2003"), QZData.enuArraysFormat.afXML)
+        Assert.Equal({"2001", "2002", "2003"}, Texts(CriterionElement("WY"), "annual/value/@wy"))
+    End Sub
+
     <Fact>
     Public Sub RateOfChangeRunWritesExtractsDifferencesAndResults()
         Dim qz = LoadRecord()

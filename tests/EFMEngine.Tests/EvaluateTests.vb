@@ -369,8 +369,7 @@ Public Class EvaluateTests
     <InlineData(0, "", "", "abc", 713, "01200")>
     Public Sub EvaluateErrors(spanType As Integer, yearOne As String, query As String, exceed As String, number As Integer, text As String)
         Dim c = Crit(spanType:=spanType, yearOne:=yearOne, duration:=If(query = "", "", DurMeanMax), exceed:=If(exceed = "", Nothing, exceed))
-        ' without an array dump: with one, the annual dump of the duration query meets the empty year first
-        Assert.Equal(Tuple.Create(number, DefaultText(text)), Raised(c, ThreeYears(dump:=False)))
+        Assert.Equal(Tuple.Create(number, DefaultText(text)), Raised(c, ThreeYears()))
     End Sub
 
     <Theory>
@@ -455,6 +454,17 @@ Public Class EvaluateTests
         ' from 1 October 2001 is WY 2002, 365 days, flows 1001..1365
         Dim c = Crit(spanType:=2, yearOne:="2002", seasonFrom:=day, seasonTo:=day, duration:=Dur(days, 4, 2))
         Assert.Equal(expected, c.Evaluate(ThreeYears(), "").Single.Q, 9)
+    End Sub
+    <Theory>
+    <InlineData(2, "dur", "", Nothing, 710, "01201")>
+    <InlineData(2, "", "roc", Nothing, 710, "01201")>
+    <InlineData(2, "dur", "roc", Nothing, 710, "01201")>
+    <InlineData(1, "", "", "50", 5, "01232")>
+    Public Sub NoSeasonOnRecordFindsNothing(spanType As Integer, dur As String, roc As String, exceed As String, number As Integer, text As String)
+        ' water year 2010, or 2010 to 2012, lies after the record; the array dump is on
+        Dim c = Crit(spanType:=spanType, yearOne:="2010", yearFrom:="2010", yearTo:="2012", exceed:=exceed, seasonFrom:="03/01", seasonTo:="03/05",
+                     duration:=If(dur = "", "", DurMeanMax), change:=If(roc = "", "", Change("Q", -1, 0.5, 2)))
+        Assert.Equal(Tuple.Create(number, DefaultText(text)), Raised(c, ThreeYears()))
     End Sub
     <Theory>
     <InlineData("", "", 152.0)>
