@@ -102,14 +102,14 @@ Partial Public Class QZData
                 ElseIf mblnOneDaySeason AndAlso lngSeasonIndex(1) = lngSeasonIndex(0) Then
                     ReDim Preserve objDispatch(ix)
                     lngDays = CType(objDOI.DurationOfInundation, Integer)
-                    ' These checks compare the formatted text, so the bound must format exactly as
-                    ' "02/01" or "10/01". In a non-leap year a 29-day February window becomes 28
-                    ' days, ending Feb 28. A 366-day window from 10/01 becomes 365 days unless the
-                    ' following calendar year is a leap year.
+                    ' The February check compares the formatted text, so the bound must format
+                    ' exactly as "02/01". In a non-leap year a 29-day February window becomes 28
+                    ' days, ending Feb 28. A 366-day window becomes 365 days unless the following
+                    ' calendar year is a leap year, the length the bound check passed.
                     If mSeasonBounds(0).Formatted = "02/01" AndAlso objDOI.DurationOfInundation = 29 Then
                         lngDaysInYear = mSeasonBounds(0).AsCalendarYear(lngWY)
                         If Not IsLeapYear(lngDaysInYear) Then lngDays -= 1
-                    ElseIf mSeasonBounds(0).Formatted = "10/01" AndAlso objDOI.DurationOfInundation = 366 Then
+                    ElseIf objDOI.DurationOfInundation = 366 Then
                         lngDaysInYear = mSeasonBounds(0).AsCalendarYear(lngWY + 1)
                         If Not IsLeapYear(lngDaysInYear) Then lngDays -= 1
                     End If

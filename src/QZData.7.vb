@@ -198,12 +198,12 @@ Partial Public Class QZData
                     lngDays = DurationDays
                     ' A one-day season is averaged over lngDays, which is shortened to fit the
                     ' real length of the month or year. Example: from 02/01 with 29 days, a
-                    ' non-leap year gives 28.
+                    ' non-leap year gives 28; 366 days give the length the bounds check passed.
                     If mSeasonBounds(0).Formatted = "02/01" AndAlso DurationDays = 29 Then
                         If Not IsLeapYear(mSeasonBounds(0).AsCalendarYear(lngWY)) Then
                             lngDays = lngDays - 1
                         End If
-                    ElseIf mSeasonBounds(0).Formatted = "10/01" AndAlso DurationDays = 366 Then
+                    ElseIf DurationDays = 366 Then
                         If Not IsLeapYear(mSeasonBounds(0).AsCalendarYear(lngWY + 1)) Then
                             lngDays = lngDays - 1
                         End If

@@ -449,11 +449,16 @@ Public Class EvaluateTests
     <Theory>
     <InlineData("02/01", 29, 1137.5)>
     <InlineData("10/01", 366, 1183.0)>
+    <InlineData("04/01", 366, 613795 / 365)>
     Public Sub OneDaySeasonDurationFitsTheMonthOrYear(day As String, days As Integer, expected As Double)
         ' 29 days from 1 February is February itself: 28 days in 2002, flows 1124..1151; 366 days
-        ' from 1 October 2001 is WY 2002, 365 days, flows 1001..1365
+        ' from 1 October 2001 is WY 2002, 365 days, flows 1001..1365; from 1 April 2002 365 days,
+        ' flows 1183..1365 and 2001..2182
         Dim c = Crit(spanType:=2, yearOne:="2002", seasonFrom:=day, seasonTo:=day, duration:=Dur(days, 4, 2))
         Assert.Equal(expected, c.Evaluate(ThreeYears(), "").Single.Q, 9)
+        ' the same as a duration curve of the one year
+        c = Crit(spanType:=1, yearFrom:="2002", yearTo:="2002", exceed:="50", isFreq:=False, seasonFrom:=day, seasonTo:=day, duration:=$"<Days>{days}</Days><Type>256</Type>")
+        Assert.Equal(expected, c.Evaluate(ThreeYears(name:="rec2.txt"), "").Single.Q, 9)
     End Sub
     <Theory>
     <InlineData(2, "dur", "", Nothing, 710, "01201")>
