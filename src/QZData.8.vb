@@ -692,7 +692,7 @@ Partial Public Class QZData
 
          ' Any empty trial, or any trial holding a missing value for the selected parameter, marks
          ' the whole result missing. In that case the threshold scan is skipped.
-         For lngPickIndex = QZTrial.GetUpperBound(0) To 1 Step -1
+         For lngPickIndex = QZTrial.GetUpperBound(0) To 0 Step -1
             ' missing data
             If QZTrial(lngPickIndex) Is Nothing Then
                blnTrialMissing = True

@@ -485,6 +485,15 @@ Public Class EvaluateTests
         Assert.Equal(expected, c.Evaluate(Load(#10/1/2002#, #9/30/2005#, Function(d) DayOfWY(d)), "").Single.Q, 9)
     End Sub
     <Fact>
+    Public Sub DurationAndChangeLeavesOutAYearMissingTheSeasonsFirstDay()
+        ' 3-day means from 1..6 March rise 1 a day, so no rise over 1.8: each year gives the mean
+        ' starting 1 March, 153 + 1000 k; 1 March 2002 is missing, so WY 2002 is left out of the mean
+        Dim c = Crit(exceed:="-50", seasonFrom:="03/01", seasonTo:="03/05", duration:=DurMeanMax, change:=Change("Q", 1, 1.8, 2))
+        Dim r = c.Evaluate(Load(#10/1/2000#, #9/30/2003#, Function(d) If(d = #3/1/2002#, -901, DayOfWY(d) + 1000 * (WY(d) - 2001)), checkMissing:=True), "")
+        Assert.Equal(1153.0, r.Single.Q, 9)
+        Assert.Equal("2002", c.GetSummaryDataDump.SelectSingleNode("Relationship/@missingwy").Value)
+    End Sub
+    <Fact>
     Public Sub PlainDaysKeepEachDailyValue()
         ' every day of WY 2001 to 2003, flow = day of the water year + 1000 per year after 2001
         Dim data = ThreeYears(dump:=False)
