@@ -416,7 +416,11 @@ NextX:
                             End If
                         End If
                     ElseIf mblnHasStageData Then
-                        eltValue1.InnerText = qzResults(lngTimeSeriesCount - 1).Z.ToString("0.###############", getCulture)
+                        If mblnCheckMissing AndAlso qzResults(lngTimeSeriesCount - 1).HasMissingDataZ Then
+                            eltValue1.InnerText = ""
+                        Else
+                            eltValue1.InnerText = qzResults(lngTimeSeriesCount - 1).Z.ToString("0.###############", getCulture)
+                        End If
                         eltValue2 = eltResult.AppendChild(eltResult.OwnerDocument.CreateElement("val2"))
                         eltValue2.SetAttribute("date", DateTimeHelper.ToString(qzResults(lngTimeSeriesCount - 1).CalendarDate))
                         If mblnCheckMissing Then

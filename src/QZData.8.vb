@@ -217,8 +217,9 @@ Partial Public Class QZData
                                                           eltSeason.FirstChild),
                                    System.Xml.XmlElement)
                   eltTrial.SetAttribute("end", DateTimeHelper.ToString(QZTrial(lngIdx1 - 1).CalendarDate))
-                  ' was this the selected value for the season?
-                  If QZTrial(lngIdx1 - 1) Is oQZRet AndAlso Not blnQMissing Then
+                  ' was this the selected value for the season? The result is a clone, so the trial
+                  ' is matched by its date and value.
+                  If QZTrial(lngIdx1 - 1).CalendarDate = oQZRet.CalendarDate AndAlso QZTrial(lngIdx1 - 1).Q = oQZRet.Q AndAlso Not blnQMissing Then
                      eltTrial.SetAttribute("sel", CStr(-1))
                   End If
                   '
