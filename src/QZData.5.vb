@@ -215,6 +215,10 @@ Partial Public Class QZData
                     eltSeason.InsertBefore(Me.meltDump.OwnerDocument.ImportNode(eltValue, True), eltSeason.FirstChild)
                 End If
             End If
+        Else
+          ' A season whose end is not after its start, with one-day seasons off, is not calculated
+          ' and takes no slot.
+          Continue For
         End If
 
         lngFN = lngFN + 1
@@ -226,6 +230,10 @@ Partial Public Class QZData
       End If
 
     Next
+
+    ' With no season calculated, the peaks are one empty entry, which the caller reports as no
+    ' result.
+    If lngFN = 1 Then ReDim myQZs(0)
 
     If FindPeak = False Then
       ' When no season contributed, both the sum and the count are zero, so the Double division
@@ -248,13 +256,14 @@ Partial Public Class QZData
         meltDump.SetAttribute("missingwy", Me.GetAllMissingWY())
       End If
 
-      ' The annual block follows all season blocks, with one value per element of the returned
-      ' array.
+      ' The annual block follows all season blocks, with one value per calculated peak, or the
+      ' single mean.
       eltAverage = CType(meltDump.AppendChild(Me.meltDump.OwnerDocument.CreateElement("annual")), System.Xml.XmlElement)
 
-      For lngWY = 1 To myQZs.GetUpperBound(0) + 1
+      For lngWY = 1 To If(FindPeak, lngFN - 1, 1)
 
-        lngWY2 = CInt(lngWY) + mlngWaterYearBounds(0) - 1
+        ' The array holds calculated seasons only, so a peak takes the water year of its date.
+        lngWY2 = If(FindPeak, GetWYFromQZ(myQZs(lngWY - 1)), lngWY + mlngWaterYearBounds(0) - 1)
 
         eltValue = CType(eltAverage.AppendChild(eltAverage.OwnerDocument.CreateElement("value")), System.Xml.XmlElement)
         ' The annual value is dated the day after the season's last day.
@@ -415,11 +424,12 @@ Partial Public Class QZData
 
               If Not IsNothing(meltDump) Then
                   If Not IsNothing(eltSeason) Then
+                      ' The season's one day, just copied, is both its peak and its mean.
                       If FindPeak = True Then
-                          eltValue = myQZs(lngWY).AsXML2("peak", False)
+                          eltValue = myQZs(lngFN).AsXML2("peak", False)
                           eltValue.RemoveAttribute("wy")
                       Else
-                          eltValue = myQZs(lngWY).AsXML2("average", False)
+                          eltValue = myQZs(lngFN).AsXML2("average", False)
                       End If
                       eltSeason.InsertBefore(meltDump.OwnerDocument.ImportNode(eltValue, True), eltSeason.FirstChild)
                   End If
@@ -452,20 +462,21 @@ Partial Public Class QZData
 
           Next
 
+              ' The season's peak or mean is for the dump alone; the daily values stay as copied.
               If FindPeak = True Then
-                  myQZs(lngWY) = Me.GetExtremum(lngSeasonIndex(0), lngSeasonIndex(1), True)
+                  newQZ = Me.GetExtremum(lngSeasonIndex(0), lngSeasonIndex(1), True)
               Else
                   'find ave
-                  myQZs(lngWY) = Me.GetMeans(lngSeasonIndex(0), lngSeasonIndex(1))
+                  newQZ = Me.GetMeans(lngSeasonIndex(0), lngSeasonIndex(1))
               End If
 
               If Not IsNothing(meltDump) Then
                   If eltSeason Is Nothing = False Then
                       If FindPeak = True Then
-                          eltValue = myQZs(lngWY).AsXML2("peak", False)
+                          eltValue = newQZ.AsXML2("peak", False)
                           eltValue.RemoveAttribute("wy")
                       Else
-                          eltValue = myQZs(lngWY).AsXML2("average", False)
+                          eltValue = newQZ.AsXML2("average", False)
                       End If
                       eltSeason.InsertBefore(meltDump.OwnerDocument.ImportNode(eltValue, True), eltSeason.FirstChild)
                   End If
@@ -597,6 +608,10 @@ Partial Public Class QZData
 
                 myQZs(lngFN - 1).StageMeaningful = Me.mblnHasStageData
 
+        Else
+          ' A season whose end is not after its start, with one-day seasons off, is not calculated
+          ' and takes no slot.
+          Continue For
         End If
 
         If Not IsNothing(meltDump) Then
@@ -681,6 +696,10 @@ Partial Public Class QZData
 
     Next
 
+    ' With no season calculated, the result is one empty entry, which the caller reports as no
+    ' result.
+    If lngFN = 1 Then ReDim myQZs(0)
+
     Dim strMissingWY As String = ""
 
     If Not IsNothing(meltDump) Then
@@ -711,7 +730,10 @@ Partial Public Class QZData
 
       For lngWY = 0 To myQZs.GetUpperBound(0)
 
-        lngWY2 = mlngWaterYearBounds(0) + lngWY
+        ' The array holds calculated seasons only, so each result takes the water year of its
+        ' date; the one empty entry left when none was calculated is not listed.
+        If myQZs(lngWY) Is Nothing Then Exit For
+        lngWY2 = GetWYFromQZ(myQZs(lngWY))
 
         eltValue = CType(eltAnnual.AppendChild(eltAnnual.OwnerDocument.CreateElement("value")), System.Xml.XmlElement)
         eltValue.SetAttribute("date",

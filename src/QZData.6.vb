@@ -51,7 +51,7 @@ Partial Public Class QZData
         If objDOI.DurationOfInundation = 0 Then objDOI.DurationOfInundation = 1
 
         ' ReDim Preserve later trims this to the years actually calculated. If no year is
-        ' calculated, the array keeps this length with empty entries.
+        ' calculated, it becomes one empty entry after the loop.
         ReDim objDispatch(mlngWaterYearBounds(1) - mlngWaterYearBounds(0))
 
         If Not IsNothing(meltDump) Then
@@ -102,14 +102,14 @@ Partial Public Class QZData
                 ElseIf mblnOneDaySeason AndAlso lngSeasonIndex(1) = lngSeasonIndex(0) Then
                     ReDim Preserve objDispatch(ix)
                     lngDays = CType(objDOI.DurationOfInundation, Integer)
-                    ' These checks compare the formatted text, so the bound must format exactly as
-                    ' "02/01" or "10/01". In a non-leap year a 29-day February window becomes 28
-                    ' days, ending Feb 28. A 366-day window from 10/01 becomes 365 days unless the
-                    ' following calendar year is a leap year.
+                    ' The February check compares the formatted text, so the bound must format
+                    ' exactly as "02/01". In a non-leap year a 29-day February window becomes 28
+                    ' days, ending Feb 28. A 366-day window becomes 365 days unless the following
+                    ' calendar year is a leap year, the length the bound check passed.
                     If mSeasonBounds(0).Formatted = "02/01" AndAlso objDOI.DurationOfInundation = 29 Then
                         lngDaysInYear = mSeasonBounds(0).AsCalendarYear(lngWY)
                         If Not IsLeapYear(lngDaysInYear) Then lngDays -= 1
-                    ElseIf mSeasonBounds(0).Formatted = "10/01" AndAlso objDOI.DurationOfInundation = 366 Then
+                    ElseIf objDOI.DurationOfInundation = 366 Then
                         lngDaysInYear = mSeasonBounds(0).AsCalendarYear(lngWY + 1)
                         If Not IsLeapYear(lngDaysInYear) Then lngDays -= 1
                     End If
@@ -119,6 +119,10 @@ Partial Public Class QZData
                     End If
                     objDispatch(ix) = DurationCalc(lngSeasonIndex, lngDays, objDOI, eltSeason)
                     objDispatch(ix).StageMeaningful = mblnHasStageData
+                Else
+                    ' A season whose end is not after its start, with one-day seasons off, is not
+                    ' calculated and takes no slot.
+                    Continue For
                 End If
 
                 If Not IsNothing(meltDump) Then
@@ -163,16 +167,21 @@ Partial Public Class QZData
             End If
         Next
 
+        ' With no year calculated, the result is one empty entry, which the caller reports as no
+        ' result.
+        If ix = 0 Then ReDim objDispatch(0)
+
         eltAnnual = Nothing
         If Not IsNothing(meltDump) Then
             ' The annual section repeats each result with its water year as a flat list after all
             ' season sections.
             eltAnnual = CType(meltDump.AppendChild(meltDump.OwnerDocument.CreateElement("annual")), XmlElement)
 
-            For lngIndex = 0 To objDispatch.GetUpperBound(0)
-                lngWY = mlngWaterYearBounds(0) + lngIndex
+            ' The array holds calculated years only, so each result takes the water year of its date.
+            For lngIndex = 0 To ix - 1
+                lngWY = GetWYFromQZ(objDispatch(lngIndex))
                 eltValueQ = CType(eltAnnual.AppendChild(eltAnnual.OwnerDocument.CreateElement("value")), XmlElement)
-                ' An empty entry in the result array is reported here with the localized resource
+                ' An empty entry in the result array would be reported with the localized resource
                 ' message rather than as a null reference.
                 Try
                     eltValueQ.SetAttribute("date", DateTimeHelper.ToString(objDispatch(lngIndex).CalendarDate))

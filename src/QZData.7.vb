@@ -198,12 +198,12 @@ Partial Public Class QZData
                     lngDays = DurationDays
                     ' A one-day season is averaged over lngDays, which is shortened to fit the
                     ' real length of the month or year. Example: from 02/01 with 29 days, a
-                    ' non-leap year gives 28.
+                    ' non-leap year gives 28; 366 days give the length the bounds check passed.
                     If mSeasonBounds(0).Formatted = "02/01" AndAlso DurationDays = 29 Then
                         If Not IsLeapYear(mSeasonBounds(0).AsCalendarYear(lngWY)) Then
                             lngDays = lngDays - 1
                         End If
-                    ElseIf mSeasonBounds(0).Formatted = "10/01" AndAlso DurationDays = 366 Then
+                    ElseIf DurationDays = 366 Then
                         If Not IsLeapYear(mSeasonBounds(0).AsCalendarYear(lngWY + 1)) Then
                             lngDays = lngDays - 1
                         End If
@@ -335,7 +335,7 @@ NextX:
 
 		mParmSelection = ParmSelection
 		' One slot per water year to start with. The ReDim Preserve for each season trims the
-		' array to the results produced so far.
+		' array to the results produced so far; with none, it becomes one empty entry below.
 		ReDim qzResults(mlngWaterYearBounds(1) - mlngWaterYearBounds(0))
 
         If Not IsNothing(meltDump) Then
@@ -380,6 +380,10 @@ NextX:
                     If Not IsNothing(meltDump) Then QCSeasonDump(lngSeasonIndex, lngWY, Days, ParmSelection, eltSeason)
                     qzResults(lngTimeSeriesCount - 1) = ChangeCalc(lngSeasonIndex, Threshold, Days, CalcType, ParmSelection, True, eltSeason)
                     qzResults(lngTimeSeriesCount - 1).StageMeaningful = mblnHasStageData
+                Else
+                    ' A season whose end is not after its start, with one-day seasons off, is not
+                    ' calculated and takes no slot.
+                    Continue For
                 End If
 
                 If Not IsNothing(meltDump) Then
@@ -412,7 +416,11 @@ NextX:
                             End If
                         End If
                     ElseIf mblnHasStageData Then
-                        eltValue1.InnerText = qzResults(lngTimeSeriesCount - 1).Z.ToString("0.###############", getCulture)
+                        If mblnCheckMissing AndAlso qzResults(lngTimeSeriesCount - 1).HasMissingDataZ Then
+                            eltValue1.InnerText = ""
+                        Else
+                            eltValue1.InnerText = qzResults(lngTimeSeriesCount - 1).Z.ToString("0.###############", getCulture)
+                        End If
                         eltValue2 = eltResult.AppendChild(eltResult.OwnerDocument.CreateElement("val2"))
                         eltValue2.SetAttribute("date", DateTimeHelper.ToString(qzResults(lngTimeSeriesCount - 1).CalendarDate))
                         If mblnCheckMissing Then
@@ -434,12 +442,16 @@ NextX:
             End If
         Next lngYearIndex
 
+        ' With no season calculated, the result is one empty entry, which the caller reports as no
+        ' result.
+        If lngTimeSeriesCount = 1 Then ReDim qzResults(0)
+
         If Not IsNothing(meltDump) Then
-            ' The annual element lists each result with its water year, taken as the first water
-            ' year plus the result's position in the array.
+            ' The annual element lists each calculated result with the water year of its date, as
+            ' the array holds calculated seasons only.
             Dim eltAnnual As XmlElement = meltDump.AppendChild(meltDump.OwnerDocument.CreateElement("annual"))
-            For lngYearIndex = 0 To (UBound(qzResults) - LBound(qzResults))
-                lngWY = (mlngWaterYearBounds(0) + lngYearIndex)
+            For lngYearIndex = 0 To lngTimeSeriesCount - 2
+                lngWY = GetWYFromQZ(qzResults(lngYearIndex))
 
                 eltValue1 = eltAnnual.AppendChild(eltAnnual.OwnerDocument.CreateElement("value"))
                 eltValue1.SetAttribute("date", DateTimeHelper.ToString(qzResults(lngYearIndex).CalendarDate))

@@ -217,8 +217,9 @@ Partial Public Class QZData
                                                           eltSeason.FirstChild),
                                    System.Xml.XmlElement)
                   eltTrial.SetAttribute("end", DateTimeHelper.ToString(QZTrial(lngIdx1 - 1).CalendarDate))
-                  ' was this the selected value for the season?
-                  If QZTrial(lngIdx1 - 1) Is oQZRet AndAlso Not blnQMissing Then
+                  ' was this the selected value for the season? The result is a clone, so the trial
+                  ' is matched by its date and value.
+                  If QZTrial(lngIdx1 - 1).CalendarDate = oQZRet.CalendarDate AndAlso QZTrial(lngIdx1 - 1).Q = oQZRet.Q AndAlso Not blnQMissing Then
                      eltTrial.SetAttribute("sel", CStr(-1))
                   End If
                   '
@@ -692,7 +693,7 @@ Partial Public Class QZData
 
          ' Any empty trial, or any trial holding a missing value for the selected parameter, marks
          ' the whole result missing. In that case the threshold scan is skipped.
-         For lngPickIndex = QZTrial.GetUpperBound(0) To 1 Step -1
+         For lngPickIndex = QZTrial.GetUpperBound(0) To 0 Step -1
             ' missing data
             If QZTrial(lngPickIndex) Is Nothing Then
                blnTrialMissing = True

@@ -402,8 +402,7 @@ Public Class EvaluateTests
     <InlineData(0, "", "", "abc", 713, "01200")>
     Public Sub EvaluateErrors(spanType As Integer, yearOne As String, query As String, exceed As String, number As Integer, text As String)
         Dim c = Crit(spanType:=spanType, yearOne:=yearOne, duration:=If(query = "", "", DurMeanMax), exceed:=If(exceed = "", Nothing, exceed))
-        ' without an array dump: with one, the annual dump of the duration query meets the empty year first
-        Assert.Equal(Tuple.Create(number, DefaultText(text)), Raised(c, ThreeYears(dump:=False)))
+        Assert.Equal(Tuple.Create(number, DefaultText(text)), Raised(c, ThreeYears()))
     End Sub
 
     <Theory>
@@ -490,11 +489,68 @@ Public Class EvaluateTests
     <Theory>
     <InlineData("02/01", 29, 1137.5)>
     <InlineData("10/01", 366, 1183.0)>
+    <InlineData("04/01", 366, 613795 / 365)>
     Public Sub OneDaySeasonDurationFitsTheMonthOrYear(day As String, days As Integer, expected As Double)
         ' 29 days from 1 February is February itself: 28 days in 2002, flows 1124..1151; 366 days
-        ' from 1 October 2001 is WY 2002, 365 days, flows 1001..1365
+        ' from 1 October 2001 is WY 2002, 365 days, flows 1001..1365; from 1 April 2002 365 days,
+        ' flows 1183..1365 and 2001..2182
         Dim c = Crit(spanType:=2, yearOne:="2002", seasonFrom:=day, seasonTo:=day, duration:=Dur(days, 4, 2))
         Assert.Equal(expected, c.Evaluate(ThreeYears(), "").Single.Q, 9)
+        ' the same as a duration curve of the one year
+        c = Crit(spanType:=1, yearFrom:="2002", yearTo:="2002", exceed:="50", isFreq:=False, seasonFrom:=day, seasonTo:=day, duration:=$"<Days>{days}</Days><Type>256</Type>")
+        Assert.Equal(expected, c.Evaluate(ThreeYears(name:="rec2.txt"), "").Single.Q, 9)
+    End Sub
+    <Theory>
+    <InlineData(2, "dur", "", Nothing, 710, "01201")>
+    <InlineData(2, "", "roc", Nothing, 710, "01201")>
+    <InlineData(2, "dur", "roc", Nothing, 710, "01201")>
+    <InlineData(1, "", "", "50", 5, "01232")>
+    Public Sub NoSeasonOnRecordFindsNothing(spanType As Integer, dur As String, roc As String, exceed As String, number As Integer, text As String)
+        ' water year 2010, or 2010 to 2012, lies after the record; the array dump is on
+        Dim c = Crit(spanType:=spanType, yearOne:="2010", yearFrom:="2010", yearTo:="2012", exceed:=exceed, seasonFrom:="03/01", seasonTo:="03/05",
+                     duration:=If(dur = "", "", DurMeanMax), change:=If(roc = "", "", Change("Q", -1, 0.5, 2)))
+        Assert.Equal(Tuple.Create(number, DefaultText(text)), Raised(c, ThreeYears()))
+    End Sub
+    <Theory>
+    <InlineData("", "", 152.0)>
+    <InlineData("dur", "", 153.0)>
+    <InlineData("", "roc", 151.0)>
+    <InlineData("dur", "roc", 152.0)>
+    Public Sub SeasonEndingOnItsStartDayInANonLeapYearIsLeftOut(dur As String, roc As String, expected As Double)
+        ' flow = day of the water year, WY 2003 to 2005; 28 to 29 February is one day in 2003 and 2005,
+        ' so only 2004 counts (-50 % asks for the mean over the years): peak 152 (29 February), largest
+        ' 3-day mean 153, no fall over 0.5 from 28 February (151), or the 3-day mean starting 28 February (152)
+        Dim c = Crit(exceed:="-50", seasonFrom:="02/28", seasonTo:="02/29", duration:=If(dur = "", "", DurMeanMax),
+                     change:=If(roc = "", "", Change("Q", -1, 0.5, 2)))
+        Assert.Equal(expected, c.Evaluate(Load(#10/1/2002#, #9/30/2005#, Function(d) DayOfWY(d)), "").Single.Q, 9)
+    End Sub
+    <Fact>
+    Public Sub DurationAndChangeLeavesOutAYearMissingTheSeasonsFirstDay()
+        ' 3-day means from 1..6 March rise 1 a day, so no rise over 1.8: each year gives the mean
+        ' starting 1 March, 153 + 1000 k; 1 March 2002 is missing, so WY 2002 is left out of the mean
+        Dim c = Crit(exceed:="-50", seasonFrom:="03/01", seasonTo:="03/05", duration:=DurMeanMax, change:=Change("Q", 1, 1.8, 2))
+        Dim r = c.Evaluate(Load(#10/1/2000#, #9/30/2003#, Function(d) If(d = #3/1/2002#, -901, DayOfWY(d) + 1000 * (WY(d) - 2001)), checkMissing:=True), "")
+        Assert.Equal(1153.0, r.Single.Q, 9)
+        Assert.Equal("2002", c.GetSummaryDataDump.SelectSingleNode("Relationship/@missingwy").Value)
+    End Sub
+    <Fact>
+    Public Sub PlainDaysKeepEachDailyValue()
+        ' every day of WY 2001 to 2003, flow = day of the water year + 1000 per year after 2001
+        Dim data = ThreeYears(dump:=False)
+        data.ClearBounds()
+        Dim r = data.QueryPlainDays(True)
+        Assert.Equal(3 * 365, r.Length)
+        Assert.Equal({1.0, 2, 3, 4}, r.Take(4).Select(Function(q) q.Q))
+    End Sub
+    <Fact>
+    Public Sub PlainDaysOfAOneDaySeasonWithTheArrayDump()
+        ' 1 March of each water year: 152 + 1000 k
+        Dim data = ThreeYears()
+        data.ClearBounds()
+        Dim day As New MonthDay
+        day.SetMonthDay("03/01")
+        data.SetSeasonBounds(day, day.Clone)
+        Assert.Equal({152.0, 1152, 2152}, data.QueryPlainDays(True).Select(Function(q) q.Q))
     End Sub
     <Theory>
     <InlineData(False, "01239")>
