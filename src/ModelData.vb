@@ -1624,17 +1624,12 @@ Partial Public Class ModelData : Implements IDisposable
     End Sub
     Public Function GetMaxCritID() As Integer
         Dim oCrit As Criterion
-        Dim oCombo As ProjComboRel
-        GetMaxCritID = 0
         ' Criteria and combos share one counter, so the highest ID of either list is taken: IDs 1,
         ' 2 and 7 give 8, whatever the count.
+        GetMaxCritID = GetMaxComboID()
         For Each oCrit In mcolCriteria.Values
-            If oCrit.ID > GetMaxCritID Then GetMaxCritID = oCrit.ID
+            If oCrit.ID >= GetMaxCritID Then GetMaxCritID = oCrit.ID + 1
         Next
-        For Each oCombo In mcolComboRelationships.Values
-            If oCombo.ID > GetMaxCritID Then GetMaxCritID = oCombo.ID
-        Next
-        GetMaxCritID = GetMaxCritID + 1
     End Function
     Public Function GetMaxComboID() As Integer
         Dim oCombo As ProjComboRel
