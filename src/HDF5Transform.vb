@@ -2,8 +2,6 @@ Imports H5Assist
 Imports System.IO
 Imports System.Globalization
 Public Class HDF5Transform
-    Private Const cstrDateFormat As String = "MM/dd/yyyy hh:mm:ss"
-    Private AggregationMethod As AggregationTypes
     ''' <summary>
     ''' Gets the latest start date for a specified date.
     ''' </summary>
