@@ -454,7 +454,7 @@ Public Class HDF5Transform
     Public Function TransformFromUseMin(ByVal DateTimesIn() As Date, ByVal ValuesIn() As Double, ByVal IntervalInMinutes As Long, Optional ByVal NewIntervalInMinutes As Long = 1440, Optional HandleMissingData As Boolean = False) As SortedDictionary(Of Date, Double)
         Dim TimeCounter As Long = 1
         Dim j As Long
-        Dim sortedDictMney As New SortedDictionary(Of Date, Double) 'SortedDictionary that has a date (key) and the mean value (value) that coresspond to that date; the date is the end of that day
+        Dim sortedDictMin As New SortedDictionary(Of Date, Double) 'SortedDictionary that has a date (key) and the mean value (value) that coresspond to that date; the date is the end of that day
         Dim countValue As Double = 0 'data points for that period
         Dim PeriodMin As Double = 0
         Dim StartDate As Date
@@ -467,7 +467,7 @@ Public Class HDF5Transform
         Dim dateEnd As Date = DateTime(StartDate, TimeCounter, NewIntervalInMinutes, False)
         For i As Long = 0 To DateTimesIn.GetUpperBound(0)  'For each date and value in the native data
             If DateTimesIn(i) > datePrev AndAlso DateTimesIn(i) <= dateEnd Then
-                sortedDictMney.Add(dateEnd, -901)
+                sortedDictMin.Add(dateEnd, -901)
                 PeriodMin = 0
                 countValue = 0
                 For j = i To DateTimesIn.GetUpperBound(0)
@@ -493,7 +493,7 @@ Public Class HDF5Transform
                 Next
                 i = j - 1
                 If countValue > -901 Then
-                    sortedDictMney(dateEnd) = PeriodMin
+                    sortedDictMin(dateEnd) = PeriodMin
                 End If
                 datePrev = dateEnd
                 dateEnd = DateTime(StartDate, TimeCounter, NewIntervalInMinutes, True)
@@ -501,14 +501,14 @@ Public Class HDF5Transform
             ElseIf DateTimesIn(i) > dateEnd Then
                 ' No sample falls in this window (a gap): it stays -901, and sample i is looked at
                 ' again for the next window.
-                sortedDictMney.Add(dateEnd, -901)
+                sortedDictMin.Add(dateEnd, -901)
                 datePrev = dateEnd
                 dateEnd = DateTime(StartDate, TimeCounter, NewIntervalInMinutes, True)
                 TimeCounter = TimeCounter + 1
                 i = i - 1
             End If
         Next
-        Return sortedDictMney
+        Return sortedDictMin
     End Function
     ''' <summary>
     ''' Returns every step from the start through the end inclusive. The interval must be
