@@ -465,7 +465,7 @@ Public Class HDF5Import
             eltNode.SetAttribute("units", t.Units)
             eltNode.SetAttribute("rows", t.Rows.ToString)
             eltNode.SetAttribute("cols", t.Columns.ToString)
-            eltNode.SetAttribute("table_type", t.TableType.ToString)
+            eltNode.SetAttribute("table_type", t.TableType)
             eltHDF5ImportBase.SelectSingleNode("TimeSeriesTables").AppendChild(eltNode.CloneNode(True))
         Next
 
@@ -495,7 +495,7 @@ Public Class HDF5Import
 
         For i = 0 To Me.InputTimeSeriesValues.MissingDataIdentifiers.Count - 1
             eltNode = xmlDoc.CreateElement("Value")
-            eltNode.InnerText = Me.InputTimeSeriesValues.MissingDataIdentifiers.Item(i).ToString
+            eltNode.InnerText = Me.InputTimeSeriesValues.MissingDataIdentifiers.Item(i)
             eltHDF5ImportBase.SelectSingleNode("TimeSeriesValues/MissingDataIdentifiers").AppendChild(eltNode.CloneNode(True))
         Next
 
@@ -525,8 +525,8 @@ Public Class HDF5Import
 
         eltNode = xmlDoc.CreateElement("AssociateWithGroup")
         eltNode.SetAttribute("enabled", Me.FlowRegimeNaming.AssociateWithGroup.ToString.ToLower)
-        eltNode.SetAttribute("group_id", Me.FlowRegimeNaming.AssociateWithGroupID.ToString.ToLower)
-        eltNode.SetAttribute("group_name", Me.FlowRegimeNaming.AssociateWithGroupName.ToString)
+        eltNode.SetAttribute("group_id", Me.FlowRegimeNaming.AssociateWithGroupID.ToString)
+        eltNode.SetAttribute("group_name", Me.FlowRegimeNaming.AssociateWithGroupName)
         eltFlowRegimeNaming.AppendChild(eltNode.CloneNode(True))
 
         xmlElt.AppendChild(eltFlowRegimeNaming.CloneNode(True))
@@ -535,7 +535,7 @@ Public Class HDF5Import
         ' LimitArrays and its Selections element are always written, even when disabled or empty.
         eltTables = xmlDoc.CreateElement("LimitArrays")
         eltTables.AppendChild(xmlDoc.CreateElement("Selections"))
-        eltTables.SetAttribute("enabled", CStr(Me.LimitArraysOuput.ToString.ToLower))
+        eltTables.SetAttribute("enabled", Me.LimitArraysOuput.ToString.ToLower)
         For i = 0 To Me.ListLimitArraysSelectedColsRows.Count - 1
             eltNode = xmlDoc.CreateElement("Selection")
             eltNode.SetAttribute("value", Me.ListLimitArraysSelectedColsRows(i).ToString)
