@@ -548,10 +548,9 @@ Public Class HDF5Transform
                 hr.Dispose()
             End Try
             hr = Nothing
-            Dim toConvert As List(Of String) = datesFromFile.ToList()
             ' Date.Parse uses the current culture, so the stored strings must be in a format
             ' that culture accepts.
-            datesRead = toConvert.ConvertAll(Function(str) Date.Parse(str))
+            datesRead = datesFromFile.ToList().ConvertAll(Function(str) Date.Parse(str))
             ReDim datesFromFile(0)
             datesFromFile = Nothing
         End If
