@@ -4,7 +4,6 @@ Imports System.Reflection
 Imports System.Globalization
 Imports System.Windows.Forms
 Module ModHDF5
-    Const strHDF5TestFile As String = "C:\Users\Public\TestUser\EFM\HDF_test\Muncie.p03.hdf"
 
     Public Sub CrawlThrowUsingHECH5Assist(ByVal filPath As String, ByVal xmlDoc As Xml.XmlDocument)
         Dim oElmntReader As Xml.XmlElement
@@ -650,7 +649,6 @@ Module ModHDF5
             Dim DatainValue4LongArray(0) As Int64
             Dim DatainValue5SingleArray(0) As Single
             Dim DatainValue6SingleArray(0) As Double
-            Dim DatainValue7StringArray(0) As String
             Dim DatainValue32Int32Array(0, 0) As Int32
             Dim DatainValue34LongArray(0, 0) As Int64
             Dim DatainValue35SingleArray(0, 0) As Single
@@ -1384,7 +1382,6 @@ Module ModHDF5
     ''' </summary>
     Public Function GetHDFInfo(ByVal RelationshipID As String, ByVal index As Integer, ByVal ModelDataIn As ModelData,
                                ByVal HDF_ProjectDatabase As String) As PairDataSet
-        Dim invariantCulture As CultureInfo = CultureInfo.CreateSpecificCulture("en-US")
         Dim IntTS_ID As Integer = ModelDataIn.TimeSeriesID(index)
         Dim ObjHDFImport As New HDF5Import
         ObjHDFImport = ModelDataIn(index).HDF5ImportObj
