@@ -643,16 +643,16 @@ Module ModHDF5
             Dim DatainValue3Integer As Integer = 0
             Dim DatainValue4Long As Long = 0
             Dim DatainValue5Single As Single = 0.0
-            Dim DatainValue6Single As Double = 0.0
+            Dim DatainValue6Double As Double = 0.0
             Dim DatainValue2Int32Array(0) As Int32
             Dim DatainValue3IntegerArray(0) As Integer
             Dim DatainValue4LongArray(0) As Int64
             Dim DatainValue5SingleArray(0) As Single
-            Dim DatainValue6SingleArray(0) As Double
+            Dim DatainValue6DoubleArray(0) As Double
             Dim DatainValue32Int32Array(0, 0) As Int32
             Dim DatainValue34LongArray(0, 0) As Int64
             Dim DatainValue35SingleArray(0, 0) As Single
-            Dim DatainValue36SingleArray(0, 0) As Double
+            Dim DatainValue36DoubleArray(0, 0) As Double
             Dim DatainValue37StringArray(0, 0) As String
 
 
@@ -702,25 +702,25 @@ Module ModHDF5
                 ElseIf hr.TryReadAttributeScalar(strPath, a.Key, DatainValue5Single) Then
                     oElmntAtt.SetAttribute("data_type", "Single")
                     oElmntAtt.SetAttribute("value", DatainValue5Single.ToString.Trim)
-                ElseIf hr.TryReadAttributeScalar(strPath, a.Key, DatainValue6Single) Then
+                ElseIf hr.TryReadAttributeScalar(strPath, a.Key, DatainValue6Double) Then
                     oElmntAtt.SetAttribute("data_type", "Double")
-                    oElmntAtt.SetAttribute("value", DatainValue6Single.ToString.Trim)
+                    oElmntAtt.SetAttribute("value", DatainValue6Double.ToString.Trim)
                 ElseIf hr.TryReadAttributeScalar(strPath, a.Key, DatainValue2Int32) Then
                     oElmntAtt.SetAttribute("data_type", "Int32")
                     oElmntAtt.SetAttribute("value", DatainValue2Int32.ToString.Trim)
-                ElseIf hr.TryReadAttribute(strPath, a.Key, DatainValue36SingleArray) Then
+                ElseIf hr.TryReadAttribute(strPath, a.Key, DatainValue36DoubleArray) Then
                     oElmntAtt.SetAttribute("data_type", "Double(,)")
                     Dim InputValue As String = ""
-                    For rows As Integer = 0 To DatainValue36SingleArray.GetUpperBound(0)
+                    For rows As Integer = 0 To DatainValue36DoubleArray.GetUpperBound(0)
                         InputValue &= "{"
-                        For cols As Integer = 0 To DatainValue36SingleArray.GetUpperBound(1)
-                            If cols = DatainValue36SingleArray.GetUpperBound(1) Then
-                                InputValue &= DatainValue36SingleArray(rows, cols)
+                        For cols As Integer = 0 To DatainValue36DoubleArray.GetUpperBound(1)
+                            If cols = DatainValue36DoubleArray.GetUpperBound(1) Then
+                                InputValue &= DatainValue36DoubleArray(rows, cols)
                             Else
-                                InputValue &= DatainValue36SingleArray(rows, cols) & ","
+                                InputValue &= DatainValue36DoubleArray(rows, cols) & ","
                             End If
                         Next
-                        If rows = DatainValue36SingleArray.GetUpperBound(0) Then
+                        If rows = DatainValue36DoubleArray.GetUpperBound(0) Then
                             InputValue &= "}"
                         Else
                             InputValue &= "},"
@@ -804,8 +804,8 @@ Module ModHDF5
                     hr.ReadAttributeScalar(strPath, a.Key, DatainValue4Long)
                     oElmntAtt.SetAttribute("value", DatainValue4Long.ToString.Trim)
                 ElseIf a.Value Is GetType(Double) Then
-                    hr.ReadAttributeScalar(strPath, a.Key, DatainValue6Single)
-                    oElmntAtt.SetAttribute("value", DatainValue6Single.ToString.Trim)
+                    hr.ReadAttributeScalar(strPath, a.Key, DatainValue6Double)
+                    oElmntAtt.SetAttribute("value", DatainValue6Double.ToString.Trim)
                 ElseIf a.Value Is GetType(Single) Then
                     hr.ReadAttributeScalar(strPath, a.Key, DatainValue5Single)
                     oElmntAtt.SetAttribute("value", DatainValue5Single.ToString.Trim)
@@ -819,24 +819,24 @@ Module ModHDF5
                     hr.ReadAttribute(strPath, a.Key, DatainValue5SingleArray)
                     oElmntAtt.SetAttribute("value", String.Join(", ", (From x As Single In DatainValue5SingleArray Select x.ToString.Trim).ToArray))
                 ElseIf a.Value Is GetType(Double()) Then
-                    hr.ReadAttribute(strPath, a.Key, DatainValue6SingleArray)
-                    oElmntAtt.SetAttribute("value", String.Join(", ", (From x As Double In DatainValue6SingleArray Select x.ToString.Trim).ToArray))
+                    hr.ReadAttribute(strPath, a.Key, DatainValue6DoubleArray)
+                    oElmntAtt.SetAttribute("value", String.Join(", ", (From x As Double In DatainValue6DoubleArray Select x.ToString.Trim).ToArray))
                 ElseIf a.Value Is GetType(Integer()) Then
                     hr.ReadAttribute(strPath, a.Key, DatainValue3IntegerArray)
                     oElmntAtt.SetAttribute("value", String.Join(", ", (From x As Int32 In DatainValue3IntegerArray Select x.ToString.Trim).ToArray))
                 ElseIf a.Value Is GetType(Double(,)) Then
-                    hr.ReadAttribute(strPath, a.Key, DatainValue36SingleArray)
+                    hr.ReadAttribute(strPath, a.Key, DatainValue36DoubleArray)
                     Dim InputValue As String = ""
-                    For rows As Integer = 0 To DatainValue36SingleArray.GetUpperBound(0)
+                    For rows As Integer = 0 To DatainValue36DoubleArray.GetUpperBound(0)
                         InputValue &= "{"
-                        For cols As Integer = 0 To DatainValue36SingleArray.GetUpperBound(1)
-                            If cols = DatainValue36SingleArray.GetUpperBound(1) Then
-                                InputValue &= DatainValue36SingleArray(rows, cols)
+                        For cols As Integer = 0 To DatainValue36DoubleArray.GetUpperBound(1)
+                            If cols = DatainValue36DoubleArray.GetUpperBound(1) Then
+                                InputValue &= DatainValue36DoubleArray(rows, cols)
                             Else
-                                InputValue &= DatainValue36SingleArray(rows, cols) & ","
+                                InputValue &= DatainValue36DoubleArray(rows, cols) & ","
                             End If
                         Next
-                        If rows = DatainValue36SingleArray.GetUpperBound(0) Then
+                        If rows = DatainValue36DoubleArray.GetUpperBound(0) Then
                             InputValue &= "}"
                         Else
                             InputValue &= "},"
