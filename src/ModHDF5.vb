@@ -1007,7 +1007,7 @@ Module ModHDF5
                               ByVal datStartDSS As Date, ByVal datEndDSS As Date, Optional ByVal isRatingcurve As Boolean = False)
         ' en-US with MM/dd/yyyy fixes the stored form whatever the user's culture, so 5 March 2001
         ' is written as "03/05/2001".
-        Dim invariantCulture As CultureInfo = CultureInfo.CreateSpecificCulture("en-US")
+        Dim enUSCulture As CultureInfo = CultureInfo.CreateSpecificCulture("en-US")
         With CType(QzDataIn.DSSInfo, Xml.XmlElement)
             .SetAttribute("ApartFlow", QzDataIn.TSIdentifier)
             .SetAttribute("BpartFlow", Bpart)
@@ -1017,8 +1017,8 @@ Module ModHDF5
                 .SetAttribute("starting", "")
                 .SetAttribute("ending", "")
             Else
-                .SetAttribute("starting", datStartDSS.ToString("MM/dd/yyyy", invariantCulture))
-                .SetAttribute("ending", datEndDSS.ToString("MM/dd/yyyy", invariantCulture))
+                .SetAttribute("starting", datStartDSS.ToString("MM/dd/yyyy", enUSCulture))
+                .SetAttribute("ending", datEndDSS.ToString("MM/dd/yyyy", enUSCulture))
             End If
             .SetAttribute("CpartFlow", QzDataIn.HDF5ImportObj.InputTimesSeriesTables(0).DataType.ToUpper)
             ' With only one table, the stage part reuses the flow table's data type.
@@ -1062,7 +1062,7 @@ Module ModHDF5
         ' then clip the begin or the end of the array to get the proper output which
         ' varies depending on the Hydrographic transform
         Dim objTrans As New HDF5Transform
-        Dim invariantCulture As CultureInfo = CultureInfo.CreateSpecificCulture("en-US")
+        Dim enUSCulture As CultureInfo = CultureInfo.CreateSpecificCulture("en-US")
         Try
             Dim lstDateHDF As List(Of Date) = objTrans.GetDatesHDF5Import(objHDF5Import)
             ' With no dates, StartDate and EndDate keep the values the caller passed in.
@@ -1079,7 +1079,7 @@ Module ModHDF5
             Dim intervalInMinutes As Long = Math.Abs(DateDiff(DateInterval.Minute, lstDateHDFArr(1), lstDateHDFArr(0)))
             ' Truncates the first date to midnight by formatting it without its time, so
             ' 05/03/2001 06:00 becomes 05/03/2001 00:00.
-            Dim HDFStartdate As Date = DateTime.Parse(StartDate.ToString("MM/dd/yyyy 00:00:00", invariantCulture), CultureInfo.InvariantCulture)
+            Dim HDFStartdate As Date = DateTime.Parse(StartDate.ToString("MM/dd/yyyy 00:00:00", enUSCulture), CultureInfo.InvariantCulture)
             Dim HDFEndDate As Date = EndDate
             ' Only an end date with a time of day is passed to DateSnapped, with a 1440-minute
             ' (one day) step. A midnight end is kept as is.
@@ -1314,7 +1314,7 @@ Module ModHDF5
     Public Function GetHDFAttributes(ByVal HdfFileIn As String, ByVal DBPathname As String,
                                      ByVal HDFImport As HDF5Import, ByVal isRows As Boolean) As Dictionary(Of String, String)
         Dim dict As New Dictionary(Of String, String)
-        Dim invariantCulture As CultureInfo = CultureInfo.CreateSpecificCulture("en-US")
+        Dim enUSCulture As CultureInfo = CultureInfo.CreateSpecificCulture("en-US")
         Dim hr As H5Reader = Nothing
         Try
             hr = New H5Reader(HdfFileIn)
@@ -1327,7 +1327,7 @@ Module ModHDF5
             ' Add throws if the dataset already carries an attribute with one of these names. The
             ' empty catch then returns the dictionary without the remaining keys, and any read
             ' failure likewise yields a partial dictionary.
-            dict.Add("DateModified", String.Format("{0}", Now.ToString("MM/dd/yyyy HH:mm:ss", invariantCulture)))
+            dict.Add("DateModified", String.Format("{0}", Now.ToString("MM/dd/yyyy HH:mm:ss", enUSCulture)))
             ' Names the two columns of the cached table: HDF ID first, value second.
             dict.Add("ColumnID_1", "HDF ID")
             dict.Add("ColumnID_2", "Value")
