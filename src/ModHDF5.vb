@@ -330,7 +330,7 @@ Module ModHDF5
                     Dim keyindex As Long = startIndex + i
                     Dim tempArr(dataAll.GetUpperBound(0)) As Double
                     For j As Long = 0 To dataAll.GetUpperBound(0)
-                        tempArr(j) = Convert.ToDouble(dataAll(j, i))
+                        tempArr(j) = dataAll(j, i)
                     Next
                     dictformatted.Add(keyindex, tempArr)
                     ReDim tempArr(0)
@@ -1327,7 +1327,7 @@ Module ModHDF5
             ' Add throws if the dataset already carries an attribute with one of these names. The
             ' empty catch then returns the dictionary without the remaining keys, and any read
             ' failure likewise yields a partial dictionary.
-            dict.Add("DateModified", String.Format("{0}", Now.ToString("MM/dd/yyyy HH:mm:ss", enUSCulture)))
+            dict.Add("DateModified", Now.ToString("MM/dd/yyyy HH:mm:ss", enUSCulture))
             ' Names the two columns of the cached table: HDF ID first, value second.
             dict.Add("ColumnID_1", "HDF ID")
             dict.Add("ColumnID_2", "Value")
@@ -1400,11 +1400,9 @@ Module ModHDF5
 
         If HDFFile.Count > 0 AndAlso File.Exists(HDFFile(0)) Then
             FirstHDFFile = HDFFile(0)
-            ' IsRows goes through ToString and is converted back to Boolean for the isRows
-            ' parameter.
-            dictHDF = ModHDF5.GetHDFAttributes(FirstHDFFile, HDFTables, ObjHDFImport, IsRows.ToString)
+            dictHDF = ModHDF5.GetHDFAttributes(FirstHDFFile, HDFTables, ObjHDFImport, IsRows)
 
-            If dictHDF.ContainsKey("RowColCount") Then lng_AttributeRowCount = CStr(dictHDF.Item("RowColCount"))
+            If dictHDF.ContainsKey("RowColCount") Then lng_AttributeRowCount = dictHDF.Item("RowColCount")
             If File.Exists(HDF_ProjectDatabase) Then
 
                 hsr = New H5Reader(HDF_ProjectDatabase)
