@@ -122,10 +122,10 @@ Module ModHDF5
 
     End Function
 
-    Public Function HDFReadRowSingle(hr As H5Reader, path As String, IntStartCol As Integer) As Single()
+    Public Function HDFReadRowSingle(hr As H5Reader, path As String, IntStartRow As Integer) As Single()
         Dim data(,) As Single = Nothing
 
-        hr.ReadRows(path, IntStartCol, 1, data)
+        hr.ReadRows(path, IntStartRow, 1, data)
 
         Dim UB As Integer = data.GetUpperBound(1)
         Dim dataout(UB) As Single
