@@ -5,7 +5,7 @@ Imports System.Globalization
 Imports System.Windows.Forms
 Module ModHDF5
 
-    Public Sub CrawlThrowUsingHECH5Assist(ByVal filPath As String, ByVal xmlDoc As Xml.XmlDocument)
+    Public Sub CrawlThroughUsingHECH5Assist(ByVal filPath As String, ByVal xmlDoc As Xml.XmlDocument)
         Dim oElmntReader As Xml.XmlElement
 
         ' An XmlDocument holds only one root element, so xmlDoc must not already have one. A
@@ -932,7 +932,7 @@ Module ModHDF5
     ''' Formats a 2-D array as one brace group per row, so a 2 by 2 array of 1 to 4 gives
     ''' "{1,2},{3,4}". An array with no rows gives "".
     ''' </summary>
-    Public Function GettArrayAttribute(ByVal arrin(,) As Object) As String
+    Public Function GetArrayAttribute(ByVal arrin(,) As Object) As String
         Dim attresponse As String = ""
         For rows As Integer = 0 To arrin.GetUpperBound(0)
             attresponse &= "{"
@@ -964,7 +964,7 @@ Module ModHDF5
         Return lng
     End Function
 
-    Public Function CovertArrToString(ByRef valIn() As Object, Optional ByVal Delimiter As String = ",") As String
+    Public Function ConvertArrToString(ByRef valIn() As Object, Optional ByVal Delimiter As String = ",") As String
 
 
         ' Elements are trimmed and joined with ", ".

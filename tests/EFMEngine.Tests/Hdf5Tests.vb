@@ -456,7 +456,7 @@ $"<FileLocations active=""true"" reference=""false"" ID=""5"" is_hdf_import=""tr
     <Fact>
     Public Sub CatalogueListsTheGroupsTablesAndAttributesOfAFile()
         Dim doc As New XmlDocument
-        ModHDF5.CrawlThrowUsingHECH5Assist(Run1, doc)
+        ModHDF5.CrawlThroughUsingHECH5Assist(Run1, doc)
         Dim root = doc.DocumentElement
         Assert.Equal(Run1, root.GetAttribute("label"))
         Assert.Equal("model output", root.SelectSingleNode("Attribute[@name='File Type' and @data_type='String']/@value").Value)
