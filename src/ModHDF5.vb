@@ -591,7 +591,7 @@ Module ModHDF5
             oElmntScenarioName = xmldoc.CreateElement("Dataset")
             oElmntScenarioName.SetAttribute("label", scenarioName)
             oElmntScenarioName.SetAttribute("path", strPath & "/" & scenarioName)
-            Dim Rows() As Long = hr.GetDatasetDimensions(strPath & "/" & scenarioName)
+            Dim dims() As Long = hr.GetDatasetDimensions(strPath & "/" & scenarioName)
             Try
                 dty = hr.GetDatasetType(strPath & "/" & scenarioName)
                 ' When the type cannot be resolved, the dataset is labelled String, or String()
@@ -599,7 +599,7 @@ Module ModHDF5
                 If Not IsNothing(dty) Then
                     oElmntScenarioName.SetAttribute("data_type", dty.Name)
                 Else
-                    If Rows.Length > 1 Then
+                    If dims.Length > 1 Then
                         oElmntScenarioName.SetAttribute("data_type", "String()")
                         oElmntScenarioName.SetAttribute("data_type_error", "Unknown Type")
                     Else
@@ -613,10 +613,10 @@ Module ModHDF5
                 oElmntScenarioName.SetAttribute("data_type", If(e.InnerException, e).ToString)
             End Try
 
-            oElmntScenarioName.SetAttribute("rows", Rows(0))
+            oElmntScenarioName.SetAttribute("rows", dims(0))
             ' A one-dimensional dataset is recorded as one column.
-            If Rows.Length > 1 Then
-                oElmntScenarioName.SetAttribute("cols", Rows(1))
+            If dims.Length > 1 Then
+                oElmntScenarioName.SetAttribute("cols", dims(1))
             Else
                 oElmntScenarioName.SetAttribute("cols", 1)
             End If
