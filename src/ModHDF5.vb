@@ -1086,7 +1086,7 @@ Module ModHDF5
             If EndDate.Minute + EndDate.Second + EndDate.Hour <> 0 Then
                 HDFEndDate = objTrans.DateSnapped(EndDate, 1440)
             End If
-            If lstDateHDFArr.GetUpperBound(0) > 0 Then  ''There are more than 2 time steps
+            If lstDateHDFArr.GetUpperBound(0) > 0 Then  ''There are at least 2 time steps
 
                 ' Trimming to whole days applies only when the record spans more than 1440
                 ' minutes.
