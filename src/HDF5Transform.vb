@@ -131,23 +131,23 @@ Public Class HDF5Transform
             If DateIn.GetUpperBound(0) > 0 Then MultipleCount = Math.Abs(DateDiff(DateInterval.Minute, DateIn(1), DateIn(0)))
             ' Formatting and parsing with the same en-US culture keeps only the calendar day
             ' of StartDate.
-            Dim intStartDate As Date = Date.Parse(StartDate.ToString("MM/dd/yyyy 00:00:00", culture), culture) 'going to get rid of hours, minutes, and seconds ...pad part of 24 hours clock.
-            Dim intEndDay As Date = EndDate
+            Dim datStartDay As Date = Date.Parse(StartDate.ToString("MM/dd/yyyy 00:00:00", culture), culture) 'going to get rid of hours, minutes, and seconds ...pad part of 24 hours clock.
+            Dim datEndDay As Date = EndDate
             ' Any nonzero hour, minute or second counts as True. DateSnapped with 1440 moves
             ' to the midnight that ends the day of EndDate.
-            If EndDate.Minute + EndDate.Second + EndDate.Hour Then intEndDay = DateSnapped(EndDate, 1440)
+            If EndDate.Minute + EndDate.Second + EndDate.Hour Then datEndDay = DateSnapped(EndDate, 1440)
             If DateIn.GetUpperBound(0) > 0 Then
                 ' Series spanning a day or less are not converted, and the empty dictionary is
                 ' returned.
                 If Math.Abs(DateDiff(DateInterval.Minute, DateIn(0), DateIn(DateIn.GetUpperBound(0)))) > 1440 Then 'test for less than a day
                     Dim i1 As Long
                     Dim i2 As Long
-                    i1 = Array.FindIndex(DateIn, Function(s) s = intStartDate)
+                    i1 = Array.FindIndex(DateIn, Function(s) s = datStartDay)
                     If i1 = -1 Then
                         'need this for TransformFromAverageTo...don 't want to drop the first day...
-                        If (TimeSeriesType <> TSType.Instantaneous OrElse TranfromType <> TransFormType.Mean) AndAlso DateIn(0) = DateAdd(DateInterval.Minute, MultipleCount, intStartDate) Then
+                        If (TimeSeriesType <> TSType.Instantaneous OrElse TranfromType <> TransFormType.Mean) AndAlso DateIn(0) = DateAdd(DateInterval.Minute, MultipleCount, datStartDay) Then
                             Dim DateINTemp As List(Of Date) = DateIn.ToList()
-                            DateINTemp.Insert(0, intStartDate)
+                            DateINTemp.Insert(0, datStartDay)
                             DateIn = DateINTemp.ToArray()
                             DateINTemp.Clear()
                             DateINTemp = Nothing
@@ -167,9 +167,9 @@ Public Class HDF5Transform
                             Next
                         End If
                     End If
-                    i2 = Array.FindIndex(DateIn, Function(s) s = intEndDay)
+                    i2 = Array.FindIndex(DateIn, Function(s) s = datEndDay)
                     If i2 = -1 Then
-                        ' The last sample stamped at midnight closes the range when intEndDay
+                        ' The last sample stamped at midnight closes the range when datEndDay
                         ' itself is absent.
                         For i As Long = DateIn.GetUpperBound(0) To 0 Step -1
                             If DateIn(i).Hour = 0 AndAlso DateIn(i).Minute = 0 AndAlso DateIn(i).Second = 0 Then
