@@ -1294,7 +1294,7 @@ Module ModHDF5
                 ' Numeric keys match only on identical text, so a key "1.0" does not match "1".
                 For Each objVal As Object In mdictMDI.Keys
                     If Double.TryParse(Convert.ToString(objVal), System.Globalization.NumberStyles.Number, nfi, dblValuecompare) Then
-                        If Convert.ToString(objVal) = Convert.ToString(strval) Then
+                        If Convert.ToString(objVal) = strval Then
                             bIsMDI = True
                             Exit For
                         End If
@@ -1383,8 +1383,7 @@ Module ModHDF5
     Public Function GetHDFInfo(ByVal RelationshipID As String, ByVal index As Integer, ByVal ModelDataIn As ModelData,
                                ByVal HDF_ProjectDatabase As String) As PairDataSet
         Dim IntTS_ID As Integer = ModelDataIn.TimeSeriesID(index)
-        Dim ObjHDFImport As New HDF5Import
-        ObjHDFImport = ModelDataIn(index).HDF5ImportObj
+        Dim ObjHDFImport As HDF5Import = ModelDataIn(index).HDF5ImportObj
         Dim HDFFile() As String = ObjHDFImport.FlowRegimeInputFiles.ToArray
         Dim FirstHDFFile As String = ""
         Dim HDFTables As String = ObjHDFImport.InputTimesSeriesTables(0).Name
