@@ -1008,7 +1008,7 @@ Module ModHDF5
         ' en-US with MM/dd/yyyy fixes the stored form whatever the user's culture, so 5 March 2001
         ' is written as "03/05/2001".
         Dim enUSCulture As CultureInfo = CultureInfo.CreateSpecificCulture("en-US")
-        With CType(QzDataIn.DSSInfo, Xml.XmlElement)
+        With QzDataIn.DSSInfo
             .SetAttribute("ApartFlow", QzDataIn.TSIdentifier)
             .SetAttribute("BpartFlow", Bpart)
             .SetAttribute("FpartFlow", FPart)
