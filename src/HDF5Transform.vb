@@ -2,8 +2,6 @@ Imports H5Assist
 Imports System.IO
 Imports System.Globalization
 Public Class HDF5Transform
-    Private Const cstrDateFormat As String = "MM/dd/yyyy hh:mm:ss"
-    Private AggregationMethod As AggregationTypes
     ''' <summary>
     ''' Gets the latest start date for a specified date.
     ''' </summary>
@@ -133,23 +131,23 @@ Public Class HDF5Transform
             If DateIn.GetUpperBound(0) > 0 Then MultipleCount = Math.Abs(DateDiff(DateInterval.Minute, DateIn(1), DateIn(0)))
             ' Formatting and parsing with the same en-US culture keeps only the calendar day
             ' of StartDate.
-            Dim intStartDate As Date = Date.Parse(StartDate.ToString("MM/dd/yyyy 00:00:00", culture), culture) 'going to get rid of hours, minutes, and seconds ...pad part of 24 hours clock.
-            Dim intEndDay As Date = EndDate
+            Dim datStartDay As Date = Date.Parse(StartDate.ToString("MM/dd/yyyy 00:00:00", culture), culture) 'going to get rid of hours, minutes, and seconds ...pad part of 24 hours clock.
+            Dim datEndDay As Date = EndDate
             ' Any nonzero hour, minute or second counts as True. DateSnapped with 1440 moves
             ' to the midnight that ends the day of EndDate.
-            If EndDate.Minute + EndDate.Second + EndDate.Hour Then intEndDay = DateSnapped(EndDate, 1440)
+            If EndDate.Minute + EndDate.Second + EndDate.Hour Then datEndDay = DateSnapped(EndDate, 1440)
             If DateIn.GetUpperBound(0) > 0 Then
                 ' Series spanning a day or less are not converted, and the empty dictionary is
                 ' returned.
                 If Math.Abs(DateDiff(DateInterval.Minute, DateIn(0), DateIn(DateIn.GetUpperBound(0)))) > 1440 Then 'test for less than a day
                     Dim i1 As Long
                     Dim i2 As Long
-                    i1 = Array.FindIndex(DateIn, Function(s) s = intStartDate)
+                    i1 = Array.FindIndex(DateIn, Function(s) s = datStartDay)
                     If i1 = -1 Then
                         'need this for TransformFromAverageTo...don 't want to drop the first day...
-                        If (TimeSeriesType <> TSType.Instantaneous OrElse TranfromType <> TransFormType.Mean) AndAlso DateIn(0) = DateAdd(DateInterval.Minute, MultipleCount, intStartDate) Then
+                        If (TimeSeriesType <> TSType.Instantaneous OrElse TranfromType <> TransFormType.Mean) AndAlso DateIn(0) = DateAdd(DateInterval.Minute, MultipleCount, datStartDay) Then
                             Dim DateINTemp As List(Of Date) = DateIn.ToList()
-                            DateINTemp.Insert(0, intStartDate)
+                            DateINTemp.Insert(0, datStartDay)
                             DateIn = DateINTemp.ToArray()
                             DateINTemp.Clear()
                             DateINTemp = Nothing
@@ -169,9 +167,9 @@ Public Class HDF5Transform
                             Next
                         End If
                     End If
-                    i2 = Array.FindIndex(DateIn, Function(s) s = intEndDay)
+                    i2 = Array.FindIndex(DateIn, Function(s) s = datEndDay)
                     If i2 = -1 Then
-                        ' The last sample stamped at midnight closes the range when intEndDay
+                        ' The last sample stamped at midnight closes the range when datEndDay
                         ' itself is absent.
                         For i As Long = DateIn.GetUpperBound(0) To 0 Step -1
                             If DateIn(i).Hour = 0 AndAlso DateIn(i).Minute = 0 AndAlso DateIn(i).Second = 0 Then
@@ -456,7 +454,7 @@ Public Class HDF5Transform
     Public Function TransformFromUseMin(ByVal DateTimesIn() As Date, ByVal ValuesIn() As Double, ByVal IntervalInMinutes As Long, Optional ByVal NewIntervalInMinutes As Long = 1440, Optional HandleMissingData As Boolean = False) As SortedDictionary(Of Date, Double)
         Dim TimeCounter As Long = 1
         Dim j As Long
-        Dim sortedDictMney As New SortedDictionary(Of Date, Double) 'SortedDictionary that has a date (key) and the mean value (value) that coresspond to that date; the date is the end of that day
+        Dim sortedDictMin As New SortedDictionary(Of Date, Double) 'SortedDictionary that has a date (key) and the mean value (value) that coresspond to that date; the date is the end of that day
         Dim countValue As Double = 0 'data points for that period
         Dim PeriodMin As Double = 0
         Dim StartDate As Date
@@ -469,7 +467,7 @@ Public Class HDF5Transform
         Dim dateEnd As Date = DateTime(StartDate, TimeCounter, NewIntervalInMinutes, False)
         For i As Long = 0 To DateTimesIn.GetUpperBound(0)  'For each date and value in the native data
             If DateTimesIn(i) > datePrev AndAlso DateTimesIn(i) <= dateEnd Then
-                sortedDictMney.Add(dateEnd, -901)
+                sortedDictMin.Add(dateEnd, -901)
                 PeriodMin = 0
                 countValue = 0
                 For j = i To DateTimesIn.GetUpperBound(0)
@@ -495,7 +493,7 @@ Public Class HDF5Transform
                 Next
                 i = j - 1
                 If countValue > -901 Then
-                    sortedDictMney(dateEnd) = PeriodMin
+                    sortedDictMin(dateEnd) = PeriodMin
                 End If
                 datePrev = dateEnd
                 dateEnd = DateTime(StartDate, TimeCounter, NewIntervalInMinutes, True)
@@ -503,14 +501,14 @@ Public Class HDF5Transform
             ElseIf DateTimesIn(i) > dateEnd Then
                 ' No sample falls in this window (a gap): it stays -901, and sample i is looked at
                 ' again for the next window.
-                sortedDictMney.Add(dateEnd, -901)
+                sortedDictMin.Add(dateEnd, -901)
                 datePrev = dateEnd
                 dateEnd = DateTime(StartDate, TimeCounter, NewIntervalInMinutes, True)
                 TimeCounter = TimeCounter + 1
                 i = i - 1
             End If
         Next
-        Return sortedDictMney
+        Return sortedDictMin
     End Function
     ''' <summary>
     ''' Returns every step from the start through the end inclusive. The interval must be
@@ -550,10 +548,9 @@ Public Class HDF5Transform
                 hr.Dispose()
             End Try
             hr = Nothing
-            Dim toConvert As List(Of String) = datesFromFile.ToList()
             ' Date.Parse uses the current culture, so the stored strings must be in a format
             ' that culture accepts.
-            datesRead = toConvert.ConvertAll(Function(str) Date.Parse(str))
+            datesRead = datesFromFile.ToList().ConvertAll(Function(str) Date.Parse(str))
             ReDim datesFromFile(0)
             datesFromFile = Nothing
         End If

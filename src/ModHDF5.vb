@@ -4,9 +4,8 @@ Imports System.Reflection
 Imports System.Globalization
 Imports System.Windows.Forms
 Module ModHDF5
-    Const strHDF5TestFile As String = "C:\Users\Public\TestUser\EFM\HDF_test\Muncie.p03.hdf"
 
-    Public Sub CrawlThrowUsingHECH5Assist(ByVal filPath As String, ByVal xmlDoc As Xml.XmlDocument)
+    Public Sub CrawlThroughUsingHECH5Assist(ByVal filPath As String, ByVal xmlDoc As Xml.XmlDocument)
         Dim oElmntReader As Xml.XmlElement
 
         ' An XmlDocument holds only one root element, so xmlDoc must not already have one. A
@@ -123,10 +122,10 @@ Module ModHDF5
 
     End Function
 
-    Public Function HDFReadRowSingle(hr As H5Reader, path As String, IntStartCol As Integer) As Single()
+    Public Function HDFReadRowSingle(hr As H5Reader, path As String, IntStartRow As Integer) As Single()
         Dim data(,) As Single = Nothing
 
-        hr.ReadRows(path, IntStartCol, 1, data)
+        hr.ReadRows(path, IntStartRow, 1, data)
 
         Dim UB As Integer = data.GetUpperBound(1)
         Dim dataout(UB) As Single
@@ -331,7 +330,7 @@ Module ModHDF5
                     Dim keyindex As Long = startIndex + i
                     Dim tempArr(dataAll.GetUpperBound(0)) As Double
                     For j As Long = 0 To dataAll.GetUpperBound(0)
-                        tempArr(j) = Convert.ToDouble(dataAll(j, i))
+                        tempArr(j) = dataAll(j, i)
                     Next
                     dictformatted.Add(keyindex, tempArr)
                     ReDim tempArr(0)
@@ -592,7 +591,7 @@ Module ModHDF5
             oElmntScenarioName = xmldoc.CreateElement("Dataset")
             oElmntScenarioName.SetAttribute("label", scenarioName)
             oElmntScenarioName.SetAttribute("path", strPath & "/" & scenarioName)
-            Dim Rows() As Long = hr.GetDatasetDimensions(strPath & "/" & scenarioName)
+            Dim dims() As Long = hr.GetDatasetDimensions(strPath & "/" & scenarioName)
             Try
                 dty = hr.GetDatasetType(strPath & "/" & scenarioName)
                 ' When the type cannot be resolved, the dataset is labelled String, or String()
@@ -600,7 +599,7 @@ Module ModHDF5
                 If Not IsNothing(dty) Then
                     oElmntScenarioName.SetAttribute("data_type", dty.Name)
                 Else
-                    If Rows.Length > 1 Then
+                    If dims.Length > 1 Then
                         oElmntScenarioName.SetAttribute("data_type", "String()")
                         oElmntScenarioName.SetAttribute("data_type_error", "Unknown Type")
                     Else
@@ -614,10 +613,10 @@ Module ModHDF5
                 oElmntScenarioName.SetAttribute("data_type", If(e.InnerException, e).ToString)
             End Try
 
-            oElmntScenarioName.SetAttribute("rows", Rows(0))
+            oElmntScenarioName.SetAttribute("rows", dims(0))
             ' A one-dimensional dataset is recorded as one column.
-            If Rows.Length > 1 Then
-                oElmntScenarioName.SetAttribute("cols", Rows(1))
+            If dims.Length > 1 Then
+                oElmntScenarioName.SetAttribute("cols", dims(1))
             Else
                 oElmntScenarioName.SetAttribute("cols", 1)
             End If
@@ -644,17 +643,16 @@ Module ModHDF5
             Dim DatainValue3Integer As Integer = 0
             Dim DatainValue4Long As Long = 0
             Dim DatainValue5Single As Single = 0.0
-            Dim DatainValue6Single As Double = 0.0
+            Dim DatainValue6Double As Double = 0.0
             Dim DatainValue2Int32Array(0) As Int32
             Dim DatainValue3IntegerArray(0) As Integer
             Dim DatainValue4LongArray(0) As Int64
             Dim DatainValue5SingleArray(0) As Single
-            Dim DatainValue6SingleArray(0) As Double
-            Dim DatainValue7StringArray(0) As String
+            Dim DatainValue6DoubleArray(0) As Double
             Dim DatainValue32Int32Array(0, 0) As Int32
             Dim DatainValue34LongArray(0, 0) As Int64
             Dim DatainValue35SingleArray(0, 0) As Single
-            Dim DatainValue36SingleArray(0, 0) As Double
+            Dim DatainValue36DoubleArray(0, 0) As Double
             Dim DatainValue37StringArray(0, 0) As String
 
 
@@ -704,25 +702,25 @@ Module ModHDF5
                 ElseIf hr.TryReadAttributeScalar(strPath, a.Key, DatainValue5Single) Then
                     oElmntAtt.SetAttribute("data_type", "Single")
                     oElmntAtt.SetAttribute("value", DatainValue5Single.ToString.Trim)
-                ElseIf hr.TryReadAttributeScalar(strPath, a.Key, DatainValue6Single) Then
+                ElseIf hr.TryReadAttributeScalar(strPath, a.Key, DatainValue6Double) Then
                     oElmntAtt.SetAttribute("data_type", "Double")
-                    oElmntAtt.SetAttribute("value", DatainValue6Single.ToString.Trim)
+                    oElmntAtt.SetAttribute("value", DatainValue6Double.ToString.Trim)
                 ElseIf hr.TryReadAttributeScalar(strPath, a.Key, DatainValue2Int32) Then
                     oElmntAtt.SetAttribute("data_type", "Int32")
                     oElmntAtt.SetAttribute("value", DatainValue2Int32.ToString.Trim)
-                ElseIf hr.TryReadAttribute(strPath, a.Key, DatainValue36SingleArray) Then
+                ElseIf hr.TryReadAttribute(strPath, a.Key, DatainValue36DoubleArray) Then
                     oElmntAtt.SetAttribute("data_type", "Double(,)")
                     Dim InputValue As String = ""
-                    For rows As Integer = 0 To DatainValue36SingleArray.GetUpperBound(0)
+                    For rows As Integer = 0 To DatainValue36DoubleArray.GetUpperBound(0)
                         InputValue &= "{"
-                        For cols As Integer = 0 To DatainValue36SingleArray.GetUpperBound(1)
-                            If cols = DatainValue36SingleArray.GetUpperBound(1) Then
-                                InputValue &= DatainValue36SingleArray(rows, cols)
+                        For cols As Integer = 0 To DatainValue36DoubleArray.GetUpperBound(1)
+                            If cols = DatainValue36DoubleArray.GetUpperBound(1) Then
+                                InputValue &= DatainValue36DoubleArray(rows, cols)
                             Else
-                                InputValue &= DatainValue36SingleArray(rows, cols) & ","
+                                InputValue &= DatainValue36DoubleArray(rows, cols) & ","
                             End If
                         Next
-                        If rows = DatainValue36SingleArray.GetUpperBound(0) Then
+                        If rows = DatainValue36DoubleArray.GetUpperBound(0) Then
                             InputValue &= "}"
                         Else
                             InputValue &= "},"
@@ -806,8 +804,8 @@ Module ModHDF5
                     hr.ReadAttributeScalar(strPath, a.Key, DatainValue4Long)
                     oElmntAtt.SetAttribute("value", DatainValue4Long.ToString.Trim)
                 ElseIf a.Value Is GetType(Double) Then
-                    hr.ReadAttributeScalar(strPath, a.Key, DatainValue6Single)
-                    oElmntAtt.SetAttribute("value", DatainValue6Single.ToString.Trim)
+                    hr.ReadAttributeScalar(strPath, a.Key, DatainValue6Double)
+                    oElmntAtt.SetAttribute("value", DatainValue6Double.ToString.Trim)
                 ElseIf a.Value Is GetType(Single) Then
                     hr.ReadAttributeScalar(strPath, a.Key, DatainValue5Single)
                     oElmntAtt.SetAttribute("value", DatainValue5Single.ToString.Trim)
@@ -821,24 +819,24 @@ Module ModHDF5
                     hr.ReadAttribute(strPath, a.Key, DatainValue5SingleArray)
                     oElmntAtt.SetAttribute("value", String.Join(", ", (From x As Single In DatainValue5SingleArray Select x.ToString.Trim).ToArray))
                 ElseIf a.Value Is GetType(Double()) Then
-                    hr.ReadAttribute(strPath, a.Key, DatainValue6SingleArray)
-                    oElmntAtt.SetAttribute("value", String.Join(", ", (From x As Double In DatainValue6SingleArray Select x.ToString.Trim).ToArray))
+                    hr.ReadAttribute(strPath, a.Key, DatainValue6DoubleArray)
+                    oElmntAtt.SetAttribute("value", String.Join(", ", (From x As Double In DatainValue6DoubleArray Select x.ToString.Trim).ToArray))
                 ElseIf a.Value Is GetType(Integer()) Then
                     hr.ReadAttribute(strPath, a.Key, DatainValue3IntegerArray)
                     oElmntAtt.SetAttribute("value", String.Join(", ", (From x As Int32 In DatainValue3IntegerArray Select x.ToString.Trim).ToArray))
                 ElseIf a.Value Is GetType(Double(,)) Then
-                    hr.ReadAttribute(strPath, a.Key, DatainValue36SingleArray)
+                    hr.ReadAttribute(strPath, a.Key, DatainValue36DoubleArray)
                     Dim InputValue As String = ""
-                    For rows As Integer = 0 To DatainValue36SingleArray.GetUpperBound(0)
+                    For rows As Integer = 0 To DatainValue36DoubleArray.GetUpperBound(0)
                         InputValue &= "{"
-                        For cols As Integer = 0 To DatainValue36SingleArray.GetUpperBound(1)
-                            If cols = DatainValue36SingleArray.GetUpperBound(1) Then
-                                InputValue &= DatainValue36SingleArray(rows, cols)
+                        For cols As Integer = 0 To DatainValue36DoubleArray.GetUpperBound(1)
+                            If cols = DatainValue36DoubleArray.GetUpperBound(1) Then
+                                InputValue &= DatainValue36DoubleArray(rows, cols)
                             Else
-                                InputValue &= DatainValue36SingleArray(rows, cols) & ","
+                                InputValue &= DatainValue36DoubleArray(rows, cols) & ","
                             End If
                         Next
-                        If rows = DatainValue36SingleArray.GetUpperBound(0) Then
+                        If rows = DatainValue36DoubleArray.GetUpperBound(0) Then
                             InputValue &= "}"
                         Else
                             InputValue &= "},"
@@ -934,7 +932,7 @@ Module ModHDF5
     ''' Formats a 2-D array as one brace group per row, so a 2 by 2 array of 1 to 4 gives
     ''' "{1,2},{3,4}". An array with no rows gives "".
     ''' </summary>
-    Public Function GettArrayAttribute(ByVal arrin(,) As Object) As String
+    Public Function GetArrayAttribute(ByVal arrin(,) As Object) As String
         Dim attresponse As String = ""
         For rows As Integer = 0 To arrin.GetUpperBound(0)
             attresponse &= "{"
@@ -966,7 +964,7 @@ Module ModHDF5
         Return lng
     End Function
 
-    Public Function CovertArrToString(ByRef valIn() As Object, Optional ByVal Delimiter As String = ",") As String
+    Public Function ConvertArrToString(ByRef valIn() As Object, Optional ByVal Delimiter As String = ",") As String
 
 
         ' Elements are trimmed and joined with ", ".
@@ -1009,8 +1007,8 @@ Module ModHDF5
                               ByVal datStartDSS As Date, ByVal datEndDSS As Date, Optional ByVal isRatingcurve As Boolean = False)
         ' en-US with MM/dd/yyyy fixes the stored form whatever the user's culture, so 5 March 2001
         ' is written as "03/05/2001".
-        Dim invariantCulture As CultureInfo = CultureInfo.CreateSpecificCulture("en-US")
-        With CType(QzDataIn.DSSInfo, Xml.XmlElement)
+        Dim enUSCulture As CultureInfo = CultureInfo.CreateSpecificCulture("en-US")
+        With QzDataIn.DSSInfo
             .SetAttribute("ApartFlow", QzDataIn.TSIdentifier)
             .SetAttribute("BpartFlow", Bpart)
             .SetAttribute("FpartFlow", FPart)
@@ -1019,8 +1017,8 @@ Module ModHDF5
                 .SetAttribute("starting", "")
                 .SetAttribute("ending", "")
             Else
-                .SetAttribute("starting", datStartDSS.ToString("MM/dd/yyyy", invariantCulture))
-                .SetAttribute("ending", datEndDSS.ToString("MM/dd/yyyy", invariantCulture))
+                .SetAttribute("starting", datStartDSS.ToString("MM/dd/yyyy", enUSCulture))
+                .SetAttribute("ending", datEndDSS.ToString("MM/dd/yyyy", enUSCulture))
             End If
             .SetAttribute("CpartFlow", QzDataIn.HDF5ImportObj.InputTimesSeriesTables(0).DataType.ToUpper)
             ' With only one table, the stage part reuses the flow table's data type.
@@ -1064,7 +1062,7 @@ Module ModHDF5
         ' then clip the begin or the end of the array to get the proper output which
         ' varies depending on the Hydrographic transform
         Dim objTrans As New HDF5Transform
-        Dim invariantCulture As CultureInfo = CultureInfo.CreateSpecificCulture("en-US")
+        Dim enUSCulture As CultureInfo = CultureInfo.CreateSpecificCulture("en-US")
         Try
             Dim lstDateHDF As List(Of Date) = objTrans.GetDatesHDF5Import(objHDF5Import)
             ' With no dates, StartDate and EndDate keep the values the caller passed in.
@@ -1081,14 +1079,14 @@ Module ModHDF5
             Dim intervalInMinutes As Long = Math.Abs(DateDiff(DateInterval.Minute, lstDateHDFArr(1), lstDateHDFArr(0)))
             ' Truncates the first date to midnight by formatting it without its time, so
             ' 05/03/2001 06:00 becomes 05/03/2001 00:00.
-            Dim HDFStartdate As Date = DateTime.Parse(StartDate.ToString("MM/dd/yyyy 00:00:00", invariantCulture), CultureInfo.InvariantCulture)
+            Dim HDFStartdate As Date = DateTime.Parse(StartDate.ToString("MM/dd/yyyy 00:00:00", enUSCulture), CultureInfo.InvariantCulture)
             Dim HDFEndDate As Date = EndDate
             ' Only an end date with a time of day is passed to DateSnapped, with a 1440-minute
             ' (one day) step. A midnight end is kept as is.
             If EndDate.Minute + EndDate.Second + EndDate.Hour <> 0 Then
                 HDFEndDate = objTrans.DateSnapped(EndDate, 1440)
             End If
-            If lstDateHDFArr.GetUpperBound(0) > 0 Then  ''There are more than 2 time steps
+            If lstDateHDFArr.GetUpperBound(0) > 0 Then  ''There are at least 2 time steps
 
                 ' Trimming to whole days applies only when the record spans more than 1440
                 ' minutes.
@@ -1296,7 +1294,7 @@ Module ModHDF5
                 ' Numeric keys match only on identical text, so a key "1.0" does not match "1".
                 For Each objVal As Object In mdictMDI.Keys
                     If Double.TryParse(Convert.ToString(objVal), System.Globalization.NumberStyles.Number, nfi, dblValuecompare) Then
-                        If Convert.ToString(objVal) = Convert.ToString(strval) Then
+                        If Convert.ToString(objVal) = strval Then
                             bIsMDI = True
                             Exit For
                         End If
@@ -1316,7 +1314,7 @@ Module ModHDF5
     Public Function GetHDFAttributes(ByVal HdfFileIn As String, ByVal DBPathname As String,
                                      ByVal HDFImport As HDF5Import, ByVal isRows As Boolean) As Dictionary(Of String, String)
         Dim dict As New Dictionary(Of String, String)
-        Dim invariantCulture As CultureInfo = CultureInfo.CreateSpecificCulture("en-US")
+        Dim enUSCulture As CultureInfo = CultureInfo.CreateSpecificCulture("en-US")
         Dim hr As H5Reader = Nothing
         Try
             hr = New H5Reader(HdfFileIn)
@@ -1329,7 +1327,7 @@ Module ModHDF5
             ' Add throws if the dataset already carries an attribute with one of these names. The
             ' empty catch then returns the dictionary without the remaining keys, and any read
             ' failure likewise yields a partial dictionary.
-            dict.Add("DateModified", String.Format("{0}", Now.ToString("MM/dd/yyyy HH:mm:ss", invariantCulture)))
+            dict.Add("DateModified", Now.ToString("MM/dd/yyyy HH:mm:ss", enUSCulture))
             ' Names the two columns of the cached table: HDF ID first, value second.
             dict.Add("ColumnID_1", "HDF ID")
             dict.Add("ColumnID_2", "Value")
@@ -1384,10 +1382,8 @@ Module ModHDF5
     ''' </summary>
     Public Function GetHDFInfo(ByVal RelationshipID As String, ByVal index As Integer, ByVal ModelDataIn As ModelData,
                                ByVal HDF_ProjectDatabase As String) As PairDataSet
-        Dim invariantCulture As CultureInfo = CultureInfo.CreateSpecificCulture("en-US")
         Dim IntTS_ID As Integer = ModelDataIn.TimeSeriesID(index)
-        Dim ObjHDFImport As New HDF5Import
-        ObjHDFImport = ModelDataIn(index).HDF5ImportObj
+        Dim ObjHDFImport As HDF5Import = ModelDataIn(index).HDF5ImportObj
         Dim HDFFile() As String = ObjHDFImport.FlowRegimeInputFiles.ToArray
         Dim FirstHDFFile As String = ""
         Dim HDFTables As String = ObjHDFImport.InputTimesSeriesTables(0).Name
@@ -1403,11 +1399,9 @@ Module ModHDF5
 
         If HDFFile.Count > 0 AndAlso File.Exists(HDFFile(0)) Then
             FirstHDFFile = HDFFile(0)
-            ' IsRows goes through ToString and is converted back to Boolean for the isRows
-            ' parameter.
-            dictHDF = ModHDF5.GetHDFAttributes(FirstHDFFile, HDFTables, ObjHDFImport, IsRows.ToString)
+            dictHDF = ModHDF5.GetHDFAttributes(FirstHDFFile, HDFTables, ObjHDFImport, IsRows)
 
-            If dictHDF.ContainsKey("RowColCount") Then lng_AttributeRowCount = CStr(dictHDF.Item("RowColCount"))
+            If dictHDF.ContainsKey("RowColCount") Then lng_AttributeRowCount = dictHDF.Item("RowColCount")
             If File.Exists(HDF_ProjectDatabase) Then
 
                 hsr = New H5Reader(HDF_ProjectDatabase)
