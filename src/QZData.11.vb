@@ -1,12 +1,7 @@
 Option Explicit On
 
 Imports System.Math
-Imports EFMProjData
 Imports System.Text
-Imports EFMProjProbPloss
-Imports EFMkDigitSig
-Imports EFMProjProbWP
-Imports EFMEngine.ModNWS
 Imports System.IO
 
 Partial Public Class QZData

@@ -1,8 +1,6 @@
 Imports System.IO
-Imports RMA.FileManagement
 Imports System.Xml
 Imports System.Runtime.InteropServices
-Imports HecDssNet
 Imports System.Globalization
 
 Partial Public Class QZData : Implements ICloneable

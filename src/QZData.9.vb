@@ -1,7 +1,5 @@
 Imports System.Collections.Generic
 Imports System.Xml
-Imports H5
-Imports H5.H5Constants
 Imports VB = Microsoft.VisualBasic
 Imports System.IO.Path
 Imports System.Windows.Forms
