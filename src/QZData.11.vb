@@ -261,11 +261,7 @@ Partial Public Class QZData
         Dim sortedQ() As Double
         Dim sortedZ() As Double
         Dim msngExceedence As Double
-        Dim sngX(1) As Double
-        Dim sngY(1) As Double
         Dim intRunCount As Integer
-        Dim intCounter As Integer
-        Dim lngPlottingPosition As Integer
         Dim objQZPercent As QZ = Nothing
         Dim intSortCount As Integer = 0
         Dim intUbound As Integer
@@ -362,11 +358,7 @@ Partial Public Class QZData
         Dim sortedQ() As Double
         Dim sortedZ() As Double
         Dim msngExceedence As Double
-        Dim sngX(1) As Double
-        Dim sngY(1) As Double
         Dim intRunCount As Integer
-        Dim intCounter As Integer
-        Dim lngPlottingPosition As Integer
         Dim objQZPercent As QZ = Nothing
         Dim intSortCount As Integer = 0
         Dim intUbound As Integer
@@ -439,7 +431,6 @@ Partial Public Class QZData
         Dim leftMed As Integer               ' median array index left of midpoint
         Dim rightMed As Integer              ' median array index right of midpoint
         Dim intRunCount As Integer
-        Dim intCounter As Integer
         Dim lngN As Integer
         Dim intSortCount As Integer = 0
         Dim objQZMedian As QZ = Nothing
@@ -520,8 +511,6 @@ Partial Public Class QZData
         Dim leftMed As Integer               ' median array index left of midpoint
         Dim rightMed As Integer              ' median array index right of midpoint
         Dim intRunCount As Integer
-        Dim intCounter As Integer
-        Dim lngN As Integer
         Dim intSortCount As Integer = 0
         Dim objQZMedian As QZ = Nothing
         ReDim sortedQ(-1)
@@ -571,7 +560,6 @@ Partial Public Class QZData
 
     Public Sub New()
         Call CheckSetEFM_RM()
-        Dim saMsgBoxCaption(0) As Object
 
         mblnHasStageData = False
         mDataLabel1 = ""
@@ -594,7 +582,6 @@ Partial Public Class QZData
         ' * Description: interpolates a value
         ' ******************************************************************************************
 
-        Dim msngFreq As Double
         Call CheckSetEFM_RM()
 
         InterpFreq = 0
@@ -714,7 +701,6 @@ Partial Public Class QZData
 
         Dim msngQSorted() As Double
         Dim msngZSorted() As Double
-        Dim msngDate() As Date
 
         ' **********************************************************************************
         ' If the rating curve can be read from the DSS file, it is used instead of recomputing it

@@ -155,7 +155,6 @@ Partial Public Class QZData
         'ArrayFormat = 2 for outpout into DSS and XML
         'OutputDSSfile is a special file names when the program outputs a the results of an Inflow dependent criterion output in DSS format only.
 
-        Dim ASCIIencoder As Text.Encoding = New Text.ASCIIEncoding
 
         '******************* DSS Variables  *************************
         Dim WorkingDSSfile As String = ""
@@ -165,7 +164,6 @@ Partial Public Class QZData
         Dim Status As New Microsoft.VisualBasic.Compatibility.VB6.FixedLengthString(3)
         Dim Indicate As Integer
         Dim PathName As String = ""
-        Dim FolderImported As String = ""
         '************************************************************
         Dim Retry As Boolean = True
         Dim engCI As System.Globalization.CultureInfo = System.Globalization.CultureInfo.CreateSpecificCulture("en-US")

@@ -25,7 +25,6 @@ Partial Public Class QZData
         Dim oQZall2 As New Dictionary(Of String, QZ) ' Some lookups (Exceedance Mode) will have both Q,Z values.
         Dim oRank As New List(Of Integer)
         Dim oFreq As New List(Of Double)
-        Dim oExceedQZ As New SortedDictionary
         Dim oXMLelement As XmlElement
         Dim oXMLelement2 As XmlElement
 
