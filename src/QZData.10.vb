@@ -8,11 +8,6 @@ Imports StringWriter = System.IO.StringWriter
 Partial Public Class QZData
   Implements System.ICloneable
 
-  'used in reverse lookup to handle values less than zero or higher than 100% freq; the flag will be set
-  'and the error message retains the link data
-
-  '* Summary field variables
-
   ''' <summary>
   ''' Writes the looked-up result as a "value" node. wy and rank are blank and sel is -1, because
   ''' the node is not tied to one record.
@@ -667,7 +662,7 @@ Partial Public Class QZData
           oCopy(lngTotalCount - 1) = oQZin(lngPreviousDay).Clone
         End If
       End If
-    Next  'do summation on the clones, clone04-11-06
+    Next  'do summation on the clones
 
     lngTotalCount = 0
     For intIOofDayVar As Integer = oCopy.GetLowerBound(0) + 1 To oCopy.GetUpperBound(0) + 1 'clone04-12-06

@@ -8,7 +8,9 @@ Partial Public Class QZData
     Implements ICloneable
     Dim getCulture As System.Globalization.CultureInfo = Globalization.CultureInfo.CreateSpecificCulture("en-US")
 
+    'stores the beginning and ending dates of the season to be analyzed.
     Dim mSeasonBounds(1) As MonthDay
+    'the starting and ending years formating the time spane to be analyzed.
     Dim mlngWaterYearBounds(1) As Integer  're-used as the season bounds
     Dim msngRangeFlowStageRequested As New Range
 
@@ -19,11 +21,15 @@ Partial Public Class QZData
     ''' </summary>
     Dim msngEcoValue As Double = -901
     Dim msngSummationTotal As String = CStr(-901)
+    'Data label for Flow tabs = "FLOW", may be "COMBINED FLOW", "TOTAL FLOW", etc.
     Dim mDataLabel1 As String = ""
+    'Data label for Stage tabs = "STAGE", may be "ELEVATION", "DAM LAKE", etc.
     Dim mDataLabel2 As String = ""
 
+    'If false flows are excluded from the selected range; if true flows with associated WSELs of 0 and 100 are included with lowest and highest ranges, respectively
     Private mHandleOutOfRange0Or100 As Boolean = False
 
+    'Write input data to the Arrays.dss - used by ratingform and used when "view input as array" checked.
     Private mBlnWriteInputToArrays As Boolean = True    'default to true to maintain backwards compatibility
 
     ''' <summary>

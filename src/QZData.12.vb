@@ -468,7 +468,6 @@ L0:
             ' Discrete (0 to 5) get a constant from GetPPGenConst; every other method keeps a
             ' constant of 0.
             Case enuPlotPosns.ppWeibull To enuPlotPosns.ppDiscrete
-                'bug 1946 inconsistencies between summary dump & QC dialog results
                 Dim tmpQZ As New QZData
                 sngParameterProbability = tmpQZ.GetPPGenConst(mModelData.PlottingPositionMethodFF)
 
@@ -555,7 +554,6 @@ L0:
                             ReDim sngFcurve(lngValuesase - 1)
                             ReDim ReversedRankings(lngValuesase - 1)
 
-                            'bug 1931
                             Call qsort(dblQ, ReversedRankings)
 
                             '   This allows indexing of z corresponding to instantaneous durations.
@@ -627,7 +625,6 @@ L0:
         Dim lngRankB(sngFlowValues.Count - 1) As Integer
         Dim sngDURWork(sngFlowValues.Count - 1) As Double
         Call qsort(sngFlowValues.ToArray, ranks)
-        'bug 1931
         'instead of an array ordered by ascending Q, we need to reverse it
 
         lngCurvePosn = 0

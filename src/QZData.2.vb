@@ -10,8 +10,6 @@ Partial Public Class QZData
 
 
 
-    'code additions for dealing with the dump lines
-
     ''' <summary>
     ''' Reads one location's flow and stage row, trims it to the configured rows, builds daily
     ''' arrays, saves the effective path parts and period to the XML node, and writes the series to

@@ -12,23 +12,6 @@ Imports System.Text
 Partial Public Class QZData
     Implements ICloneable
 
-    'Flow and Stage (or CGQ if ratingcurve is false) in timeline
-    'If stage hydrograph with rating curve form the discharge hydrograph
-
-    'MissingData Indicators dictionary (string,string)
-
-    'Has Stage data or not. A parameter in either file type
-
-    'The q,z data is a rating curve not a timeline
-
-    'Data label for Flow tabs = "FLOW", may be "COMBINED FLOW", "TOTAL FLOW", etc.
-    'Data label for Stage tabs = "STAGE", may be "ELEVATION", "DAM LAKE", etc.
-
-    'Temp data dump for invalid data 
-
-    'Write input data to the Arrays.dss - used by ratingform and used when "view input as array" checked.
-    'Input data settings
-
 #Region "Input from 2 column text file delimited by commas or white space"
     ''' <summary>
     ''' Reads a date-then-flow (and optional stage) text file into msngQ/msngZ and limits them to

@@ -8,22 +8,9 @@ Imports Helpers.Utils
 Partial Public Class QZData
     Implements System.ICloneable
 
-#Region "Variables for output arrays and flowfile"
-
-
-    ' These variables store the output data and are used to create and update the output array dump.
-
-    '1/2011 Added mHandleOutOfRange0Or100: if false flows are excluded from the selected range; if true flows with associated WSELs of 0 and 100 are included with lowest and highest ranges, respectively
-
-    'Plot position user settings, stored as a public nested enumeration
-
-#End Region
-
-
 #Region "Methods"
 
 
-    'Added background image location
     Public Sub StartArrayDump(ByVal IsNetworkOutput As Boolean, ByVal WorkingFolder As String, ByVal CritID As String, ByVal BackgroundImageFile As String, Optional ByVal strFilenameArraySS As String = "arrays.xsl")
         Dim htmlDump As New XmlDocument()
         Dim ci As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InstalledUICulture
@@ -181,8 +168,6 @@ Partial Public Class QZData
                 System.IO.Directory.CreateDirectory(WorkingDSSfile)
             End If
 
-            'Removed DSS output options and output capability for Version 5.0.36
-
             'Mark the time that the program is ending.
             With meltDump.ParentNode
                 ' Appended to the arrays root after the criterion element, giving elapsed seconds
@@ -192,7 +177,6 @@ Partial Public Class QZData
 
             ' From the flag ArrayFormat, the method determines if arrays will be output into DSS and/or XML format.
 
-            'Added check for HDF5ImportObj
             If ArrayFormat = 0 Or ArrayFormat = 2 Then 'Output array into DSS File. If ArrayFormat = 1 then only do the XML Arrays 
                 ' Arrays are written only if this is not an HDF5 import, if no limit list is
                 ' active, or if BpartFlow is in the list. BpartFlow is parsed as Long, and
@@ -251,7 +235,6 @@ Partial Public Class QZData
                                 End If
 
                                 'Set General parameters needed to generate groups of output attributes, units, type etc.
-                                'PPUserSetting modification
                                 PPGen = 0.0
                                 ' Only settings 0 to 5 get a constant; any other value leaves
                                 ' PPGen at 0.0. mlngPPuserSetting needs two elements.
@@ -268,11 +251,11 @@ Partial Public Class QZData
                                 Dom2DSSin.DataLabel2 = mDataLabel2
                                 Dom2DSSin.AnalysisCode = AnalysisCode
 
-                                '1/2011 New setting to allow user to choose a feature
+                                'Setting to allow user to choose a feature
                                 ' where flows are handled differently when the associated flow is 0, 100 percent, or between 0 and 100 percent
                                 Dom2DSSin.HandleOutOfRange0Or100 = mHandleOutOfRange0Or100
 
-                                '3/27/12 User defined flow duration frequency option
+                                'User defined flow duration frequency option
                                 Dom2DSSin.IsUserDefineFlowDuration = IsUserDefineFlowDuration
 
 
@@ -422,14 +405,12 @@ Partial Public Class QZData
                     Dom2DSSout.UseSI = mblnUseSI
                     Dom2DSSout.ProjectName = mProjectName
                     Dom2DSSout.WorkingFolder = WorkingFolderName
-                    'Removed DSS output options and output capability for Version 5.0.36
-
                     Dom2DSSout.HasStageData = mblnHasStageData
                     Dom2DSSout.HasRatingCurve = mblnRatingCurve
                     Dom2DSSout.DataLabel1 = mDataLabel1
                     Dom2DSSout.DataLabel2 = mDataLabel2
 
-                    '1/2011 New setting to allow user to choose a feature
+                    'Setting to allow user to choose a feature
                     Dom2DSSout.HandleOutOfRange0Or100 = mHandleOutOfRange0Or100
 
                     Dom2DSSout.AnalysisCode = AnalysisCode
@@ -511,7 +492,6 @@ Partial Public Class QZData
     End Sub
 
 
-    ' 1.) private mSeasonBounds() As MonthDay 'stores the beginning and ending dates of the season to be analyzed.
     ' Sets the season to be analyzed
     Public Sub SetSeasonBounds(ByRef SeasonFrom As MonthDay, ByRef SeasonTo As MonthDay)
 
@@ -607,7 +587,6 @@ Partial Public Class QZData
     End Sub
 
 
-    ' 2.) private mlngWaterYearBounds() As Integer  'the starting and ending years formating the time spane to be analyzed.
     Public Sub SetWaterYearBounds(ByVal FirstYear As String, ByVal LastYear As String, ByVal LookBack As Integer, ByVal LookForward As Integer)
         'sets the bounds of the time series to be analyzed.
         Dim StartSeason(1) As Integer

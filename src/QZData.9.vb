@@ -19,8 +19,6 @@ Partial Public Class QZData
         Dim EFreq, BaseFlow As Double
         Dim lPointer As Integer
 
-        '*** VB.NET ***
-
         Dim oQZall As New List(Of QZ) ' All lookups or calculated data will be maintained in this collection.
         Dim oQZall2 As New Dictionary(Of String, QZ) ' Some lookups (Exceedance Mode) will have both Q,Z values.
         Dim oRank As New List(Of Integer)
@@ -243,8 +241,6 @@ Partial Public Class QZData
                                     ' the previous, larger one.
                                     If oQZcopy(index(jReverse - 1) - 1).Z <= oQZall.Item(0).Z Then
 
-                                        ' Added to handle exceedance bug
-                                        ' Sample case: Hendricks Creek, WY 1997 exceedance as of 5/3/2013.
                                         If jReverse < iSorted Then
                                             If Math.Abs(oQZcopy(index(jReverse - 1) - 1).Z - oQZall.Item(0).Z) < Math.Abs(oQZcopy(index(jReverse) - 1).Z - oQZall.Item(0).Z) Then
                                                 oQZall.Item(0).CalendarDate = oQZcopy(index(jReverse - 1) - 1).CalendarDate ' Preserve current rating period endpoint.

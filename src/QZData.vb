@@ -9,6 +9,8 @@ Partial Public Class QZData
 #Region "Fields"
     Shared ReadOnly BaseDate As Date = #12/30/1899#
 
+    'Flow and Stage (or CGQ if ratingcurve is false) in timeline
+    'If stage hydrograph with rating curve form the discharge hydrograph
     Private msngQ As TimeLineArray
     Private msngZ As TimeLineArray
     Private msngRCPP() As Double
@@ -22,6 +24,8 @@ Partial Public Class QZData
 #End Region
 
 #Region "Properties"
+    'used in reverse lookup to handle values less than zero or higher than 100% freq; the flag will be set
+    'and the error message retains the link data
     Property blnReverseLookupErr As Boolean
     Property strReverseLookupErr As String
     Property sngReverseLookupErr As Double
@@ -175,14 +179,18 @@ Partial Public Class QZData
         End Set
     End Property
 
+    'MissingData Indicators dictionary (string,string)
     Private mdictMDI As System.Collections.IDictionary
+    'Has Stage data or not. A parameter in either file type
     Private mblnHasStageData As Boolean
 
 
 #End Region
 
 #Region "Fields-other"
+    'The q,z data is a rating curve not a timeline
     Private mblnRatingCurve As Boolean
+    'Temp data dump for invalid data 
     Private meltDump As System.Xml.XmlElement
     Private meltSummary As System.Xml.XmlElement
 
