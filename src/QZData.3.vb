@@ -23,7 +23,7 @@ Partial Public Class QZData
         Dim SR As StreamReader = Nothing
         Try
 
-            Dim singval As DateTime
+            Dim datLine As DateTime
             Dim templine() As String
             Dim startingd As DateTime
             Dim i As Integer, texttype As Integer
@@ -32,7 +32,7 @@ Partial Public Class QZData
             Dim hdss As HecDssFile
 
             Dim mytspathname As clsDom2Dss.typPathname = clsDom2Dss.typPathname.CreateInstance
-            Dim myc5 As CultureInfo = CultureInfo.CreateSpecificCulture("en-US")
+            Dim engCI As CultureInfo = CultureInfo.CreateSpecificCulture("en-US")
             Dim mystartdate As New DateTime(1, 1, 1)
             Dim myenddate As New DateTime(1, 1, 1)
 
@@ -100,20 +100,20 @@ Partial Public Class QZData
                     templine = Split(textline, vbTab, j)
                 End If
 
-                singval = Date.Parse(templine(0), CultureInfo.InvariantCulture)
+                datLine = Date.Parse(templine(0), CultureInfo.InvariantCulture)
 
-                If GetDays(singval) > msngQ.GetUpperBound(0) Then
+                If GetDays(datLine) > msngQ.GetUpperBound(0) Then
                     msngQ.Resize(msngQ.GetUpperBound(0) + 10000)
                     If mblnHasStageData Then msngZ.Resize(msngQ.GetUpperBound(0) + 10000)
                 End If
 
                 If mblnCheckMissing = True Then
-                    msngQ(GetDays(singval)) = CheckSetMissingValue(templine(1))
-                    If mblnHasStageData Then msngZ(GetDays(singval)) = CheckSetMissingValue(templine(2))
+                    msngQ(GetDays(datLine)) = CheckSetMissingValue(templine(1))
+                    If mblnHasStageData Then msngZ(GetDays(datLine)) = CheckSetMissingValue(templine(2))
                 Else
                     ' en-US parsing fixes the decimal point as "." whatever the machine culture.
-                    msngQ(GetDays(singval)) = Double.Parse(templine(1), myc5)
-                    If mblnHasStageData Then msngZ(GetDays(singval)) = Double.Parse(templine(2), myc5)
+                    msngQ(GetDays(datLine)) = Double.Parse(templine(1), engCI)
+                    If mblnHasStageData Then msngZ(GetDays(datLine)) = Double.Parse(templine(2), engCI)
                 End If
 
                 textline = SR.ReadLine
@@ -127,15 +127,15 @@ Partial Public Class QZData
             ' Trims the arrays to the days from the first line's date through the last line's
             ' date, inclusive. For example, 1 Jan to 31 Jan keeps 31 entries. The last line's date
             ' is taken as the end of the record.
-            msngQ.RedimPreserve(CInt((singval - startingd).TotalDays + 1))
-            If mblnHasStageData Then msngZ.RedimPreserve(CInt((singval - startingd).TotalDays + 1))
+            msngQ.RedimPreserve(CInt((datLine - startingd).TotalDays + 1))
+            If mblnHasStageData Then msngZ.RedimPreserve(CInt((datLine - startingd).TotalDays + 1))
 
             'Assign "starting" from delphi formmain.pas to reflect date adjustment to centerpoint
             'If just one day then starting = ending
             Dim tsaQ As New TimeLineArray(30000, GetDays(startingd))
             Dim tsaZ As New TimeLineArray(30000, GetDays(startingd))
             'Check and adjust if enddate within record, if startdate within record
-            If (mystartdate >= startingd) And (myenddate <= singval) Then
+            If (mystartdate >= startingd) And (myenddate <= datLine) Then
                 ' Day count of the chosen range, inclusive. For example, 1 Mar to 10 Mar gives 10.
                 i = CInt((myenddate - mystartdate).TotalDays + 1)
                 'ADJUST TIME ARRAYS
@@ -149,7 +149,7 @@ Partial Public Class QZData
                     msngQ(n) = tsaQ(n)
                 Next
                 If mblnHasStageData Then
-                    tsaz = msngZ.Clone()
+                    tsaZ = msngZ.Clone()
                     msngZ = New TimeLineArray(CInt((myenddate - mystartdate).TotalDays + 1), GetDays(mystartdate))
                     For n As Integer = CInt(mystartdate.ToOADate) To CInt(myenddate.ToOADate)
                         msngZ(n) = tsaZ(n)
@@ -168,21 +168,21 @@ Partial Public Class QZData
             Dim identifier As String = Me.TSIdentifier
             ' Flow and stage share the same A part and file-name B part; only the C part tells
             ' them apart.
-            Dim istage = Me.TSIdentifier
+            Dim identifierStage = Me.TSIdentifier
             Dim Bflowtsid As String = Path.GetFileName(Me.TSRecordFile)
             Dim Bstagetsid As String = Path.GetFileName(Me.TSRecordFile)
             Dim CpartStage As String = "STAGE"
             Dim CpartFlow As String = "FLOW"
 
             'Purge the TSData (flow, stage)
-            Dim MyC3 As String = "Text Input"
-            Dim MyC7 As String = "Text Input"
+            Dim FpartFlow As String = "Text Input"
+            Dim FpartStage As String = "Text Input"
 
             mytspathname.A = identifier
             mytspathname.B = Bflowtsid
             mytspathname.C = CpartFlow
             mytspathname.E = "1DAY"
-            mytspathname.F = MyC3
+            mytspathname.F = FpartFlow
             hdss = New HecDssFile
             'Purge the flow tsdata
             With meltDSSinfo
@@ -271,13 +271,13 @@ Partial Public Class QZData
                         Throw New Exception(String.Format("{0} {1} {2}.", EFM_RM.GetString("01227"), FileArraysDir, "\Arrays.dss"))
                     End If
                     ' DSS pathname /A/B/C/D/E/F/ with the D part left empty and a daily interval.
-                    Dim Cpartsname As String = "/" & identifier & "/" & Bflowtsid & "/" & CpartFlow & "//1DAY/" & MyC3 & "/"
+                    Dim Cpartsname As String = "/" & identifier & "/" & Bflowtsid & "/" & CpartFlow & "//1DAY/" & FpartFlow & "/"
                     myUnits = GetMyUnits("FLOW", "")
                     ' Values are converted to Single before storing, so they keep only about seven
                     ' significant digits. They are stored as period averages.
                     hdssout.ZSRTS(Cpartsname, mystartdate.AddMinutes(1), Array.ConvertAll(Of Double, Single)(msngQ.DataArray, AddressOf modMain.SingleConverter), myUnits, "PER-AVER", 0, i)
                     If mblnHasStageData Then
-                        Cpartsname = "/" & istage & "/" & Bstagetsid & "/" & CpartStage & "//1DAY/" & MyC7 & "/"
+                        Cpartsname = "/" & identifierStage & "/" & Bstagetsid & "/" & CpartStage & "//1DAY/" & FpartStage & "/"
                         myUnits = GetMyUnits("STAGE", "")
                         hdssout.ZSRTS(Cpartsname, mystartdate.AddMinutes(1), Array.ConvertAll(Of Double, Single)(msngZ.DataArray, AddressOf modMain.SingleConverter), myUnits, "PER-AVER", 0, i)
                     End If
@@ -299,11 +299,11 @@ Partial Public Class QZData
                             'Error opening [File] for input.
                             Throw New Exception(String.Concat(EFM_RM.GetString("01227"), " ", OutputDssFile))
                         End If
-                        Dim Cpartsname As String = "/" & identifier & "/" & Bflowtsid & "/" & CpartFlow & "//1DAY/" & MyC3 & "/"
+                        Dim Cpartsname As String = "/" & identifier & "/" & Bflowtsid & "/" & CpartFlow & "//1DAY/" & FpartFlow & "/"
                         myUnits = GetMyUnits("FLOW", "")
                         hdssout.ZSRTS(Cpartsname, mystartdate.AddMinutes(1), Array.ConvertAll(Of Double, Single)(msngQ.DataArray, AddressOf modMain.SingleConverter), myUnits, "PER-AVER", 0, i)
                         If mblnHasStageData Then
-                            Cpartsname = "/" & istage & "/" & Bstagetsid & "/" & CpartStage & "//1DAY/" & MyC7 & "/"
+                            Cpartsname = "/" & identifierStage & "/" & Bstagetsid & "/" & CpartStage & "//1DAY/" & FpartStage & "/"
                             myUnits = GetMyUnits("STAGE", "")
                             hdssout.ZSRTS(Cpartsname, mystartdate.AddMinutes(1), Array.ConvertAll(Of Double, Single)(msngZ.DataArray, AddressOf modMain.SingleConverter), myUnits, "PER-AVER", 0, i)
                         End If
@@ -347,8 +347,8 @@ Partial Public Class QZData
             Dim FileArraysDir As String = ""
             Dim ifltab As Integer
             Dim myUnits As String = ""
-            Dim myA As String = ""
-            Dim myB As String = ""
+            Dim Apartflow As String = ""
+            Dim Apartstage As String = ""
             Dim Fbit As String = ""
             Dim Cpath1 As String
             Dim Cpath2 As String
@@ -359,7 +359,7 @@ Partial Public Class QZData
 
             CheckSetEFM_RM()
 
-            Dim myc5 As Object
+            Dim objRatingCurve As Object
             Dim i As Integer
             Dim mystartdate As New DateTime(1, 1, 1)
             Dim myenddate As New DateTime(1, 1, 1)
@@ -373,10 +373,10 @@ Partial Public Class QZData
             Dim Fpartstage As String
 
             With meltDSSInfo
-                myA = .GetAttribute("ApartFlow")
-                If myA Is Nothing Then myA = ""
-                myB = .GetAttribute("ApartStage")
-                If myB Is Nothing Then myB = ""
+                Apartflow = .GetAttribute("ApartFlow")
+                If Apartflow Is Nothing Then Apartflow = ""
+                Apartstage = .GetAttribute("ApartStage")
+                If Apartstage Is Nothing Then Apartstage = ""
 
                 Bpartflow = .GetAttribute("BpartFlow")
                 If Bpartflow Is Nothing Then Bpartflow = ""
@@ -413,11 +413,11 @@ Partial Public Class QZData
                     myenddate = Date.Parse(.GetAttribute("ending"), CultureInfo.InvariantCulture)
                 End If
 
-                myc5 = .GetAttribute("RatingCurve")
+                objRatingCurve = .GetAttribute("RatingCurve")
                 ' RatingCurve defaults to True when the attribute is absent or empty. A present
                 ' value goes through CBool, so it must be convertible.
-                If Not Convert.IsDBNull(myc5) AndAlso Len(myc5.ToString) > 0 Then
-                    mblnRatingCurve = CBool(myc5)
+                If Not Convert.IsDBNull(objRatingCurve) AndAlso Len(objRatingCurve.ToString) > 0 Then
+                    mblnRatingCurve = CBool(objRatingCurve)
                 Else
                     mblnRatingCurve = True
                 End If
@@ -445,7 +445,7 @@ Partial Public Class QZData
 
                 'Read in the Flows and Stage Time Arrays
                 'First Flow array to get nvals
-                Cpath1 = "/" & myA & "/" & Bpartflow & "/" & Cpartflow & "//1DAY/" & Fpartflow & "/"
+                Cpath1 = "/" & Apartflow & "/" & Bpartflow & "/" & Cpartflow & "//1DAY/" & Fpartflow & "/"
                 ' The flow array spans start through end inclusive. For example, 1 Jan to 31 Dec
                 ' of a non-leap year holds 365 days.
                 msngQ = New TimeLineArray(CInt((myenddate - mystartdate).TotalDays + 1), GetDays(mystartdate))
@@ -465,7 +465,7 @@ Partial Public Class QZData
                 If mblnRatingCurve = True Then
                     ' The rating curve is paired data, so its D and E parts come from the settings
                     ' rather than being "1DAY".
-                    Cpath2 = "/" & myB & "/" & Bpartstage & "/" & Cpartstage & "/" & Dpartstage & "/" & Epartstage & "/" & Fpartstage & "/"
+                    Cpath2 = "/" & Apartstage & "/" & Bpartstage & "/" & Cpartstage & "/" & Dpartstage & "/" & Epartstage & "/" & Fpartstage & "/"
                     ' dataBlock holds 2000 values. The first nVals are flows and the next nVals
                     ' are stages, so at most 1000 pairs fit. With nVals = 3, flows sit at 0..2 and
                     ' stages at 3..5.
@@ -506,7 +506,7 @@ Partial Public Class QZData
                 If Not mblnRatingCurve AndAlso mblnHasStageData Then
                     ' Stage timeline path. Unlike the rating-curve path, it uses "1DAY" and an
                     ' empty D part.
-                    Cpath2 = "/" & myB & "/" & Bpartstage & "/" & Cpartstage & "//1DAY/" & Fpartstage & "/"
+                    Cpath2 = "/" & Apartstage & "/" & Bpartstage & "/" & Cpartstage & "//1DAY/" & Fpartstage & "/"
                     msngZ = New TimeLineArray(CInt((myenddate - mystartdate).TotalDays + 1), GetDays(mystartdate))
                     nVals = hDSSfile.ZRRTSD(Cpath2, mystartdate.AddMinutes(1), msngZ.DataArray, Fbit, myUnits, 0, ifltab)
                     If mblnCheckMissing = True Then
@@ -531,7 +531,7 @@ Partial Public Class QZData
                         Throw New Exception(String.Format("{0} {1}{2}", EFM_RM.GetString("01227"), FileArraysDir, "\Arrays.dss"))
                     End If
                     With mytspathname
-                        .A = myA
+                        .A = Apartflow
                         .B = Bpartflow
                         .C = Cpartflow
                         .E = "1DAY"
@@ -588,7 +588,7 @@ Partial Public Class QZData
                             Throw New Exception(String.Format("{0} {1}", EFM_RM.GetString("01227"), OutputDssFile))
                         End If
                         With mytspathname
-                            .A = myA
+                            .A = Apartflow
                             .B = Bpartflow
                             .C = Cpartflow
                             .E = "1DAY"
@@ -602,18 +602,18 @@ Partial Public Class QZData
                             dom2out.FillDSSCatRS(OutputDssFile)
                             dom2out.PurgeTSData(mytspathname, mystartdate, myenddate)
                             ' The flow path is built from the same parts as the purged pathname.
-                            Cpath1 = "/" & myA & "/" & Bpartflow & "/" & Cpartflow & "//1DAY/" & Fpartflow & "/"
+                            Cpath1 = "/" & Apartflow & "/" & Bpartflow & "/" & Cpartflow & "//1DAY/" & Fpartflow & "/"
                             myUnits = GetMyUnits(Cpartflow, "")
                             hdssout.ZSRTS(Cpath1, mystartdate.AddDays(1), Array.ConvertAll(Of Double, Single)(msngQ.DataArray, AddressOf modMain.SingleConverter), myUnits, "PER-AVER", 0, ifltab)
                             If Not mblnRatingCurve Then
                                 If mblnHasStageData Then
-                                    .A = myB
+                                    .A = Apartstage
                                     .B = Bpartstage
                                     .C = Cpartstage
                                     .F = Fpartstage
                                     dom2out.PurgeTSData(mytspathname, mystartdate, myenddate)
                                     'FILL UP STAGE PART Z(order by RecordNumber)
-                                    Cpath2 = "/" & myB & "/" & Bpartstage & "/" & Cpartstage & "//1DAY/" & Fpartstage & "/"
+                                    Cpath2 = "/" & Apartstage & "/" & Bpartstage & "/" & Cpartstage & "//1DAY/" & Fpartstage & "/"
                                     myUnits = GetMyUnits(Cpartstage, "")
                                     hdssout.ZSRTS(Cpath2, mystartdate.AddDays(1), Array.ConvertAll(Of Double, Single)(msngZ.DataArray, AddressOf modMain.SingleConverter), myUnits, "PER-AVER", 0, ifltab)
                                 End If
@@ -662,14 +662,14 @@ Partial Public Class QZData
 
         IsMissingData = False
         Dim flowval As Double
-        Dim msingleData As Boolean = Double.TryParse(strval, NumberStyles.Number, getCulture, flowval)
+        Dim blnIsNumber As Boolean = Double.TryParse(strval, NumberStyles.Number, getCulture, flowval)
         ' Text that does not parse as a number counts as missing, as does any text that is itself
         ' a key.
-        If Not msingleData OrElse mdictMDI.Contains(strval) Then
+        If Not blnIsNumber OrElse mdictMDI.Contains(strval) Then
             IsMissingData = True
             Exit Function
         Else
-            If msingleData Then
+            If blnIsNumber Then
                 ' -901 and -902 always count as missing, whatever the dictionary holds.
                 If flowval = -901 OrElse flowval = -902 Then
                     IsMissingData = True
