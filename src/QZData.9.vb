@@ -13,10 +13,9 @@ Partial Public Class QZData
     <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining Or System.Runtime.CompilerServices.MethodImplOptions.NoOptimization)>
     Public Function ExceedanceQuery(ByRef oQZin() As QZ, ByRef PPChoice As enuPlotPosnSelection) As List(Of QZ)
 
-        'UPGRADE_NOTE: TTest was upgraded to TTest_Renamed. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="A9E4979A-37FA-4718-9994-97DD76ED70A7"'
-        Dim TTest_Renamed As Double
+        Dim sngFreq As Double
         Dim StatArray(-1) As Double
-        Dim EFreq, BaseFlow As Double
+        Dim EFreq, sngB As Double
         Dim lPointer As Integer
 
         Dim oQZall As New List(Of QZ) ' All lookups or calculated data will be maintained in this collection.
@@ -29,7 +28,7 @@ Partial Public Class QZData
         ' Runs before the error path below reads ModLanguage.EFM_RM.
         CheckSetEFM_RM() ' Class level string table.
 
-        Dim lMissingPointer As Integer
+        Dim lngWY As Integer
 
         ' This health check ensures that all Q/Z passed to this method, have a water year identified.
         ' They could of course be passed in without a "selected" data and this has to be supported too.
@@ -39,11 +38,11 @@ Partial Public Class QZData
         Dim iSorted As Integer = 0
         Dim oQZcopy(0) As QZ
         For iOrig As Integer = 1 To oQZin.GetUpperBound(0) - oQZin.GetLowerBound(0) + 1
-            lMissingPointer = GetWYFromQZ(oQZin(iOrig - 1))
+            lngWY = GetWYFromQZ(oQZin(iOrig - 1))
             If Not oQZin(iOrig - 1) Is Nothing Then
                 ' Records whose water year was flagged missing are left out entirely, so they
                 ' never get a rank.
-                If Me.mdictMissingWY.Contains(lMissingPointer) Then
+                If Me.mdictMissingWY.Contains(lngWY) Then
                     ' This one was noted to be missing a WY.
                     Debug.WriteLine("Company code pointer not found.")
                     Continue For ' Don't process this one.
@@ -84,9 +83,9 @@ Partial Public Class QZData
         If Me.mlngPPuserSetting(PPChoice) >= 0 AndAlso _
             Me.mlngPPuserSetting(PPChoice) <= 5 _
         Then
-            BaseFlow = msngPPGenConst(Me.mlngPPuserSetting(PPChoice))
+            sngB = msngPPGenConst(Me.mlngPPuserSetting(PPChoice))
         Else
-            BaseFlow = 0.0
+            sngB = 0.0
         End If
 
         oQZall.Clear()
@@ -104,11 +103,11 @@ Partial Public Class QZData
 
             Case enuFreqCalcTypes.frqLookup
                 If Not IsRangeLookup Then
-                    oQZall.Add(ReverseLookup(oQZcopy, index, iSorted, oRank(0), oFreq(0), PPChoice, BaseFlow))
+                    oQZall.Add(ReverseLookup(oQZcopy, index, iSorted, oRank(0), oFreq(0), PPChoice, sngB))
                 Else
                     ' The range result must hold "Min" and "Max". Min becomes item 0 and Max item
                     ' 1, an order the rest of the method relies on.
-                    oQZall2 = ReverseLookupRange(oQZcopy, index, iSorted, oRank, oFreq, PPChoice, BaseFlow)
+                    oQZall2 = ReverseLookupRange(oQZcopy, index, iSorted, oRank, oFreq, PPChoice, sngB)
                     oQZall.Add(oQZall2("Min"))
                     oQZall.Add(oQZall2("Max"))
                 End If
@@ -117,13 +116,13 @@ Partial Public Class QZData
             Case enuFreqCalcTypes.frqPercentile
                 ' I think the reason for this mess is to handle a seasonal weighting as an exceedance query.
                 ' Weighted sum of percent chance exceedance within a flow season.
-                TTest_Renamed = 1 - msngPercentChanceExceedance / 100
-                oQZall.Add(ComputePP(PPChoice, oQZcopy, index, iSorted, TTest_Renamed, EFreq, lPointer, BaseFlow, oRank(0), oFreq(0)))
+                sngFreq = 1 - msngPercentChanceExceedance / 100
+                oQZall.Add(ComputePP(PPChoice, oQZcopy, index, iSorted, sngFreq, EFreq, lPointer, sngB, oRank(0), oFreq(0)))
 
 
         End Select
 
-        Dim sCompName As String = ""
+        Dim sDate As String = ""
         ' The report is written only when a report element exists; otherwise the method just
         ' returns the results.
         If Not IsNothing(meltDump) Then
@@ -391,20 +390,20 @@ Partial Public Class QZData
                         If mlngPPuserSetting(PPChoice) = enuPlotPosns.ppCalifornia Then
                             ' Same idea without a constant: 1 - (j - 1) / n. With n = 10, the
                             ' largest value (j = 10) gets 0.1 and the smallest (j = 1) gets 1.0.
-                            TTest_Renamed = 1.0 - (jReverse - 1) / iSorted
+                            sngFreq = 1.0 - (jReverse - 1) / iSorted
                         ElseIf mlngPPuserSetting(PPChoice) = enuPlotPosns.ppMedian Then
-                            TTest_Renamed = 1.0 - MedianPPFreq(iSorted, jReverse)
+                            sngFreq = 1.0 - MedianPPFreq(iSorted, jReverse)
                         Else
                             ' Exceedance fraction for sort position j out of n, with plotting
-                            ' constant a (BaseFlow): 1 - (j - a) / (n + 1 - 2a). With n = 9 and a
+                            ' constant a (sngB): 1 - (j - a) / (n + 1 - 2a). With n = 9 and a
                             ' = 0, the largest value (j = 9) gets 1 - 9/10 = 0.1 and j = 3 gets
                             ' 0.7.
-                            TTest_Renamed = 1.0 - (jReverse - BaseFlow) / (iSorted + 1.0 - 2 * BaseFlow)
+                            sngFreq = 1.0 - (jReverse - sngB) / (iSorted + 1.0 - 2 * sngB)
                         End If
 
                         ' The date is read before it is removed below, because the season query
                         ' needs it to find the matching value.
-                        sCompName = oXMLelement2.GetAttribute("date")
+                        sDate = oXMLelement2.GetAttribute("date")
                         ' Frequency output drops the date and takes wy from the season node;
                         ' duration output keeps the formatted date.
                         If PPChoice = enuPlotPosnSelection.ppsUseFrequency Then
@@ -421,7 +420,7 @@ Partial Public Class QZData
                             ' Finds the season whose wy matches this point and which holds a value
                             ' with the same date, then copies its wy. The query relies on such a
                             ' season node existing.
-                            oXMLelement = elNewFreq.ParentNode.SelectSingleNode("season[@wy='" & CStr(GetWYFromQZ(oQZcopy(index(jReverse - 1) - 1))) & "' and value/@date  = '" & sCompName & "']")
+                            oXMLelement = elNewFreq.ParentNode.SelectSingleNode("season[@wy='" & CStr(GetWYFromQZ(oQZcopy(index(jReverse - 1) - 1))) & "' and value/@date  = '" & sDate & "']")
 
                             oXMLelement2.SetAttribute("wy", oXMLelement.GetAttribute("wy"))
                         End If
@@ -429,7 +428,7 @@ Partial Public Class QZData
                         oXMLelement2.SetAttribute("rank", iSorted - jReverse + 1)
                         ' Writes at least five and up to fifteen decimals, with no leading zero
                         ' below 1: 0.7 becomes ".70000".
-                        oXMLelement2.SetAttribute("freq", TTest_Renamed.ToString(".00000##########", getCulture))
+                        oXMLelement2.SetAttribute("freq", sngFreq.ToString(".00000##########", getCulture))
                         If (Me.mlngFreqUserSetting = enuFreqCalcTypes.frqMean) OrElse (Me.mlngFreqUserSetting = enuFreqCalcTypes.frqLookup) Then
 
                             If mlngFreqUserSetting = enuFreqCalcTypes.frqLookup Then
