@@ -235,8 +235,8 @@ Partial Public Class QZData : Implements ICloneable
         RoundIt = 0
         On Error GoTo L1
         Dim tmp As Double = 10 ^ aDecimalPlaces
-        Dim StrangeDb As Double = aNumberToRound * tmp + 0.5#
-        RoundIt = Math.Floor(StrangeDb) / tmp
+        Dim dblShifted As Double = aNumberToRound * tmp + 0.5#
+        RoundIt = Math.Floor(dblShifted) / tmp
 L0:
         Exit Function
 L1:
@@ -448,20 +448,19 @@ L0:
         lngYrStart = datStart.Year
 
         lngYrEnd = datEnd.Year
-        Dim passingNoParensMod As XmlElement      'naming funny so if i copy/paste, its searchable. var should be 'duranalysisele'
-        Dim passingNoParensModRes As XmlElement   'naming funny so if i copy/paste, its searchable. var should be 'duranalysisele'
+        Dim duranalysisEle As XmlElement
+        Dim resultEle As XmlElement
         Dim PlotPosn As enuPlotPosns
         Dim sngValue As Double
-        Dim lngValuesase As Integer
+        Dim lngNumValues As Integer
         Dim lngValue As Double
         Dim sngTemp As Double
         Dim lngCurvePosn As Integer = 0
-        passingNoParensMod = durationBranch(0).ParentNode.SelectSingleNode("duranalysis")
-        passingNoParensModRes = durationBranch(0).ParentNode.SelectSingleNode("result")
-        PlotPosn = passingNoParensMod.GetAttribute("pp")
+        duranalysisEle = durationBranch(0).ParentNode.SelectSingleNode("duranalysis")
+        resultEle = durationBranch(0).ParentNode.SelectSingleNode("result")
+        PlotPosn = duranalysisEle.GetAttribute("pp")
         Dim sngFlowValues As New List(Of Double)
         Dim sngValueF As Double = 0
-        Dim lngValueCountase As Integer = 0
         Dim sngParameterProbability As Double = 0 ' From Ke 1968 ,Stedinger 1993 and Cunniff 1989
         Select Case mModelData.PlottingPositionMethodFF
             ' The To range relies on the numeric order of enuPlotPosns, so only Weibull through
@@ -510,7 +509,7 @@ L0:
                     Dim durRun As XmlElement = durpart.Item(durpart.Count - 1)
 
                     sngValue = 0
-                    lngValuesase = durpart.Count
+                    lngNumValues = durpart.Count
                     Dim sngReversedDataValues() As Double
                     ReDim sngReversedDataValues(durpart.Count - 1)
 
@@ -519,11 +518,11 @@ L0:
                         ' the rest give (i - a)/(n + 1 - 2a); for example Weibull with a = 0, n =
                         ' 9 and i = 1 gives 0.1.
                         If PlotPosn = enuPlotPosns.ppCalifornia Then
-                            sngValue = lngPosn / lngValuesase
+                            sngValue = lngPosn / lngNumValues
                         ElseIf PlotPosn = enuPlotPosns.ppMedian Then
-                            sngValue = MedianPPFreq(lngValuesase, lngPosn)
+                            sngValue = MedianPPFreq(lngNumValues, lngPosn)
                         Else
-                            sngValue = (lngPosn - sngParameterProbability) / (lngValuesase + 1 - 2 * sngParameterProbability)
+                            sngValue = (lngPosn - sngParameterProbability) / (lngNumValues + 1 - 2 * sngParameterProbability)
                         End If
                         sngReversedDataValues(lngPosn - 1) = sngValue
                     Next
@@ -542,17 +541,17 @@ L0:
                             End If
                         Next lngPosn
                         '   Compute the reverse lookup value for max. Q
-                        If Not IsNothing(passingNoParensMod) AndAlso passingNoParensMod.HasAttribute("isflowdurationoption") AndAlso Convert.ToBoolean(passingNoParensMod.GetAttribute("isflowdurationoption")) Then
+                        If Not IsNothing(duranalysisEle) AndAlso duranalysisEle.HasAttribute("isflowdurationoption") AndAlso Convert.ToBoolean(duranalysisEle.GetAttribute("isflowdurationoption")) Then
                             Dim sngRevQ(0) As Double
                             Dim sngZcurve() As Double
                             Dim sngFcurve() As Double
-                            Dim sngOrgQ(lngValuesase - 1) As Double
+                            Dim sngOrgQ(lngNumValues - 1) As Double
 
-                            Dim expectedDuration As Double = Double.Parse(passingNoParensModRes.SelectSingleNode("q").InnerText, Globalization.NumberStyles.Number, Me.getCulture)
+                            Dim expectedDuration As Double = Double.Parse(resultEle.SelectSingleNode("q").InnerText, Globalization.NumberStyles.Number, Me.getCulture)
                             Dim ReversedRankings() As Integer
-                            ReDim sngZcurve(lngValuesase - 1)
-                            ReDim sngFcurve(lngValuesase - 1)
-                            ReDim ReversedRankings(lngValuesase - 1)
+                            ReDim sngZcurve(lngNumValues - 1)
+                            ReDim sngFcurve(lngNumValues - 1)
+                            ReDim ReversedRankings(lngNumValues - 1)
 
                             Call qsort(dblQ, ReversedRankings)
 
@@ -586,14 +585,14 @@ L0:
                             End If
                         Next lngPosn
                         '   Compute the reverse lookup value for max. Z
-                        If Not IsNothing(passingNoParensMod) AndAlso passingNoParensMod.HasAttribute("isflowdurationoption") AndAlso Convert.ToBoolean(passingNoParensMod.GetAttribute("isflowdurationoption")) Then
+                        If Not IsNothing(duranalysisEle) AndAlso duranalysisEle.HasAttribute("isflowdurationoption") AndAlso Convert.ToBoolean(duranalysisEle.GetAttribute("isflowdurationoption")) Then
                             Dim sngRevStage(0) As Double
                             Dim sngZcurve() As Double
 
-                            Dim zExpected As Double = Double.Parse(passingNoParensModRes.SelectSingleNode("z").InnerText, Globalization.NumberStyles.Number, Me.getCulture)
+                            Dim zExpected As Double = Double.Parse(resultEle.SelectSingleNode("z").InnerText, Globalization.NumberStyles.Number, Me.getCulture)
                             Dim ReversedRankings() As Integer
-                            ReDim ReversedRankings(lngValuesase - 1)
-                            ReDim sngZcurve(lngValuesase - 1)
+                            ReDim ReversedRankings(lngNumValues - 1)
+                            ReDim sngZcurve(lngNumValues - 1)
 
                             Call qsort(dblZ, ReversedRankings)
 
@@ -635,8 +634,8 @@ L0:
             lngCurvePosn += 1
         Next
         sngValueF = 0
-        lngValuesase = sngFCurveQ.Length
-        Call modMain.ComputeSummationPP(sngFlowValues.ToArray, sngFCurveFreq, ranks, lngValuesase)
+        lngNumValues = sngFCurveQ.Length
+        Call modMain.ComputeSummationPP(sngFlowValues.ToArray, sngFCurveFreq, ranks, lngNumValues)
 
         ' The frequencies are put in ascending order so that InterpFreq can pair them with
         ' sngFCurveQ.
@@ -652,14 +651,14 @@ L0:
         Else
             ' An exceedance of -50 asks for the mean of the kept values. The frequency is then
             ' recorded as -0.5 rather than looked up.
-            If CDbl(passingNoParensMod.GetAttribute("flowdurationexceedance")) = -50 Then
+            If CDbl(duranalysisEle.GetAttribute("flowdurationexceedance")) = -50 Then
                 sngAveQ(0) = modMain.AverageOf(sngFCurveQ)
                 Call modMain.ReverseLookupValues(sngFlowValues.ToArray, ranks, ranks.Length, lngValue, sngTemp, PlotPosn, sngParameterProbability, sngAveQ(0), mHandleOutOfRange0Or100)
                 sngAveFreq(0) = -0.5
             Else
                 ' Otherwise the attribute is a percentage, so 90 becomes 0.9, and the value is
                 ' interpolated against the ascending frequencies in sngDURWork.
-                sngAveFreq(0) = passingNoParensMod.GetAttribute("flowdurationexceedance") / 100
+                sngAveFreq(0) = duranalysisEle.GetAttribute("flowdurationexceedance") / 100
                 sngAveQ(0) = modMain.InterpFreq(sngDURWork, sngFCurveQ, sngAveFreq(0))
             End If
         End If
