@@ -482,14 +482,14 @@ Partial Public Class QZData
     Dim sngZ(1) As Double
     Dim noerror As Boolean = True
     Dim result As QZ = Nothing
-    Dim onsevenPP As enuPlotPosns
+    Dim generalPP As enuPlotPosns
 
     CheckSetEFM_RM()
     If mlngPPuserSetting(PPChoice) <= 5 Then
       'sets the on-screen plot position setting to the actual schema ID number
       'the on-screen settings are 0-based for easy index access.
       'the schema ID is not.
-      onsevenPP = mlngPPuserSetting(PPChoice)
+      generalPP = mlngPPuserSetting(PPChoice)
     End If
 
     Select Case mlngPPuserSetting(PPChoice)
@@ -545,9 +545,9 @@ Partial Public Class QZData
         End If
 
       ' Select Case takes the first match, so California and Median are tested before this general
-      ' case. onsevenPP is set only for settings up to 5; any other unmatched setting falls to
+      ' case. generalPP is set only for settings up to 5; any other unmatched setting falls to
       ' Case Else.
-      Case onsevenPP
+      Case generalPP
         sngB = msngPPGenConst(mlngPPuserSetting(PPChoice))    'zero for weibull,
         ' Inverse of the general position: rank = b + (N + 1 - 2b) * f. With N = 10, b = 0 and f =
         ' 0.5 the rank is 5.5, bracketed by ranks 5 and 6.
@@ -637,7 +637,7 @@ Partial Public Class QZData
   'Public Methods
   Public Function AverageOf(ByRef oQZin() As QZ) As QZ
     Dim oQZ As QZ = Nothing 'to be returned
-    Dim lngPreviousDay As Integer
+    Dim lngIndex As Integer
 
     Dim sngSum As Double
     Dim sngStageSum As Double
@@ -649,33 +649,33 @@ Partial Public Class QZData
     sngStageSum = 0
     ReDim oCopy(0)
 
-    For lngPreviousDay = oQZin.GetLowerBound(0) To oQZin.GetUpperBound(0)
-      Dim intWaterYearLowerVal As Integer = GetWYFromQZ(oQZin(lngPreviousDay))
-      If oQZin(lngPreviousDay) Is Nothing Then
+    For lngIndex = oQZin.GetLowerBound(0) To oQZin.GetUpperBound(0)
+      Dim intWY As Integer = GetWYFromQZ(oQZin(lngIndex))
+      If oQZin(lngIndex) Is Nothing Then
         'do nothing
       Else
         ' Whole water years with missing data are left out, so partial years do not bias the mean.
-        If mdictMissingWY.Contains(intWaterYearLowerVal) = False Then 'Only examine the data if the WY is not on the list
+        If mdictMissingWY.Contains(intWY) = False Then 'Only examine the data if the WY is not on the list
           lngTotalCount = lngTotalCount + 1
           ReDim Preserve oCopy(lngTotalCount - 1)
           ' The sums are taken over clones, not over the caller's records.
-          oCopy(lngTotalCount - 1) = oQZin(lngPreviousDay).Clone
+          oCopy(lngTotalCount - 1) = oQZin(lngIndex).Clone
         End If
       End If
     Next  'do summation on the clones
 
     lngTotalCount = 0
-    For intIOofDayVar As Integer = oCopy.GetLowerBound(0) + 1 To oCopy.GetUpperBound(0) + 1 'clone04-12-06
-      If oCopy(intIOofDayVar - 1) Is Nothing Then
+    For intPosn As Integer = oCopy.GetLowerBound(0) + 1 To oCopy.GetUpperBound(0) + 1
+      If oCopy(intPosn - 1) Is Nothing Then
         'don't include in summation
       Else
-        sngSum = sngSum + oCopy(intIOofDayVar - 1).Q
+        sngSum = sngSum + oCopy(intPosn - 1).Q
         If mblnHasStageData Then
-          sngStageSum = sngStageSum + oCopy(intIOofDayVar - 1).Z
+          sngStageSum = sngStageSum + oCopy(intPosn - 1).Z
         End If
         lngTotalCount = lngTotalCount + 1
       End If
-    Next intIOofDayVar
+    Next intPosn
 
     If lngTotalCount > 0 Then
       oQZ = New QZ
@@ -768,10 +768,10 @@ Partial Public Class QZData
     oQZ.StageMeaningful = mblnHasStageData
 
     ' The range is inclusive: indexes 10 to 19 give a divisor of 10.
-    Dim intWYDiff As Integer = lngIndexUpper - lngIndexLower + 1
-    oQZ.Q = sngSumQ / intWYDiff
+    Dim intCount As Integer = lngIndexUpper - lngIndexLower + 1
+    oQZ.Q = sngSumQ / intCount
     If mblnHasStageData Then
-      oQZ.Z = sngSumZ / intWYDiff
+      oQZ.Z = sngSumZ / intCount
     End If
 
     Return oQZ
