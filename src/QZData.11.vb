@@ -49,25 +49,25 @@ Partial Public Class QZData
     ''' <returns></returns>
     ''' <remarks></remarks>
     Private Function GetMean(ByRef QZTrial() As QZ) As QZ
-        Dim msngMeanQ As Double, msngMeanZ As Double
-        Dim lngDateStart As Integer
+        Dim sngSumQ As Double, sngSumZ As Double
+        Dim lngCount As Integer
         Dim objQZMean As QZ = Nothing
         Dim intCount As Integer
 
         For intCount = 0 To QZTrial.GetUpperBound(0)
-            msngMeanQ = msngMeanQ + QZTrial(intCount).Q
+            sngSumQ = sngSumQ + QZTrial(intCount).Q
             If mblnHasStageData Then
-                msngMeanZ = msngMeanZ + QZTrial(intCount).Z
+                sngSumZ = sngSumZ + QZTrial(intCount).Z
             End If
         Next
 
         objQZMean = New QZ
-        lngDateStart = QZTrial.GetUpperBound(0) + 1
+        lngCount = QZTrial.GetUpperBound(0) + 1
         ' This divides by the element count. An empty array gives 0/0, which for Double is NaN
         ' rather than an error.
-        objQZMean.Q = msngMeanQ / lngDateStart
+        objQZMean.Q = sngSumQ / lngCount
         If mblnHasStageData Then
-            objQZMean.Z = msngMeanZ / lngDateStart
+            objQZMean.Z = sngSumZ / lngCount
         End If
 
         Return objQZMean
@@ -182,7 +182,7 @@ Partial Public Class QZData
         Dim objQZ As QZ = Nothing
         objQZ = New QZ
         objQZ.StageMeaningful = mblnHasStageData
-        Dim len As Double
+        Dim sngQ As Double
         Dim blnExtremum As Boolean
         Dim blnIsMissingQ As Boolean, blnIsMissingZ As Boolean
 
@@ -227,16 +227,16 @@ Partial Public Class QZData
             ' ***********************************************************************
             ' Pick the largest between the numbers
             ' ***********************************************************************
-            len = msngQ(intRunCount)
+            sngQ = msngQ(intRunCount)
 
             If blnFindLargest = True Then
-                blnExtremum = len > objQZ.Q
+                blnExtremum = sngQ > objQZ.Q
             Else
-                blnExtremum = len < objQZ.Q
+                blnExtremum = sngQ < objQZ.Q
             End If
 
             If blnExtremum Then
-                objQZ.Q = len
+                objQZ.Q = sngQ
                 ' The extremum is searched on flow only, and the stage kept is the one at the time
                 ' step of the extreme flow, not the extreme stage. Ties keep the earliest time
                 ' step because the comparisons are strict.
