@@ -293,7 +293,7 @@ Partial Public Class QZData
         If blnIsMissingQ = True OrElse (mblnHasStageData AndAlso blnIsMissingZ) Then
             objQZPercent.Q = -901
             objQZPercent.Z = -901
-            objQZPercent.CalendarDate = CDate(Date.FromOADate(CDbl(lngIndexLower)))
+            objQZPercent.CalendarDate = Date.FromOADate(CDbl(lngIndexLower))
             GetPercents = objQZPercent
             Exit Function
         End If
@@ -455,7 +455,7 @@ Partial Public Class QZData
         If blnIsMissingQ = True OrElse (mblnHasStageData AndAlso blnIsMissingZ) Then
             objQZMedian.Q = -901
             objQZMedian.Z = -901
-            objQZMedian.CalendarDate = CDate(Date.FromOADate(CDbl(lngIndexLower)))
+            objQZMedian.CalendarDate = Date.FromOADate(CDbl(lngIndexLower))
             GetMedians = objQZMedian
             Exit Function
         End If
@@ -778,7 +778,7 @@ Partial Public Class QZData
             ' Position (i - 1) / (n - 1) of the i-th value in qsort order, so the first value gets
             ' 0 and the last gets 1. For example, n = 5 gives 0, 0.25, 0.5, 0.75 and 1. Rounding
             ' to 15 places lets these meet the grid targets in the equality test below.
-            msngPP(lngIndex(intRunCount - 1) - 1) = Math.Round(CDbl((intRunCount - 1) / (lngCount - 1)), 15)              ' prob exceed, rounded to fifteen decimal places
+            msngPP(lngIndex(intRunCount - 1) - 1) = Math.Round((intRunCount - 1) / (lngCount - 1), 15)              ' prob exceed, rounded to fifteen decimal places
 
         Next
 

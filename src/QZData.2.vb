@@ -138,32 +138,32 @@ Partial Public Class QZData
             ' An XML period overrides the window bounds. It is parsed as en-US, matching the
             ' formats SetDSSInfo and SetHDF5DSSInfo write, and Date.Parse throws on any other
             ' text.
-            If CStr(.GetAttribute("starting")) <> "" Then
+            If .GetAttribute("starting") <> "" Then
                 datStartDataDate = Date.Parse(.GetAttribute("starting"), strCulture)
             End If
 
-            If CStr(.GetAttribute("ending")) <> "" Then
+            If .GetAttribute("ending") <> "" Then
                 datEndDataDate = Date.Parse(.GetAttribute("ending"), strCulture)
             End If
 
-            strBPartFlowIn = CStr(.GetAttribute("BpartFlow"))
+            strBPartFlowIn = .GetAttribute("BpartFlow")
             If strBPartFlowIn Is Nothing Then strBPartFlowIn = ""
 
-            strBPartStageIn = CStr(.GetAttribute("BpartStage"))
+            strBPartStageIn = .GetAttribute("BpartStage")
             If strBPartStageIn Is Nothing Then strBPartStageIn = ""
 
-            strCPartStageIn = CStr(.GetAttribute("CpartStage"))
+            strCPartStageIn = .GetAttribute("CpartStage")
             If strCPartStageIn Is Nothing Then strCPartStageIn = ""
             mDataLabel2 = strCPartStageIn
             ' This is the only place the flag is set here, and it is never reset to False. Stage
             ' is written whenever the C part for stage is non-empty.
             If mDataLabel2 <> "" Then mblnHasStageData = True
-            strCPartFlowIn = CStr(.GetAttribute("CpartFlow"))
+            strCPartFlowIn = .GetAttribute("CpartFlow")
             If strCPartFlowIn Is Nothing Then strCPartFlowIn = ""
             mDataLabel1 = strCPartFlowIn
-            strFPartFlowIn = CStr(.GetAttribute("FpartFlow"))
+            strFPartFlowIn = .GetAttribute("FpartFlow")
             If strFPartFlowIn Is Nothing Then strFPartFlowIn = ""
-            strFPartStageIn = CStr(.GetAttribute("FpartStage"))
+            strFPartStageIn = .GetAttribute("FpartStage")
             If strFPartStageIn Is Nothing Then strFPartStageIn = ""
 
             ' An empty RatingCurve attribute, which is also what a missing attribute returns,
@@ -173,12 +173,12 @@ Partial Public Class QZData
             If Convert.IsDBNull(objreturn) OrElse Len(objreturn.ToString) = 0 Then
 
                 If .HasAttribute("DpartStage") Then
-                    strDPartStage = CStr(.GetAttribute("DpartStage"))
+                    strDPartStage = .GetAttribute("DpartStage")
                     If strDPartStage Is Nothing Then strDPartStage = ""
                 End If
 
                 If .HasAttribute("EpartStage") Then
-                    strEPartStage = CStr(.GetAttribute("EpartStage"))
+                    strEPartStage = .GetAttribute("EpartStage")
                     If strEPartStage Is Nothing Then strEPartStage = ""
                 End If
 

@@ -321,7 +321,7 @@ Partial Public Class QZData
                                         ' pairing in every branch.
                                         If Not (bLowRangeAdded) AndAlso Not ((iSorted - jReverse + 1) < oRank(1)) Then
                                             If IsFlowLookup Then
-                                                If (iSorted - oRank(1)) <= index.GetUpperBound(0) AndAlso msngRangeFlowStageRequested.Max >= CDbl(.Q) OrElse (iSorted - oRank(1)) > index.GetUpperBound(0) Then
+                                                If (iSorted - oRank(1)) <= index.GetUpperBound(0) AndAlso msngRangeFlowStageRequested.Max >= .Q OrElse (iSorted - oRank(1)) > index.GetUpperBound(0) Then
                                                     BuildLookupValue(oQZall.Item(1), elNewFreq, msngRangeFlowStageRequested.Max, "q")
 
                                                     bLowRangeAdded = True
@@ -337,13 +337,13 @@ Partial Public Class QZData
                                         If Not (bHighRangeAdded) AndAlso Not ((iSorted - jReverse + 1) < oRank(0)) Then
                                             If IsFlowLookup Then
                                                 ' A rank of 0 is accepted without comparing.
-                                                If (oRank(0) <> 0) AndAlso (msngRangeFlowStageRequested.Min >= CDbl(.Q)) OrElse (oRank(0) = 0) Then
+                                                If (oRank(0) <> 0) AndAlso (msngRangeFlowStageRequested.Min >= .Q) OrElse (oRank(0) = 0) Then
                                                     BuildLookupValue(oQZall.Item(0), elNewFreq, msngRangeFlowStageRequested.Min, "q")
 
                                                     bHighRangeAdded = True
                                                 End If
                                             Else
-                                                If (oRank(0) <> 0) AndAlso (msngRangeFlowStageRequested.Min >= CDbl(.Z)) OrElse (oRank(0) = 0) Then
+                                                If (oRank(0) <> 0) AndAlso (msngRangeFlowStageRequested.Min >= .Z) OrElse (oRank(0) = 0) Then
                                                     BuildLookupValue(oQZall.Item(0), elNewFreq, msngRangeFlowStageRequested.Min, "z")
 
                                                     bHighRangeAdded = True
@@ -361,13 +361,13 @@ Partial Public Class QZData
                                         If IsFlowLookup Then
                                             ' Non-range lookup: the row is added once the
                                             ' requested value reaches the current row's value.
-                                            If msngFlowStageRequested >= CDbl(.Q) Then
+                                            If msngFlowStageRequested >= .Q Then
                                                 BuildLookupValue(oQZall.Item(0), elNewFreq, msngFlowStageRequested, "q")
 
                                                 bAlreadyProcessed = True
                                             End If
                                         Else
-                                            If msngFlowStageRequested >= CDbl(.Z) Then
+                                            If msngFlowStageRequested >= .Z Then
                                                 BuildLookupValue(oQZall.Item(0), elNewFreq, msngFlowStageRequested, "z")
 
                                                 bAlreadyProcessed = True
@@ -438,9 +438,9 @@ Partial Public Class QZData
                                         ' Only the first pass, the record maximum at rank 1, is
                                         ' tested here. A request above it marks that row with sel
                                         ' = -1 instead of building a lookup row.
-                                        If (Not IsRangeLookup AndAlso jReverse = iSorted AndAlso msngFlowStageRequested > CDbl(.Q)) OrElse _
-                                            (IsRangeLookup AndAlso jReverse = iSorted AndAlso msngRangeFlowStageRequested.Max > CDbl(.Q) AndAlso Not (bLowRangeAdded)) OrElse _
-                                           (IsRangeLookup AndAlso jReverse = iSorted AndAlso msngRangeFlowStageRequested.Min > CDbl(.Q) AndAlso Not (bHighRangeAdded)) _
+                                        If (Not IsRangeLookup AndAlso jReverse = iSorted AndAlso msngFlowStageRequested > .Q) OrElse _
+                                            (IsRangeLookup AndAlso jReverse = iSorted AndAlso msngRangeFlowStageRequested.Max > .Q AndAlso Not (bLowRangeAdded)) OrElse _
+                                           (IsRangeLookup AndAlso jReverse = iSorted AndAlso msngRangeFlowStageRequested.Min > .Q AndAlso Not (bHighRangeAdded)) _
                                         Then
                                             oXMLelement2.SetAttribute("sel", -1)
                                             bAlreadyProcessed = True
@@ -477,9 +477,9 @@ Partial Public Class QZData
                                             End If
                                         End If
                                     Else
-                                        If (Not IsRangeLookup AndAlso jReverse = iSorted AndAlso msngFlowStageRequested > CDbl(.Z)) OrElse _
-                                            (IsRangeLookup AndAlso jReverse = iSorted AndAlso msngRangeFlowStageRequested.Max > CDbl(.Z) AndAlso Not (bLowRangeAdded)) OrElse _
-                                           (IsRangeLookup AndAlso jReverse = iSorted AndAlso msngRangeFlowStageRequested.Min > CDbl(.Z) AndAlso Not (bHighRangeAdded)) _
+                                        If (Not IsRangeLookup AndAlso jReverse = iSorted AndAlso msngFlowStageRequested > .Z) OrElse _
+                                            (IsRangeLookup AndAlso jReverse = iSorted AndAlso msngRangeFlowStageRequested.Max > .Z AndAlso Not (bLowRangeAdded)) OrElse _
+                                           (IsRangeLookup AndAlso jReverse = iSorted AndAlso msngRangeFlowStageRequested.Min > .Z AndAlso Not (bHighRangeAdded)) _
                                         Then
                                             oXMLelement2.SetAttribute("sel", -1)
                                             bAlreadyProcessed = True

@@ -415,7 +415,7 @@ Partial Public Class QZData
                 mblnRatingCurve = False
             Else
                 ' Only the exact text "1" turns the rating curve on. "true" or "1 " leave it off.
-                mblnRatingCurve = CBool(IIf(meltDSSinfo.GetAttribute("RatingCurve").ToString = "1", True, False))
+                mblnRatingCurve = (meltDSSinfo.GetAttribute("RatingCurve") = "1")
             End If
         End If
     End Sub

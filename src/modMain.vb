@@ -12,7 +12,7 @@ Module modMain
 			Dim strDriveLetterTwo As String = strDriveLetter.Substring(0, Math.Min(2, strDriveLetter.Length))
 			' Only the drive part, such as "C:", is passed; 4 is the Windows code for a remote
 			' drive.
-			retval = CBool(UpgradeSupport.SafeNative.kernel32.GetDriveType(strDriveLetterTwo) = DRIVE_REMOTE)
+			retval = (UpgradeSupport.SafeNative.kernel32.GetDriveType(strDriveLetterTwo) = DRIVE_REMOTE)
 		End If
 		IsNetworkDrive = retval
 	End Function
