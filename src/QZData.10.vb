@@ -485,7 +485,7 @@ Partial Public Class QZData
     Dim generalPP As enuPlotPosns
 
     CheckSetEFM_RM()
-    If mlngPPuserSetting(PPChoice) <= 5 Then
+    If mlngPPuserSetting(PPChoice) <= enuPlotPosns.ppDiscrete Then
       'sets the on-screen plot position setting to the actual schema ID number
       'the on-screen settings are 0-based for easy index access.
       'the schema ID is not.

@@ -340,7 +340,7 @@ Partial Public Class QZData
         msngExceedence = 1 - sngPercent / 100
         ' msngPPGenConst has six slots, so settings 0 to 5 select their own constant and any other
         ' setting falls back to 0.
-        If mlngPPuserSetting(1) >= 0 AndAlso mlngPPuserSetting(1) <= 5 Then dbleA = msngPPGenConst(mlngPPuserSetting(1)) Else dbleA = 0
+        If mlngPPuserSetting(1) >= enuPlotPosns.ppWeibull AndAlso mlngPPuserSetting(1) <= enuPlotPosns.ppDiscrete Then dbleA = msngPPGenConst(mlngPPuserSetting(1)) Else dbleA = 0
         ' Only the filtered pairs in lsInput are passed, so pIndex and intSortCount line up with
         ' the array ComputePP receives.
         objQZPercent = ComputePP(enuPlotPosnSelection.ppsUseDuration, lsInput.ToArray, pIndex, intSortCount, msngExceedence, sngPPValue, intUbound, dbleA, lngPPID, sngValue)

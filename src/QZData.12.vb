@@ -504,7 +504,7 @@ L0:
             ' calctype is compared with numbers, so it must hold numeric text. Only 4 (dcMean) and
             ' -1 (dcNone) are evaluated, and any other type adds no value.
             Select Case compType
-                Case 4, -1
+                Case enuDurCompTypes.dcMean, enuDurCompTypes.dcNone
                     '   Get max. value from duration analysis run
                     Dim durRun As XmlElement = durpart.Item(durpart.Count - 1)
 

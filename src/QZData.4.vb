@@ -177,7 +177,7 @@ Partial Public Class QZData
 
             ' From the flag ArrayFormat, the method determines if arrays will be output into DSS and/or XML format.
 
-            If ArrayFormat = 0 Or ArrayFormat = 2 Then 'Output array into DSS File. If ArrayFormat = 1 then only do the XML Arrays 
+            If ArrayFormat = enuArraysFormat.afDSS Or ArrayFormat = enuArraysFormat.afBoth Then 'Output array into DSS File. If ArrayFormat = 1 then only do the XML Arrays 
                 ' Arrays are written only if this is not an HDF5 import, if no limit list is
                 ' active, or if BpartFlow is in the list. BpartFlow is parsed as Long, and
                 ' Long.Parse throws if that attribute is not numeric.
@@ -238,7 +238,7 @@ Partial Public Class QZData
                                 PPGen = 0.0
                                 ' Only settings 0 to 5 get a constant; any other value leaves
                                 ' PPGen at 0.0. mlngPPuserSetting needs two elements.
-                                If CInt(mlngPPuserSetting(0)) >= 0 AndAlso CInt(mlngPPuserSetting(0)) <= 5 Then PPGen = GetPPGenConst(mlngPPuserSetting(0))
+                                If mlngPPuserSetting(0) >= enuPlotPosns.ppWeibull AndAlso mlngPPuserSetting(0) <= enuPlotPosns.ppDiscrete Then PPGen = GetPPGenConst(mlngPPuserSetting(0))
                                 Dom2DSSin.PPGenConst = PPGen
 
                                 Dom2DSSin.UseSI = mblnUseSI
@@ -286,7 +286,7 @@ Partial Public Class QZData
             End If              ' OK, we are done writing to the DSS file.
 
             'Begin outputting arrays XML file.
-            If ArrayFormat = 1 Or ArrayFormat = 2 Then 'Output array into XML File
+            If ArrayFormat = enuArraysFormat.afXML Or ArrayFormat = enuArraysFormat.afBoth Then 'Output array into XML File
                 'Only create arrays if the HDF5ImportObj has defined no list, or, when using a project, the current colfile statement is in the list
                 If Not IsHDF5Import OrElse (IsHDF5Import AndAlso (Not HDF5ImportObj.LimitArraysOuput OrElse (HDF5ImportObj.LimitArraysOuput AndAlso HDF5ImportObj.ListLimitArraysSelectedColsRows.Contains(Long.Parse(DSSInfo.GetAttribute("BpartFlow")))))) Then
 

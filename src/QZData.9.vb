@@ -80,8 +80,8 @@ Partial Public Class QZData
         ReDim StatArray(0)
 
         ' Settings 0 to 5 pick a plotting constant from msngPPGenConst; any other setting uses 0.
-        If Me.mlngPPuserSetting(PPChoice) >= 0 AndAlso _
-            Me.mlngPPuserSetting(PPChoice) <= 5 _
+        If Me.mlngPPuserSetting(PPChoice) >= enuPlotPosns.ppWeibull AndAlso _
+            Me.mlngPPuserSetting(PPChoice) <= enuPlotPosns.ppDiscrete _
         Then
             sngB = msngPPGenConst(Me.mlngPPuserSetting(PPChoice))
         Else
