@@ -200,14 +200,12 @@ Partial Public Class QZData : Implements ICloneable
         Dim lngLowerLim As Integer
         '   Below the lowest argument
         If (sngArg < sngInd(sngInd.GetLowerBound(0))) Then
-            lngUpperLim = -901
-            Return lngUpperLim
+            Return -901
         End If
 
         '   Above the highest argument
         If (sngArg > sngInd(UBound(sngInd))) Then
-            lngUpperLim = -901
-            Return lngUpperLim
+            Return -901
         End If
 
         Dim dblWeightLower As Double

@@ -391,16 +391,12 @@ Module modMain
 	End Function
 
 	Public Function SingleConverter(ByVal dblValue As Double) As Single
-		Dim sngValue As Single = 0
 		' Precision drops to about seven significant digits.
-		sngValue = Convert.ToSingle(dblValue)
-		Return sngValue
+		Return Convert.ToSingle(dblValue)
 	End Function
 
 	Public Function DoubleConverter(ByVal sngValue As Single) As Double
-		Dim dblValue As Double = 0
-		dblValue = Convert.ToDouble(sngValue)
-		Return dblValue
+		Return Convert.ToDouble(sngValue)
 	End Function
     Public Const DEBUG_MODE As Boolean = True
     Public Const DEBUG_CONSOLE As Boolean = False
@@ -447,9 +443,7 @@ Module modMain
     ''' from October of N to September of N+1.
     ''' </summary>
     Public Function IsLeapWaterYear(ByRef intWaterYear As Integer) As Boolean
-        Dim intDivInto As Integer
-        intDivInto = intWaterYear + 1
-        IsLeapWaterYear = System.DateTime.IsLeapYear(intDivInto)
+        IsLeapWaterYear = System.DateTime.IsLeapYear(intWaterYear + 1)
     End Function
 
     ''' <summary>
