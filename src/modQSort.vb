@@ -9,7 +9,7 @@ Module modQsort
     Public Sub qsort(ByRef Data() As Double, ByRef index() As Integer)
         '********************************************************************************
         '* This code is an implementation of quick sort that is far more efficient
-        '* than the normal Q.sort implementations.
+        '* than the normal qsort implementations.
         '*
         '* The basic algorithm used in qsort was written up by
         '* Jon Louis Bentley and Douglas McIlroy, in "Engineering a Sort Function",
@@ -70,7 +70,7 @@ Module modQsort
                 'being less likely to have to perform swaps, because compares are faster
                 'than array references
                 If Data(index(lind - 1) - 1) > a Then
-                    'Datum[index[up]] < Datum[index[mid]] < Datum[index[l o w]]
+                    'Datum[index[up]] < Datum[index[mid]] < Datum[index[low]]
                     index(j2 - 1) = index(lind - 1)
                     index(lind - 1) = piv
                     piv = index(j2 - 1)
@@ -99,7 +99,7 @@ Module modQsort
                     'introducing a register variable to do all the work, and we
                     'only update the array when a swap is forced.
                     'Empirically, this is twice as fast as the most highly
-                    'Q.tuned textbook example of qsort.
+                    'tuned textbook example of qsort.
                     Do
                         ' No bounds test is needed: Data at ln is >= a, so i stops at ln at the
                         ' latest. Likewise Data at lind is <= a, so j stops at lind.
@@ -209,10 +209,10 @@ Module modQsort
                 If (Data(piv - 1) >= Data(index(j - 1) - 1)) Then
                     Exit For
                 Else
-                    index(j + 1 - 1) = index(j - 1)
+                    index(j) = index(j - 1)
                 End If
             Next j
-            index(j + 1 - 1) = piv
+            index(j) = piv
         Next p
     End Sub
 
