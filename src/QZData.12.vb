@@ -440,12 +440,7 @@ L0:
 
         Dim datStart As Date
         Dim datEnd As Date = Nothing
-        Dim lngYrStart As Long
-        Dim lngYrEnd As Long
         Call GetTSDates(durationBranch, "value", datStart, datEnd)
-        lngYrStart = datStart.Year
-
-        lngYrEnd = datEnd.Year
         Dim duranalysisEle As XmlElement
         Dim resultEle As XmlElement
         Dim PlotPosn As enuPlotPosns
@@ -458,7 +453,6 @@ L0:
         resultEle = durationBranch(0).ParentNode.SelectSingleNode("result")
         PlotPosn = duranalysisEle.GetAttribute("pp")
         Dim sngFlowValues As New List(Of Double)
-        Dim sngValueF As Double = 0
         Dim sngParameterProbability As Double = 0 ' From Ke 1968 ,Stedinger 1993 and Cunniff 1989
         Select Case mModelData.PlottingPositionMethodFF
             ' The To range relies on the numeric order of enuPlotPosns, so only Weibull through
@@ -631,7 +625,6 @@ L0:
             sngFCurveQ(lngCurvePosn) = sngFlowValues(ranks(lngSdx) - 1)
             lngCurvePosn += 1
         Next
-        sngValueF = 0
         lngNumValues = sngFCurveQ.Length
         Call modMain.ComputeSummationPP(sngFlowValues.ToArray, sngFCurveFreq, ranks, lngNumValues)
 

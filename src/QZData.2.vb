@@ -26,15 +26,12 @@ Partial Public Class QZData
         Dim lstHDFDataStage As List(Of Double) = New List(Of Double)
         Dim strUnitsIn As String = ""
         Dim strUnitsStageIn As String = ""
-        Dim strTSTypeIn As String = ""
-        Dim strTSTypeStageIn As String = ""
         Dim errVal As Integer
         Dim lngINtervalMinutes As Long = 0
         Dim objreturn As Object
         Dim datStartdss As Date
         Dim datStartDataDate As Date 'this is the where the data starts according to the hdf5 table time stamps
         Dim datEndDataDate As Date
-        Dim datEndDSS As Date
         Dim strApartFlow As String
         Dim strApartStage As String
         Dim strBPartFlowIn As String
@@ -71,12 +68,10 @@ Partial Public Class QZData
         ' intact. Item throws if lngRowCol is not a key.
         lstHDFDataFlow = dictHDFDataFlow.Item(lngRowCol).ToList
         strUnitsIn = HDF5ImportObj.InputTimesSeriesTables.Item(0).Units
-        strTSTypeIn = HDF5ImportObj.InputTimesSeriesTables(0).DataType
 
         If HDF5ImportObj.UseBothInputTimesSeriesTables = True Then
             lstHDFDataStage = dictHDFDataStage.Item(lngRowCol).ToList
             strUnitsStageIn = HDF5ImportObj.InputTimesSeriesTables.Item(1).Units
-            strTSTypeStageIn = HDF5ImportObj.InputTimesSeriesTables.Item(0).DataType
 
         Else
             ' With a single table, the stage list is a second copy of the flow row, so both series
@@ -118,8 +113,6 @@ Partial Public Class QZData
         datStartdss = lstDatesForWindow(0)
         datStartDataDate = lstDatesForWindow(0)
         datEndDataDate = lstDatesForWindow(lstDatesForWindow.Count - 1)
-
-        datEndDSS = lstDatesForWindow(lstDatesForWindow.Count - 1)
 
         strApartFlow = TSIdentifier
         strApartStage = TSIdentifier

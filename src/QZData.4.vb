@@ -291,10 +291,7 @@ Partial Public Class QZData
                 If Not IsHDF5Import OrElse (IsHDF5Import AndAlso (Not HDF5ImportObj.LimitArraysOuput OrElse (HDF5ImportObj.LimitArraysOuput AndAlso HDF5ImportObj.ListLimitArraysSelectedColsRows.Contains(Long.Parse(DSSInfo.GetAttribute("BpartFlow")))))) Then
 
 
-                    Dim numFormatInfo As System.Globalization.NumberFormatInfo
-
                     Dim ci As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InstalledUICulture
-                    numFormatInfo = ci.NumberFormat
                     Dim threadCI As System.Globalization.CultureInfo = System.Globalization.CultureInfo.CurrentUICulture
 
                     Dim s As String
@@ -437,12 +434,6 @@ Partial Public Class QZData
         Dim WorkingDSSfile As String = WorkingFolderName & System.IO.Path.DirectorySeparatorChar & "Arrays"
         ' Loads the resource manager that GetString relies on below.
         ModLanguage.CheckSetEFM_RM()
-
-        Dim numFormatInfo As System.Globalization.NumberFormatInfo
-
-        Dim ci As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InstalledUICulture
-        numFormatInfo = ci.NumberFormat
-        Dim engCI As System.Globalization.CultureInfo = System.Globalization.CultureInfo.CurrentUICulture
 
         If Not System.IO.Directory.Exists(WorkingDSSfile) Then
             Try

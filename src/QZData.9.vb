@@ -414,8 +414,6 @@ Partial Public Class QZData
 
                         If PPChoice = enuPlotPosnSelection.ppsUseFrequency Then
                             ' Save only the FIRST occurrence of a data point with a given frequency and rank.
-                            Dim lNumber As Long
-                            lNumber = elNewFreq.ParentNode.ChildNodes.Count - iSorted - 2 ' MeanNode, LazyLoad
 
                             ' Finds the season whose wy matches this point and which holds a value
                             ' with the same date, then copies its wy. The query relies on such a
