@@ -42,7 +42,7 @@ Partial Public Class QZData
         Dim strFPartStageIn As String
         Dim strDPartStage As String
         Dim strEPartStage As String
-        Dim strCulture As System.Globalization.CultureInfo = System.Globalization.CultureInfo.CreateSpecificCulture("en-US")
+        Dim engCI As System.Globalization.CultureInfo = System.Globalization.CultureInfo.CreateSpecificCulture("en-US")
 
         Dim dictHDFDailyFlow As SortedDictionary(Of Date, Double)
         Dim dictHDFDailyStage As SortedDictionary(Of Date, Double)
@@ -132,11 +132,11 @@ Partial Public Class QZData
             ' formats SetDSSInfo and SetHDF5DSSInfo write, and Date.Parse throws on any other
             ' text.
             If .GetAttribute("starting") <> "" Then
-                datStartDataDate = Date.Parse(.GetAttribute("starting"), strCulture)
+                datStartDataDate = Date.Parse(.GetAttribute("starting"), engCI)
             End If
 
             If .GetAttribute("ending") <> "" Then
-                datEndDataDate = Date.Parse(.GetAttribute("ending"), strCulture)
+                datEndDataDate = Date.Parse(.GetAttribute("ending"), engCI)
             End If
 
             strBPartFlowIn = .GetAttribute("BpartFlow")
