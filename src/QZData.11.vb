@@ -932,10 +932,10 @@ Partial Public Class QZData
         ' A 2000-slot buffer. Flows are taken from slots 0 to 120 and stages from 121 to 241, the
         ' layout WriteRatingCurve stores.
         Dim sngCULTURAL_MINIMUM(1999) As Double
-        Dim strPreDate As New String("")
-        Dim strTimeIntervalUnits As New String("")
-        Dim strTimeUnits As New String("")
-        Dim strCU_MINMUnit As New String("")
+        Dim strPreDate As String = ""
+        Dim strTimeIntervalUnits As String = ""
+        Dim strTimeUnits As String = ""
+        Dim strCU_MINMUnit As String = ""
         Dim strUnits(1) As String
         Dim culture As System.Globalization.CultureInfo = System.Globalization.CultureInfo.CreateSpecificCulture("en-US")
 
