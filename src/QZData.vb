@@ -138,7 +138,7 @@ Partial Public Class QZData
 #Region "Properties"
 
     Private mParmSelection As enuParmSelections
-    Public ReadOnly Property ParmSelection() As enuParmSelections 'mParmSelection
+    Public ReadOnly Property ParmSelection() As enuParmSelections
         Get
             Return mParmSelection
         End Get

@@ -5,7 +5,7 @@ Imports H5Assist
 Public Class Range
     Implements ICloneable
     ''' <summary>
-    ''' Range to apply BIN Values to.  Range
+    ''' Range to apply BIN Values to.
     ''' </summary>
     Public Sub New()
 
