@@ -1,19 +1,16 @@
 Option Explicit On
 
 Imports System.Math
-Imports EFMProjData
 Imports System.Text
-Imports EFMProjProbPloss
-Imports EFMkDigitSig
-Imports EFMProjProbWP
-Imports EFMEngine.ModNWS
 Imports System.IO
 
 Partial Public Class QZData
     Implements ICloneable
     Dim getCulture As System.Globalization.CultureInfo = Globalization.CultureInfo.CreateSpecificCulture("en-US")
 
+    'stores the beginning and ending dates of the season to be analyzed.
     Dim mSeasonBounds(1) As MonthDay
+    'the starting and ending years formating the time spane to be analyzed.
     Dim mlngWaterYearBounds(1) As Integer  're-used as the season bounds
     Dim msngRangeFlowStageRequested As New Range
 
@@ -24,11 +21,15 @@ Partial Public Class QZData
     ''' </summary>
     Dim msngEcoValue As Double = -901
     Dim msngSummationTotal As String = CStr(-901)
+    'Data label for Flow tabs = "FLOW", may be "COMBINED FLOW", "TOTAL FLOW", etc.
     Dim mDataLabel1 As String = ""
+    'Data label for Stage tabs = "STAGE", may be "ELEVATION", "DAM LAKE", etc.
     Dim mDataLabel2 As String = ""
 
+    'If false flows are excluded from the selected range; if true flows with associated WSELs of 0 and 100 are included with lowest and highest ranges, respectively
     Private mHandleOutOfRange0Or100 As Boolean = False
 
+    'Write input data to the Arrays.dss - used by ratingform and used when "view input as array" checked.
     Private mBlnWriteInputToArrays As Boolean = True    'default to true to maintain backwards compatibility
 
     ''' <summary>
@@ -48,25 +49,25 @@ Partial Public Class QZData
     ''' <returns></returns>
     ''' <remarks></remarks>
     Private Function GetMean(ByRef QZTrial() As QZ) As QZ
-        Dim msngMeanQ As Double, msngMeanZ As Double
-        Dim lngDateStart As Integer
+        Dim sngSumQ As Double, sngSumZ As Double
+        Dim lngCount As Integer
         Dim objQZMean As QZ = Nothing
         Dim intCount As Integer
 
         For intCount = 0 To QZTrial.GetUpperBound(0)
-            msngMeanQ = msngMeanQ + QZTrial(intCount).Q
+            sngSumQ = sngSumQ + QZTrial(intCount).Q
             If mblnHasStageData Then
-                msngMeanZ = msngMeanZ + QZTrial(intCount).Z
+                sngSumZ = sngSumZ + QZTrial(intCount).Z
             End If
         Next
 
         objQZMean = New QZ
-        lngDateStart = QZTrial.GetUpperBound(0) + 1
+        lngCount = QZTrial.GetUpperBound(0) + 1
         ' This divides by the element count. An empty array gives 0/0, which for Double is NaN
         ' rather than an error.
-        objQZMean.Q = msngMeanQ / lngDateStart
+        objQZMean.Q = sngSumQ / lngCount
         If mblnHasStageData Then
-            objQZMean.Z = msngMeanZ / lngDateStart
+            objQZMean.Z = sngSumZ / lngCount
         End If
 
         Return objQZMean
@@ -181,7 +182,7 @@ Partial Public Class QZData
         Dim objQZ As QZ = Nothing
         objQZ = New QZ
         objQZ.StageMeaningful = mblnHasStageData
-        Dim len As Double
+        Dim sngQ As Double
         Dim blnExtremum As Boolean
         Dim blnIsMissingQ As Boolean, blnIsMissingZ As Boolean
 
@@ -226,16 +227,16 @@ Partial Public Class QZData
             ' ***********************************************************************
             ' Pick the largest between the numbers
             ' ***********************************************************************
-            len = msngQ(intRunCount)
+            sngQ = msngQ(intRunCount)
 
             If blnFindLargest = True Then
-                blnExtremum = len > objQZ.Q
+                blnExtremum = sngQ > objQZ.Q
             Else
-                blnExtremum = len < objQZ.Q
+                blnExtremum = sngQ < objQZ.Q
             End If
 
             If blnExtremum Then
-                objQZ.Q = len
+                objQZ.Q = sngQ
                 ' The extremum is searched on flow only, and the stage kept is the one at the time
                 ' step of the extreme flow, not the extreme stage. Ties keep the earliest time
                 ' step because the comparisons are strict.
@@ -266,11 +267,7 @@ Partial Public Class QZData
         Dim sortedQ() As Double
         Dim sortedZ() As Double
         Dim msngExceedence As Double
-        Dim sngX(1) As Double
-        Dim sngY(1) As Double
         Dim intRunCount As Integer
-        Dim intCounter As Integer
-        Dim lngPlottingPosition As Integer
         Dim objQZPercent As QZ = Nothing
         Dim intSortCount As Integer = 0
         Dim intUbound As Integer
@@ -296,7 +293,7 @@ Partial Public Class QZData
         If blnIsMissingQ = True OrElse (mblnHasStageData AndAlso blnIsMissingZ) Then
             objQZPercent.Q = -901
             objQZPercent.Z = -901
-            objQZPercent.CalendarDate = CDate(Date.FromOADate(CDbl(lngIndexLower)))
+            objQZPercent.CalendarDate = Date.FromOADate(CDbl(lngIndexLower))
             GetPercents = objQZPercent
             Exit Function
         End If
@@ -343,7 +340,7 @@ Partial Public Class QZData
         msngExceedence = 1 - sngPercent / 100
         ' msngPPGenConst has six slots, so settings 0 to 5 select their own constant and any other
         ' setting falls back to 0.
-        If mlngPPuserSetting(1) >= 0 AndAlso mlngPPuserSetting(1) <= 5 Then dbleA = msngPPGenConst(mlngPPuserSetting(1)) Else dbleA = 0
+        If mlngPPuserSetting(1) >= enuPlotPosns.ppWeibull AndAlso mlngPPuserSetting(1) <= enuPlotPosns.ppDiscrete Then dbleA = msngPPGenConst(mlngPPuserSetting(1)) Else dbleA = 0
         ' Only the filtered pairs in lsInput are passed, so pIndex and intSortCount line up with
         ' the array ComputePP receives.
         objQZPercent = ComputePP(enuPlotPosnSelection.ppsUseDuration, lsInput.ToArray, pIndex, intSortCount, msngExceedence, sngPPValue, intUbound, dbleA, lngPPID, sngValue)
@@ -367,11 +364,7 @@ Partial Public Class QZData
         Dim sortedQ() As Double
         Dim sortedZ() As Double
         Dim msngExceedence As Double
-        Dim sngX(1) As Double
-        Dim sngY(1) As Double
         Dim intRunCount As Integer
-        Dim intCounter As Integer
-        Dim lngPlottingPosition As Integer
         Dim objQZPercent As QZ = Nothing
         Dim intSortCount As Integer = 0
         Dim intUbound As Integer
@@ -444,7 +437,6 @@ Partial Public Class QZData
         Dim leftMed As Integer               ' median array index left of midpoint
         Dim rightMed As Integer              ' median array index right of midpoint
         Dim intRunCount As Integer
-        Dim intCounter As Integer
         Dim lngN As Integer
         Dim intSortCount As Integer = 0
         Dim objQZMedian As QZ = Nothing
@@ -463,7 +455,7 @@ Partial Public Class QZData
         If blnIsMissingQ = True OrElse (mblnHasStageData AndAlso blnIsMissingZ) Then
             objQZMedian.Q = -901
             objQZMedian.Z = -901
-            objQZMedian.CalendarDate = CDate(Date.FromOADate(CDbl(lngIndexLower)))
+            objQZMedian.CalendarDate = Date.FromOADate(CDbl(lngIndexLower))
             GetMedians = objQZMedian
             Exit Function
         End If
@@ -525,8 +517,6 @@ Partial Public Class QZData
         Dim leftMed As Integer               ' median array index left of midpoint
         Dim rightMed As Integer              ' median array index right of midpoint
         Dim intRunCount As Integer
-        Dim intCounter As Integer
-        Dim lngN As Integer
         Dim intSortCount As Integer = 0
         Dim objQZMedian As QZ = Nothing
         ReDim sortedQ(-1)
@@ -576,7 +566,6 @@ Partial Public Class QZData
 
     Public Sub New()
         Call CheckSetEFM_RM()
-        Dim saMsgBoxCaption(0) As Object
 
         mblnHasStageData = False
         mDataLabel1 = ""
@@ -599,7 +588,6 @@ Partial Public Class QZData
         ' * Description: interpolates a value
         ' ******************************************************************************************
 
-        Dim msngFreq As Double
         Call CheckSetEFM_RM()
 
         InterpFreq = 0
@@ -719,7 +707,6 @@ Partial Public Class QZData
 
         Dim msngQSorted() As Double
         Dim msngZSorted() As Double
-        Dim msngDate() As Date
 
         ' **********************************************************************************
         ' If the rating curve can be read from the DSS file, it is used instead of recomputing it
@@ -791,7 +778,7 @@ Partial Public Class QZData
             ' Position (i - 1) / (n - 1) of the i-th value in qsort order, so the first value gets
             ' 0 and the last gets 1. For example, n = 5 gives 0, 0.25, 0.5, 0.75 and 1. Rounding
             ' to 15 places lets these meet the grid targets in the equality test below.
-            msngPP(lngIndex(intRunCount - 1) - 1) = Math.Round(CDbl((intRunCount - 1) / (lngCount - 1)), 15)              ' prob exceed, rounded to fifteen decimal places
+            msngPP(lngIndex(intRunCount - 1) - 1) = Math.Round((intRunCount - 1) / (lngCount - 1), 15)              ' prob exceed, rounded to fifteen decimal places
 
         Next
 
@@ -945,10 +932,10 @@ Partial Public Class QZData
         ' A 2000-slot buffer. Flows are taken from slots 0 to 120 and stages from 121 to 241, the
         ' layout WriteRatingCurve stores.
         Dim sngCULTURAL_MINIMUM(1999) As Double
-        Dim strPreDate As New String("")
-        Dim strTimeIntervalUnits As New String("")
-        Dim strTimeUnits As New String("")
-        Dim strCU_MINMUnit As New String("")
+        Dim strPreDate As String = ""
+        Dim strTimeIntervalUnits As String = ""
+        Dim strTimeUnits As String = ""
+        Dim strCU_MINMUnit As String = ""
         Dim strUnits(1) As String
         Dim culture As System.Globalization.CultureInfo = System.Globalization.CultureInfo.CreateSpecificCulture("en-US")
 

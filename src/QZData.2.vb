@@ -10,8 +10,6 @@ Partial Public Class QZData
 
 
 
-    'code additions for dealing with the dump lines
-
     ''' <summary>
     ''' Reads one location's flow and stage row, trims it to the configured rows, builds daily
     ''' arrays, saves the effective path parts and period to the XML node, and writes the series to
@@ -28,15 +26,12 @@ Partial Public Class QZData
         Dim lstHDFDataStage As List(Of Double) = New List(Of Double)
         Dim strUnitsIn As String = ""
         Dim strUnitsStageIn As String = ""
-        Dim strTSTypeIn As String = ""
-        Dim strTSTypeStageIn As String = ""
         Dim errVal As Integer
         Dim lngINtervalMinutes As Long = 0
         Dim objreturn As Object
         Dim datStartdss As Date
         Dim datStartDataDate As Date 'this is the where the data starts according to the hdf5 table time stamps
         Dim datEndDataDate As Date
-        Dim datEndDSS As Date
         Dim strApartFlow As String
         Dim strApartStage As String
         Dim strBPartFlowIn As String
@@ -47,7 +42,7 @@ Partial Public Class QZData
         Dim strFPartStageIn As String
         Dim strDPartStage As String
         Dim strEPartStage As String
-        Dim strCulture As System.Globalization.CultureInfo = System.Globalization.CultureInfo.CreateSpecificCulture("en-US")
+        Dim engCI As System.Globalization.CultureInfo = System.Globalization.CultureInfo.CreateSpecificCulture("en-US")
 
         Dim dictHDFDailyFlow As SortedDictionary(Of Date, Double)
         Dim dictHDFDailyStage As SortedDictionary(Of Date, Double)
@@ -73,12 +68,10 @@ Partial Public Class QZData
         ' intact. Item throws if lngRowCol is not a key.
         lstHDFDataFlow = dictHDFDataFlow.Item(lngRowCol).ToList
         strUnitsIn = HDF5ImportObj.InputTimesSeriesTables.Item(0).Units
-        strTSTypeIn = HDF5ImportObj.InputTimesSeriesTables(0).DataType
 
         If HDF5ImportObj.UseBothInputTimesSeriesTables = True Then
             lstHDFDataStage = dictHDFDataStage.Item(lngRowCol).ToList
             strUnitsStageIn = HDF5ImportObj.InputTimesSeriesTables.Item(1).Units
-            strTSTypeStageIn = HDF5ImportObj.InputTimesSeriesTables.Item(0).DataType
 
         Else
             ' With a single table, the stage list is a second copy of the flow row, so both series
@@ -121,8 +114,6 @@ Partial Public Class QZData
         datStartDataDate = lstDatesForWindow(0)
         datEndDataDate = lstDatesForWindow(lstDatesForWindow.Count - 1)
 
-        datEndDSS = lstDatesForWindow(lstDatesForWindow.Count - 1)
-
         strApartFlow = TSIdentifier
         strApartStage = TSIdentifier
         strBPartFlowIn = ""
@@ -140,32 +131,32 @@ Partial Public Class QZData
             ' An XML period overrides the window bounds. It is parsed as en-US, matching the
             ' formats SetDSSInfo and SetHDF5DSSInfo write, and Date.Parse throws on any other
             ' text.
-            If CStr(.GetAttribute("starting")) <> "" Then
-                datStartDataDate = Date.Parse(.GetAttribute("starting"), strCulture)
+            If .GetAttribute("starting") <> "" Then
+                datStartDataDate = Date.Parse(.GetAttribute("starting"), engCI)
             End If
 
-            If CStr(.GetAttribute("ending")) <> "" Then
-                datEndDataDate = Date.Parse(.GetAttribute("ending"), strCulture)
+            If .GetAttribute("ending") <> "" Then
+                datEndDataDate = Date.Parse(.GetAttribute("ending"), engCI)
             End If
 
-            strBPartFlowIn = CStr(.GetAttribute("BpartFlow"))
+            strBPartFlowIn = .GetAttribute("BpartFlow")
             If strBPartFlowIn Is Nothing Then strBPartFlowIn = ""
 
-            strBPartStageIn = CStr(.GetAttribute("BpartStage"))
+            strBPartStageIn = .GetAttribute("BpartStage")
             If strBPartStageIn Is Nothing Then strBPartStageIn = ""
 
-            strCPartStageIn = CStr(.GetAttribute("CpartStage"))
+            strCPartStageIn = .GetAttribute("CpartStage")
             If strCPartStageIn Is Nothing Then strCPartStageIn = ""
             mDataLabel2 = strCPartStageIn
             ' This is the only place the flag is set here, and it is never reset to False. Stage
             ' is written whenever the C part for stage is non-empty.
             If mDataLabel2 <> "" Then mblnHasStageData = True
-            strCPartFlowIn = CStr(.GetAttribute("CpartFlow"))
+            strCPartFlowIn = .GetAttribute("CpartFlow")
             If strCPartFlowIn Is Nothing Then strCPartFlowIn = ""
             mDataLabel1 = strCPartFlowIn
-            strFPartFlowIn = CStr(.GetAttribute("FpartFlow"))
+            strFPartFlowIn = .GetAttribute("FpartFlow")
             If strFPartFlowIn Is Nothing Then strFPartFlowIn = ""
-            strFPartStageIn = CStr(.GetAttribute("FpartStage"))
+            strFPartStageIn = .GetAttribute("FpartStage")
             If strFPartStageIn Is Nothing Then strFPartStageIn = ""
 
             ' An empty RatingCurve attribute, which is also what a missing attribute returns,
@@ -175,12 +166,12 @@ Partial Public Class QZData
             If Convert.IsDBNull(objreturn) OrElse Len(objreturn.ToString) = 0 Then
 
                 If .HasAttribute("DpartStage") Then
-                    strDPartStage = CStr(.GetAttribute("DpartStage"))
+                    strDPartStage = .GetAttribute("DpartStage")
                     If strDPartStage Is Nothing Then strDPartStage = ""
                 End If
 
                 If .HasAttribute("EpartStage") Then
-                    strEPartStage = CStr(.GetAttribute("EpartStage"))
+                    strEPartStage = .GetAttribute("EpartStage")
                     If strEPartStage Is Nothing Then strEPartStage = ""
                 End If
 

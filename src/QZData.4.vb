@@ -8,22 +8,9 @@ Imports Helpers.Utils
 Partial Public Class QZData
     Implements System.ICloneable
 
-#Region "Variables for output arrays and flowfile"
-
-
-    ' These variables store the output data and are used to create and update the output array dump.
-
-    '1/2011 Added mHandleOutOfRange0Or100: if false flows are excluded from the selected range; if true flows with associated WSELs of 0 and 100 are included with lowest and highest ranges, respectively
-
-    'Plot position user settings, stored as a public nested enumeration
-
-#End Region
-
-
 #Region "Methods"
 
 
-    'Added background image location
     Public Sub StartArrayDump(ByVal IsNetworkOutput As Boolean, ByVal WorkingFolder As String, ByVal CritID As String, ByVal BackgroundImageFile As String, Optional ByVal strFilenameArraySS As String = "arrays.xsl")
         Dim htmlDump As New XmlDocument()
         Dim ci As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InstalledUICulture
@@ -155,7 +142,6 @@ Partial Public Class QZData
         'ArrayFormat = 2 for outpout into DSS and XML
         'OutputDSSfile is a special file names when the program outputs a the results of an Inflow dependent criterion output in DSS format only.
 
-        Dim ASCIIencoder As Text.Encoding = New Text.ASCIIEncoding
 
         '******************* DSS Variables  *************************
         Dim WorkingDSSfile As String = ""
@@ -165,7 +151,6 @@ Partial Public Class QZData
         Dim Status As New Microsoft.VisualBasic.Compatibility.VB6.FixedLengthString(3)
         Dim Indicate As Integer
         Dim PathName As String = ""
-        Dim FolderImported As String = ""
         '************************************************************
         Dim Retry As Boolean = True
         Dim engCI As System.Globalization.CultureInfo = System.Globalization.CultureInfo.CreateSpecificCulture("en-US")
@@ -183,8 +168,6 @@ Partial Public Class QZData
                 System.IO.Directory.CreateDirectory(WorkingDSSfile)
             End If
 
-            'Removed DSS output options and output capability for Version 5.0.36
-
             'Mark the time that the program is ending.
             With meltDump.ParentNode
                 ' Appended to the arrays root after the criterion element, giving elapsed seconds
@@ -194,8 +177,7 @@ Partial Public Class QZData
 
             ' From the flag ArrayFormat, the method determines if arrays will be output into DSS and/or XML format.
 
-            'Added check for HDF5ImportObj
-            If ArrayFormat = 0 Or ArrayFormat = 2 Then 'Output array into DSS File. If ArrayFormat = 1 then only do the XML Arrays 
+            If ArrayFormat = enuArraysFormat.afDSS Or ArrayFormat = enuArraysFormat.afBoth Then 'Output array into DSS File. If ArrayFormat = 1 then only do the XML Arrays 
                 ' Arrays are written only if this is not an HDF5 import, if no limit list is
                 ' active, or if BpartFlow is in the list. BpartFlow is parsed as Long, and
                 ' Long.Parse throws if that attribute is not numeric.
@@ -253,11 +235,10 @@ Partial Public Class QZData
                                 End If
 
                                 'Set General parameters needed to generate groups of output attributes, units, type etc.
-                                'PPUserSetting modification
                                 PPGen = 0.0
                                 ' Only settings 0 to 5 get a constant; any other value leaves
                                 ' PPGen at 0.0. mlngPPuserSetting needs two elements.
-                                If CInt(mlngPPuserSetting(0)) >= 0 AndAlso CInt(mlngPPuserSetting(0)) <= 5 Then PPGen = GetPPGenConst(mlngPPuserSetting(0))
+                                If mlngPPuserSetting(0) >= enuPlotPosns.ppWeibull AndAlso mlngPPuserSetting(0) <= enuPlotPosns.ppDiscrete Then PPGen = GetPPGenConst(mlngPPuserSetting(0))
                                 Dom2DSSin.PPGenConst = PPGen
 
                                 Dom2DSSin.UseSI = mblnUseSI
@@ -270,11 +251,11 @@ Partial Public Class QZData
                                 Dom2DSSin.DataLabel2 = mDataLabel2
                                 Dom2DSSin.AnalysisCode = AnalysisCode
 
-                                '1/2011 New setting to allow user to choose a feature
+                                'Setting to allow user to choose a feature
                                 ' where flows are handled differently when the associated flow is 0, 100 percent, or between 0 and 100 percent
                                 Dom2DSSin.HandleOutOfRange0Or100 = mHandleOutOfRange0Or100
 
-                                '3/27/12 User defined flow duration frequency option
+                                'User defined flow duration frequency option
                                 Dom2DSSin.IsUserDefineFlowDuration = IsUserDefineFlowDuration
 
 
@@ -305,15 +286,12 @@ Partial Public Class QZData
             End If              ' OK, we are done writing to the DSS file.
 
             'Begin outputting arrays XML file.
-            If ArrayFormat = 1 Or ArrayFormat = 2 Then 'Output array into XML File
+            If ArrayFormat = enuArraysFormat.afXML Or ArrayFormat = enuArraysFormat.afBoth Then 'Output array into XML File
                 'Only create arrays if the HDF5ImportObj has defined no list, or, when using a project, the current colfile statement is in the list
                 If Not IsHDF5Import OrElse (IsHDF5Import AndAlso (Not HDF5ImportObj.LimitArraysOuput OrElse (HDF5ImportObj.LimitArraysOuput AndAlso HDF5ImportObj.ListLimitArraysSelectedColsRows.Contains(Long.Parse(DSSInfo.GetAttribute("BpartFlow")))))) Then
 
 
-                    Dim numFormatInfo As System.Globalization.NumberFormatInfo
-
                     Dim ci As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InstalledUICulture
-                    numFormatInfo = ci.NumberFormat
                     Dim threadCI As System.Globalization.CultureInfo = System.Globalization.CultureInfo.CurrentUICulture
 
                     Dim s As String
@@ -424,14 +402,12 @@ Partial Public Class QZData
                     Dom2DSSout.UseSI = mblnUseSI
                     Dom2DSSout.ProjectName = mProjectName
                     Dom2DSSout.WorkingFolder = WorkingFolderName
-                    'Removed DSS output options and output capability for Version 5.0.36
-
                     Dom2DSSout.HasStageData = mblnHasStageData
                     Dom2DSSout.HasRatingCurve = mblnRatingCurve
                     Dom2DSSout.DataLabel1 = mDataLabel1
                     Dom2DSSout.DataLabel2 = mDataLabel2
 
-                    '1/2011 New setting to allow user to choose a feature
+                    'Setting to allow user to choose a feature
                     Dom2DSSout.HandleOutOfRange0Or100 = mHandleOutOfRange0Or100
 
                     Dom2DSSout.AnalysisCode = AnalysisCode
@@ -458,12 +434,6 @@ Partial Public Class QZData
         Dim WorkingDSSfile As String = WorkingFolderName & System.IO.Path.DirectorySeparatorChar & "Arrays"
         ' Loads the resource manager that GetString relies on below.
         ModLanguage.CheckSetEFM_RM()
-
-        Dim numFormatInfo As System.Globalization.NumberFormatInfo
-
-        Dim ci As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InstalledUICulture
-        numFormatInfo = ci.NumberFormat
-        Dim engCI As System.Globalization.CultureInfo = System.Globalization.CultureInfo.CurrentUICulture
 
         If Not System.IO.Directory.Exists(WorkingDSSfile) Then
             Try
@@ -513,7 +483,6 @@ Partial Public Class QZData
     End Sub
 
 
-    ' 1.) private mSeasonBounds() As MonthDay 'stores the beginning and ending dates of the season to be analyzed.
     ' Sets the season to be analyzed
     Public Sub SetSeasonBounds(ByRef SeasonFrom As MonthDay, ByRef SeasonTo As MonthDay)
 
@@ -609,7 +578,6 @@ Partial Public Class QZData
     End Sub
 
 
-    ' 2.) private mlngWaterYearBounds() As Integer  'the starting and ending years formating the time spane to be analyzed.
     Public Sub SetWaterYearBounds(ByVal FirstYear As String, ByVal LastYear As String, ByVal LookBack As Integer, ByVal LookForward As Integer)
         'sets the bounds of the time series to be analyzed.
         Dim StartSeason(1) As Integer

@@ -1,7 +1,5 @@
 Imports System.Collections.Generic
 Imports System.Xml
-Imports H5
-Imports H5.H5Constants
 Imports VB = Microsoft.VisualBasic
 Imports System.IO.Path
 Imports System.Windows.Forms
@@ -15,26 +13,22 @@ Partial Public Class QZData
     <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining Or System.Runtime.CompilerServices.MethodImplOptions.NoOptimization)>
     Public Function ExceedanceQuery(ByRef oQZin() As QZ, ByRef PPChoice As enuPlotPosnSelection) As List(Of QZ)
 
-        'UPGRADE_NOTE: TTest was upgraded to TTest_Renamed. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="A9E4979A-37FA-4718-9994-97DD76ED70A7"'
-        Dim TTest_Renamed As Double
+        Dim sngFreq As Double
         Dim StatArray(-1) As Double
-        Dim EFreq, BaseFlow As Double
+        Dim EFreq, sngB As Double
         Dim lPointer As Integer
-
-        '*** VB.NET ***
 
         Dim oQZall As New List(Of QZ) ' All lookups or calculated data will be maintained in this collection.
         Dim oQZall2 As New Dictionary(Of String, QZ) ' Some lookups (Exceedance Mode) will have both Q,Z values.
         Dim oRank As New List(Of Integer)
         Dim oFreq As New List(Of Double)
-        Dim oExceedQZ As New SortedDictionary
         Dim oXMLelement As XmlElement
         Dim oXMLelement2 As XmlElement
 
         ' Runs before the error path below reads ModLanguage.EFM_RM.
         CheckSetEFM_RM() ' Class level string table.
 
-        Dim lMissingPointer As Integer
+        Dim lngWY As Integer
 
         ' This health check ensures that all Q/Z passed to this method, have a water year identified.
         ' They could of course be passed in without a "selected" data and this has to be supported too.
@@ -44,11 +38,11 @@ Partial Public Class QZData
         Dim iSorted As Integer = 0
         Dim oQZcopy(0) As QZ
         For iOrig As Integer = 1 To oQZin.GetUpperBound(0) - oQZin.GetLowerBound(0) + 1
-            lMissingPointer = GetWYFromQZ(oQZin(iOrig - 1))
+            lngWY = GetWYFromQZ(oQZin(iOrig - 1))
             If Not oQZin(iOrig - 1) Is Nothing Then
                 ' Records whose water year was flagged missing are left out entirely, so they
                 ' never get a rank.
-                If Me.mdictMissingWY.Contains(lMissingPointer) Then
+                If Me.mdictMissingWY.Contains(lngWY) Then
                     ' This one was noted to be missing a WY.
                     Debug.WriteLine("Company code pointer not found.")
                     Continue For ' Don't process this one.
@@ -86,12 +80,12 @@ Partial Public Class QZData
         ReDim StatArray(0)
 
         ' Settings 0 to 5 pick a plotting constant from msngPPGenConst; any other setting uses 0.
-        If Me.mlngPPuserSetting(PPChoice) >= 0 AndAlso _
-            Me.mlngPPuserSetting(PPChoice) <= 5 _
+        If Me.mlngPPuserSetting(PPChoice) >= enuPlotPosns.ppWeibull AndAlso _
+            Me.mlngPPuserSetting(PPChoice) <= enuPlotPosns.ppDiscrete _
         Then
-            BaseFlow = msngPPGenConst(Me.mlngPPuserSetting(PPChoice))
+            sngB = msngPPGenConst(Me.mlngPPuserSetting(PPChoice))
         Else
-            BaseFlow = 0.0
+            sngB = 0.0
         End If
 
         oQZall.Clear()
@@ -109,11 +103,11 @@ Partial Public Class QZData
 
             Case enuFreqCalcTypes.frqLookup
                 If Not IsRangeLookup Then
-                    oQZall.Add(ReverseLookup(oQZcopy, index, iSorted, oRank(0), oFreq(0), PPChoice, BaseFlow))
+                    oQZall.Add(ReverseLookup(oQZcopy, index, iSorted, oRank(0), oFreq(0), PPChoice, sngB))
                 Else
                     ' The range result must hold "Min" and "Max". Min becomes item 0 and Max item
                     ' 1, an order the rest of the method relies on.
-                    oQZall2 = ReverseLookupRange(oQZcopy, index, iSorted, oRank, oFreq, PPChoice, BaseFlow)
+                    oQZall2 = ReverseLookupRange(oQZcopy, index, iSorted, oRank, oFreq, PPChoice, sngB)
                     oQZall.Add(oQZall2("Min"))
                     oQZall.Add(oQZall2("Max"))
                 End If
@@ -122,13 +116,13 @@ Partial Public Class QZData
             Case enuFreqCalcTypes.frqPercentile
                 ' I think the reason for this mess is to handle a seasonal weighting as an exceedance query.
                 ' Weighted sum of percent chance exceedance within a flow season.
-                TTest_Renamed = 1 - msngPercentChanceExceedance / 100
-                oQZall.Add(ComputePP(PPChoice, oQZcopy, index, iSorted, TTest_Renamed, EFreq, lPointer, BaseFlow, oRank(0), oFreq(0)))
+                sngFreq = 1 - msngPercentChanceExceedance / 100
+                oQZall.Add(ComputePP(PPChoice, oQZcopy, index, iSorted, sngFreq, EFreq, lPointer, sngB, oRank(0), oFreq(0)))
 
 
         End Select
 
-        Dim sCompName As String = ""
+        Dim sDate As String = ""
         ' The report is written only when a report element exists; otherwise the method just
         ' returns the results.
         If Not IsNothing(meltDump) Then
@@ -246,8 +240,6 @@ Partial Public Class QZData
                                     ' the previous, larger one.
                                     If oQZcopy(index(jReverse - 1) - 1).Z <= oQZall.Item(0).Z Then
 
-                                        ' Added to handle exceedance bug
-                                        ' Sample case: Hendricks Creek, WY 1997 exceedance as of 5/3/2013.
                                         If jReverse < iSorted Then
                                             If Math.Abs(oQZcopy(index(jReverse - 1) - 1).Z - oQZall.Item(0).Z) < Math.Abs(oQZcopy(index(jReverse) - 1).Z - oQZall.Item(0).Z) Then
                                                 oQZall.Item(0).CalendarDate = oQZcopy(index(jReverse - 1) - 1).CalendarDate ' Preserve current rating period endpoint.
@@ -329,7 +321,7 @@ Partial Public Class QZData
                                         ' pairing in every branch.
                                         If Not (bLowRangeAdded) AndAlso Not ((iSorted - jReverse + 1) < oRank(1)) Then
                                             If IsFlowLookup Then
-                                                If (iSorted - oRank(1)) <= index.GetUpperBound(0) AndAlso msngRangeFlowStageRequested.Max >= CDbl(.Q) OrElse (iSorted - oRank(1)) > index.GetUpperBound(0) Then
+                                                If (iSorted - oRank(1)) <= index.GetUpperBound(0) AndAlso msngRangeFlowStageRequested.Max >= .Q OrElse (iSorted - oRank(1)) > index.GetUpperBound(0) Then
                                                     BuildLookupValue(oQZall.Item(1), elNewFreq, msngRangeFlowStageRequested.Max, "q")
 
                                                     bLowRangeAdded = True
@@ -345,13 +337,13 @@ Partial Public Class QZData
                                         If Not (bHighRangeAdded) AndAlso Not ((iSorted - jReverse + 1) < oRank(0)) Then
                                             If IsFlowLookup Then
                                                 ' A rank of 0 is accepted without comparing.
-                                                If (oRank(0) <> 0) AndAlso (msngRangeFlowStageRequested.Min >= CDbl(.Q)) OrElse (oRank(0) = 0) Then
+                                                If (oRank(0) <> 0) AndAlso (msngRangeFlowStageRequested.Min >= .Q) OrElse (oRank(0) = 0) Then
                                                     BuildLookupValue(oQZall.Item(0), elNewFreq, msngRangeFlowStageRequested.Min, "q")
 
                                                     bHighRangeAdded = True
                                                 End If
                                             Else
-                                                If (oRank(0) <> 0) AndAlso (msngRangeFlowStageRequested.Min >= CDbl(.Z)) OrElse (oRank(0) = 0) Then
+                                                If (oRank(0) <> 0) AndAlso (msngRangeFlowStageRequested.Min >= .Z) OrElse (oRank(0) = 0) Then
                                                     BuildLookupValue(oQZall.Item(0), elNewFreq, msngRangeFlowStageRequested.Min, "z")
 
                                                     bHighRangeAdded = True
@@ -369,13 +361,13 @@ Partial Public Class QZData
                                         If IsFlowLookup Then
                                             ' Non-range lookup: the row is added once the
                                             ' requested value reaches the current row's value.
-                                            If msngFlowStageRequested >= CDbl(.Q) Then
+                                            If msngFlowStageRequested >= .Q Then
                                                 BuildLookupValue(oQZall.Item(0), elNewFreq, msngFlowStageRequested, "q")
 
                                                 bAlreadyProcessed = True
                                             End If
                                         Else
-                                            If msngFlowStageRequested >= CDbl(.Z) Then
+                                            If msngFlowStageRequested >= .Z Then
                                                 BuildLookupValue(oQZall.Item(0), elNewFreq, msngFlowStageRequested, "z")
 
                                                 bAlreadyProcessed = True
@@ -398,20 +390,20 @@ Partial Public Class QZData
                         If mlngPPuserSetting(PPChoice) = enuPlotPosns.ppCalifornia Then
                             ' Same idea without a constant: 1 - (j - 1) / n. With n = 10, the
                             ' largest value (j = 10) gets 0.1 and the smallest (j = 1) gets 1.0.
-                            TTest_Renamed = 1.0 - (jReverse - 1) / iSorted
+                            sngFreq = 1.0 - (jReverse - 1) / iSorted
                         ElseIf mlngPPuserSetting(PPChoice) = enuPlotPosns.ppMedian Then
-                            TTest_Renamed = 1.0 - MedianPPFreq(iSorted, jReverse)
+                            sngFreq = 1.0 - MedianPPFreq(iSorted, jReverse)
                         Else
                             ' Exceedance fraction for sort position j out of n, with plotting
-                            ' constant a (BaseFlow): 1 - (j - a) / (n + 1 - 2a). With n = 9 and a
+                            ' constant a (sngB): 1 - (j - a) / (n + 1 - 2a). With n = 9 and a
                             ' = 0, the largest value (j = 9) gets 1 - 9/10 = 0.1 and j = 3 gets
                             ' 0.7.
-                            TTest_Renamed = 1.0 - (jReverse - BaseFlow) / (iSorted + 1.0 - 2 * BaseFlow)
+                            sngFreq = 1.0 - (jReverse - sngB) / (iSorted + 1.0 - 2 * sngB)
                         End If
 
                         ' The date is read before it is removed below, because the season query
                         ' needs it to find the matching value.
-                        sCompName = oXMLelement2.GetAttribute("date")
+                        sDate = oXMLelement2.GetAttribute("date")
                         ' Frequency output drops the date and takes wy from the season node;
                         ' duration output keeps the formatted date.
                         If PPChoice = enuPlotPosnSelection.ppsUseFrequency Then
@@ -422,13 +414,11 @@ Partial Public Class QZData
 
                         If PPChoice = enuPlotPosnSelection.ppsUseFrequency Then
                             ' Save only the FIRST occurrence of a data point with a given frequency and rank.
-                            Dim lNumber As Long
-                            lNumber = elNewFreq.ParentNode.ChildNodes.Count - iSorted - 2 ' MeanNode, LazyLoad
 
                             ' Finds the season whose wy matches this point and which holds a value
                             ' with the same date, then copies its wy. The query relies on such a
                             ' season node existing.
-                            oXMLelement = elNewFreq.ParentNode.SelectSingleNode("season[@wy='" & CStr(GetWYFromQZ(oQZcopy(index(jReverse - 1) - 1))) & "' and value/@date  = '" & sCompName & "']")
+                            oXMLelement = elNewFreq.ParentNode.SelectSingleNode("season[@wy='" & CStr(GetWYFromQZ(oQZcopy(index(jReverse - 1) - 1))) & "' and value/@date  = '" & sDate & "']")
 
                             oXMLelement2.SetAttribute("wy", oXMLelement.GetAttribute("wy"))
                         End If
@@ -436,7 +426,7 @@ Partial Public Class QZData
                         oXMLelement2.SetAttribute("rank", iSorted - jReverse + 1)
                         ' Writes at least five and up to fifteen decimals, with no leading zero
                         ' below 1: 0.7 becomes ".70000".
-                        oXMLelement2.SetAttribute("freq", TTest_Renamed.ToString(".00000##########", getCulture))
+                        oXMLelement2.SetAttribute("freq", sngFreq.ToString(".00000##########", getCulture))
                         If (Me.mlngFreqUserSetting = enuFreqCalcTypes.frqMean) OrElse (Me.mlngFreqUserSetting = enuFreqCalcTypes.frqLookup) Then
 
                             If mlngFreqUserSetting = enuFreqCalcTypes.frqLookup Then
@@ -446,9 +436,9 @@ Partial Public Class QZData
                                         ' Only the first pass, the record maximum at rank 1, is
                                         ' tested here. A request above it marks that row with sel
                                         ' = -1 instead of building a lookup row.
-                                        If (Not IsRangeLookup AndAlso jReverse = iSorted AndAlso msngFlowStageRequested > CDbl(.Q)) OrElse _
-                                            (IsRangeLookup AndAlso jReverse = iSorted AndAlso msngRangeFlowStageRequested.Max > CDbl(.Q) AndAlso Not (bLowRangeAdded)) OrElse _
-                                           (IsRangeLookup AndAlso jReverse = iSorted AndAlso msngRangeFlowStageRequested.Min > CDbl(.Q) AndAlso Not (bHighRangeAdded)) _
+                                        If (Not IsRangeLookup AndAlso jReverse = iSorted AndAlso msngFlowStageRequested > .Q) OrElse _
+                                            (IsRangeLookup AndAlso jReverse = iSorted AndAlso msngRangeFlowStageRequested.Max > .Q AndAlso Not (bLowRangeAdded)) OrElse _
+                                           (IsRangeLookup AndAlso jReverse = iSorted AndAlso msngRangeFlowStageRequested.Min > .Q AndAlso Not (bHighRangeAdded)) _
                                         Then
                                             oXMLelement2.SetAttribute("sel", -1)
                                             bAlreadyProcessed = True
@@ -485,9 +475,9 @@ Partial Public Class QZData
                                             End If
                                         End If
                                     Else
-                                        If (Not IsRangeLookup AndAlso jReverse = iSorted AndAlso msngFlowStageRequested > CDbl(.Z)) OrElse _
-                                            (IsRangeLookup AndAlso jReverse = iSorted AndAlso msngRangeFlowStageRequested.Max > CDbl(.Z) AndAlso Not (bLowRangeAdded)) OrElse _
-                                           (IsRangeLookup AndAlso jReverse = iSorted AndAlso msngRangeFlowStageRequested.Min > CDbl(.Z) AndAlso Not (bHighRangeAdded)) _
+                                        If (Not IsRangeLookup AndAlso jReverse = iSorted AndAlso msngFlowStageRequested > .Z) OrElse _
+                                            (IsRangeLookup AndAlso jReverse = iSorted AndAlso msngRangeFlowStageRequested.Max > .Z AndAlso Not (bLowRangeAdded)) OrElse _
+                                           (IsRangeLookup AndAlso jReverse = iSorted AndAlso msngRangeFlowStageRequested.Min > .Z AndAlso Not (bHighRangeAdded)) _
                                         Then
                                             oXMLelement2.SetAttribute("sel", -1)
                                             bAlreadyProcessed = True
