@@ -221,7 +221,7 @@ Public Class Criterion
             End If
 
             curSeasonQZDataIn.SetSeasonBounds(mSeasonalLimit(0), mSeasonalLimit(1))
-            ' 5/12/2015 - BugFix 2015.03.02 - Needed to check for one-day duration
+            ' A season of one day has its own rules for duration queries.
             If String.Compare(mSeasonalLimit(0).Formatted, mSeasonalLimit(1).Formatted) = 0 Then IsValidOneDayDurationAnalysis()
         End If
 
@@ -1293,7 +1293,6 @@ Public Class Criterion
                                                                                 $"{EFM_RM.GetString("01205")}")
                     End If
                 Else
-                    '20070328 changed below by adding code inside 'IF Then'
                     If mTimeSeriesSpec.UseExceedanceFreqPct Then
                         If mTimeSeriesSpec.ExceedanceIsFrequency Then Err.Raise(930,,
                                                                                 $"{EFM_RM.GetString("01205")}")
@@ -1362,7 +1361,6 @@ Public Class Criterion
                 'point of a criterion-defined WY?  Shouldn't he simply define the
                 'same seasonal limit, duration, rate-of-change, etc. as one of the
                 'criteria already handled?
-                '5/12/2015   - BugFix 2015.03.02
 
                 'however, we need to check for rates of change > 1 day
                 If mblnStatisticalQueryWanted(1) Then   'rate of change
