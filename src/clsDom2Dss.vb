@@ -218,8 +218,6 @@ Public Class clsDom2Dss
         '*******************************************************************************
 
         ' Purpose:  Put gridded data in dss file.
-        '
-        ' Revisions:    2000.08.08    Initial development.
 
         '*******************************************************************************
 
@@ -1050,8 +1048,6 @@ Public Class clsDom2Dss
     Private Sub GetTSDates(ByVal eltsSeasons As System.Xml.XmlNodeList, ByRef strNodeName As String, ByRef datStarting As Date, ByRef datEnding As Date)
         '*******************************************************************************
         ' Purpose:  Get trueStart and trueEnd.
-        '
-        ' Revisions:    2000.08.22    Initial development.
 
         Dim eltsDeltas As System.Xml.XmlNodeList
         Dim eltDelta As Xml.XmlElement
@@ -1159,8 +1155,6 @@ Public Class clsDom2Dss
     Private Sub WriteObserved(ByVal eltsSeasons As System.Xml.XmlNodeList, ByRef pnbase As typPathname, ByVal strObsVar As String, ByRef blnSwitchRoles As Boolean, ByRef lngIstat As Integer)
         '*******************************************************************************
         ' Purpose:  Write observed flows, stages, etc.
-        '
-        ' Revisions:    2000.08.22    Initial development.
 
         Dim sngFlows() As Single
         Dim eltsFlows As System.Xml.XmlNodeList
@@ -1256,8 +1250,6 @@ Public Class clsDom2Dss
                             ByRef lngIstat As Integer)
         '*******************************************************************************
         ' Purpose:  Write drawdown and/or inflow time series.
-        '
-        ' Revisions:    2000.08.22    Initial development.
 
         Dim sngDeltas() As Single
         Dim sngStage() As Single
@@ -1387,8 +1379,6 @@ Public Class clsDom2Dss
         '*******************************************************************************
         ' Purpose:  Write a single flow or stage depending on the duration
         '           given during analysis. Called when user defines the flow dur.
-        '
-        ' Revisions:    '2023.04.05    Improved the algorithm to improve accuracy Bug 221
 
 
         If eltsSeasons.Count = 0 Then Exit Sub
@@ -1457,8 +1447,6 @@ Public Class clsDom2Dss
             ' therefore hold the numeric member value; a member name throws InvalidCastException.
             Dim PP As QZData.enuPlotPosns = CType(FlowDurElt.GetAttribute("pp"), QZData.enuPlotPosns)
 
-            '2023.03.02
-
             Dim ppValues As New List(Of Double)
             Dim ppFreq As Double = 0.0
             Dim ppN As Integer = 0
@@ -1510,7 +1498,6 @@ Public Class clsDom2Dss
                             End If
 
                             Dim sngTrials(eltsTrials.Count - 1) As Double
-                            '2023.03.08
                             'Exceedence frequency is based on average day so smallest event, largest exceedence freq, largest event smallest number
                             '          Use RandomSort since index to ranked flows is needed for EF
                             For lngI = 1 To eltsTrials.Count
@@ -1888,8 +1875,6 @@ Public Class clsDom2Dss
                             Optional ByVal OverrideType As String = "")
         '*******************************************************************************
         ' Purpose:  Write observed and derived trials.
-        '
-        ' Revisions:    2000.08.22    Initial development.
 
         Dim sngTrial() As Single
         Dim sngStage() As Single
@@ -2279,7 +2264,6 @@ Public Class clsDom2Dss
                         End If
 
                         Dim sngTrials(eltsTrials.Count - 1) As Double
-                        '2023.03.08
                         'Exceedence frequency is based on average day so smallest event, largest exceedence freq, largest event smallest number
                         '          Use RandomSort since index to ranked flows is needed for EF
                         For lngi = 1 To eltsTrials.Count
