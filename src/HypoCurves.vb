@@ -4,7 +4,7 @@ Public Class HypoCurves
 
     Public Sub New()
         ' Key -901 holds the default curve, so it exists before any options load.
-        mdictHypoCurves.Add(CInt(-901), New List(Of HypoPoint))
+        mdictHypoCurves.Add(-901, New List(Of HypoPoint))
 
     End Sub
 
@@ -22,7 +22,7 @@ Public Class HypoCurves
         ' Re-adding -901 after Clear keeps the default curve's key present; a parse failure
         ' part-way leaves the curves only partly loaded.
         Me.mdictHypoCurves.Clear()
-        Me.mdictHypoCurves.Add(CInt(-901), New List(Of HypoPoint))
+        Me.mdictHypoCurves.Add(-901, New List(Of HypoPoint))
         For Each elemHypo As Xml.XmlElement In elemDefaultCurve.SelectNodes("item")
             Dim pt As New HypoPoint
             ' A missing attribute leaves the field Nothing; invariant parsing reads "0.5" the same
