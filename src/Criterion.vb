@@ -1121,12 +1121,12 @@ Public Class Criterion
             Next
         End If
 
-        meltOptions.SelectSingleNode("Confidence").InnerText = CInt(1)
+        meltOptions.SelectSingleNode("Confidence").InnerText = 1
 
         meltOptions.SelectSingleNode("IndexesSelected").InnerText = ""
 
         Dim elmEcoValueSummation As System.Xml.XmlElement = meltOptions.SelectSingleNode("EcoValueSummation")
-        elmEcoValueSummation.SetAttribute("type", CInt(0))
+        elmEcoValueSummation.SetAttribute("type", 0)
 
         mGeoQueryTags = New GeoQueryTags
 
@@ -1558,7 +1558,7 @@ Public Class Criterion
                         If Not Double.TryParse(elmCurrentVal.InnerText, NumberStyles.Any, getCulture, dblEcoValin) Then
                             dblEcoValuein = -901.0#
                         Else
-                            dblEcoValuein = CDbl(dblEcoValin)
+                            dblEcoValuein = dblEcoValin
                             datEcoVal = Date.Parse(elmCurrentVal.GetAttribute("date"), getCulture)
                         End If
                         strWaterYear = elmCurrentSeason.GetAttribute("wy")
@@ -1585,7 +1585,7 @@ Public Class Criterion
                                         If Not Double.TryParse(elmCurrentVal.InnerText, NumberStyles.Number, getCulture, dblRefValin) Then
                                             dblRefVal = -901.0#
                                         Else
-                                            dblRefVal = CDbl(dblRefValin)
+                                            dblRefVal = dblRefValin
                                             datRefVal = Date.Parse(elmCurrentVal.GetAttribute("date"), getCulture)
                                         End If
                                         If dblRefVal = -901.0# Then
@@ -1659,7 +1659,7 @@ Public Class Criterion
                         elmResult = CType(eltReference.SelectSingleNode("result"), System.Xml.XmlElement)
                         Dim dblRefValin As Double
                         If Double.TryParse(elmResult.GetAttribute("ecovalue"), NumberStyles.Number, getCulture, dblRefValin) Then
-                            dblRefVal = CDbl(dblRefValin)
+                            dblRefVal = dblRefValin
                         End If
                     End If
                 End If
@@ -1669,7 +1669,7 @@ Public Class Criterion
                     elmResult = CType(eltCurrent.SelectSingleNode("result"), System.Xml.XmlElement)
                     Dim dblEcoValuein1 As Double
                     If Double.TryParse(elmResult.GetAttribute("ecovalue"), NumberStyles.Number, getCulture, dblEcoValuein1) Then
-                        dblEcoValuein = CDbl(dblEcoValuein1)
+                        dblEcoValuein = dblEcoValuein1
                     End If
 
                 End If
@@ -1973,10 +1973,10 @@ Public Class Criterion
                                 Adate = Adate.AddDays(1.0#)
                                 intAllocate = intAllocate + 1
                                 If intAllocate = 1 Then
-                                    intStartDateMonth = CDate(Adate).Year
+                                    intStartDateMonth = Adate.Year
                                     intEndDateMonth = intStartDateMonth
                                 Else
-                                    intEndDateMonth = CDate(Adate).Year
+                                    intEndDateMonth = Adate.Year
                                 End If
 
                                 ReDim Preserve dblEcoValue(intAllocate - 1)
@@ -2068,10 +2068,10 @@ Public Class Criterion
                                         Adate = Adate.AddDays(1.0#)
                                         intAllocate = intAllocate + 1
                                         If intAllocate = 1 Then
-                                            intStartDateMonth = CDate(Adate).Year
+                                            intStartDateMonth = Adate.Year
                                             intEndDateMonth = intStartDateMonth
                                         Else
-                                            intEndDateMonth = CDate(Adate).Year
+                                            intEndDateMonth = Adate.Year
                                         End If
 
                                         ' dblEcoValue is reused as the buffer for each curve and
@@ -2124,10 +2124,10 @@ Public Class Criterion
                                         intAllocate = intAllocate + 1
 
                                         If intAllocate = 1 Then
-                                            intStartDateMonth = CDate(Adate).Year
+                                            intStartDateMonth = Adate.Year
                                             intEndDateMonth = intStartDateMonth
                                         Else
-                                            intEndDateMonth = CDate(Adate).Year
+                                            intEndDateMonth = Adate.Year
                                         End If
 
                                         ReDim Preserve dblEcoValue(intAllocate - 1)
