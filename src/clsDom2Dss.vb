@@ -1527,7 +1527,7 @@ Public Class clsDom2Dss
 
                             HecDssFile.ZSRTS(HecDssFile.FormPathname(pnbase),
                                    datStartingTrial,
-                                   CType(Array.ConvertAll(Of Double, Single)(sngTrials, AddressOf SingleConverter), Single()), strUnitsCode,
+                                   Array.ConvertAll(Of Double, Single)(sngTrials, AddressOf SingleConverter), strUnitsCode,
                                    "PER-AVER", 0, lngIstat)
 
                             If strDeltaVarase = "Q" Then
@@ -1574,7 +1574,7 @@ Public Class clsDom2Dss
 
                                     HecDssFile.ZSRTS(HecDssFile.FormPathname(pnbase),
                                         datStartingTrial,
-                                        CType(Array.ConvertAll(Of Double, Single)(tsq, AddressOf SingleConverter), Single()), strUnitsCode,
+                                        Array.ConvertAll(Of Double, Single)(tsq, AddressOf SingleConverter), strUnitsCode,
                                         "PER-AVER", 0, lngIstat)
 
                                     pnbase.f = "T5 - SEASONAL RESULTS"
@@ -1601,7 +1601,7 @@ Public Class clsDom2Dss
 
                                     HecDssFile.ZSRTS(HecDssFile.FormPathname(pnbase),
                                                         datStartingTrial,
-                                                        CType(Array.ConvertAll(Of Double, Single)(sngQValue, AddressOf SingleConverter), Single()), strUnitsCode,
+                                                        Array.ConvertAll(Of Double, Single)(sngQValue, AddressOf SingleConverter), strUnitsCode,
                                                         "PER-AVER", 0, lngIstat)
 
 
@@ -1644,7 +1644,7 @@ Public Class clsDom2Dss
                                         Next lngi
                                         HecDssFile.ZSRTS(HecDssFile.FormPathname(pnbase),
                                             datStartingTrial,
-                                            CType(Array.ConvertAll(Of Double, Single)(tsq, AddressOf SingleConverter), Single()), strUnitsCode,
+                                            Array.ConvertAll(Of Double, Single)(tsq, AddressOf SingleConverter), strUnitsCode,
                                             "PER-AVER", 0, lngIstat)
 
                                         pnbase.f = "T5 - SEASONAL RESULTS"
@@ -1666,7 +1666,7 @@ Public Class clsDom2Dss
                                         End If
                                         HecDssFile.ZSRTS(HecDssFile.FormPathname(pnbase),
                                                             datStartingTrial,
-                                                            CType(Array.ConvertAll(Of Double, Single)(sngZvalue2, AddressOf SingleConverter), Single()), strUnitsCode,
+                                                            Array.ConvertAll(Of Double, Single)(sngZvalue2, AddressOf SingleConverter), strUnitsCode,
                                                             "PER-AVER", 0, lngIstat)
 
                                     End If
@@ -2285,7 +2285,7 @@ Public Class clsDom2Dss
 
                         HecDssFile.ZSRTS(HecDssFile.FormPathname(pnbase),
                                datStartingTrial,
-                               CType(Array.ConvertAll(Of Double, Single)(sngTrials, AddressOf SingleConverter), Single()), strUnitsCode,
+                               Array.ConvertAll(Of Double, Single)(sngTrials, AddressOf SingleConverter), strUnitsCode,
                                "PER-AVER", 0, lngIstat)
 
 
@@ -2323,7 +2323,7 @@ Public Class clsDom2Dss
 
                                 HecDssFile.ZSRTS(HecDssFile.FormPathname(pnbase),
                                                     datStartingTrial,
-                                                    CType(Array.ConvertAll(Of Double, Single)(tsq, AddressOf SingleConverter), Single()), strUnitsCode,
+                                                    Array.ConvertAll(Of Double, Single)(tsq, AddressOf SingleConverter), strUnitsCode,
                                                     "PER-AVER", 0, lngIstat)
 
                             End If
@@ -2364,7 +2364,7 @@ Public Class clsDom2Dss
 
                                     HecDssFile.ZSRTS(HecDssFile.FormPathname(pnbase),
                                         datStartingTrial,
-                                        CType(Array.ConvertAll(Of Double, Single)(tsq, AddressOf SingleConverter), Single()), strUnitsCode,
+                                        Array.ConvertAll(Of Double, Single)(tsq, AddressOf SingleConverter), strUnitsCode,
                                         "PER-AVER", 0, lngIstat)
 
                                 End If
@@ -3007,7 +3007,7 @@ Public Class clsDom2Dss
         pnbase.e = ""
         ' The purge takes D from the catalog, so a curve stored under an older year span is
         ' removed as well.
-        PurgePPData(pnbase, CInt(intStartWY), CInt(intEndWY))
+        PurgePPData(pnbase, intStartWY, intEndWY)
 
         Dim strDataType As String = "UNT"
         Dim strOptions As String = " "
@@ -3294,12 +3294,12 @@ Public Class clsDom2Dss
 
                     lngRecNum = CType(Trim(Left(temp(0), 8)), Long)
 
-                    pnPath.a = CStr(temp(1))
-                    pnPath.b = CStr(temp(2))
-                    pnPath.c = CStr(temp(3))
-                    pnPath.d = CStr(temp(4))
-                    pnPath.e = CStr(temp(5))
-                    pnPath.f = CStr(temp(6))
+                    pnPath.a = temp(1)
+                    pnPath.b = temp(2)
+                    pnPath.c = temp(3)
+                    pnPath.d = temp(4)
+                    pnPath.e = temp(5)
+                    pnPath.f = temp(6)
 
                     Dim r As DataRow = mDatTable.NewRow()
                     r("RecNum") = lngRecNum
