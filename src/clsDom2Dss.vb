@@ -1385,8 +1385,6 @@ Public Class clsDom2Dss
 
         Dim sngTrial() As Double
         Dim sngStage() As Double
-        Dim lngIStartTrial As Long
-        Dim lngIEndTrial As Long
 
         Dim eltsTrials As System.Xml.XmlNodeList
         Dim eltTrial As Xml.XmlElement
@@ -1554,10 +1552,8 @@ Public Class clsDom2Dss
                                     ' The target flow comes from the criterion's result/q.
                                     ' Double.Parse throws if it is missing or not numeric.
                                     Dim ComputeFlowDur As Double = Double.Parse(SeasonFlowElt.SelectSingleNode("q").InnerText, System.Globalization.NumberStyles.Number, getCulture)
-                                    Dim ComputeStageDur As String = 0
                                     Dim iIndx(eltsTrials.Count - 1) As Integer
                                     Dim tsq(eltsTrials.Count - 1) As Double
-                                    Dim tsf(eltsTrials.Count - 1) As Double
                                     Dim tsx(eltsTrials.Count - 1) As Double
                                     pnbase.f = "T3 - ORDERED"
                                     ' iIndx is read as 1-based positions into sngTrial, hence the
@@ -1795,7 +1791,6 @@ Public Class clsDom2Dss
         Dim sngTheArray(CInt(lngNumberOfOrdinates * (lngNumberOfCurves + 1) - 1)) As Single
 
         Dim strUnitsCode2, strDataType, strOptions As String
-        Dim intTimeGranularity, intSuperFilter As Integer
 
         Dim lngIstat2 As Integer
 
@@ -2164,13 +2159,10 @@ Public Class clsDom2Dss
 
         Dim sngTrial() As Double
         Dim sngStage() As Double
-        Dim lngIStartTrial As Long
-        Dim lngIEndTrial As Long
 
         Dim eltsTrials As System.Xml.XmlNodeList
         Dim eltTrial As Xml.XmlElement
         Dim datStartingTrial As Date
-        Dim eltParmSeries As Xml.XmlElement
         Dim strDeltaVarase As String
         Dim strStatistic As String
         Dim strUnitsCode As String
@@ -2212,7 +2204,6 @@ Public Class clsDom2Dss
         If Not OutputSelections.Enabled OrElse
                   OutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.TimeSeriesSeasonalResults).Enabled Then
 
-            Dim strS As String
             Dim OverridePP = mlngPPuserSetting(1)
 
             For Each eltSeason As Xml.XmlElement In eltsSeasons
@@ -2223,7 +2214,6 @@ Public Class clsDom2Dss
 
                 SeasonFlowElt = DirectCast(eltSeason.ParentNode.SelectSingleNode("freqanalysis"), Xml.XmlElement)
 
-                Dim ppValues As New List(Of Double)
                 Dim ppFreq As Double = 0.0
                 Dim ppN As Integer = 0
                 Dim dblGenConst As Double = PPGenConst
@@ -2250,7 +2240,6 @@ Public Class clsDom2Dss
 
                         ' flow duration is an annual stat so take first number from TSC
                         eltTrial = DirectCast(eltsTrials.Item(eltsTrials.Count - 1), Xml.XmlElement)
-                        Dim eltTrialDurElt As Xml.XmlElement
                         ppFreq = 0
                         ppN = eltsTrials.Count
                         dblGenConst = PPGenConst
@@ -2305,11 +2294,8 @@ Public Class clsDom2Dss
 
                             If Not IsNothing(SeasonFlowElt) Then
 
-                                Dim sngQValue(0) As Double ' For Flow QZDATA Storage
-                                Dim ComputeFlowDur As String = 0  ' not populated in memory, only written to Qzdata
                                 Dim iIndx(eltsTrials.Count - 1) As Integer
                                 Dim tsq(eltsTrials.Count - 1) As Double
-                                Dim tsf(eltsTrials.Count - 1) As Double
                                 Dim tsx(eltsTrials.Count - 1) As Double
                                 pnbase.f = "T3 - ORDERED"
                                 Call qsort(sngTrial, iIndx)
@@ -2348,8 +2334,6 @@ Public Class clsDom2Dss
 
                                 If Not IsNothing(SeasonFlowElt) Then
 
-                                    Dim sngZValue(0) As Double ' For Stage QZDATA Storage
-                                    Dim ComputeStageDur As String = 0
 
                                     pnbase.f = "T3 - ORDERED"
                                     Dim iIndx(eltsTrials.Count - 1) As Integer
@@ -3064,7 +3048,6 @@ Public Class clsDom2Dss
         '*******************************************************************************
 
         Dim eltsRows As System.Xml.XmlNodeList
-        Dim eltRow As Xml.XmlElement
         Dim eltCriterionRow As Xml.XmlElement
         Dim strUnitsCode As String = ""
         Dim IsRangeItems As Boolean = False
@@ -3217,40 +3200,12 @@ Public Class clsDom2Dss
 
         Dim lngRecNum As Integer
         Dim strTag As String = ""
-        Dim strA As String = ""
-        Dim strB As String = ""
-        Dim strC As String = ""
-        Dim strD As String = ""
-        Dim strE As String = ""
-        Dim strf As String = ""
-
-        Dim sngValues(,) As Single
-
-        Dim lngNumberOfItems As Integer
-        Dim XinitCatSuperCnt As Integer
-        Dim i As Integer, j As Integer
-        Dim lngNumberOfPathnames As Integer
-
-        Dim strFullName As String
-
-        Dim lngNumberRead As Integer
-        Dim lngReturnCode As Integer
-        Dim strFirstOption As String
-        Dim strSecondOption As String
-        Dim strThirdOption As String
-        Dim lngSuperFilter As Integer
-
-        Dim strSuperFilter As String
-        Dim lngIStat As Integer
-        Dim intAscending As Short
 
         Dim DSSCatDS As New DataSet("DSSCatalog")
         mDatTable = DSSCatDS.Tables.Add("PathNames")
         Dim strSourceTable As String = "CatAsDataSet"
 
         Try
-
-            intAscending = 80
 
             With mDatTable.Columns
                 .Add("RecNum", Type.GetType("System.Int32"))    ' one based counter
