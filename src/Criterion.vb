@@ -941,7 +941,6 @@ Public Class Criterion
     ''' which makes the criterion inactive.
     ''' </summary>
     Public Sub SetFromXML(ByVal eltCrit As System.Xml.XmlElement)
-        Dim strID As Object = eltCrit.GetAttribute("ID")
         If Not eltCrit.HasAttribute("ID") Then
         Else
 
@@ -2620,13 +2619,9 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                 Dim dictSeasonsREF As SortedDictionary(Of Integer, SortedDictionary(Of Date, Double)) = Nothing
                 Dim dictTotalSummationsRef As New SortedDictionary(Of Date, Double)
 
-                Dim elmCurVal As System.Xml.XmlElement = eltCurrent
-                Dim elmRefVal As System.Xml.XmlElement = Nothing
-
                 ' Reference series are read only for non-reference sources.
                 If Not sourceQZData.IsReference AndAlso Not IsNothing(eltReference) AndAlso Not IsNothing(eltReference) Then
                     dictSeasonsREF = GetAllSeasonValuesByName(eltReference, sourceQZData, strValBname)
-                    elmRefVal = eltReference
                 End If
 
                 Dim dblTotalSummation() As Double = New Double(0) {}
@@ -2792,23 +2787,18 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                 Dim vTotalsVar() As Double = dictTotalSummationsRef.Values.ToArray
                 Dim intTotalSumIndexADJ() As Integer = New Integer(vTotalsVar.GetUpperBound(0)) {}
-                Dim dblTotalSummationAdj As Double = 0.0#
                 Dim LongCountTotal As Long = intTotalSumIndexADJ.LongCount
-                Dim startIndexTotal As Integer = 0
                 Dim count As Integer = 1
                 Dim delyr As Integer = 0
                 Dim valType As String = " "
                 Dim ChrLabelTotal As String = "UNT"
                 Dim unitsTotal As String = "UNT"
-                Dim intOptTotals As Integer = 1
                 Dim dblValueTotalSum(intTotalSumIndexADJ.LongCount - 1) As Double
 
                 Dim dblOutSummationTotal() As Double = Nothing
-                Dim dblValueSeasonSum() As Double
 
                 vTotalsVar = dictTotalSummationsRef.Values.ToArray
                 ComputeSummationPP(vTotalsVar, dblValueTotalSum, intTotalSumIndexADJ, LongCountTotal)
-                ReDim dblValueSeasonSum((LongCountTotal * (intNYears + 1)) - 1)
                 ReDim dblOutSummationTotal((LongCountTotal * 2) - 1)
 
                 ' Output layout for the paired-data write: plot positions fill slots 0..n-1 and
@@ -3264,22 +3254,17 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                 Dim vTotalsVar() As Double = dictTotalSummationsIn.Values.ToArray
                 Dim intTotalSumIndexADJ() As Integer = New Integer(vTotalsVar.GetUpperBound(0)) {}
-                Dim dblTotalSummationAdj As Double = 0.0#
                 Dim LongCountTotal As Long = intTotalSumIndexADJ.LongCount
-                Dim startIndexTotal As Integer = 0
                 Dim count As Integer = 1
                 Dim delyr As Integer = 0
                 Dim valType As String = " "
                 Dim ChrLabelTotal As String = "UNT"
                 Dim unitsTotal As String = "UNT"
-                Dim intOptTotals As Integer = 1
                 Dim dblValueTotalSum(intTotalSumIndexADJ.LongCount - 1) As Double
 
                 Dim dblOutSummationTotal() As Double = Nothing
-                Dim dblValueSeasonSum() As Double
                 vTotalsVar = dictTotalSummationsIn.Values.ToArray
                 ComputeSummationPP(vTotalsVar, dblValueTotalSum, intTotalSumIndexADJ, LongCountTotal)
-                ReDim dblValueSeasonSum((LongCountTotal * (intNYears + 1)) - 1)
                 ReDim dblOutSummationTotal((LongCountTotal * 2) - 1)
 
                 For Index As Integer = LongCountTotal To 1 Step -1
