@@ -1524,7 +1524,6 @@ Public Class Criterion
     ''' </summary>
     Public Sub ComputeTSEcoValue(ByRef eltCurrent As System.Xml.XmlElement, ByRef eltReference As System.Xml.XmlElement, ByRef sourceQZData As QZData, ByRef mModelData As ModelData, Optional ByRef Dom2DSSArraysIn As clsDom2Dss = Nothing)
 
-        Dim getCulture As CultureInfo = CultureInfo.CreateSpecificCulture("en-US")
         Dim nodeSeasons As System.Xml.XmlNodeList
         Dim elmResult As System.Xml.XmlElement = Nothing
         Dim elmCurrentSeason As System.Xml.XmlElement
@@ -2232,8 +2231,6 @@ Public Class Criterion
 
         Dim dictSeasons As SortedDictionary(Of Integer, SortedDictionary(Of Date, Double)) = Nothing
 
-        Dim elmCurrent As System.Xml.XmlElement = eltCurrent
-
 
         Dim np As HDF5Import = sourceQZData.HDF5ImportObj
         Dim dictMissingVal As IDictionary = Nothing
@@ -2250,7 +2247,7 @@ Public Class Criterion
 
         ' An analysis code without a value name (every "QP*" code) gives Nothing, so the summation
         ' methods write nothing.
-        If ValueName <> "" Then dictSeasons = GetAllSeasonValuesByName(elmCurrent, sourceQZData, ValueName)
+        If ValueName <> "" Then dictSeasons = GetAllSeasonValuesByName(eltCurrent, sourceQZData, ValueName)
 
 
         If Not IsNothing(dictSeasons) Then
@@ -3478,12 +3475,10 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
     ''' stays -901 and is not run through the curve. A value outside the curve makes GetEcoValue
     ''' raise 780, which ends the whole series.
     ''' </summary>
-    Private Function GetSeasonValues(eltSeason As System.Xml.XmlElement, sourceQZData As QZData, ValueNameIn As String) As SortedDictionary(Of Date, Double)
+    Private Function GetSeasonValues(eltSeason As System.Xml.XmlElement, sourceQZData As QZData, ValueName As String) As SortedDictionary(Of Date, Double)
 
         Dim retValueDic As New SortedDictionary(Of Date, Double)
-        Dim ValueName As String = ValueNameIn
         Dim SummValue As Double = -901
-        Dim EcoValue As Double
         Dim curDateTag As Date
         Dim curUICulture As CultureInfo = CultureInfo.CurrentUICulture
 
@@ -3491,9 +3486,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
             If Not Double.TryParse(elmCurrentValue.InnerText, NumberStyles.Number, getCulture, SummValue) Then
                 SummValue = -901
             Else
-                EcoValue = SummValue
-
-                SummValue = GetEcoValue(EcoValue, sourceQZData, False)
+                SummValue = GetEcoValue(SummValue, sourceQZData, False)
             End If
 
             ' The end date is read as M/d/yyyy with the current UI culture's separator. A date
@@ -3552,9 +3545,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
     Private Function SummationTally(ByVal dblValue() As Double, ByVal dblValin As Double, ByVal indexStart As Long) As Double()
         Dim dblSumTotals As New List(Of Double)
         Dim dblSumValue As Double = dblValin
-        Dim modindex As Long = indexStart
-
-        For i As Long = modindex To dblValue.GetUpperBound(0)
+        For i As Long = indexStart To dblValue.GetUpperBound(0)
             If dblValue(i) <> -901 Then
                 dblSumValue = dblSumValue + dblValue(i)
                 dblSumTotals.Add(dblSumValue)
@@ -3577,9 +3568,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
     ''' </summary>
     Private Function SummationTallyBySeason(ByVal dblValue() As Double, ByVal initVal As Double, ByVal indexStartSeason As Long, ByVal indexStopEndSeason As Long) As Double
         Dim dblSumValue As Double = initVal
-        Dim modindex As Long = indexStartSeason
-
-        For i As Long = modindex To indexStopEndSeason
+        For i As Long = indexStartSeason To indexStopEndSeason
             If dblValue(i) <> -901 Then
                 dblSumValue = dblSumValue + dblValue(i)
             End If
@@ -3599,8 +3588,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
         Public Property CalcType As QZData.enuRecCalcTypes
 
         Public Shared Function CreateInstance() As typRateOfChangeSpec
-            Dim Result As New typRateOfChangeSpec()
-            Return Result
+            Return New typRateOfChangeSpec()
         End Function
 
         Public Function Clone() As Object Implements ICloneable.Clone
