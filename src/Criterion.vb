@@ -1718,8 +1718,8 @@ Public Class Criterion
         Dim intYr1 As Integer
         Dim intNbrLabels As Integer
         Dim strLabels() As String = New String(1) {}
-        Dim intStartDateMonth As Integer
-        Dim intEndDateMonth As Integer
+        Dim intStartYear As Integer
+        Dim intEndYear As Integer
 
         Dim curSourceEcoDir As String = mModelData.WorkingFolder & Path.DirectorySeparatorChar & "Arrays"
         If Not Directory.Exists(curSourceEcoDir) Then
@@ -1971,10 +1971,10 @@ Public Class Criterion
                                 Adate = Adate.AddDays(1.0#)
                                 intAllocate = intAllocate + 1
                                 If intAllocate = 1 Then
-                                    intStartDateMonth = Adate.Year
-                                    intEndDateMonth = intStartDateMonth
+                                    intStartYear = Adate.Year
+                                    intEndYear = intStartYear
                                 Else
-                                    intEndDateMonth = Adate.Year
+                                    intEndYear = Adate.Year
                                 End If
 
                                 ReDim Preserve dblEcoValue(intAllocate - 1)
@@ -2014,7 +2014,7 @@ Public Class Criterion
                     strLabels(0) = ""
                     strLabels(1) = "EXCEED_FREQ"
 
-                    typDSSinfo.d = CStr(intStartDateMonth) & "-" & CStr(intEndDateMonth)
+                    typDSSinfo.d = CStr(intStartYear) & "-" & CStr(intEndYear)
                     If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherEcovalues).Enabled Then
                         HecDssFile.ZSPD(HecDssFile.FormPathname(typDSSinfo), intLoc, intNbrLabels, intOption, strType, strUnits, strParamLabel, strChrLabels, Array.ConvertAll(dblOutFreq, AddressOf SingleConverter), strLabels, intYr1, irca)
                     End If
@@ -2041,7 +2041,7 @@ Public Class Criterion
                     intNbrLabels = 1 'Exposure start date compatibility
                     strLabels(1) = "EXCEED_FREQ"
 
-                    typDSSinfo.d = CStr(intStartDateMonth) & "-" & CStr(intEndDateMonth)
+                    typDSSinfo.d = CStr(intStartYear) & "-" & CStr(intEndYear)
 
                     If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherDates).Enabled Then
                         HecDssFile.ZSPD(HecDssFile.FormPathname(typDSSinfo), intLoc, intNbrLabels, intOption, strType, strUnits, strParamLabel, strChrLabels, Array.ConvertAll(dblOutFreq, AddressOf SingleConverter), strLabels, intYr1, irca)
@@ -2066,10 +2066,10 @@ Public Class Criterion
                                         Adate = Adate.AddDays(1.0#)
                                         intAllocate = intAllocate + 1
                                         If intAllocate = 1 Then
-                                            intStartDateMonth = Adate.Year
-                                            intEndDateMonth = intStartDateMonth
+                                            intStartYear = Adate.Year
+                                            intEndYear = intStartYear
                                         Else
-                                            intEndDateMonth = Adate.Year
+                                            intEndYear = Adate.Year
                                         End If
 
                                         ' dblEcoValue is reused as the buffer for each curve and
@@ -2082,7 +2082,7 @@ Public Class Criterion
                         Next            'elmCurrentCrit
                         elmCurrentCrit = Nothing
 
-                        typDSSinfo.d = CStr(intStartDateMonth) & "-" & CStr(intEndDateMonth)
+                        typDSSinfo.d = CStr(intStartYear) & "-" & CStr(intEndYear)
                         intLoc = intAllocate
                         If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherEcovalues).Enabled Then
                             If intLoc > 0 Then
@@ -2122,10 +2122,10 @@ Public Class Criterion
                                         intAllocate = intAllocate + 1
 
                                         If intAllocate = 1 Then
-                                            intStartDateMonth = Adate.Year
-                                            intEndDateMonth = intStartDateMonth
+                                            intStartYear = Adate.Year
+                                            intEndYear = intStartYear
                                         Else
-                                            intEndDateMonth = Adate.Year
+                                            intEndYear = Adate.Year
                                         End If
 
                                         ReDim Preserve dblEcoValue(intAllocate - 1)
@@ -2141,7 +2141,7 @@ Public Class Criterion
                         intLoc = intAllocate
 
                         If intLoc > 0 Then
-                            typDSSinfo.d = CStr(intStartDateMonth) & "-" & CStr(intEndDateMonth)
+                            typDSSinfo.d = CStr(intStartYear) & "-" & CStr(intEndYear)
 
                             sourceQZData.ComputeEcovaluePP(dblEcoValue, dblPlotPosn, intPP, intLoc)
 
