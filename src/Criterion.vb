@@ -284,7 +284,7 @@ Public Class Criterion
         curSeasonQZDataIn = Nothing
         ' The code is built from parts: "Q", then B (both queries), D (duration), C (change) or P
         ' (plain); then "EF", "EN" or "ED"; then an optional "PQ"/"PZ".
-        ' GetValueNameFromAnylysisCode matches these exact strings, so the order of the parts
+        ' GetValueNameFromAnalysisCode matches these exact strings, so the order of the parts
         ' matters.
         If mblnStatisticalQueryWanted(0) AndAlso mblnStatisticalQueryWanted(1) Then
             mstrAnalysisCode = "QB"
@@ -2227,7 +2227,7 @@ Public Class Criterion
     ''' CheckSetMissingValue.
     ''' </summary>
     Public Function GetSummationSeasonalSeries(ByRef eltCurrent As System.Xml.XmlElement, ByRef eltReference As System.Xml.XmlElement, ByRef sourceQZData As QZData, ByRef mModelData As ModelData) As SortedDictionary(Of Integer, SortedDictionary(Of Date, Double))
-        Dim ValueName As String = GetValueNameFromAnylysisCode(mstrAnalysisCode)
+        Dim ValueName As String = GetValueNameFromAnalysisCode(mstrAnalysisCode)
 
         Dim dictSeasons As SortedDictionary(Of Integer, SortedDictionary(Of Date, Double)) = Nothing
 
@@ -2508,7 +2508,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
             Loop Until fileAlreadyIsOpen = True
 
-            Dim strValBname As String = GetValueNameFromAnylysisCode(mstrAnalysisCode)
+            Dim strValBname As String = GetValueNameFromAnalysisCode(mstrAnalysisCode)
             If strValBname.Trim.Length > 0 Then
 
                 typDSSinfo.a = sourceQZData.TSIdentifier.ToUpper.Trim
@@ -3088,7 +3088,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
             Loop Until fileAlreadyIsOpen = True
 
-            Dim strValBname As String = GetValueNameFromAnylysisCode(mstrAnalysisCode)
+            Dim strValBname As String = GetValueNameFromAnalysisCode(mstrAnalysisCode)
 
             If strValBname.Trim.Length > 0 Then
 
@@ -3443,13 +3443,13 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
     ''' ComputeTSSummationTotals write nothing. A new suffix combination in Evaluate must be added
     ''' here too.
     ''' </summary>
-    Private Function GetValueNameFromAnylysisCode(ByVal strAnalysisCode As String) As String
-        GetValueNameFromAnylysisCode = ""
+    Private Function GetValueNameFromAnalysisCode(ByVal strAnalysisCode As String) As String
+        GetValueNameFromAnalysisCode = ""
         Select Case strAnalysisCode
             Case "QCENPQ", "QCENPZ", "QCEFPQ", "QCEFPZ", "QBENPQ", "QBENPZ"
-                GetValueNameFromAnylysisCode = "delta"
+                GetValueNameFromAnalysisCode = "delta"
             Case "QDEN", "QDENPZ", "QDEF", "QDEFPZ", "QDED", "QDEDPZ", "QBEFPZ", "QBEFPQ"
-                GetValueNameFromAnylysisCode = "trial"
+                GetValueNameFromAnalysisCode = "trial"
         End Select
 
     End Function
