@@ -2432,7 +2432,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
         Dim intResponse As System.Windows.Forms.DialogResult
         Dim strFileStatus As FixedLengthString = New FixedLengthString(3)
         Dim fileAlreadyIsOpen As Boolean = False
-        Dim dateFormat As Integer
+        Dim Iflags As Integer
         Dim HecDssFile As HecDssFile = New HecDssFile
         Dim typDSSinfo As clsDom2Dss.typPathname = clsDom2Dss.typPathname.CreateInstance()
         Dim strPBaseEcoValue As String = ""
@@ -2491,7 +2491,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                     irc = 0
                 End If
                 strFileStatus.Value = "OFF"
-                HecDssFile.ZINQIR("READ", strFileStatus.Value, dateFormat)
+                HecDssFile.ZINQIR("READ", strFileStatus.Value, Iflags)
                 If strFileStatus.Value <> "OFF" Then irc = -1
 
                 If irc <> 0 Then
@@ -2623,7 +2623,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                 Dim dblTotalSummation() As Double = New Double(0) {}
 
-                Dim dblLastDayEndDate As Date = Nothing
+                Dim datLastDayEndDate As Date = Nothing
 
                 If Options(0) Then
 
@@ -2754,7 +2754,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                         dictTotalSummationsRef.Add(EndDaySeason, SummValue(0))
                     End If
 
-                    dblLastDayEndDate = EndDaySeason
+                    datLastDayEndDate = EndDaySeason
                     dblTotalSummation(0) = SummationTallyBySeason(dblValue, dblTotalSummation(0), 0, UBound(dblValue))
                 Next            'season
 
@@ -2775,7 +2775,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                         If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                             If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherSummations).Enabled Then
                                 If Not (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput) OrElse (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput AndAlso sourceQZData.HDF5ImportObj.ListLimitArraysSelectedColsRows.Contains(Long.Parse(sourceQZData.DSSInfo.GetAttribute("BpartFlow")))) Then
-                                    HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), dblLastDayEndDate, Array.ConvertAll(dblTotalSummation, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
+                                    HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), datLastDayEndDate, Array.ConvertAll(dblTotalSummation, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                                 End If
                             End If
                         End If
@@ -2971,7 +2971,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                             If Options(0) Then
                                 If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                     If Not (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput) OrElse (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput AndAlso sourceQZData.HDF5ImportObj.ListLimitArraysSelectedColsRows.Contains(Long.Parse(sourceQZData.DSSInfo.GetAttribute("BpartFlow")))) Then
-                                        HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), dblLastDayEndDate, Array.ConvertAll(dblTotalSummation, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
+                                        HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), datLastDayEndDate, Array.ConvertAll(dblTotalSummation, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                                     End If
                                 End If
                             End If
@@ -3021,7 +3021,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
         Dim intResponse As System.Windows.Forms.DialogResult
         Dim strFileStatus As FixedLengthString = New FixedLengthString(3)
         Dim fileAlreadyIsOpen As Boolean = False
-        Dim dateFormat As Integer
+        Dim Iflags As Integer
         Dim HecDssFile As HecDssFile = New HecDssFile
         Dim typDSSinfo As clsDom2Dss.typPathname = clsDom2Dss.typPathname.CreateInstance()
         Dim strPBaseEcoValue As String = ""
@@ -3071,7 +3071,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                     irc = 0
                 End If
                 strFileStatus.Value = "OFF"
-                .ZINQIR("READ", strFileStatus.Value, dateFormat)
+                .ZINQIR("READ", strFileStatus.Value, Iflags)
                 If strFileStatus.Value <> "OFF" Then irc = -1
 
                 If irc <> 0 Then
@@ -3125,7 +3125,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                 Dim dblTotalSummation() As Double = New Double(0) {}
 
-                Dim dblLastDayEndDate As Date = Nothing
+                Dim datLastDayEndDate As Date = Nothing
 
                 If Options(0) Then
 
@@ -3224,7 +3224,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                         dictTotalSummationsIn.Add(EndDaySeason, SummValue(0))
                     End If
 
-                    dblLastDayEndDate = EndDaySeason
+                    datLastDayEndDate = EndDaySeason
                     dblTotalSummation(0) = SummationTallyBySeason(dblValue, dblTotalSummation(0), 0, UBound(dblValue))
 
                 Next
@@ -3243,7 +3243,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                 If Options(0) Then
                     If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                         If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherSummations).Enabled Then
-                            HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), dblLastDayEndDate, Array.ConvertAll(dblTotalSummation, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
+                            HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), datLastDayEndDate, Array.ConvertAll(dblTotalSummation, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                         End If
                     End If
                 End If
@@ -3400,7 +3400,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                         If Options(0) Then
                             If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
-                                HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), dblLastDayEndDate, Array.ConvertAll(dblTotalSummation, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
+                                HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), datLastDayEndDate, Array.ConvertAll(dblTotalSummation, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                             End If
                         End If
 
