@@ -1257,7 +1257,7 @@ Public Class clsDom2Dss
         Dim eltDelta As Xml.XmlElement
         Dim datEnding As Date
         Dim eltParmSeries As Xml.XmlElement
-        Dim strDeltaVarase As String
+        Dim strDeltaVar As String
         Dim strStatistic As String
         Dim strUnitsCode As String
 
@@ -1305,7 +1305,7 @@ Public Class clsDom2Dss
                         ' The parameter series is the first child of the season's parent and must
                         ' be an element.
                         eltParmSeries = DirectCast(eltSeason.ParentNode.FirstChild, Xml.XmlElement)
-                        strDeltaVarase = eltParmSeries.GetAttribute("parmselection")
+                        strDeltaVar = eltParmSeries.GetAttribute("parmselection")
                         strStatistic = eltParmSeries.GetAttribute("calctype")
                         ' Example: with three deltas d1, d2, d3 the array is d3, d2, d1, and its
                         ' first value is stamped the day after d3's end attribute.
@@ -1314,7 +1314,7 @@ Public Class clsDom2Dss
 
                         ' Any parmselection other than exactly "Q" goes to the stage branch, which
                         ' writes nothing unless HasStageData was set.
-                        If strDeltaVarase = "Q" Then
+                        If strDeltaVar = "Q" Then
 
                             ReDim sngDeltas(eltsDeltas.Count - 1)
                             Dim dblValue As Double
@@ -1390,7 +1390,7 @@ Public Class clsDom2Dss
         Dim eltTrial As Xml.XmlElement
         Dim datStartingTrial As Date
         Dim eltParmSeries As Xml.XmlElement
-        Dim strDeltaVarase As String
+        Dim strDeltaVar As String
         Dim strStatistic As String
         Dim strUnitsCode As String
         Dim lngI As Integer
@@ -1460,12 +1460,12 @@ Public Class clsDom2Dss
                         eltParmSeries = DirectCast(eltSeason.ParentNode.FirstChild, Xml.XmlElement)
                         If OverrideType.Length = 0 OrElse OverrideType = "Q" Then
                             If String.IsNullOrEmpty(eltParmSeries.GetAttribute("parmselection")) Then
-                                strDeltaVarase = "Q"
+                                strDeltaVar = "Q"
                             Else
-                                strDeltaVarase = eltParmSeries.GetAttribute("parmselection")
+                                strDeltaVar = eltParmSeries.GetAttribute("parmselection")
                             End If
                         Else
-                            strDeltaVarase = OverrideType
+                            strDeltaVar = OverrideType
                         End If
 
 
@@ -1528,7 +1528,7 @@ Public Class clsDom2Dss
                                    Array.ConvertAll(Of Double, Single)(sngTrials, AddressOf SingleConverter), strUnitsCode,
                                    "PER-AVER", 0, lngIstat)
 
-                            If strDeltaVarase = "Q" Then
+                            If strDeltaVar = "Q" Then
 
                                 ReDim sngTrial(eltsTrials.Count - 1)
 
@@ -1877,7 +1877,7 @@ Public Class clsDom2Dss
         Dim eltTrial As Xml.XmlElement
         Dim datStartingTrial As Date
         Dim eltParmSeries As Xml.XmlElement
-        Dim strDeltaVarase As String
+        Dim strDeltaVar As String
         Dim strStatistic As String
         Dim strUnitsCode As String
 
@@ -1982,17 +1982,17 @@ Public Class clsDom2Dss
 
                             If String.IsNullOrEmpty(eltParmSeries.GetAttribute("parmselection")) Then
 
-                                strDeltaVarase = "Q"
+                                strDeltaVar = "Q"
 
                             Else
 
-                                strDeltaVarase = eltParmSeries.GetAttribute("parmselection")
+                                strDeltaVar = eltParmSeries.GetAttribute("parmselection")
 
                             End If
 
                         Else
 
-                            strDeltaVarase = OverrideType
+                            strDeltaVar = OverrideType
 
                         End If
 
@@ -2002,7 +2002,7 @@ Public Class clsDom2Dss
                         datStartingTrial = Date.Parse(eltTrial.GetAttribute("end"),
                                                               System.Globalization.CultureInfo.InvariantCulture).AddDays(1)
 
-                        If strDeltaVarase = "Q" Then
+                        If strDeltaVar = "Q" Then
 
                             ReDim sngTrial(eltsTrials.Count - 1)
 
@@ -2163,7 +2163,7 @@ Public Class clsDom2Dss
         Dim eltsTrials As System.Xml.XmlNodeList
         Dim eltTrial As Xml.XmlElement
         Dim datStartingTrial As Date
-        Dim strDeltaVarase As String
+        Dim strDeltaVar As String
         Dim strStatistic As String
         Dim strUnitsCode As String
         Dim lngI As Integer
@@ -2228,12 +2228,12 @@ Public Class clsDom2Dss
                         eltTrial = DirectCast(eltSeason.ParentNode.FirstChild, Xml.XmlElement)
                         If OverrideType.Length = 0 OrElse OverrideType = "Q" Then
                             If String.IsNullOrEmpty(eltTrial.GetAttribute("parmselection")) Then
-                                strDeltaVarase = "Q"
+                                strDeltaVar = "Q"
                             Else
-                                strDeltaVarase = eltTrial.GetAttribute("parmselection")
+                                strDeltaVar = eltTrial.GetAttribute("parmselection")
                             End If
                         Else
-                            strDeltaVarase = OverrideType
+                            strDeltaVar = OverrideType
                         End If
                         strStatistic = eltTrial.GetAttribute("calctype")
 
@@ -2278,7 +2278,7 @@ Public Class clsDom2Dss
                                "PER-AVER", 0, lngIstat)
 
 
-                        If strDeltaVarase = "Q" Then
+                        If strDeltaVar = "Q" Then
 
                             ReDim sngTrial(eltsTrials.Count - 1)
 
