@@ -2531,7 +2531,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                 ' must be in the selected list.
                 If Not sourceQZData.IsOutputTotalsPairedDataSet OrElse (sourceQZData.IsOutputTotalsPairedDataSet AndAlso sourceQZData.IsReportPartsPairedDataSet) Then
                     If Options(0) Then
-                        If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                        If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                             If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherSummations).Enabled Then
                                 If Not (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput) OrElse (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput AndAlso sourceQZData.HDF5ImportObj.ListLimitArraysSelectedColsRows.Contains(Long.Parse(sourceQZData.DSSInfo.GetAttribute("BpartFlow")))) Then
 
@@ -2650,7 +2650,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                     If Not sourceQZData.IsOutputTotalsPairedDataSet OrElse (sourceQZData.IsOutputTotalsPairedDataSet AndAlso sourceQZData.IsReportPartsPairedDataSet) Then
                         If Options(0) Then
-                            If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                            If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                 If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherSummations).Enabled Then
                                     If Not (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput) OrElse (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput AndAlso sourceQZData.HDF5ImportObj.ListLimitArraysSelectedColsRows.Contains(Long.Parse(sourceQZData.DSSInfo.GetAttribute("BpartFlow")))) Then
                                         HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), StartDaySeason, Array.ConvertAll(dblValue, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
@@ -2673,7 +2673,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                     If Not sourceQZData.IsOutputTotalsPairedDataSet OrElse (sourceQZData.IsOutputTotalsPairedDataSet AndAlso sourceQZData.IsReportPartsPairedDataSet) Then
                         If Options(0) Then
-                            If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                            If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                 If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherSummations).Enabled Then
                                     If Not (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput) OrElse (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput AndAlso sourceQZData.HDF5ImportObj.ListLimitArraysSelectedColsRows.Contains(Long.Parse(sourceQZData.DSSInfo.GetAttribute("BpartFlow")))) Then
                                         HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), StartDaySeason, Array.ConvertAll(dblOUTTally, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
@@ -2696,7 +2696,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                     If Not sourceQZData.IsOutputTotalsPairedDataSet OrElse (sourceQZData.IsOutputTotalsPairedDataSet AndAlso sourceQZData.IsReportPartsPairedDataSet) Then
                         If Options(0) Then
-                            If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                            If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                 If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherSummations).Enabled Then
                                     If Not (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput) OrElse (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput AndAlso sourceQZData.HDF5ImportObj.ListLimitArraysSelectedColsRows.Contains(Long.Parse(sourceQZData.DSSInfo.GetAttribute("BpartFlow")))) Then
                                         HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), EndDaySeason, Array.ConvertAll(dblOUTTallyRes, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
@@ -2717,7 +2717,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                     If Not sourceQZData.IsOutputTotalsPairedDataSet OrElse (sourceQZData.IsOutputTotalsPairedDataSet AndAlso sourceQZData.IsReportPartsPairedDataSet) Then
                         If Options(0) Then
-                            If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                            If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                 If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherSummations).Enabled Then
                                     If Not (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput) OrElse (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput AndAlso sourceQZData.HDF5ImportObj.ListLimitArraysSelectedColsRows.Contains(Long.Parse(sourceQZData.DSSInfo.GetAttribute("BpartFlow")))) Then
                                         HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), StartDaySeason, Array.ConvertAll(dblOutSum, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
@@ -2738,7 +2738,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                     If Not sourceQZData.IsOutputTotalsPairedDataSet OrElse (sourceQZData.IsOutputTotalsPairedDataSet AndAlso sourceQZData.IsReportPartsPairedDataSet) Then
                         If Options(0) Then
-                            If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                            If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                 If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherSummations).Enabled Then
                                     If Not (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput) OrElse (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput AndAlso sourceQZData.HDF5ImportObj.ListLimitArraysSelectedColsRows.Contains(Long.Parse(sourceQZData.DSSInfo.GetAttribute("BpartFlow")))) Then
                                         HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), EndDaySeason, Array.ConvertAll(SummValue, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
@@ -2772,7 +2772,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                 If Not sourceQZData.IsOutputTotalsPairedDataSet OrElse (sourceQZData.IsOutputTotalsPairedDataSet AndAlso sourceQZData.IsReportPartsPairedDataSet) Then
                     If Options(0) Then
-                        If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                        If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                             If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherSummations).Enabled Then
                                 If Not (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput) OrElse (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput AndAlso sourceQZData.HDF5ImportObj.ListLimitArraysSelectedColsRows.Contains(Long.Parse(sourceQZData.DSSInfo.GetAttribute("BpartFlow")))) Then
                                     HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), datLastDayEndDate, Array.ConvertAll(dblTotalSummation, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
@@ -2814,7 +2814,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                 typDSSinfo.f = "EX - TALLY SEASONAL RESULTS"
                 If Not sourceQZData.IsOutputTotalsPairedDataSet OrElse (sourceQZData.IsOutputTotalsPairedDataSet AndAlso sourceQZData.IsReportPartsPairedDataSet) Then
                     If Options(0) Then
-                        If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                        If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                             If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherSummations).Enabled Then
                                 If Not (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput) OrElse (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput AndAlso sourceQZData.HDF5ImportObj.ListLimitArraysSelectedColsRows.Contains(Long.Parse(sourceQZData.DSSInfo.GetAttribute("BpartFlow")))) Then
                                     HecDssFile.ZSPD(HecDssFile.FormPathname(typDSSinfo), LongCountTotal, intNYears, count, valType, unitsTotal, strPBaseEcoValue, ChrLabelTotal, Array.ConvertAll(dblOutSummationTotal, AddressOf SingleConverter), vValue, delyr, irc)
@@ -2869,7 +2869,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                                     If Not sourceQZData.IsOutputTotalsPairedDataSet OrElse (sourceQZData.IsOutputTotalsPairedDataSet AndAlso sourceQZData.IsReportPartsPairedDataSet) Then
                                         If Options(0) Then
-                                            If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                                            If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                                 If Not (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput) OrElse (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput AndAlso sourceQZData.HDF5ImportObj.ListLimitArraysSelectedColsRows.Contains(Long.Parse(sourceQZData.DSSInfo.GetAttribute("BpartFlow")))) Then
                                                     HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), StartDaySeason, Array.ConvertAll(dblValue, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                                                 End If
@@ -2887,7 +2887,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                                     If Not sourceQZData.IsOutputTotalsPairedDataSet OrElse (sourceQZData.IsOutputTotalsPairedDataSet AndAlso sourceQZData.IsReportPartsPairedDataSet) Then
                                         If Options(0) Then
-                                            If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                                            If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                                 If Not (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput) OrElse (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput AndAlso sourceQZData.HDF5ImportObj.ListLimitArraysSelectedColsRows.Contains(Long.Parse(sourceQZData.DSSInfo.GetAttribute("BpartFlow")))) Then
                                                     HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), StartDaySeason, Array.ConvertAll(dblOUTTally, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                                                 End If
@@ -2906,7 +2906,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                                     If Not sourceQZData.IsOutputTotalsPairedDataSet OrElse (sourceQZData.IsOutputTotalsPairedDataSet AndAlso sourceQZData.IsReportPartsPairedDataSet) Then
                                         If Options(0) Then
-                                            If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                                            If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                                 If Not (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput) OrElse (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput AndAlso sourceQZData.HDF5ImportObj.ListLimitArraysSelectedColsRows.Contains(Long.Parse(sourceQZData.DSSInfo.GetAttribute("BpartFlow")))) Then
                                                     HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), EndDaySeason, Array.ConvertAll(dblOUTTallyRes, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                                                 End If
@@ -2924,7 +2924,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                                     If Not sourceQZData.IsOutputTotalsPairedDataSet OrElse (sourceQZData.IsOutputTotalsPairedDataSet AndAlso sourceQZData.IsReportPartsPairedDataSet) Then
                                         If Options(0) Then
-                                            If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                                            If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                                 If Not (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput) OrElse (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput AndAlso sourceQZData.HDF5ImportObj.ListLimitArraysSelectedColsRows.Contains(Long.Parse(sourceQZData.DSSInfo.GetAttribute("BpartFlow")))) Then
                                                     HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), StartDaySeason, Array.ConvertAll(dblOutSum, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                                                 End If
@@ -2943,7 +2943,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                                     If Not sourceQZData.IsOutputTotalsPairedDataSet OrElse (sourceQZData.IsOutputTotalsPairedDataSet AndAlso sourceQZData.IsReportPartsPairedDataSet) Then
                                         If Options(0) Then
-                                            If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                                            If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                                 If Not (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput) OrElse (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput AndAlso sourceQZData.HDF5ImportObj.ListLimitArraysSelectedColsRows.Contains(Long.Parse(sourceQZData.DSSInfo.GetAttribute("BpartFlow")))) Then
                                                     HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), EndDaySeason, Array.ConvertAll(SummValue, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                                                 End If
@@ -2969,7 +2969,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                         If Not sourceQZData.IsOutputTotalsPairedDataSet OrElse (sourceQZData.IsOutputTotalsPairedDataSet AndAlso sourceQZData.IsReportPartsPairedDataSet) Then
                             If Options(0) Then
-                                If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                                If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                     If Not (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput) OrElse (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput AndAlso sourceQZData.HDF5ImportObj.ListLimitArraysSelectedColsRows.Contains(Long.Parse(sourceQZData.DSSInfo.GetAttribute("BpartFlow")))) Then
                                         HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), datLastDayEndDate, Array.ConvertAll(dblTotalSummation, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                                     End If
@@ -2996,7 +2996,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                         ' Only the shift curve checks for an empty array before writing.
                         If dblOutSummationTotal.Count > 0 AndAlso (Not sourceQZData.IsOutputTotalsPairedDataSet OrElse (sourceQZData.IsOutputTotalsPairedDataSet AndAlso sourceQZData.IsReportPartsPairedDataSet)) Then
                             If Options(0) Then
-                                If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                                If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                     If Not (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput) OrElse (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput AndAlso sourceQZData.HDF5ImportObj.ListLimitArraysSelectedColsRows.Contains(Long.Parse(sourceQZData.DSSInfo.GetAttribute("BpartFlow")))) Then
                                         HecDssFile.ZSPD(HecDssFile.FormPathname(typDSSinfo), LongCountTotal, intNYears, count, valType, unitsTotal, strPBaseEcoValue, ChrLabelTotal, Array.ConvertAll(dblOutSummationTotal, AddressOf SingleConverter), vValue, delyr, irc)
                                     End If
@@ -3149,7 +3149,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                     typDSSinfo.f = "E - SERIES"
 
                     If Options(0) Then
-                        If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                        If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                             If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherSummations).Enabled Then
                                 HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), StartDaySeason, Array.ConvertAll(dblValue, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                             End If
@@ -3165,7 +3165,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                     'seasons and totals
                     If Options(0) Then
-                        If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                        If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                             If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherSummations).Enabled Then
                                 HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), StartDaySeason, Array.ConvertAll(dblOUTTally, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                             End If
@@ -3180,7 +3180,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                     typDSSinfo.f = "E - TALLY RESULTS"
 
                     If Options(0) Then
-                        If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                        If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                             If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherSummations).Enabled Then
                                 HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), EndDaySeason, Array.ConvertAll(dblOUTTallyRes, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                             End If
@@ -3198,7 +3198,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
 
                     If Options(0) Then
-                        If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                        If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                             If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherSummations).Enabled Then
                                 HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), StartDaySeason, Array.ConvertAll(dblOutSum, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                             End If
@@ -3213,7 +3213,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                     typDSSinfo.f = "E - TALLY SEASONAL RESULTS"
 
                     If Options(0) Then
-                        If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                        If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                             If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherSummations).Enabled Then
                                 HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), EndDaySeason, Array.ConvertAll(SummValue, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                             End If
@@ -3241,7 +3241,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                 'program totals
 
                 If Options(0) Then
-                    If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                    If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                         If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherSummations).Enabled Then
                             HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), datLastDayEndDate, Array.ConvertAll(dblTotalSummation, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                         End If
@@ -3273,7 +3273,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                 typDSSinfo.d = dictSeasons.Keys.First & "-" & dictSeasons.Keys.Last
                 typDSSinfo.f = "EX - TALLY SEASONAL RESULTS"
                 If Options(0) Then
-                    If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                    If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                         If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherSummations).Enabled Then
                             HecDssFile.ZSPD(HecDssFile.FormPathname(typDSSinfo), LongCountTotal, intNYears, count, valType, unitsTotal, strPBaseEcoValue, ChrLabelTotal, Array.ConvertAll(dblOutSummationTotal, AddressOf SingleConverter), vValue, delyr, irc)
                         End If
@@ -3318,7 +3318,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                                     typDSSinfo.f = "E - SERIES"
 
                                     If Options(0) Then
-                                        If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                                        If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                             HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), StartDaySeason, Array.ConvertAll(dblValue, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                                         End If
                                     End If
@@ -3331,7 +3331,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                                     'seasons and totals
                                     If Options(0) Then
-                                        If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                                        If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                             HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), StartDaySeason, Array.ConvertAll(dblOUTTally, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                                         End If
                                     End If
@@ -3346,7 +3346,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
 
                                     If Options(0) Then
-                                        If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                                        If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                             HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), EndDaySeason, Array.ConvertAll(dblOUTTallyRes, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                                         End If
                                     End If
@@ -3361,7 +3361,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                                     typDSSinfo.f = "E - TALLY SEASONAL"
 
                                     If Options(0) Then
-                                        If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                                        If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                             HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), StartDaySeason, Array.ConvertAll(dblOutSum, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                                         End If
                                     End If
@@ -3376,7 +3376,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                                     typDSSinfo.f = "E - TALLY SEASONAL RESULTS"
 
                                     If Options(0) Then
-                                        If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                                        If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                             HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), EndDaySeason, Array.ConvertAll(SummValue, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                                         End If
                                     End If
@@ -3399,7 +3399,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                         typDSSinfo.f = "E - TOTAL"
 
                         If Options(0) Then
-                            If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                            If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                 HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), datLastDayEndDate, Array.ConvertAll(dblTotalSummation, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                             End If
                         End If
@@ -3421,7 +3421,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                         typDSSinfo.f = "EX - TALLY SEASONAL RESULTS"
 
                         If Options(0) Then
-                            If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                            If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                 HecDssFile.ZSPD(HecDssFile.FormPathname(typDSSinfo), LongCountTotal, intNYears, count, valType, unitsTotal, strPBaseEcoValue, ChrLabelTotal, Array.ConvertAll(dblOutSummationTotal, AddressOf SingleConverter), vValue, delyr, irc)
                             End If
                         End If
