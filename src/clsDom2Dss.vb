@@ -139,7 +139,7 @@ Public Class clsDom2Dss
     End Property
 
     ' dll reference
-    Public Property HecDssFile() As HECDSSFile
+    Public Property HecDssFile() As HecDssFile
 
     ''' <summary>
     ''' Parts A to F of a DSS pathname. As a structure it is copied on assignment and on ByVal
