@@ -1419,18 +1419,11 @@ Public Class clsDom2Dss
             strUnitsCode = ""
         End If
 
-        Dim pnT3 As typPathname = typPathname.CreateInstance()
-
         ' The years of the first and last value become D of the frequency curve written after the
         ' loop.
         GetTSDates(eltsSeasons, "value", datTrueStart, datTrueEnd)
         lngBegYear = datTrueStart.Year
         lngEndYear = datTrueEnd.Year
-
-
-        ' trojan horse, need better model
-        pnT3.a = pnbase.a
-        pnT3.b = pnbase.b
 
         If Not OutputSelections.Enabled OrElse
             OutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.TimeSeriesComputationsDurationAndRateOfChange).Enabled Then
