@@ -1706,7 +1706,7 @@ Public Class Criterion
         Dim dblOutFreq() As Double = New Double() {}
         Dim dblEcoValue() As Double = New Double() {}
         Dim dblPlotPosn() As Double = New Double() {}
-        Dim MarkersWYtoQ() As Double = New Double() {}
+        Dim dblDays() As Double = New Double() {}
         Dim intPP() As Integer = Nothing
         Dim intAllocate As Integer
         Dim intLoc As Integer
@@ -1903,9 +1903,9 @@ Public Class Criterion
                                 elmResult = CType(elmCurrentCrit.SelectSingleNode("result/val1"), System.Xml.XmlElement)
                             End If
                             dblResults(0) = -901.0#
-                            Dim dblResults01 As Double
-                            If Double.TryParse(elmCurrentCrit.GetAttribute("percent"), NumberStyles.Number, getCulture, dblResults01) Then
-                                dblResults(0) = dblResults01
+                            Dim dblPercent As Double
+                            If Double.TryParse(elmCurrentCrit.GetAttribute("percent"), NumberStyles.Number, getCulture, dblPercent) Then
+                                dblResults(0) = dblPercent
                             End If
                             System.DateTime.TryParseExact(elmResult.GetAttribute("date"), $"M{curUICulture.DateTimeFormat.DateSeparator}d{curUICulture.DateTimeFormat.DateSeparator}yyyy", getCulture, DateTimeStyles.None, Adate)
                             Adate = Adate.AddDays(1.0#)
@@ -1925,9 +1925,9 @@ Public Class Criterion
                                 elmResult = CType(elmCurrentCrit.SelectSingleNode("result/val1"), System.Xml.XmlElement)
                             End If
                             dblResults(0) = -901.0#
-                            Dim dblResults21 As Double
-                            If Double.TryParse(elmCurrentCrit.GetAttribute("timeshift"), NumberStyles.Number, getCulture, dblResults21) Then
-                                dblResults(0) = dblResults21
+                            Dim dblTimeShift As Double
+                            If Double.TryParse(elmCurrentCrit.GetAttribute("timeshift"), NumberStyles.Number, getCulture, dblTimeShift) Then
+                                dblResults(0) = dblTimeShift
                             End If
                             System.DateTime.TryParseExact(elmResult.GetAttribute("date"), $"M{curUICulture.DateTimeFormat.DateSeparator}d{curUICulture.DateTimeFormat.DateSeparator}yyyy", getCulture, DateTimeStyles.None, Adate)
                             Adate = Adate.AddDays(1.0#)
@@ -1956,7 +1956,7 @@ Public Class Criterion
                 typDSSinfo.e = ""
                 typDSSinfo.f = "EX - ECOVALUE"
 
-                Dim dblResults1 As Double
+                Dim dblEcoValueIn As Double
                 nodeSeasons = eltCurrent.GetElementsByTagName("season")
                 For Each elmCurrentYear As System.Xml.XmlElement In nodeSeasons
                     elmCurrentCrit = elmCurrentYear
@@ -1964,9 +1964,9 @@ Public Class Criterion
 
                         elmResult = CType(elmCurrentCrit.SelectSingleNode("result").SelectSingleNode("val1"), System.Xml.XmlElement)
 
-                        If Double.TryParse(elmCurrentCrit.GetAttribute("ecovalue"), NumberStyles.Number, getCulture, dblResults1) Then
+                        If Double.TryParse(elmCurrentCrit.GetAttribute("ecovalue"), NumberStyles.Number, getCulture, dblEcoValueIn) Then
 
-                            If Not dblResults1 = -901.0# Then
+                            If Not dblEcoValueIn = -901.0# Then
                                 System.DateTime.TryParseExact(elmResult.GetAttribute("date"), $"M{curUICulture.DateTimeFormat.DateSeparator}d{curUICulture.DateTimeFormat.DateSeparator}yyyy", getCulture, DateTimeStyles.None, Adate)
                                 Adate = Adate.AddDays(1.0#)
                                 intAllocate = intAllocate + 1
@@ -1978,9 +1978,9 @@ Public Class Criterion
                                 End If
 
                                 ReDim Preserve dblEcoValue(intAllocate - 1)
-                                ReDim Preserve MarkersWYtoQ(intAllocate - 1)
-                                dblEcoValue(intAllocate - 1) = dblResults1
-                                MarkersWYtoQ(intAllocate - 1) = Double.Parse(elmCurrentCrit.GetAttribute("days"), NumberStyles.Any, getCulture)
+                                ReDim Preserve dblDays(intAllocate - 1)
+                                dblEcoValue(intAllocate - 1) = dblEcoValueIn
+                                dblDays(intAllocate - 1) = Double.Parse(elmCurrentCrit.GetAttribute("days"), NumberStyles.Any, getCulture)
                             End If
                         End If
                     End If
@@ -2021,11 +2021,11 @@ Public Class Criterion
 
                     ' The DAYS curve reuses the plot-position and index arrays, which
                     ' ComputeEcovaluePP overwrites for the new values.
-                    sourceQZData.ComputeEcovaluePP(MarkersWYtoQ, dblPlotPosn, intPP, intLoc)
+                    sourceQZData.ComputeEcovaluePP(dblDays, dblPlotPosn, intPP, intLoc)
 
                     For intAllocate = intLoc To 1 Step -1
                         dblOutFreq(intLoc - intAllocate) = dblPlotPosn(intPP(intAllocate - 1) - 1)
-                        dblOutFreq(2 * intLoc - intAllocate) = MarkersWYtoQ(intPP(intAllocate - 1) - 1)
+                        dblOutFreq(2 * intLoc - intAllocate) = dblDays(intPP(intAllocate - 1) - 1)
                     Next    'intAllocate
 
                     typDSSinfo.c = "FREQ-DATE"
@@ -2053,15 +2053,15 @@ Public Class Criterion
                         typDSSinfo.f = "EX - ECOVALUE SHIFT"
                         strParamLabel = "PERCENT"
 
-                        Dim dblResults32 As Double
+                        Dim dblPercent As Double
                         nodeSeasons = eltCurrent.GetElementsByTagName("season")
                         For Each elmCurrentYear As System.Xml.XmlElement In nodeSeasons
                             elmCurrentCrit = elmCurrentYear
 
                             If Not IsNothing(elmCurrentCrit) AndAlso Not IsNothing(elmCurrentCrit.SelectSingleNode("result/val1")) Then
                                 elmResult = CType(elmCurrentCrit.SelectSingleNode("result/val1"), System.Xml.XmlElement)
-                                If Double.TryParse(elmCurrentCrit.GetAttribute("percent"), NumberStyles.Number, getCulture, dblResults32) Then
-                                    If Not dblResults32 = -901.0# Then
+                                If Double.TryParse(elmCurrentCrit.GetAttribute("percent"), NumberStyles.Number, getCulture, dblPercent) Then
+                                    If Not dblPercent = -901.0# Then
                                         System.DateTime.TryParseExact(elmResult.GetAttribute("date"), $"M{curUICulture.DateTimeFormat.DateSeparator}d{curUICulture.DateTimeFormat.DateSeparator}yyyy", getCulture, DateTimeStyles.None, Adate)
                                         Adate = Adate.AddDays(1.0#)
                                         intAllocate = intAllocate + 1
@@ -2075,7 +2075,7 @@ Public Class Criterion
                                         ' dblEcoValue is reused as the buffer for each curve and
                                         ' resized to the count collected in this pass.
                                         ReDim Preserve dblEcoValue(intAllocate - 1)
-                                        dblEcoValue(intAllocate - 1) = dblResults32
+                                        dblEcoValue(intAllocate - 1) = dblPercent
                                     End If
                                 End If
                             End If
@@ -2105,16 +2105,16 @@ Public Class Criterion
                         typDSSinfo.e = ""
                         typDSSinfo.f = "EX - DATE SHIFT"
 
-                        Dim dblResults3 As Double
+                        Dim dblTimeShift As Double
                         nodeSeasons = eltCurrent.GetElementsByTagName("season")
                         For Each elmCurrentYear As System.Xml.XmlElement In nodeSeasons
                             elmCurrentCrit = elmCurrentYear
 
                             If Not IsNothing(elmCurrentCrit) AndAlso Not IsNothing(elmCurrentCrit.SelectSingleNode("result/val1")) Then
                                 elmResult = CType(elmCurrentCrit.SelectSingleNode("result/val1"), System.Xml.XmlElement)
-                                If Double.TryParse(elmCurrentCrit.GetAttribute("timeshift"), NumberStyles.Number, getCulture, dblResults3) Then
+                                If Double.TryParse(elmCurrentCrit.GetAttribute("timeshift"), NumberStyles.Number, getCulture, dblTimeShift) Then
 
-                                    If Not dblResults3 = -901.0# Then
+                                    If Not dblTimeShift = -901.0# Then
 
                                         System.DateTime.TryParseExact(elmResult.GetAttribute("date"), $"M{curUICulture.DateTimeFormat.DateSeparator}d{curUICulture.DateTimeFormat.DateSeparator}yyyy", getCulture, DateTimeStyles.None, Adate)
                                         Adate = Adate.AddDays(1.0#)
@@ -2129,7 +2129,7 @@ Public Class Criterion
                                         End If
 
                                         ReDim Preserve dblEcoValue(intAllocate - 1)
-                                        dblEcoValue(intAllocate - 1) = dblResults3
+                                        dblEcoValue(intAllocate - 1) = dblTimeShift
                                     End If
                                 End If
                             End If
