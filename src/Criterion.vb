@@ -1535,16 +1535,16 @@ Public Class Criterion
         Dim strWaterYear As String = ""
         Dim dblPercentDeltain As Double
         Dim intDayShiftin As Integer
-        Dim dblDayssin As Double
+        Dim dblDaysin As Double
         Dim datEcoVal As DateTime
         Dim datRefVal As DateTime
         Dim blnLookup As Boolean = False
 
 
         If Not IsNothing(eltCurrent) AndAlso Not IsNothing(eltCurrent.SelectSingleNode("freqanalysis")) Then
-            Dim elmfreqanlysis As System.Xml.XmlElement = eltCurrent.SelectSingleNode("freqanalysis")
+            Dim elmFreqAnalysis As System.Xml.XmlElement = eltCurrent.SelectSingleNode("freqanalysis")
             ' blnLookup stays False unless the lookup attribute parses as a Boolean.
-            If elmfreqanlysis.HasAttribute("lookup") AndAlso Boolean.TryParse(elmfreqanlysis.GetAttribute("lookup"), blnLookup) Then Boolean.TryParse(elmfreqanlysis.GetAttribute("lookup"), blnLookup)
+            If elmFreqAnalysis.HasAttribute("lookup") AndAlso Boolean.TryParse(elmFreqAnalysis.GetAttribute("lookup"), blnLookup) Then Boolean.TryParse(elmFreqAnalysis.GetAttribute("lookup"), blnLookup)
             nodeSeasons = eltCurrent.GetElementsByTagName("season")
 
             For Each elmCurrentSeason In nodeSeasons
@@ -1615,7 +1615,7 @@ Public Class Criterion
 
 
                     ' Day of year of the val1 date: Jan 1 gives 1 and Feb 1 gives 32.
-                    dblDayssin = DateAndTime.DateDiff("d", Date.Parse("1/1/" & datEcoVal.Year, getCulture), datEcoVal, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1) + 1
+                    dblDaysin = DateAndTime.DateDiff("d", Date.Parse("1/1/" & datEcoVal.Year, getCulture), datEcoVal, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1) + 1
                     dblPercentDeltain = -901.0#
                     intDayShiftin = -901
                     If dblRefVal <> -901.0# Then
@@ -1637,12 +1637,12 @@ Public Class Criterion
                     dblEcoValue = -901.0#
                     dblPercentDeltain = -901.0#
                     intDayShiftin = -901
-                    dblDayssin = -901.0#
+                    dblDaysin = -901.0#
                 End If
                 elmCurrentSeason.SetAttribute("ecovalue", dblEcoValue.ToString(getCulture))
                 elmCurrentSeason.SetAttribute("percent", dblPercentDeltain.ToString(getCulture))
                 elmCurrentSeason.SetAttribute("timeshift", intDayShiftin.ToString(getCulture))
-                elmCurrentSeason.SetAttribute("days", dblDayssin.ToString(getCulture))
+                elmCurrentSeason.SetAttribute("days", dblDaysin.ToString(getCulture))
 
             Next    'season
         Else
