@@ -221,7 +221,7 @@ Public Class Criterion
             End If
 
             curSeasonQZDataIn.SetSeasonBounds(mSeasonalLimit(0), mSeasonalLimit(1))
-            ' 5/12/2015 - BugFix 2015.03.02 - Needed to check for one-day duration
+            ' A season of one day has its own rules for duration queries.
             If String.Compare(mSeasonalLimit(0).Formatted, mSeasonalLimit(1).Formatted) = 0 Then IsValidOneDayDurationAnalysis()
         End If
 
@@ -284,7 +284,7 @@ Public Class Criterion
         curSeasonQZDataIn = Nothing
         ' The code is built from parts: "Q", then B (both queries), D (duration), C (change) or P
         ' (plain); then "EF", "EN" or "ED"; then an optional "PQ"/"PZ".
-        ' GetValueNameFromAnylysisCode matches these exact strings, so the order of the parts
+        ' GetValueNameFromAnalysisCode matches these exact strings, so the order of the parts
         ' matters.
         If mblnStatisticalQueryWanted(0) AndAlso mblnStatisticalQueryWanted(1) Then
             mstrAnalysisCode = "QB"
@@ -941,7 +941,6 @@ Public Class Criterion
     ''' which makes the criterion inactive.
     ''' </summary>
     Public Sub SetFromXML(ByVal eltCrit As System.Xml.XmlElement)
-        Dim strID As Object = eltCrit.GetAttribute("ID")
         If Not eltCrit.HasAttribute("ID") Then
         Else
 
@@ -1121,12 +1120,12 @@ Public Class Criterion
             Next
         End If
 
-        meltOptions.SelectSingleNode("Confidence").InnerText = CInt(1)
+        meltOptions.SelectSingleNode("Confidence").InnerText = 1
 
         meltOptions.SelectSingleNode("IndexesSelected").InnerText = ""
 
         Dim elmEcoValueSummation As System.Xml.XmlElement = meltOptions.SelectSingleNode("EcoValueSummation")
-        elmEcoValueSummation.SetAttribute("type", CInt(0))
+        elmEcoValueSummation.SetAttribute("type", 0)
 
         mGeoQueryTags = New GeoQueryTags
 
@@ -1293,7 +1292,6 @@ Public Class Criterion
                                                                                 $"{EFM_RM.GetString("01205")}")
                     End If
                 Else
-                    '20070328 changed below by adding code inside 'IF Then'
                     If mTimeSeriesSpec.UseExceedanceFreqPct Then
                         If mTimeSeriesSpec.ExceedanceIsFrequency Then Err.Raise(930,,
                                                                                 $"{EFM_RM.GetString("01205")}")
@@ -1362,7 +1360,6 @@ Public Class Criterion
                 'point of a criterion-defined WY?  Shouldn't he simply define the
                 'same seasonal limit, duration, rate-of-change, etc. as one of the
                 'criteria already handled?
-                '5/12/2015   - BugFix 2015.03.02
 
                 'however, we need to check for rates of change > 1 day
                 If mblnStatisticalQueryWanted(1) Then   'rate of change
@@ -1527,7 +1524,6 @@ Public Class Criterion
     ''' </summary>
     Public Sub ComputeTSEcoValue(ByRef eltCurrent As System.Xml.XmlElement, ByRef eltReference As System.Xml.XmlElement, ByRef sourceQZData As QZData, ByRef mModelData As ModelData, Optional ByRef Dom2DSSArraysIn As clsDom2Dss = Nothing)
 
-        Dim getCulture As CultureInfo = CultureInfo.CreateSpecificCulture("en-US")
         Dim nodeSeasons As System.Xml.XmlNodeList
         Dim elmResult As System.Xml.XmlElement = Nothing
         Dim elmCurrentSeason As System.Xml.XmlElement
@@ -1539,16 +1535,16 @@ Public Class Criterion
         Dim strWaterYear As String = ""
         Dim dblPercentDeltain As Double
         Dim intDayShiftin As Integer
-        Dim dblDayssin As Double
+        Dim dblDaysin As Double
         Dim datEcoVal As DateTime
         Dim datRefVal As DateTime
         Dim blnLookup As Boolean = False
 
 
         If Not IsNothing(eltCurrent) AndAlso Not IsNothing(eltCurrent.SelectSingleNode("freqanalysis")) Then
-            Dim elmfreqanlysis As System.Xml.XmlElement = eltCurrent.SelectSingleNode("freqanalysis")
+            Dim elmFreqAnalysis As System.Xml.XmlElement = eltCurrent.SelectSingleNode("freqanalysis")
             ' blnLookup stays False unless the lookup attribute parses as a Boolean.
-            If elmfreqanlysis.HasAttribute("lookup") AndAlso Boolean.TryParse(elmfreqanlysis.GetAttribute("lookup"), blnLookup) Then Boolean.TryParse(elmfreqanlysis.GetAttribute("lookup"), blnLookup)
+            If elmFreqAnalysis.HasAttribute("lookup") AndAlso Boolean.TryParse(elmFreqAnalysis.GetAttribute("lookup"), blnLookup) Then Boolean.TryParse(elmFreqAnalysis.GetAttribute("lookup"), blnLookup)
             nodeSeasons = eltCurrent.GetElementsByTagName("season")
 
             For Each elmCurrentSeason In nodeSeasons
@@ -1560,7 +1556,7 @@ Public Class Criterion
                         If Not Double.TryParse(elmCurrentVal.InnerText, NumberStyles.Any, getCulture, dblEcoValin) Then
                             dblEcoValuein = -901.0#
                         Else
-                            dblEcoValuein = CDbl(dblEcoValin)
+                            dblEcoValuein = dblEcoValin
                             datEcoVal = Date.Parse(elmCurrentVal.GetAttribute("date"), getCulture)
                         End If
                         strWaterYear = elmCurrentSeason.GetAttribute("wy")
@@ -1587,7 +1583,7 @@ Public Class Criterion
                                         If Not Double.TryParse(elmCurrentVal.InnerText, NumberStyles.Number, getCulture, dblRefValin) Then
                                             dblRefVal = -901.0#
                                         Else
-                                            dblRefVal = CDbl(dblRefValin)
+                                            dblRefVal = dblRefValin
                                             datRefVal = Date.Parse(elmCurrentVal.GetAttribute("date"), getCulture)
                                         End If
                                         If dblRefVal = -901.0# Then
@@ -1619,7 +1615,7 @@ Public Class Criterion
 
 
                     ' Day of year of the val1 date: Jan 1 gives 1 and Feb 1 gives 32.
-                    dblDayssin = DateAndTime.DateDiff("d", Date.Parse("1/1/" & datEcoVal.Year, getCulture), datEcoVal, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1) + 1
+                    dblDaysin = DateAndTime.DateDiff("d", Date.Parse("1/1/" & datEcoVal.Year, getCulture), datEcoVal, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1) + 1
                     dblPercentDeltain = -901.0#
                     intDayShiftin = -901
                     If dblRefVal <> -901.0# Then
@@ -1641,12 +1637,12 @@ Public Class Criterion
                     dblEcoValue = -901.0#
                     dblPercentDeltain = -901.0#
                     intDayShiftin = -901
-                    dblDayssin = -901.0#
+                    dblDaysin = -901.0#
                 End If
                 elmCurrentSeason.SetAttribute("ecovalue", dblEcoValue.ToString(getCulture))
                 elmCurrentSeason.SetAttribute("percent", dblPercentDeltain.ToString(getCulture))
                 elmCurrentSeason.SetAttribute("timeshift", intDayShiftin.ToString(getCulture))
-                elmCurrentSeason.SetAttribute("days", dblDayssin.ToString(getCulture))
+                elmCurrentSeason.SetAttribute("days", dblDaysin.ToString(getCulture))
 
             Next    'season
         Else
@@ -1661,7 +1657,7 @@ Public Class Criterion
                         elmResult = CType(eltReference.SelectSingleNode("result"), System.Xml.XmlElement)
                         Dim dblRefValin As Double
                         If Double.TryParse(elmResult.GetAttribute("ecovalue"), NumberStyles.Number, getCulture, dblRefValin) Then
-                            dblRefVal = CDbl(dblRefValin)
+                            dblRefVal = dblRefValin
                         End If
                     End If
                 End If
@@ -1671,7 +1667,7 @@ Public Class Criterion
                     elmResult = CType(eltCurrent.SelectSingleNode("result"), System.Xml.XmlElement)
                     Dim dblEcoValuein1 As Double
                     If Double.TryParse(elmResult.GetAttribute("ecovalue"), NumberStyles.Number, getCulture, dblEcoValuein1) Then
-                        dblEcoValuein = CDbl(dblEcoValuein1)
+                        dblEcoValuein = dblEcoValuein1
                     End If
 
                 End If
@@ -1710,7 +1706,7 @@ Public Class Criterion
         Dim dblOutFreq() As Double = New Double() {}
         Dim dblEcoValue() As Double = New Double() {}
         Dim dblPlotPosn() As Double = New Double() {}
-        Dim MarkersWYtoQ() As Double = New Double() {}
+        Dim dblDays() As Double = New Double() {}
         Dim intPP() As Integer = Nothing
         Dim intAllocate As Integer
         Dim intLoc As Integer
@@ -1722,8 +1718,8 @@ Public Class Criterion
         Dim intYr1 As Integer
         Dim intNbrLabels As Integer
         Dim strLabels() As String = New String(1) {}
-        Dim intStartDateMonth As Integer
-        Dim intEndDateMonth As Integer
+        Dim intStartYear As Integer
+        Dim intEndYear As Integer
 
         Dim curSourceEcoDir As String = mModelData.WorkingFolder & Path.DirectorySeparatorChar & "Arrays"
         If Not Directory.Exists(curSourceEcoDir) Then
@@ -1907,9 +1903,9 @@ Public Class Criterion
                                 elmResult = CType(elmCurrentCrit.SelectSingleNode("result/val1"), System.Xml.XmlElement)
                             End If
                             dblResults(0) = -901.0#
-                            Dim dblResults01 As Double
-                            If Double.TryParse(elmCurrentCrit.GetAttribute("percent"), NumberStyles.Number, getCulture, dblResults01) Then
-                                dblResults(0) = dblResults01
+                            Dim dblPercent As Double
+                            If Double.TryParse(elmCurrentCrit.GetAttribute("percent"), NumberStyles.Number, getCulture, dblPercent) Then
+                                dblResults(0) = dblPercent
                             End If
                             System.DateTime.TryParseExact(elmResult.GetAttribute("date"), $"M{curUICulture.DateTimeFormat.DateSeparator}d{curUICulture.DateTimeFormat.DateSeparator}yyyy", getCulture, DateTimeStyles.None, Adate)
                             Adate = Adate.AddDays(1.0#)
@@ -1929,9 +1925,9 @@ Public Class Criterion
                                 elmResult = CType(elmCurrentCrit.SelectSingleNode("result/val1"), System.Xml.XmlElement)
                             End If
                             dblResults(0) = -901.0#
-                            Dim dblResults21 As Double
-                            If Double.TryParse(elmCurrentCrit.GetAttribute("timeshift"), NumberStyles.Number, getCulture, dblResults21) Then
-                                dblResults(0) = dblResults21
+                            Dim dblTimeShift As Double
+                            If Double.TryParse(elmCurrentCrit.GetAttribute("timeshift"), NumberStyles.Number, getCulture, dblTimeShift) Then
+                                dblResults(0) = dblTimeShift
                             End If
                             System.DateTime.TryParseExact(elmResult.GetAttribute("date"), $"M{curUICulture.DateTimeFormat.DateSeparator}d{curUICulture.DateTimeFormat.DateSeparator}yyyy", getCulture, DateTimeStyles.None, Adate)
                             Adate = Adate.AddDays(1.0#)
@@ -1960,7 +1956,7 @@ Public Class Criterion
                 typDSSinfo.e = ""
                 typDSSinfo.f = "EX - ECOVALUE"
 
-                Dim dblResults1 As Double
+                Dim dblEcoValueIn As Double
                 nodeSeasons = eltCurrent.GetElementsByTagName("season")
                 For Each elmCurrentYear As System.Xml.XmlElement In nodeSeasons
                     elmCurrentCrit = elmCurrentYear
@@ -1968,23 +1964,23 @@ Public Class Criterion
 
                         elmResult = CType(elmCurrentCrit.SelectSingleNode("result").SelectSingleNode("val1"), System.Xml.XmlElement)
 
-                        If Double.TryParse(elmCurrentCrit.GetAttribute("ecovalue"), NumberStyles.Number, getCulture, dblResults1) Then
+                        If Double.TryParse(elmCurrentCrit.GetAttribute("ecovalue"), NumberStyles.Number, getCulture, dblEcoValueIn) Then
 
-                            If Not dblResults1 = -901.0# Then
+                            If Not dblEcoValueIn = -901.0# Then
                                 System.DateTime.TryParseExact(elmResult.GetAttribute("date"), $"M{curUICulture.DateTimeFormat.DateSeparator}d{curUICulture.DateTimeFormat.DateSeparator}yyyy", getCulture, DateTimeStyles.None, Adate)
                                 Adate = Adate.AddDays(1.0#)
                                 intAllocate = intAllocate + 1
                                 If intAllocate = 1 Then
-                                    intStartDateMonth = CDate(Adate).Year
-                                    intEndDateMonth = intStartDateMonth
+                                    intStartYear = Adate.Year
+                                    intEndYear = intStartYear
                                 Else
-                                    intEndDateMonth = CDate(Adate).Year
+                                    intEndYear = Adate.Year
                                 End If
 
                                 ReDim Preserve dblEcoValue(intAllocate - 1)
-                                ReDim Preserve MarkersWYtoQ(intAllocate - 1)
-                                dblEcoValue(intAllocate - 1) = dblResults1
-                                MarkersWYtoQ(intAllocate - 1) = Double.Parse(elmCurrentCrit.GetAttribute("days"), NumberStyles.Any, getCulture)
+                                ReDim Preserve dblDays(intAllocate - 1)
+                                dblEcoValue(intAllocate - 1) = dblEcoValueIn
+                                dblDays(intAllocate - 1) = Double.Parse(elmCurrentCrit.GetAttribute("days"), NumberStyles.Any, getCulture)
                             End If
                         End If
                     End If
@@ -2018,18 +2014,18 @@ Public Class Criterion
                     strLabels(0) = ""
                     strLabels(1) = "EXCEED_FREQ"
 
-                    typDSSinfo.d = CStr(intStartDateMonth) & "-" & CStr(intEndDateMonth)
+                    typDSSinfo.d = CStr(intStartYear) & "-" & CStr(intEndYear)
                     If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherEcovalues).Enabled Then
                         HecDssFile.ZSPD(HecDssFile.FormPathname(typDSSinfo), intLoc, intNbrLabels, intOption, strType, strUnits, strParamLabel, strChrLabels, Array.ConvertAll(dblOutFreq, AddressOf SingleConverter), strLabels, intYr1, irca)
                     End If
 
                     ' The DAYS curve reuses the plot-position and index arrays, which
                     ' ComputeEcovaluePP overwrites for the new values.
-                    sourceQZData.ComputeEcovaluePP(MarkersWYtoQ, dblPlotPosn, intPP, intLoc)
+                    sourceQZData.ComputeEcovaluePP(dblDays, dblPlotPosn, intPP, intLoc)
 
                     For intAllocate = intLoc To 1 Step -1
                         dblOutFreq(intLoc - intAllocate) = dblPlotPosn(intPP(intAllocate - 1) - 1)
-                        dblOutFreq(2 * intLoc - intAllocate) = MarkersWYtoQ(intPP(intAllocate - 1) - 1)
+                        dblOutFreq(2 * intLoc - intAllocate) = dblDays(intPP(intAllocate - 1) - 1)
                     Next    'intAllocate
 
                     typDSSinfo.c = "FREQ-DATE"
@@ -2045,7 +2041,7 @@ Public Class Criterion
                     intNbrLabels = 1 'Exposure start date compatibility
                     strLabels(1) = "EXCEED_FREQ"
 
-                    typDSSinfo.d = CStr(intStartDateMonth) & "-" & CStr(intEndDateMonth)
+                    typDSSinfo.d = CStr(intStartYear) & "-" & CStr(intEndYear)
 
                     If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherDates).Enabled Then
                         HecDssFile.ZSPD(HecDssFile.FormPathname(typDSSinfo), intLoc, intNbrLabels, intOption, strType, strUnits, strParamLabel, strChrLabels, Array.ConvertAll(dblOutFreq, AddressOf SingleConverter), strLabels, intYr1, irca)
@@ -2057,36 +2053,36 @@ Public Class Criterion
                         typDSSinfo.f = "EX - ECOVALUE SHIFT"
                         strParamLabel = "PERCENT"
 
-                        Dim dblResults32 As Double
+                        Dim dblPercent As Double
                         nodeSeasons = eltCurrent.GetElementsByTagName("season")
                         For Each elmCurrentYear As System.Xml.XmlElement In nodeSeasons
                             elmCurrentCrit = elmCurrentYear
 
                             If Not IsNothing(elmCurrentCrit) AndAlso Not IsNothing(elmCurrentCrit.SelectSingleNode("result/val1")) Then
                                 elmResult = CType(elmCurrentCrit.SelectSingleNode("result/val1"), System.Xml.XmlElement)
-                                If Double.TryParse(elmCurrentCrit.GetAttribute("percent"), NumberStyles.Number, getCulture, dblResults32) Then
-                                    If Not dblResults32 = -901.0# Then
+                                If Double.TryParse(elmCurrentCrit.GetAttribute("percent"), NumberStyles.Number, getCulture, dblPercent) Then
+                                    If Not dblPercent = -901.0# Then
                                         System.DateTime.TryParseExact(elmResult.GetAttribute("date"), $"M{curUICulture.DateTimeFormat.DateSeparator}d{curUICulture.DateTimeFormat.DateSeparator}yyyy", getCulture, DateTimeStyles.None, Adate)
                                         Adate = Adate.AddDays(1.0#)
                                         intAllocate = intAllocate + 1
                                         If intAllocate = 1 Then
-                                            intStartDateMonth = CDate(Adate).Year
-                                            intEndDateMonth = intStartDateMonth
+                                            intStartYear = Adate.Year
+                                            intEndYear = intStartYear
                                         Else
-                                            intEndDateMonth = CDate(Adate).Year
+                                            intEndYear = Adate.Year
                                         End If
 
                                         ' dblEcoValue is reused as the buffer for each curve and
                                         ' resized to the count collected in this pass.
                                         ReDim Preserve dblEcoValue(intAllocate - 1)
-                                        dblEcoValue(intAllocate - 1) = dblResults32
+                                        dblEcoValue(intAllocate - 1) = dblPercent
                                     End If
                                 End If
                             End If
                         Next            'elmCurrentCrit
                         elmCurrentCrit = Nothing
 
-                        typDSSinfo.d = CStr(intStartDateMonth) & "-" & CStr(intEndDateMonth)
+                        typDSSinfo.d = CStr(intStartYear) & "-" & CStr(intEndYear)
                         intLoc = intAllocate
                         If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherEcovalues).Enabled Then
                             If intLoc > 0 Then
@@ -2109,16 +2105,16 @@ Public Class Criterion
                         typDSSinfo.e = ""
                         typDSSinfo.f = "EX - DATE SHIFT"
 
-                        Dim dblResults3 As Double
+                        Dim dblTimeShift As Double
                         nodeSeasons = eltCurrent.GetElementsByTagName("season")
                         For Each elmCurrentYear As System.Xml.XmlElement In nodeSeasons
                             elmCurrentCrit = elmCurrentYear
 
                             If Not IsNothing(elmCurrentCrit) AndAlso Not IsNothing(elmCurrentCrit.SelectSingleNode("result/val1")) Then
                                 elmResult = CType(elmCurrentCrit.SelectSingleNode("result/val1"), System.Xml.XmlElement)
-                                If Double.TryParse(elmCurrentCrit.GetAttribute("timeshift"), NumberStyles.Number, getCulture, dblResults3) Then
+                                If Double.TryParse(elmCurrentCrit.GetAttribute("timeshift"), NumberStyles.Number, getCulture, dblTimeShift) Then
 
-                                    If Not dblResults3 = -901.0# Then
+                                    If Not dblTimeShift = -901.0# Then
 
                                         System.DateTime.TryParseExact(elmResult.GetAttribute("date"), $"M{curUICulture.DateTimeFormat.DateSeparator}d{curUICulture.DateTimeFormat.DateSeparator}yyyy", getCulture, DateTimeStyles.None, Adate)
                                         Adate = Adate.AddDays(1.0#)
@@ -2126,14 +2122,14 @@ Public Class Criterion
                                         intAllocate = intAllocate + 1
 
                                         If intAllocate = 1 Then
-                                            intStartDateMonth = CDate(Adate).Year
-                                            intEndDateMonth = intStartDateMonth
+                                            intStartYear = Adate.Year
+                                            intEndYear = intStartYear
                                         Else
-                                            intEndDateMonth = CDate(Adate).Year
+                                            intEndYear = Adate.Year
                                         End If
 
                                         ReDim Preserve dblEcoValue(intAllocate - 1)
-                                        dblEcoValue(intAllocate - 1) = dblResults3
+                                        dblEcoValue(intAllocate - 1) = dblTimeShift
                                     End If
                                 End If
                             End If
@@ -2145,7 +2141,7 @@ Public Class Criterion
                         intLoc = intAllocate
 
                         If intLoc > 0 Then
-                            typDSSinfo.d = CStr(intStartDateMonth) & "-" & CStr(intEndDateMonth)
+                            typDSSinfo.d = CStr(intStartYear) & "-" & CStr(intEndYear)
 
                             sourceQZData.ComputeEcovaluePP(dblEcoValue, dblPlotPosn, intPP, intLoc)
 
@@ -2231,11 +2227,9 @@ Public Class Criterion
     ''' CheckSetMissingValue.
     ''' </summary>
     Public Function GetSummationSeasonalSeries(ByRef eltCurrent As System.Xml.XmlElement, ByRef eltReference As System.Xml.XmlElement, ByRef sourceQZData As QZData, ByRef mModelData As ModelData) As SortedDictionary(Of Integer, SortedDictionary(Of Date, Double))
-        Dim ValueName As String = GetValueNameFromAnylysisCode(mstrAnalysisCode)
+        Dim ValueName As String = GetValueNameFromAnalysisCode(mstrAnalysisCode)
 
         Dim dictSeasons As SortedDictionary(Of Integer, SortedDictionary(Of Date, Double)) = Nothing
-
-        Dim elmCurrent As System.Xml.XmlElement = eltCurrent
 
 
         Dim np As HDF5Import = sourceQZData.HDF5ImportObj
@@ -2253,7 +2247,7 @@ Public Class Criterion
 
         ' An analysis code without a value name (every "QP*" code) gives Nothing, so the summation
         ' methods write nothing.
-        If ValueName <> "" Then dictSeasons = GetAllSeasonValuesByName(elmCurrent, sourceQZData, ValueName)
+        If ValueName <> "" Then dictSeasons = GetAllSeasonValuesByName(eltCurrent, sourceQZData, ValueName)
 
 
         If Not IsNothing(dictSeasons) Then
@@ -2438,7 +2432,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
         Dim intResponse As System.Windows.Forms.DialogResult
         Dim strFileStatus As FixedLengthString = New FixedLengthString(3)
         Dim fileAlreadyIsOpen As Boolean = False
-        Dim dateFormat As Integer
+        Dim Iflags As Integer
         Dim HecDssFile As HecDssFile = New HecDssFile
         Dim typDSSinfo As clsDom2Dss.typPathname = clsDom2Dss.typPathname.CreateInstance()
         Dim strPBaseEcoValue As String = ""
@@ -2497,7 +2491,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                     irc = 0
                 End If
                 strFileStatus.Value = "OFF"
-                HecDssFile.ZINQIR("READ", strFileStatus.Value, dateFormat)
+                HecDssFile.ZINQIR("READ", strFileStatus.Value, Iflags)
                 If strFileStatus.Value <> "OFF" Then irc = -1
 
                 If irc <> 0 Then
@@ -2514,7 +2508,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
             Loop Until fileAlreadyIsOpen = True
 
-            Dim strValBname As String = GetValueNameFromAnylysisCode(mstrAnalysisCode)
+            Dim strValBname As String = GetValueNameFromAnalysisCode(mstrAnalysisCode)
             If strValBname.Trim.Length > 0 Then
 
                 typDSSinfo.a = sourceQZData.TSIdentifier.ToUpper.Trim
@@ -2537,7 +2531,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                 ' must be in the selected list.
                 If Not sourceQZData.IsOutputTotalsPairedDataSet OrElse (sourceQZData.IsOutputTotalsPairedDataSet AndAlso sourceQZData.IsReportPartsPairedDataSet) Then
                     If Options(0) Then
-                        If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                        If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                             If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherSummations).Enabled Then
                                 If Not (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput) OrElse (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput AndAlso sourceQZData.HDF5ImportObj.ListLimitArraysSelectedColsRows.Contains(Long.Parse(sourceQZData.DSSInfo.GetAttribute("BpartFlow")))) Then
 
@@ -2622,18 +2616,14 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                 Dim dictSeasonsREF As SortedDictionary(Of Integer, SortedDictionary(Of Date, Double)) = Nothing
                 Dim dictTotalSummationsRef As New SortedDictionary(Of Date, Double)
 
-                Dim elmCurVal As System.Xml.XmlElement = eltCurrent
-                Dim elmRefVal As System.Xml.XmlElement = Nothing
-
                 ' Reference series are read only for non-reference sources.
                 If Not sourceQZData.IsReference AndAlso Not IsNothing(eltReference) AndAlso Not IsNothing(eltReference) Then
                     dictSeasonsREF = GetAllSeasonValuesByName(eltReference, sourceQZData, strValBname)
-                    elmRefVal = eltReference
                 End If
 
                 Dim dblTotalSummation() As Double = New Double(0) {}
 
-                Dim dblLastDayEndDate As Date = Nothing
+                Dim datLastDayEndDate As Date = Nothing
 
                 If Options(0) Then
 
@@ -2660,7 +2650,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                     If Not sourceQZData.IsOutputTotalsPairedDataSet OrElse (sourceQZData.IsOutputTotalsPairedDataSet AndAlso sourceQZData.IsReportPartsPairedDataSet) Then
                         If Options(0) Then
-                            If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                            If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                 If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherSummations).Enabled Then
                                     If Not (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput) OrElse (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput AndAlso sourceQZData.HDF5ImportObj.ListLimitArraysSelectedColsRows.Contains(Long.Parse(sourceQZData.DSSInfo.GetAttribute("BpartFlow")))) Then
                                         HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), StartDaySeason, Array.ConvertAll(dblValue, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
@@ -2683,7 +2673,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                     If Not sourceQZData.IsOutputTotalsPairedDataSet OrElse (sourceQZData.IsOutputTotalsPairedDataSet AndAlso sourceQZData.IsReportPartsPairedDataSet) Then
                         If Options(0) Then
-                            If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                            If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                 If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherSummations).Enabled Then
                                     If Not (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput) OrElse (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput AndAlso sourceQZData.HDF5ImportObj.ListLimitArraysSelectedColsRows.Contains(Long.Parse(sourceQZData.DSSInfo.GetAttribute("BpartFlow")))) Then
                                         HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), StartDaySeason, Array.ConvertAll(dblOUTTally, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
@@ -2706,7 +2696,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                     If Not sourceQZData.IsOutputTotalsPairedDataSet OrElse (sourceQZData.IsOutputTotalsPairedDataSet AndAlso sourceQZData.IsReportPartsPairedDataSet) Then
                         If Options(0) Then
-                            If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                            If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                 If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherSummations).Enabled Then
                                     If Not (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput) OrElse (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput AndAlso sourceQZData.HDF5ImportObj.ListLimitArraysSelectedColsRows.Contains(Long.Parse(sourceQZData.DSSInfo.GetAttribute("BpartFlow")))) Then
                                         HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), EndDaySeason, Array.ConvertAll(dblOUTTallyRes, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
@@ -2727,7 +2717,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                     If Not sourceQZData.IsOutputTotalsPairedDataSet OrElse (sourceQZData.IsOutputTotalsPairedDataSet AndAlso sourceQZData.IsReportPartsPairedDataSet) Then
                         If Options(0) Then
-                            If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                            If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                 If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherSummations).Enabled Then
                                     If Not (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput) OrElse (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput AndAlso sourceQZData.HDF5ImportObj.ListLimitArraysSelectedColsRows.Contains(Long.Parse(sourceQZData.DSSInfo.GetAttribute("BpartFlow")))) Then
                                         HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), StartDaySeason, Array.ConvertAll(dblOutSum, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
@@ -2748,7 +2738,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                     If Not sourceQZData.IsOutputTotalsPairedDataSet OrElse (sourceQZData.IsOutputTotalsPairedDataSet AndAlso sourceQZData.IsReportPartsPairedDataSet) Then
                         If Options(0) Then
-                            If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                            If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                 If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherSummations).Enabled Then
                                     If Not (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput) OrElse (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput AndAlso sourceQZData.HDF5ImportObj.ListLimitArraysSelectedColsRows.Contains(Long.Parse(sourceQZData.DSSInfo.GetAttribute("BpartFlow")))) Then
                                         HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), EndDaySeason, Array.ConvertAll(SummValue, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
@@ -2764,7 +2754,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                         dictTotalSummationsRef.Add(EndDaySeason, SummValue(0))
                     End If
 
-                    dblLastDayEndDate = EndDaySeason
+                    datLastDayEndDate = EndDaySeason
                     dblTotalSummation(0) = SummationTallyBySeason(dblValue, dblTotalSummation(0), 0, UBound(dblValue))
                 Next            'season
 
@@ -2782,10 +2772,10 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                 If Not sourceQZData.IsOutputTotalsPairedDataSet OrElse (sourceQZData.IsOutputTotalsPairedDataSet AndAlso sourceQZData.IsReportPartsPairedDataSet) Then
                     If Options(0) Then
-                        If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                        If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                             If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherSummations).Enabled Then
                                 If Not (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput) OrElse (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput AndAlso sourceQZData.HDF5ImportObj.ListLimitArraysSelectedColsRows.Contains(Long.Parse(sourceQZData.DSSInfo.GetAttribute("BpartFlow")))) Then
-                                    HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), dblLastDayEndDate, Array.ConvertAll(dblTotalSummation, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
+                                    HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), datLastDayEndDate, Array.ConvertAll(dblTotalSummation, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                                 End If
                             End If
                         End If
@@ -2794,23 +2784,18 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                 Dim vTotalsVar() As Double = dictTotalSummationsRef.Values.ToArray
                 Dim intTotalSumIndexADJ() As Integer = New Integer(vTotalsVar.GetUpperBound(0)) {}
-                Dim dblTotalSummationAdj As Double = 0.0#
                 Dim LongCountTotal As Long = intTotalSumIndexADJ.LongCount
-                Dim startIndexTotal As Integer = 0
                 Dim count As Integer = 1
                 Dim delyr As Integer = 0
                 Dim valType As String = " "
                 Dim ChrLabelTotal As String = "UNT"
                 Dim unitsTotal As String = "UNT"
-                Dim intOptTotals As Integer = 1
                 Dim dblValueTotalSum(intTotalSumIndexADJ.LongCount - 1) As Double
 
                 Dim dblOutSummationTotal() As Double = Nothing
-                Dim dblValueSeasonSum() As Double
 
                 vTotalsVar = dictTotalSummationsRef.Values.ToArray
                 ComputeSummationPP(vTotalsVar, dblValueTotalSum, intTotalSumIndexADJ, LongCountTotal)
-                ReDim dblValueSeasonSum((LongCountTotal * (intNYears + 1)) - 1)
                 ReDim dblOutSummationTotal((LongCountTotal * 2) - 1)
 
                 ' Output layout for the paired-data write: plot positions fill slots 0..n-1 and
@@ -2829,7 +2814,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                 typDSSinfo.f = "EX - TALLY SEASONAL RESULTS"
                 If Not sourceQZData.IsOutputTotalsPairedDataSet OrElse (sourceQZData.IsOutputTotalsPairedDataSet AndAlso sourceQZData.IsReportPartsPairedDataSet) Then
                     If Options(0) Then
-                        If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                        If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                             If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherSummations).Enabled Then
                                 If Not (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput) OrElse (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput AndAlso sourceQZData.HDF5ImportObj.ListLimitArraysSelectedColsRows.Contains(Long.Parse(sourceQZData.DSSInfo.GetAttribute("BpartFlow")))) Then
                                     HecDssFile.ZSPD(HecDssFile.FormPathname(typDSSinfo), LongCountTotal, intNYears, count, valType, unitsTotal, strPBaseEcoValue, ChrLabelTotal, Array.ConvertAll(dblOutSummationTotal, AddressOf SingleConverter), vValue, delyr, irc)
@@ -2884,7 +2869,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                                     If Not sourceQZData.IsOutputTotalsPairedDataSet OrElse (sourceQZData.IsOutputTotalsPairedDataSet AndAlso sourceQZData.IsReportPartsPairedDataSet) Then
                                         If Options(0) Then
-                                            If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                                            If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                                 If Not (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput) OrElse (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput AndAlso sourceQZData.HDF5ImportObj.ListLimitArraysSelectedColsRows.Contains(Long.Parse(sourceQZData.DSSInfo.GetAttribute("BpartFlow")))) Then
                                                     HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), StartDaySeason, Array.ConvertAll(dblValue, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                                                 End If
@@ -2902,7 +2887,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                                     If Not sourceQZData.IsOutputTotalsPairedDataSet OrElse (sourceQZData.IsOutputTotalsPairedDataSet AndAlso sourceQZData.IsReportPartsPairedDataSet) Then
                                         If Options(0) Then
-                                            If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                                            If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                                 If Not (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput) OrElse (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput AndAlso sourceQZData.HDF5ImportObj.ListLimitArraysSelectedColsRows.Contains(Long.Parse(sourceQZData.DSSInfo.GetAttribute("BpartFlow")))) Then
                                                     HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), StartDaySeason, Array.ConvertAll(dblOUTTally, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                                                 End If
@@ -2921,7 +2906,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                                     If Not sourceQZData.IsOutputTotalsPairedDataSet OrElse (sourceQZData.IsOutputTotalsPairedDataSet AndAlso sourceQZData.IsReportPartsPairedDataSet) Then
                                         If Options(0) Then
-                                            If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                                            If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                                 If Not (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput) OrElse (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput AndAlso sourceQZData.HDF5ImportObj.ListLimitArraysSelectedColsRows.Contains(Long.Parse(sourceQZData.DSSInfo.GetAttribute("BpartFlow")))) Then
                                                     HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), EndDaySeason, Array.ConvertAll(dblOUTTallyRes, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                                                 End If
@@ -2939,7 +2924,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                                     If Not sourceQZData.IsOutputTotalsPairedDataSet OrElse (sourceQZData.IsOutputTotalsPairedDataSet AndAlso sourceQZData.IsReportPartsPairedDataSet) Then
                                         If Options(0) Then
-                                            If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                                            If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                                 If Not (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput) OrElse (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput AndAlso sourceQZData.HDF5ImportObj.ListLimitArraysSelectedColsRows.Contains(Long.Parse(sourceQZData.DSSInfo.GetAttribute("BpartFlow")))) Then
                                                     HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), StartDaySeason, Array.ConvertAll(dblOutSum, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                                                 End If
@@ -2958,7 +2943,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                                     If Not sourceQZData.IsOutputTotalsPairedDataSet OrElse (sourceQZData.IsOutputTotalsPairedDataSet AndAlso sourceQZData.IsReportPartsPairedDataSet) Then
                                         If Options(0) Then
-                                            If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                                            If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                                 If Not (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput) OrElse (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput AndAlso sourceQZData.HDF5ImportObj.ListLimitArraysSelectedColsRows.Contains(Long.Parse(sourceQZData.DSSInfo.GetAttribute("BpartFlow")))) Then
                                                     HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), EndDaySeason, Array.ConvertAll(SummValue, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                                                 End If
@@ -2984,9 +2969,9 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                         If Not sourceQZData.IsOutputTotalsPairedDataSet OrElse (sourceQZData.IsOutputTotalsPairedDataSet AndAlso sourceQZData.IsReportPartsPairedDataSet) Then
                             If Options(0) Then
-                                If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                                If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                     If Not (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput) OrElse (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput AndAlso sourceQZData.HDF5ImportObj.ListLimitArraysSelectedColsRows.Contains(Long.Parse(sourceQZData.DSSInfo.GetAttribute("BpartFlow")))) Then
-                                        HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), dblLastDayEndDate, Array.ConvertAll(dblTotalSummation, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
+                                        HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), datLastDayEndDate, Array.ConvertAll(dblTotalSummation, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                                     End If
                                 End If
                             End If
@@ -3011,7 +2996,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                         ' Only the shift curve checks for an empty array before writing.
                         If dblOutSummationTotal.Count > 0 AndAlso (Not sourceQZData.IsOutputTotalsPairedDataSet OrElse (sourceQZData.IsOutputTotalsPairedDataSet AndAlso sourceQZData.IsReportPartsPairedDataSet)) Then
                             If Options(0) Then
-                                If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                                If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                     If Not (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput) OrElse (sourceQZData.IsHDF5Import AndAlso sourceQZData.HDF5ImportObj.LimitArraysOuput AndAlso sourceQZData.HDF5ImportObj.ListLimitArraysSelectedColsRows.Contains(Long.Parse(sourceQZData.DSSInfo.GetAttribute("BpartFlow")))) Then
                                         HecDssFile.ZSPD(HecDssFile.FormPathname(typDSSinfo), LongCountTotal, intNYears, count, valType, unitsTotal, strPBaseEcoValue, ChrLabelTotal, Array.ConvertAll(dblOutSummationTotal, AddressOf SingleConverter), vValue, delyr, irc)
                                     End If
@@ -3036,7 +3021,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
         Dim intResponse As System.Windows.Forms.DialogResult
         Dim strFileStatus As FixedLengthString = New FixedLengthString(3)
         Dim fileAlreadyIsOpen As Boolean = False
-        Dim dateFormat As Integer
+        Dim Iflags As Integer
         Dim HecDssFile As HecDssFile = New HecDssFile
         Dim typDSSinfo As clsDom2Dss.typPathname = clsDom2Dss.typPathname.CreateInstance()
         Dim strPBaseEcoValue As String = ""
@@ -3086,7 +3071,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                     irc = 0
                 End If
                 strFileStatus.Value = "OFF"
-                .ZINQIR("READ", strFileStatus.Value, dateFormat)
+                .ZINQIR("READ", strFileStatus.Value, Iflags)
                 If strFileStatus.Value <> "OFF" Then irc = -1
 
                 If irc <> 0 Then
@@ -3103,7 +3088,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
             Loop Until fileAlreadyIsOpen = True
 
-            Dim strValBname As String = GetValueNameFromAnylysisCode(mstrAnalysisCode)
+            Dim strValBname As String = GetValueNameFromAnalysisCode(mstrAnalysisCode)
 
             If strValBname.Trim.Length > 0 Then
 
@@ -3140,7 +3125,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                 Dim dblTotalSummation() As Double = New Double(0) {}
 
-                Dim dblLastDayEndDate As Date = Nothing
+                Dim datLastDayEndDate As Date = Nothing
 
                 If Options(0) Then
 
@@ -3164,7 +3149,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                     typDSSinfo.f = "E - SERIES"
 
                     If Options(0) Then
-                        If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                        If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                             If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherSummations).Enabled Then
                                 HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), StartDaySeason, Array.ConvertAll(dblValue, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                             End If
@@ -3180,7 +3165,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                     'seasons and totals
                     If Options(0) Then
-                        If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                        If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                             If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherSummations).Enabled Then
                                 HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), StartDaySeason, Array.ConvertAll(dblOUTTally, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                             End If
@@ -3195,7 +3180,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                     typDSSinfo.f = "E - TALLY RESULTS"
 
                     If Options(0) Then
-                        If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                        If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                             If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherSummations).Enabled Then
                                 HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), EndDaySeason, Array.ConvertAll(dblOUTTallyRes, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                             End If
@@ -3213,7 +3198,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
 
                     If Options(0) Then
-                        If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                        If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                             If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherSummations).Enabled Then
                                 HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), StartDaySeason, Array.ConvertAll(dblOutSum, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                             End If
@@ -3228,7 +3213,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                     typDSSinfo.f = "E - TALLY SEASONAL RESULTS"
 
                     If Options(0) Then
-                        If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                        If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                             If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherSummations).Enabled Then
                                 HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), EndDaySeason, Array.ConvertAll(SummValue, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                             End If
@@ -3239,7 +3224,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                         dictTotalSummationsIn.Add(EndDaySeason, SummValue(0))
                     End If
 
-                    dblLastDayEndDate = EndDaySeason
+                    datLastDayEndDate = EndDaySeason
                     dblTotalSummation(0) = SummationTallyBySeason(dblValue, dblTotalSummation(0), 0, UBound(dblValue))
 
                 Next
@@ -3256,9 +3241,9 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                 'program totals
 
                 If Options(0) Then
-                    If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                    If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                         If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherSummations).Enabled Then
-                            HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), dblLastDayEndDate, Array.ConvertAll(dblTotalSummation, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
+                            HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), datLastDayEndDate, Array.ConvertAll(dblTotalSummation, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                         End If
                     End If
                 End If
@@ -3266,22 +3251,17 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                 Dim vTotalsVar() As Double = dictTotalSummationsIn.Values.ToArray
                 Dim intTotalSumIndexADJ() As Integer = New Integer(vTotalsVar.GetUpperBound(0)) {}
-                Dim dblTotalSummationAdj As Double = 0.0#
                 Dim LongCountTotal As Long = intTotalSumIndexADJ.LongCount
-                Dim startIndexTotal As Integer = 0
                 Dim count As Integer = 1
                 Dim delyr As Integer = 0
                 Dim valType As String = " "
                 Dim ChrLabelTotal As String = "UNT"
                 Dim unitsTotal As String = "UNT"
-                Dim intOptTotals As Integer = 1
                 Dim dblValueTotalSum(intTotalSumIndexADJ.LongCount - 1) As Double
 
                 Dim dblOutSummationTotal() As Double = Nothing
-                Dim dblValueSeasonSum() As Double
                 vTotalsVar = dictTotalSummationsIn.Values.ToArray
                 ComputeSummationPP(vTotalsVar, dblValueTotalSum, intTotalSumIndexADJ, LongCountTotal)
-                ReDim dblValueSeasonSum((LongCountTotal * (intNYears + 1)) - 1)
                 ReDim dblOutSummationTotal((LongCountTotal * 2) - 1)
 
                 For Index As Integer = LongCountTotal To 1 Step -1
@@ -3293,7 +3273,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                 typDSSinfo.d = dictSeasons.Keys.First & "-" & dictSeasons.Keys.Last
                 typDSSinfo.f = "EX - TALLY SEASONAL RESULTS"
                 If Options(0) Then
-                    If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                    If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                         If Not mOutputSelections.Enabled OrElse mOutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.OtherSummations).Enabled Then
                             HecDssFile.ZSPD(HecDssFile.FormPathname(typDSSinfo), LongCountTotal, intNYears, count, valType, unitsTotal, strPBaseEcoValue, ChrLabelTotal, Array.ConvertAll(dblOutSummationTotal, AddressOf SingleConverter), vValue, delyr, irc)
                         End If
@@ -3338,7 +3318,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                                     typDSSinfo.f = "E - SERIES"
 
                                     If Options(0) Then
-                                        If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                                        If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                             HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), StartDaySeason, Array.ConvertAll(dblValue, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                                         End If
                                     End If
@@ -3351,7 +3331,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
                                     'seasons and totals
                                     If Options(0) Then
-                                        If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                                        If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                             HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), StartDaySeason, Array.ConvertAll(dblOUTTally, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                                         End If
                                     End If
@@ -3366,7 +3346,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
 
 
                                     If Options(0) Then
-                                        If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                                        If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                             HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), EndDaySeason, Array.ConvertAll(dblOUTTallyRes, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                                         End If
                                     End If
@@ -3381,7 +3361,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                                     typDSSinfo.f = "E - TALLY SEASONAL"
 
                                     If Options(0) Then
-                                        If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                                        If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                             HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), StartDaySeason, Array.ConvertAll(dblOutSum, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                                         End If
                                     End If
@@ -3396,7 +3376,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                                     typDSSinfo.f = "E - TALLY SEASONAL RESULTS"
 
                                     If Options(0) Then
-                                        If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                                        If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                             HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), EndDaySeason, Array.ConvertAll(SummValue, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                                         End If
                                     End If
@@ -3419,8 +3399,8 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                         typDSSinfo.f = "E - TOTAL"
 
                         If Options(0) Then
-                            If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
-                                HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), dblLastDayEndDate, Array.ConvertAll(dblTotalSummation, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
+                            If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                                HecDssFile.ZSRTS(HecDssFile.FormPathname(typDSSinfo), datLastDayEndDate, Array.ConvertAll(dblTotalSummation, AddressOf SingleConverter), strPBaseEcoValue, "PER-AVER", 0, irc)
                             End If
                         End If
 
@@ -3441,7 +3421,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
                         typDSSinfo.f = "EX - TALLY SEASONAL RESULTS"
 
                         If Options(0) Then
-                            If mModelData.ArraysFormat = ModelData.enmRMDSSType.xRMDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
+                            If mModelData.ArraysFormat = QZData.enuArraysFormat.afDSS OrElse mModelData.ArraysFormat = QZData.enuArraysFormat.afBoth Then
                                 HecDssFile.ZSPD(HecDssFile.FormPathname(typDSSinfo), LongCountTotal, intNYears, count, valType, unitsTotal, strPBaseEcoValue, ChrLabelTotal, Array.ConvertAll(dblOutSummationTotal, AddressOf SingleConverter), vValue, delyr, irc)
                             End If
                         End If
@@ -3463,13 +3443,13 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
     ''' ComputeTSSummationTotals write nothing. A new suffix combination in Evaluate must be added
     ''' here too.
     ''' </summary>
-    Private Function GetValueNameFromAnylysisCode(ByVal strAnalysisCode As String) As String
-        GetValueNameFromAnylysisCode = ""
+    Private Function GetValueNameFromAnalysisCode(ByVal strAnalysisCode As String) As String
+        GetValueNameFromAnalysisCode = ""
         Select Case strAnalysisCode
             Case "QCENPQ", "QCENPZ", "QCEFPQ", "QCEFPZ", "QBENPQ", "QBENPZ"
-                GetValueNameFromAnylysisCode = "delta"
+                GetValueNameFromAnalysisCode = "delta"
             Case "QDEN", "QDENPZ", "QDEF", "QDEFPZ", "QDED", "QDEDPZ", "QBEFPZ", "QBEFPQ"
-                GetValueNameFromAnylysisCode = "trial"
+                GetValueNameFromAnalysisCode = "trial"
         End Select
 
     End Function
@@ -3495,12 +3475,10 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
     ''' stays -901 and is not run through the curve. A value outside the curve makes GetEcoValue
     ''' raise 780, which ends the whole series.
     ''' </summary>
-    Private Function GetSeasonValues(eltSeason As System.Xml.XmlElement, sourceQZData As QZData, ValueNameIn As String) As SortedDictionary(Of Date, Double)
+    Private Function GetSeasonValues(eltSeason As System.Xml.XmlElement, sourceQZData As QZData, ValueName As String) As SortedDictionary(Of Date, Double)
 
         Dim retValueDic As New SortedDictionary(Of Date, Double)
-        Dim ValueName As String = ValueNameIn
         Dim SummValue As Double = -901
-        Dim EcoValue As Double
         Dim curDateTag As Date
         Dim curUICulture As CultureInfo = CultureInfo.CurrentUICulture
 
@@ -3508,9 +3486,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
             If Not Double.TryParse(elmCurrentValue.InnerText, NumberStyles.Number, getCulture, SummValue) Then
                 SummValue = -901
             Else
-                EcoValue = SummValue
-
-                SummValue = GetEcoValue(EcoValue, sourceQZData, False)
+                SummValue = GetEcoValue(SummValue, sourceQZData, False)
             End If
 
             ' The end date is read as M/d/yyyy with the current UI culture's separator. A date
@@ -3569,9 +3545,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
     Private Function SummationTally(ByVal dblValue() As Double, ByVal dblValin As Double, ByVal indexStart As Long) As Double()
         Dim dblSumTotals As New List(Of Double)
         Dim dblSumValue As Double = dblValin
-        Dim modindex As Long = indexStart
-
-        For i As Long = modindex To dblValue.GetUpperBound(0)
+        For i As Long = indexStart To dblValue.GetUpperBound(0)
             If dblValue(i) <> -901 Then
                 dblSumValue = dblSumValue + dblValue(i)
                 dblSumTotals.Add(dblSumValue)
@@ -3594,9 +3568,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
     ''' </summary>
     Private Function SummationTallyBySeason(ByVal dblValue() As Double, ByVal initVal As Double, ByVal indexStartSeason As Long, ByVal indexStopEndSeason As Long) As Double
         Dim dblSumValue As Double = initVal
-        Dim modindex As Long = indexStartSeason
-
-        For i As Long = modindex To indexStopEndSeason
+        For i As Long = indexStartSeason To indexStopEndSeason
             If dblValue(i) <> -901 Then
                 dblSumValue = dblSumValue + dblValue(i)
             End If
@@ -3616,8 +3588,7 @@ ByRef sourceQZData As QZData, ByRef mModelData As ModelData, dictSeasons As Sort
         Public Property CalcType As QZData.enuRecCalcTypes
 
         Public Shared Function CreateInstance() As typRateOfChangeSpec
-            Dim Result As New typRateOfChangeSpec()
-            Return Result
+            Return New typRateOfChangeSpec()
         End Function
 
         Public Function Clone() As Object Implements ICloneable.Clone

@@ -139,7 +139,7 @@ Public Class clsDom2Dss
     End Property
 
     ' dll reference
-    Public Property HecDssFile() As HECDSSFile
+    Public Property HecDssFile() As HecDssFile
 
     ''' <summary>
     ''' Parts A to F of a DSS pathname. As a structure it is copied on assignment and on ByVal
@@ -218,8 +218,6 @@ Public Class clsDom2Dss
         '*******************************************************************************
 
         ' Purpose:  Put gridded data in dss file.
-        '
-        ' Revisions:    2000.08.08    Initial development.
 
         '*******************************************************************************
 
@@ -1050,8 +1048,6 @@ Public Class clsDom2Dss
     Private Sub GetTSDates(ByVal eltsSeasons As System.Xml.XmlNodeList, ByRef strNodeName As String, ByRef datStarting As Date, ByRef datEnding As Date)
         '*******************************************************************************
         ' Purpose:  Get trueStart and trueEnd.
-        '
-        ' Revisions:    2000.08.22    Initial development.
 
         Dim eltsDeltas As System.Xml.XmlNodeList
         Dim eltDelta As Xml.XmlElement
@@ -1159,8 +1155,6 @@ Public Class clsDom2Dss
     Private Sub WriteObserved(ByVal eltsSeasons As System.Xml.XmlNodeList, ByRef pnbase As typPathname, ByVal strObsVar As String, ByRef blnSwitchRoles As Boolean, ByRef lngIstat As Integer)
         '*******************************************************************************
         ' Purpose:  Write observed flows, stages, etc.
-        '
-        ' Revisions:    2000.08.22    Initial development.
 
         Dim sngFlows() As Single
         Dim eltsFlows As System.Xml.XmlNodeList
@@ -1256,8 +1250,6 @@ Public Class clsDom2Dss
                             ByRef lngIstat As Integer)
         '*******************************************************************************
         ' Purpose:  Write drawdown and/or inflow time series.
-        '
-        ' Revisions:    2000.08.22    Initial development.
 
         Dim sngDeltas() As Single
         Dim sngStage() As Single
@@ -1265,7 +1257,7 @@ Public Class clsDom2Dss
         Dim eltDelta As Xml.XmlElement
         Dim datEnding As Date
         Dim eltParmSeries As Xml.XmlElement
-        Dim strDeltaVarase As String
+        Dim strDeltaVar As String
         Dim strStatistic As String
         Dim strUnitsCode As String
 
@@ -1313,7 +1305,7 @@ Public Class clsDom2Dss
                         ' The parameter series is the first child of the season's parent and must
                         ' be an element.
                         eltParmSeries = DirectCast(eltSeason.ParentNode.FirstChild, Xml.XmlElement)
-                        strDeltaVarase = eltParmSeries.GetAttribute("parmselection")
+                        strDeltaVar = eltParmSeries.GetAttribute("parmselection")
                         strStatistic = eltParmSeries.GetAttribute("calctype")
                         ' Example: with three deltas d1, d2, d3 the array is d3, d2, d1, and its
                         ' first value is stamped the day after d3's end attribute.
@@ -1322,7 +1314,7 @@ Public Class clsDom2Dss
 
                         ' Any parmselection other than exactly "Q" goes to the stage branch, which
                         ' writes nothing unless HasStageData was set.
-                        If strDeltaVarase = "Q" Then
+                        If strDeltaVar = "Q" Then
 
                             ReDim sngDeltas(eltsDeltas.Count - 1)
                             Dim dblValue As Double
@@ -1387,22 +1379,18 @@ Public Class clsDom2Dss
         '*******************************************************************************
         ' Purpose:  Write a single flow or stage depending on the duration
         '           given during analysis. Called when user defines the flow dur.
-        '
-        ' Revisions:    '2023.04.05    Improved the algorithm to improve accuracy Bug 221
 
 
         If eltsSeasons.Count = 0 Then Exit Sub
 
         Dim sngTrial() As Double
         Dim sngStage() As Double
-        Dim lngIStartTrial As Long
-        Dim lngIEndTrial As Long
 
         Dim eltsTrials As System.Xml.XmlNodeList
         Dim eltTrial As Xml.XmlElement
         Dim datStartingTrial As Date
         Dim eltParmSeries As Xml.XmlElement
-        Dim strDeltaVarase As String
+        Dim strDeltaVar As String
         Dim strStatistic As String
         Dim strUnitsCode As String
         Dim lngI As Integer
@@ -1431,18 +1419,11 @@ Public Class clsDom2Dss
             strUnitsCode = ""
         End If
 
-        Dim pnT3 As typPathname = typPathname.CreateInstance()
-
         ' The years of the first and last value become D of the frequency curve written after the
         ' loop.
         GetTSDates(eltsSeasons, "value", datTrueStart, datTrueEnd)
         lngBegYear = datTrueStart.Year
         lngEndYear = datTrueEnd.Year
-
-
-        ' trojan horse, need better model
-        pnT3.a = pnbase.a
-        pnT3.b = pnbase.b
 
         If Not OutputSelections.Enabled OrElse
             OutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.TimeSeriesComputationsDurationAndRateOfChange).Enabled Then
@@ -1456,8 +1437,6 @@ Public Class clsDom2Dss
             ' CType from String to the enum converts the text as a number. The pp attribute must
             ' therefore hold the numeric member value; a member name throws InvalidCastException.
             Dim PP As QZData.enuPlotPosns = CType(FlowDurElt.GetAttribute("pp"), QZData.enuPlotPosns)
-
-            '2023.03.02
 
             Dim ppValues As New List(Of Double)
             Dim ppFreq As Double = 0.0
@@ -1474,12 +1453,12 @@ Public Class clsDom2Dss
                         eltParmSeries = DirectCast(eltSeason.ParentNode.FirstChild, Xml.XmlElement)
                         If OverrideType.Length = 0 OrElse OverrideType = "Q" Then
                             If String.IsNullOrEmpty(eltParmSeries.GetAttribute("parmselection")) Then
-                                strDeltaVarase = "Q"
+                                strDeltaVar = "Q"
                             Else
-                                strDeltaVarase = eltParmSeries.GetAttribute("parmselection")
+                                strDeltaVar = eltParmSeries.GetAttribute("parmselection")
                             End If
                         Else
-                            strDeltaVarase = OverrideType
+                            strDeltaVar = OverrideType
                         End If
 
 
@@ -1510,7 +1489,6 @@ Public Class clsDom2Dss
                             End If
 
                             Dim sngTrials(eltsTrials.Count - 1) As Double
-                            '2023.03.08
                             'Exceedence frequency is based on average day so smallest event, largest exceedence freq, largest event smallest number
                             '          Use RandomSort since index to ranked flows is needed for EF
                             For lngI = 1 To eltsTrials.Count
@@ -1540,10 +1518,10 @@ Public Class clsDom2Dss
 
                             HecDssFile.ZSRTS(HecDssFile.FormPathname(pnbase),
                                    datStartingTrial,
-                                   CType(Array.ConvertAll(Of Double, Single)(sngTrials, AddressOf SingleConverter), Single()), strUnitsCode,
+                                   Array.ConvertAll(Of Double, Single)(sngTrials, AddressOf SingleConverter), strUnitsCode,
                                    "PER-AVER", 0, lngIstat)
 
-                            If strDeltaVarase = "Q" Then
+                            If strDeltaVar = "Q" Then
 
                                 ReDim sngTrial(eltsTrials.Count - 1)
 
@@ -1567,10 +1545,8 @@ Public Class clsDom2Dss
                                     ' The target flow comes from the criterion's result/q.
                                     ' Double.Parse throws if it is missing or not numeric.
                                     Dim ComputeFlowDur As Double = Double.Parse(SeasonFlowElt.SelectSingleNode("q").InnerText, System.Globalization.NumberStyles.Number, getCulture)
-                                    Dim ComputeStageDur As String = 0
                                     Dim iIndx(eltsTrials.Count - 1) As Integer
                                     Dim tsq(eltsTrials.Count - 1) As Double
-                                    Dim tsf(eltsTrials.Count - 1) As Double
                                     Dim tsx(eltsTrials.Count - 1) As Double
                                     pnbase.f = "T3 - ORDERED"
                                     ' iIndx is read as 1-based positions into sngTrial, hence the
@@ -1587,7 +1563,7 @@ Public Class clsDom2Dss
 
                                     HecDssFile.ZSRTS(HecDssFile.FormPathname(pnbase),
                                         datStartingTrial,
-                                        CType(Array.ConvertAll(Of Double, Single)(tsq, AddressOf SingleConverter), Single()), strUnitsCode,
+                                        Array.ConvertAll(Of Double, Single)(tsq, AddressOf SingleConverter), strUnitsCode,
                                         "PER-AVER", 0, lngIstat)
 
                                     pnbase.f = "T5 - SEASONAL RESULTS"
@@ -1614,7 +1590,7 @@ Public Class clsDom2Dss
 
                                     HecDssFile.ZSRTS(HecDssFile.FormPathname(pnbase),
                                                         datStartingTrial,
-                                                        CType(Array.ConvertAll(Of Double, Single)(sngQValue, AddressOf SingleConverter), Single()), strUnitsCode,
+                                                        Array.ConvertAll(Of Double, Single)(sngQValue, AddressOf SingleConverter), strUnitsCode,
                                                         "PER-AVER", 0, lngIstat)
 
 
@@ -1657,7 +1633,7 @@ Public Class clsDom2Dss
                                         Next lngi
                                         HecDssFile.ZSRTS(HecDssFile.FormPathname(pnbase),
                                             datStartingTrial,
-                                            CType(Array.ConvertAll(Of Double, Single)(tsq, AddressOf SingleConverter), Single()), strUnitsCode,
+                                            Array.ConvertAll(Of Double, Single)(tsq, AddressOf SingleConverter), strUnitsCode,
                                             "PER-AVER", 0, lngIstat)
 
                                         pnbase.f = "T5 - SEASONAL RESULTS"
@@ -1679,7 +1655,7 @@ Public Class clsDom2Dss
                                         End If
                                         HecDssFile.ZSRTS(HecDssFile.FormPathname(pnbase),
                                                             datStartingTrial,
-                                                            CType(Array.ConvertAll(Of Double, Single)(sngZvalue2, AddressOf SingleConverter), Single()), strUnitsCode,
+                                                            Array.ConvertAll(Of Double, Single)(sngZvalue2, AddressOf SingleConverter), strUnitsCode,
                                                             "PER-AVER", 0, lngIstat)
 
                                     End If
@@ -1808,7 +1784,6 @@ Public Class clsDom2Dss
         Dim sngTheArray(CInt(lngNumberOfOrdinates * (lngNumberOfCurves + 1) - 1)) As Single
 
         Dim strUnitsCode2, strDataType, strOptions As String
-        Dim intTimeGranularity, intSuperFilter As Integer
 
         Dim lngIstat2 As Integer
 
@@ -1888,8 +1863,6 @@ Public Class clsDom2Dss
                             Optional ByVal OverrideType As String = "")
         '*******************************************************************************
         ' Purpose:  Write observed and derived trials.
-        '
-        ' Revisions:    2000.08.22    Initial development.
 
         Dim sngTrial() As Single
         Dim sngStage() As Single
@@ -1897,7 +1870,7 @@ Public Class clsDom2Dss
         Dim eltTrial As Xml.XmlElement
         Dim datStartingTrial As Date
         Dim eltParmSeries As Xml.XmlElement
-        Dim strDeltaVarase As String
+        Dim strDeltaVar As String
         Dim strStatistic As String
         Dim strUnitsCode As String
 
@@ -2002,17 +1975,17 @@ Public Class clsDom2Dss
 
                             If String.IsNullOrEmpty(eltParmSeries.GetAttribute("parmselection")) Then
 
-                                strDeltaVarase = "Q"
+                                strDeltaVar = "Q"
 
                             Else
 
-                                strDeltaVarase = eltParmSeries.GetAttribute("parmselection")
+                                strDeltaVar = eltParmSeries.GetAttribute("parmselection")
 
                             End If
 
                         Else
 
-                            strDeltaVarase = OverrideType
+                            strDeltaVar = OverrideType
 
                         End If
 
@@ -2022,7 +1995,7 @@ Public Class clsDom2Dss
                         datStartingTrial = Date.Parse(eltTrial.GetAttribute("end"),
                                                               System.Globalization.CultureInfo.InvariantCulture).AddDays(1)
 
-                        If strDeltaVarase = "Q" Then
+                        If strDeltaVar = "Q" Then
 
                             ReDim sngTrial(eltsTrials.Count - 1)
 
@@ -2179,14 +2152,11 @@ Public Class clsDom2Dss
 
         Dim sngTrial() As Double
         Dim sngStage() As Double
-        Dim lngIStartTrial As Long
-        Dim lngIEndTrial As Long
 
         Dim eltsTrials As System.Xml.XmlNodeList
         Dim eltTrial As Xml.XmlElement
         Dim datStartingTrial As Date
-        Dim eltParmSeries As Xml.XmlElement
-        Dim strDeltaVarase As String
+        Dim strDeltaVar As String
         Dim strStatistic As String
         Dim strUnitsCode As String
         Dim lngI As Integer
@@ -2227,7 +2197,6 @@ Public Class clsDom2Dss
         If Not OutputSelections.Enabled OrElse
                   OutputSelections.GetOutSelection(OutputSelections.OutputSelectionType.TimeSeriesSeasonalResults).Enabled Then
 
-            Dim strS As String
             Dim OverridePP = mlngPPuserSetting(1)
 
             For Each eltSeason As Xml.XmlElement In eltsSeasons
@@ -2238,7 +2207,6 @@ Public Class clsDom2Dss
 
                 SeasonFlowElt = DirectCast(eltSeason.ParentNode.SelectSingleNode("freqanalysis"), Xml.XmlElement)
 
-                Dim ppValues As New List(Of Double)
                 Dim ppFreq As Double = 0.0
                 Dim ppN As Integer = 0
                 Dim dblGenConst As Double = PPGenConst
@@ -2253,19 +2221,18 @@ Public Class clsDom2Dss
                         eltTrial = DirectCast(eltSeason.ParentNode.FirstChild, Xml.XmlElement)
                         If OverrideType.Length = 0 OrElse OverrideType = "Q" Then
                             If String.IsNullOrEmpty(eltTrial.GetAttribute("parmselection")) Then
-                                strDeltaVarase = "Q"
+                                strDeltaVar = "Q"
                             Else
-                                strDeltaVarase = eltTrial.GetAttribute("parmselection")
+                                strDeltaVar = eltTrial.GetAttribute("parmselection")
                             End If
                         Else
-                            strDeltaVarase = OverrideType
+                            strDeltaVar = OverrideType
                         End If
                         strStatistic = eltTrial.GetAttribute("calctype")
 
 
                         ' flow duration is an annual stat so take first number from TSC
                         eltTrial = DirectCast(eltsTrials.Item(eltsTrials.Count - 1), Xml.XmlElement)
-                        Dim eltTrialDurElt As Xml.XmlElement
                         ppFreq = 0
                         ppN = eltsTrials.Count
                         dblGenConst = PPGenConst
@@ -2279,7 +2246,6 @@ Public Class clsDom2Dss
                         End If
 
                         Dim sngTrials(eltsTrials.Count - 1) As Double
-                        '2023.03.08
                         'Exceedence frequency is based on average day so smallest event, largest exceedence freq, largest event smallest number
                         '          Use RandomSort since index to ranked flows is needed for EF
                         For lngi = 1 To eltsTrials.Count
@@ -2301,11 +2267,11 @@ Public Class clsDom2Dss
 
                         HecDssFile.ZSRTS(HecDssFile.FormPathname(pnbase),
                                datStartingTrial,
-                               CType(Array.ConvertAll(Of Double, Single)(sngTrials, AddressOf SingleConverter), Single()), strUnitsCode,
+                               Array.ConvertAll(Of Double, Single)(sngTrials, AddressOf SingleConverter), strUnitsCode,
                                "PER-AVER", 0, lngIstat)
 
 
-                        If strDeltaVarase = "Q" Then
+                        If strDeltaVar = "Q" Then
 
                             ReDim sngTrial(eltsTrials.Count - 1)
 
@@ -2321,11 +2287,8 @@ Public Class clsDom2Dss
 
                             If Not IsNothing(SeasonFlowElt) Then
 
-                                Dim sngQValue(0) As Double ' For Flow QZDATA Storage
-                                Dim ComputeFlowDur As String = 0  ' not populated in memory, only written to Qzdata
                                 Dim iIndx(eltsTrials.Count - 1) As Integer
                                 Dim tsq(eltsTrials.Count - 1) As Double
-                                Dim tsf(eltsTrials.Count - 1) As Double
                                 Dim tsx(eltsTrials.Count - 1) As Double
                                 pnbase.f = "T3 - ORDERED"
                                 Call qsort(sngTrial, iIndx)
@@ -2339,7 +2302,7 @@ Public Class clsDom2Dss
 
                                 HecDssFile.ZSRTS(HecDssFile.FormPathname(pnbase),
                                                     datStartingTrial,
-                                                    CType(Array.ConvertAll(Of Double, Single)(tsq, AddressOf SingleConverter), Single()), strUnitsCode,
+                                                    Array.ConvertAll(Of Double, Single)(tsq, AddressOf SingleConverter), strUnitsCode,
                                                     "PER-AVER", 0, lngIstat)
 
                             End If
@@ -2364,8 +2327,6 @@ Public Class clsDom2Dss
 
                                 If Not IsNothing(SeasonFlowElt) Then
 
-                                    Dim sngZValue(0) As Double ' For Stage QZDATA Storage
-                                    Dim ComputeStageDur As String = 0
 
                                     pnbase.f = "T3 - ORDERED"
                                     Dim iIndx(eltsTrials.Count - 1) As Integer
@@ -2380,7 +2341,7 @@ Public Class clsDom2Dss
 
                                     HecDssFile.ZSRTS(HecDssFile.FormPathname(pnbase),
                                         datStartingTrial,
-                                        CType(Array.ConvertAll(Of Double, Single)(tsq, AddressOf SingleConverter), Single()), strUnitsCode,
+                                        Array.ConvertAll(Of Double, Single)(tsq, AddressOf SingleConverter), strUnitsCode,
                                         "PER-AVER", 0, lngIstat)
 
                                 End If
@@ -3023,7 +2984,7 @@ Public Class clsDom2Dss
         pnbase.e = ""
         ' The purge takes D from the catalog, so a curve stored under an older year span is
         ' removed as well.
-        PurgePPData(pnbase, CInt(intStartWY), CInt(intEndWY))
+        PurgePPData(pnbase, intStartWY, intEndWY)
 
         Dim strDataType As String = "UNT"
         Dim strOptions As String = " "
@@ -3080,7 +3041,6 @@ Public Class clsDom2Dss
         '*******************************************************************************
 
         Dim eltsRows As System.Xml.XmlNodeList
-        Dim eltRow As Xml.XmlElement
         Dim eltCriterionRow As Xml.XmlElement
         Dim strUnitsCode As String = ""
         Dim IsRangeItems As Boolean = False
@@ -3233,40 +3193,12 @@ Public Class clsDom2Dss
 
         Dim lngRecNum As Integer
         Dim strTag As String = ""
-        Dim strA As String = ""
-        Dim strB As String = ""
-        Dim strC As String = ""
-        Dim strD As String = ""
-        Dim strE As String = ""
-        Dim strf As String = ""
-
-        Dim sngValues(,) As Single
-
-        Dim lngNumberOfItems As Integer
-        Dim XinitCatSuperCnt As Integer
-        Dim i As Integer, j As Integer
-        Dim lngNumberOfPathnames As Integer
-
-        Dim strFullName As String
-
-        Dim lngNumberRead As Integer
-        Dim lngReturnCode As Integer
-        Dim strFirstOption As String
-        Dim strSecondOption As String
-        Dim strThirdOption As String
-        Dim lngSuperFilter As Integer
-
-        Dim strSuperFilter As String
-        Dim lngIStat As Integer
-        Dim intAscending As Short
 
         Dim DSSCatDS As New DataSet("DSSCatalog")
         mDatTable = DSSCatDS.Tables.Add("PathNames")
         Dim strSourceTable As String = "CatAsDataSet"
 
         Try
-
-            intAscending = 80
 
             With mDatTable.Columns
                 .Add("RecNum", Type.GetType("System.Int32"))    ' one based counter
@@ -3310,12 +3242,12 @@ Public Class clsDom2Dss
 
                     lngRecNum = CType(Trim(Left(temp(0), 8)), Long)
 
-                    pnPath.a = CStr(temp(1))
-                    pnPath.b = CStr(temp(2))
-                    pnPath.c = CStr(temp(3))
-                    pnPath.d = CStr(temp(4))
-                    pnPath.e = CStr(temp(5))
-                    pnPath.f = CStr(temp(6))
+                    pnPath.a = temp(1)
+                    pnPath.b = temp(2)
+                    pnPath.c = temp(3)
+                    pnPath.d = temp(4)
+                    pnPath.e = temp(5)
+                    pnPath.f = temp(6)
 
                     Dim r As DataRow = mDatTable.NewRow()
                     r("RecNum") = lngRecNum
