@@ -409,10 +409,10 @@ Partial Public Class QZData
 
                   newQZ = New QZ
                   newQZ.StageMeaningful = Me.mblnHasStageData
-                  newQZ.Q = CDbl(Me.msngQ(lngSeasonIndex(0) + lngI - 1))
+                  newQZ.Q = Me.msngQ(lngSeasonIndex(0) + lngI - 1)
 
                   If Me.mblnHasStageData = True Then
-                      newQZ.Z = CDbl(Me.msngZ(lngSeasonIndex(0) + lngI - 1))
+                      newQZ.Z = Me.msngZ(lngSeasonIndex(0) + lngI - 1)
                   End If
 
                   newQZ.CalendarDate = System.DateTime.FromOADate(lngSeasonIndex(0) + lngI - 1)
@@ -449,10 +449,10 @@ Partial Public Class QZData
 
             newQZ = New QZ
             newQZ.StageMeaningful = Me.mblnHasStageData
-            newQZ.Q = CDbl(Me.msngQ(lngSeasonIndex(0) + lngI - 1))
+            newQZ.Q = Me.msngQ(lngSeasonIndex(0) + lngI - 1)
 
             If Me.mblnHasStageData = True Then
-              newQZ.Z = CDbl(Me.msngZ(lngSeasonIndex(0) + lngI - 1))
+              newQZ.Z = Me.msngZ(lngSeasonIndex(0) + lngI - 1)
             End If
 
             newQZ.CalendarDate = System.DateTime.FromOADate(lngSeasonIndex(0) + lngI - 1)
