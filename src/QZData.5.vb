@@ -48,9 +48,6 @@ Partial Public Class QZData
     eltValue2 = Nothing
     eltAverage = Nothing
 
-    If Not IsNothing(meltDump) Then
-    End If
-
     'OK initialized page, shift into the looping engine, year by year
     For lngWY = 1 To myQZs.GetUpperBound(0) + 1
 
@@ -372,9 +369,6 @@ Partial Public Class QZData
     eltSeason = Nothing
     eltValue = Nothing
 
-    If Not IsNothing(meltDump) Then
-    End If
-
     Dim lngWY2 As Integer
 
     For lngWY = 1 To mlngWaterYearBounds(1) - mlngWaterYearBounds(0) + 1
@@ -556,9 +550,6 @@ Partial Public Class QZData
 
     eltVal = Nothing
     eltS = Nothing
-
-    If Not IsNothing(meltDump) Then
-    End If
 
     eltResults = Nothing
 
