@@ -92,7 +92,7 @@ Partial Public Class QZData
               newQZ.Q += myQZs(lngFN - 1).Q * lngWindowLength
               curQCount = curQCount + lngWindowLength
             Else
-              'added, to track missing water year info
+              'track missing water year info
               If Me.mdictMissingWY.Contains(lngWY2) = False Then
                 ' mParmSelection is psUseNone throughout this function, so only missing flow marks
                 ' a water year here; the stage branch below never adds one.
@@ -112,7 +112,7 @@ Partial Public Class QZData
                 newQZ.Z += myQZs(lngFN - 1).Z * lngWindowLength
                 curZCount = curZCount + lngWindowLength
               Else
-                'added, to track missing water year info
+                'track missing water year info
                 If Me.mdictMissingWY.Contains(lngWY2) = False Then
                   If Me.mParmSelection = enuParmSelections.psUseStage Then
                     Me.mdictMissingWY.Add(lngWY2, Nothing)
@@ -171,7 +171,7 @@ Partial Public Class QZData
                 newQZ.Q += myQZs(lngFN - 1).Q
                 curQCount = curQCount + lngWindowLength
               Else
-                'added, to track missing water year info
+                'track missing water year info
                 If Me.mParmSelection <> enuParmSelections.psUseStage Then
                   Me.mdictMissingWY.Add(lngWY2, Nothing)
                 End If
@@ -187,7 +187,7 @@ Partial Public Class QZData
                   newQZ.Z += myQZs(lngFN - 1).Z
                   curZCount = curZCount + lngWindowLength
                 Else
-                  'added, to track missing water year info
+                  'track missing water year info
                   If Me.mdictMissingWY.Contains(lngWY2) = False Then
                     If Me.mParmSelection = enuParmSelections.psUseStage Then
                       Me.mdictMissingWY.Add(lngWY2, Nothing)
@@ -670,7 +670,7 @@ Partial Public Class QZData
             If myQZs(lngFN - 1).HasMissingDataQ = True OrElse _
                 (myQZs(lngFN - 1).HasMissingDataZ = True AndAlso _
                  Me.mblnHasStageData = True) Then
-              'added, to track missing water year info
+              'track missing water year info
               If Me.mdictMissingWY.Contains(lngWY2) = False Then
                 Me.mdictMissingWY.Add(lngWY2, Nothing)
               End If

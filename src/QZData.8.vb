@@ -795,7 +795,7 @@ Partial Public Class QZData
                   If Math.Abs(dblDiff - Convert.ToDouble(Threshold)) < 0.1 Then Exit For
                Else
                   If mblnHasStageData Then
-                     ' added stage accuracy for ad-hoc change calculation
+                     ' stage takes a finer tolerance for ad-hoc change calculation
                      If Math.Abs(dblDiff - Convert.ToDouble(Threshold)) < 0.01 Then Exit For
                   End If
                End If
