@@ -316,7 +316,7 @@ Partial Public Class QZData
                 ' A season that starts after the record ends is skipped quietly. A season that
                 ' overlaps the record only in part is listed in mdictMissingWY.
                 If lngSeasonIndex(0) > msngQ.GetUpperBound(0) Then GoTo NextX
-                mdictMissingWY.Add(CObj(lngWY), Nothing)
+                mdictMissingWY.Add(lngWY, Nothing)
             End If
 NextX:
         Next lngYearIndex
@@ -437,7 +437,7 @@ NextX:
                 lngTimeSeriesCount = lngTimeSeriesCount + 1
             Else
                 If Not lngSeasonIndex(0) > msngQ.GetUpperBound(0) Then
-                    mdictMissingWY.Add(CObj(lngWY), Nothing)
+                    mdictMissingWY.Add(lngWY, Nothing)
                 End If
             End If
         Next lngYearIndex
