@@ -33,7 +33,7 @@ Partial Public Class QZData
         lngObservationCount = (mlngWaterYearBounds(1) - mlngWaterYearBounds(0)) + 1
         If Not IsNothing(meltDump) Then
             eltOptions = meltDump.AppendChild(meltDump.OwnerDocument.CreateElement("options"))
-            eltOptions.SetAttribute("calctype", CStr(4))
+            eltOptions.SetAttribute("calctype", CStr(enuDurCompTypes.dcMean))
             meltDump.AppendChild(meltDump.OwnerDocument.CreateTextNode(System.Environment.NewLine))
         End If
         lngTimeSeriesCount = 0
