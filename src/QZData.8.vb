@@ -49,7 +49,7 @@ Partial Public Class QZData
       Dim DurComputeType = DOI.DurComputeType(0)
       ' Element 0 of DurComputeType selects the statistic within each window. Element 1 selects
       ' how the per-trial results are combined.
-      Dim DurCalcType = CType(DOI.DurComputeType(1), enuDurCalcTypes)
+      Dim DurCalcType = DOI.DurComputeType(1)
 
       Dim blnQMissing As Boolean = False
       Dim blnZMissing As Boolean = False
@@ -91,7 +91,7 @@ Partial Public Class QZData
 
          ' This computes the statistic within one trial window. How the trials are then combined
          ' is chosen by DurCalcType below.
-         Select Case CType(DurComputeType, enuDurCompTypes)
+         Select Case DurComputeType
             ' return the largest of the maximum daily values.
             Case enuDurCompTypes.dcMaximum
                QZTrial(lngIdx1 - 1) = GetExtremum(lngTrialIndexBeg, lngTrialIndexEnd, True)
@@ -154,7 +154,7 @@ Partial Public Class QZData
       ' The first trial is the starting candidate and must have been filled. Mean, median and
       ' percent results also take their date from it.
       oQZRet = QZTrial(0).Clone
-      Select Case CType(DurCalcType, enuDurCompTypes)
+      Select Case DurCalcType
          Case enuDurCompTypes.dcMaximum, enuDurCompTypes.dcMinimum
             oQZRet = QZTrial(0).Clone
 
@@ -166,7 +166,7 @@ Partial Public Class QZData
                If oQZRet Is Nothing Then oQZRet = QZTrial(idx1 - 1).Clone
 
                ' test for maximum or minimum
-               If CType(DurCalcType, enuDurCompTypes) = enuDurCompTypes.dcMaximum Then
+               If DurCalcType = enuDurCompTypes.dcMaximum Then
                   ' The comparison uses >= and <=, so on ties the later trial wins.
                   blnGreaterThan = QZTrial(idx1 - 1).Q >= oQZRet.Q
                Else
