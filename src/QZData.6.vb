@@ -17,14 +17,6 @@ Partial Public Class QZData
 
 #Region " USER-DEFINED OBJECTS "
 
-    'set when checking for missing data
-
-    'temporarily stores calculation detail for output
-
-    'whether Tallied functions need to look for mdictMissingWY
-
-    'holds the parameter selection for discharge and stage and variables that hold counts of cfs, stage data used
-
 #Region " Property Procedures "
 
     ''' <summary>

@@ -8,18 +8,6 @@ Partial Public Class QZData
    Implements ICloneable
 
 
-#Region " private data "
-
-   ' records
-
-   ' hierarchy, has stage data
-
-   ' used to save intermediate calculations to the <data> element.
-
-   ' frequency user selection
-
-#End Region
-
    ''' <summary>
    '''   determine whether a user wants to compute duration based on
    '''   flow or stage.
