@@ -35,7 +35,7 @@ Partial Public Class QZData
         Dim eltDetail As XmlElement
         Dim eltResult, eltAnnual As XmlElement
 
-        Dim lngDaysInYear As Integer, lngDays As Integer
+        Dim lngCalendarYear As Integer, lngDays As Integer
 
         mParmSelection = enuParmSelections.psUseNone
 
@@ -68,8 +68,8 @@ Partial Public Class QZData
             ' A duration of 366 means a full year, so its length is 365 or 366 depending on the
             ' leap year.
             If objDOI.DurationOfInundation = 366 Then
-                lngDaysInYear = mSeasonBounds(0).AsCalendarYear(lngWY + 1)
-                lngDays = CType(IIf(IsLeapYear(lngDaysInYear), 366, 365), Integer)
+                lngCalendarYear = mSeasonBounds(0).AsCalendarYear(lngWY + 1)
+                lngDays = CType(IIf(IsLeapYear(lngCalendarYear), 366, 365), Integer)
             Else
                 lngDays = CType(objDOI.DurationOfInundation, Integer)
             End If
@@ -99,11 +99,11 @@ Partial Public Class QZData
                     ' days, ending Feb 28. A 366-day window becomes 365 days unless the following
                     ' calendar year is a leap year, the length the bound check passed.
                     If mSeasonBounds(0).Formatted = "02/01" AndAlso objDOI.DurationOfInundation = 29 Then
-                        lngDaysInYear = mSeasonBounds(0).AsCalendarYear(lngWY)
-                        If Not IsLeapYear(lngDaysInYear) Then lngDays -= 1
+                        lngCalendarYear = mSeasonBounds(0).AsCalendarYear(lngWY)
+                        If Not IsLeapYear(lngCalendarYear) Then lngDays -= 1
                     ElseIf objDOI.DurationOfInundation = 366 Then
-                        lngDaysInYear = mSeasonBounds(0).AsCalendarYear(lngWY + 1)
-                        If Not IsLeapYear(lngDaysInYear) Then lngDays -= 1
+                        lngCalendarYear = mSeasonBounds(0).AsCalendarYear(lngWY + 1)
+                        If Not IsLeapYear(lngCalendarYear) Then lngDays -= 1
                     End If
 
                     If Not IsNothing(meltDump) Then
