@@ -31,7 +31,7 @@ Partial Public Class QZData
         Dim lngIndex As Integer
         Dim lngSeasonIndex(1) As Integer
 
-        Dim objDispatch() As QZ
+        Dim qzResults() As QZ
         Dim eltDetail As XmlElement
         Dim eltResult, eltAnnual As XmlElement
 
@@ -44,7 +44,7 @@ Partial Public Class QZData
 
         ' ReDim Preserve later trims this to the years actually calculated. If no year is
         ' calculated, it becomes one empty entry after the loop.
-        ReDim objDispatch(mlngWaterYearBounds(1) - mlngWaterYearBounds(0))
+        ReDim qzResults(mlngWaterYearBounds(1) - mlngWaterYearBounds(0))
 
         If Not IsNothing(meltDump) Then
             eltDetail = CType(meltDump.AppendChild(meltDump.OwnerDocument.CreateElement("options")), XmlElement)
@@ -57,7 +57,7 @@ Partial Public Class QZData
         Dim eltValueQ As XmlElement = Nothing
         Dim eltValueZ As XmlElement = Nothing
 
-        For lngIndex = 0 To objDispatch.GetUpperBound(0)
+        For lngIndex = 0 To qzResults.GetUpperBound(0)
             lngWY = mlngWaterYearBounds(0) + lngIndex
 
             ' Season dates become OLE Automation day numbers, which are the indices of msngQ and
@@ -85,14 +85,14 @@ Partial Public Class QZData
             Else
                 ' The dump and the calculation use lngDays, the length the bound check passed.
                 If lngSeasonIndex(1) > lngSeasonIndex(0) Then
-                    ReDim Preserve objDispatch(ix)
+                    ReDim Preserve qzResults(ix)
                     If Not IsNothing(meltDump) Then
                         QDSeasonDump(lngSeasonIndex, lngWY, lngDays, eltSeason)
                     End If
-                    objDispatch(ix) = DurationCalc(lngSeasonIndex, lngDays, objDOI, eltSeason)
-                    objDispatch(ix).StageMeaningful = mblnHasStageData
+                    qzResults(ix) = DurationCalc(lngSeasonIndex, lngDays, objDOI, eltSeason)
+                    qzResults(ix).StageMeaningful = mblnHasStageData
                 ElseIf mblnOneDaySeason AndAlso lngSeasonIndex(1) = lngSeasonIndex(0) Then
-                    ReDim Preserve objDispatch(ix)
+                    ReDim Preserve qzResults(ix)
                     lngDays = CType(objDOI.DurationOfInundation, Integer)
                     ' The February check compares the formatted text, so the bound must format
                     ' exactly as "02/01". In a non-leap year a 29-day February window becomes 28
@@ -109,8 +109,8 @@ Partial Public Class QZData
                     If Not IsNothing(meltDump) Then
                         QDSeasonDump(lngSeasonIndex, lngWY, lngDays, eltSeason)
                     End If
-                    objDispatch(ix) = DurationCalc(lngSeasonIndex, lngDays, objDOI, eltSeason)
-                    objDispatch(ix).StageMeaningful = mblnHasStageData
+                    qzResults(ix) = DurationCalc(lngSeasonIndex, lngDays, objDOI, eltSeason)
+                    qzResults(ix).StageMeaningful = mblnHasStageData
                 Else
                     ' A season whose end is not after its start, with one-day seasons off, is not
                     ' calculated and takes no slot.
@@ -122,34 +122,34 @@ Partial Public Class QZData
                     ' values in the trace.
                     eltResult = CType(eltSeason.InsertBefore(eltSeason.OwnerDocument.CreateElement("result"), eltSeason.FirstChild), XmlElement)
                     eltValueQ = CType(eltResult.AppendChild(eltResult.OwnerDocument.CreateElement("val1")), XmlElement)
-                    eltValueQ.SetAttribute("date", DateTimeHelper.ToString(objDispatch(ix).CalendarDate))
+                    eltValueQ.SetAttribute("date", DateTimeHelper.ToString(qzResults(ix).CalendarDate))
                     ' When missing values are tracked, a result built on missing data is written
                     ' as empty text rather than as a number.
                     If mblnCheckMissing Then
-                        If objDispatch(ix).HasMissingDataQ Then
+                        If qzResults(ix).HasMissingDataQ Then
                             eltValueQ.InnerText = ""
                         Else
                             ' The format gives up to 15 decimals with no trailing zeros, and uses
                             ' the culture's decimal separator.
-                            eltValueQ.InnerText = objDispatch(ix).Q.ToString("0.###############", getCulture)
+                            eltValueQ.InnerText = qzResults(ix).Q.ToString("0.###############", getCulture)
                         End If
                     Else
-                        eltValueQ.InnerText = objDispatch(ix).Q.ToString("0.###############", getCulture)
+                        eltValueQ.InnerText = qzResults(ix).Q.ToString("0.###############", getCulture)
                     End If
 
                     If mblnHasStageData Then
                         eltValueZ = CType(eltResult.AppendChild(eltResult.OwnerDocument.CreateElement("val2")), XmlElement)
-                        eltValueZ.SetAttribute("date", DateTimeHelper.ToString(objDispatch(ix).CalendarDate))
+                        eltValueZ.SetAttribute("date", DateTimeHelper.ToString(qzResults(ix).CalendarDate))
                         If mblnCheckMissing Then
-                            If objDispatch(ix).HasMissingDataZ Then
+                            If qzResults(ix).HasMissingDataZ Then
 
                                 eltValueZ.InnerText = ""
                             Else
-                                eltValueZ.InnerText = objDispatch(ix).Z.ToString("0.###############", getCulture)
+                                eltValueZ.InnerText = qzResults(ix).Z.ToString("0.###############", getCulture)
 
                             End If
                         Else
-                            eltValueZ.InnerText = objDispatch(ix).Z.ToString("0.###############", getCulture)
+                            eltValueZ.InnerText = qzResults(ix).Z.ToString("0.###############", getCulture)
                         End If
                     End If
                 End If
@@ -161,7 +161,7 @@ Partial Public Class QZData
 
         ' With no year calculated, the result is one empty entry, which the caller reports as no
         ' result.
-        If ix = 0 Then ReDim objDispatch(0)
+        If ix = 0 Then ReDim qzResults(0)
 
         eltAnnual = Nothing
         If Not IsNothing(meltDump) Then
@@ -171,40 +171,40 @@ Partial Public Class QZData
 
             ' The array holds calculated years only, so each result takes the water year of its date.
             For lngIndex = 0 To ix - 1
-                lngWY = GetWYFromQZ(objDispatch(lngIndex))
+                lngWY = GetWYFromQZ(qzResults(lngIndex))
                 eltValueQ = CType(eltAnnual.AppendChild(eltAnnual.OwnerDocument.CreateElement("value")), XmlElement)
                 ' An empty entry in the result array would be reported with the localized resource
                 ' message rather than as a null reference.
                 Try
-                    eltValueQ.SetAttribute("date", DateTimeHelper.ToString(objDispatch(lngIndex).CalendarDate))
+                    eltValueQ.SetAttribute("date", DateTimeHelper.ToString(qzResults(lngIndex).CalendarDate))
                 Catch ex As Exception
                     Throw New Exception(String.Format("{0}", EFM_RM.GetString("01232")))
                 End Try
 
-                eltValueQ.SetAttribute("date", DateTimeHelper.ToString(objDispatch(lngIndex).CalendarDate))
+                eltValueQ.SetAttribute("date", DateTimeHelper.ToString(qzResults(lngIndex).CalendarDate))
                 eltValueQ.SetAttribute("wy", lngWY)
                 If mblnCheckMissing Then
-                    If objDispatch(lngIndex).HasMissingDataQ Then
+                    If qzResults(lngIndex).HasMissingDataQ Then
                         eltValueQ.InnerText = ""
                     Else
-                        eltValueQ.InnerText = objDispatch(lngIndex).Q.ToString("0.###############", getCulture)
+                        eltValueQ.InnerText = qzResults(lngIndex).Q.ToString("0.###############", getCulture)
                     End If
                 Else
-                    eltValueQ.InnerText = objDispatch(lngIndex).Q.ToString("0.###############", getCulture)
+                    eltValueQ.InnerText = qzResults(lngIndex).Q.ToString("0.###############", getCulture)
                 End If
 
                 If mblnHasStageData Then
                     eltValueZ = CType(eltAnnual.AppendChild(eltAnnual.OwnerDocument.CreateElement("value2")), XmlElement)
-                    eltValueZ.SetAttribute("date", DateTimeHelper.ToString(objDispatch(lngIndex).CalendarDate))
+                    eltValueZ.SetAttribute("date", DateTimeHelper.ToString(qzResults(lngIndex).CalendarDate))
                     eltValueZ.SetAttribute("wy", lngWY)
                     If mblnCheckMissing Then
-                        If objDispatch(lngIndex).HasMissingDataZ Then
+                        If qzResults(lngIndex).HasMissingDataZ Then
                             eltValueZ.InnerText = ""
                         Else
-                            eltValueZ.InnerText = objDispatch(lngIndex).Z.ToString("0.###############", getCulture)
+                            eltValueZ.InnerText = qzResults(lngIndex).Z.ToString("0.###############", getCulture)
                         End If
                     Else
-                        eltValueZ.InnerText = objDispatch(lngIndex).Z.ToString("0.###############", getCulture)
+                        eltValueZ.InnerText = qzResults(lngIndex).Z.ToString("0.###############", getCulture)
                     End If
                 End If
 
@@ -212,7 +212,7 @@ Partial Public Class QZData
             Next
         End If
 
-        Return objDispatch
+        Return qzResults
     End Function
 
     ''' <summary>
