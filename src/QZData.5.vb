@@ -350,7 +350,7 @@ Partial Public Class QZData
     Dim lngWY As Integer
     Dim lngSeasonIndex(1) As Integer
     Dim newQZ As QZ
-    Dim arySeasonLength As Integer
+    Dim lngSeasonLength As Integer
     Dim myQZs() As QZ
     Dim lngFN As Integer
     Dim eltSeason As System.Xml.XmlElement
@@ -388,18 +388,18 @@ Partial Public Class QZData
         'Even though this is the seasonal function, need to cover the case of a
         'one-day season for season covering parts of two water years.
 
-        arySeasonLength = lngSeasonIndex(1) - lngSeasonIndex(0) + 1
+        lngSeasonLength = lngSeasonIndex(1) - lngSeasonIndex(0) + 1
 
           If mblnOneDaySeason = True AndAlso lngSeasonIndex(1) = lngSeasonIndex(0) Then
               ' lngFN is the next free slot; the array grows by the season's day count so
               ' consecutive seasons lie end to end.
-              ReDim Preserve myQZs(lngFN + arySeasonLength - 1)
+              ReDim Preserve myQZs(lngFN + lngSeasonLength - 1)
 
               If Not IsNothing(meltDump) Then
                   QPSeasonDump(lngSeasonIndex, lngWY2, eltSeason)
               End If
 
-              For lngI As Integer = 1 To arySeasonLength
+              For lngI As Integer = 1 To lngSeasonLength
 
                   newQZ = New QZ
                   newQZ.StageMeaningful = Me.mblnHasStageData
@@ -429,17 +429,17 @@ Partial Public Class QZData
                   End If
               End If
 
-              lngFN = lngFN + arySeasonLength
+              lngFN = lngFN + lngSeasonLength
 
           ElseIf lngSeasonIndex(1) > lngSeasonIndex(0) - 1 Then
 
-              ReDim Preserve myQZs(lngFN + arySeasonLength - 1)
+              ReDim Preserve myQZs(lngFN + lngSeasonLength - 1)
 
               If Not IsNothing(meltDump) Then
                   QPSeasonDump(lngSeasonIndex, lngWY2, eltSeason)
               End If
 
-          For lngI As Integer = 1 To arySeasonLength
+          For lngI As Integer = 1 To lngSeasonLength
 
             newQZ = New QZ
             newQZ.StageMeaningful = Me.mblnHasStageData
@@ -476,7 +476,7 @@ Partial Public Class QZData
                   End If
               End If
 
-              lngFN = lngFN + arySeasonLength
+              lngFN = lngFN + lngSeasonLength
 
           End If
 
