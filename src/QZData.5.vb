@@ -23,7 +23,7 @@ Partial Public Class QZData
     Dim eltSeason As System.Xml.XmlElement
     Dim eltValue As System.Xml.XmlElement
     Dim eltValue2 As System.Xml.XmlElement
-    Dim eltAverage As System.Xml.XmlElement
+    Dim eltAnnual As System.Xml.XmlElement
     Dim lngFN As Integer
 
     'size myQZs
@@ -46,7 +46,7 @@ Partial Public Class QZData
     eltSeason = Nothing
     eltValue = Nothing
     eltValue2 = Nothing
-    eltAverage = Nothing
+    eltAnnual = Nothing
 
     'OK initialized page, shift into the looping engine, year by year
     For lngWY = 1 To myQZs.GetUpperBound(0) + 1
@@ -255,14 +255,14 @@ Partial Public Class QZData
 
       ' The annual block follows all season blocks, with one value per calculated peak, or the
       ' single mean.
-      eltAverage = CType(meltDump.AppendChild(Me.meltDump.OwnerDocument.CreateElement("annual")), System.Xml.XmlElement)
+      eltAnnual = CType(meltDump.AppendChild(Me.meltDump.OwnerDocument.CreateElement("annual")), System.Xml.XmlElement)
 
       For lngWY = 1 To If(FindPeak, lngFN - 1, 1)
 
         ' The array holds calculated seasons only, so a peak takes the water year of its date.
         lngWY2 = If(FindPeak, GetWYFromQZ(myQZs(lngWY - 1)), lngWY + mlngWaterYearBounds(0) - 1)
 
-        eltValue = CType(eltAverage.AppendChild(eltAverage.OwnerDocument.CreateElement("value")), System.Xml.XmlElement)
+        eltValue = CType(eltAnnual.AppendChild(eltAnnual.OwnerDocument.CreateElement("value")), System.Xml.XmlElement)
         ' The annual value is dated the day after the season's last day.
         eltValue.SetAttribute("date", Helpers.Utils.DateTimeHelper.ToString(Me.mSeasonBounds(1).AsCalendarDate(lngWY2).AddDays(1)))
         eltValue.SetAttribute("wy", CStr(lngWY2))
@@ -279,7 +279,7 @@ Partial Public Class QZData
 
         If Me.mblnHasStageData = True Then
 
-          eltValue2 = CType(eltAverage.AppendChild(eltAverage.OwnerDocument.CreateElement("value2")), System.Xml.XmlElement)
+          eltValue2 = CType(eltAnnual.AppendChild(eltAnnual.OwnerDocument.CreateElement("value2")), System.Xml.XmlElement)
           eltValue2.SetAttribute("date", Helpers.Utils.DateTimeHelper.ToString(Me.mSeasonBounds(1).AsCalendarDate(lngWY2).AddDays(1)))
           eltValue2.SetAttribute("wy", CStr(lngWY2))
 
@@ -294,7 +294,7 @@ Partial Public Class QZData
           End If
         End If
 
-        eltAverage.AppendChild(Me.meltDump.OwnerDocument.CreateTextNode(System.Environment.NewLine))
+        eltAnnual.AppendChild(Me.meltDump.OwnerDocument.CreateTextNode(System.Environment.NewLine))
       Next
     End If
 
