@@ -23,7 +23,7 @@ Partial Public Class QZData
     Dim eltSeason As System.Xml.XmlElement
     Dim eltValue As System.Xml.XmlElement
     Dim eltValue2 As System.Xml.XmlElement
-    Dim eltAverage As System.Xml.XmlElement
+    Dim eltAnnual As System.Xml.XmlElement
     Dim lngFN As Integer
 
     'size myQZs
@@ -46,10 +46,7 @@ Partial Public Class QZData
     eltSeason = Nothing
     eltValue = Nothing
     eltValue2 = Nothing
-    eltAverage = Nothing
-
-    If Not IsNothing(meltDump) Then
-    End If
+    eltAnnual = Nothing
 
     'OK initialized page, shift into the looping engine, year by year
     For lngWY = 1 To myQZs.GetUpperBound(0) + 1
@@ -95,7 +92,7 @@ Partial Public Class QZData
               newQZ.Q += myQZs(lngFN - 1).Q * lngWindowLength
               curQCount = curQCount + lngWindowLength
             Else
-              'added, to track missing water year info
+              'track missing water year info
               If Me.mdictMissingWY.Contains(lngWY2) = False Then
                 ' mParmSelection is psUseNone throughout this function, so only missing flow marks
                 ' a water year here; the stage branch below never adds one.
@@ -115,7 +112,7 @@ Partial Public Class QZData
                 newQZ.Z += myQZs(lngFN - 1).Z * lngWindowLength
                 curZCount = curZCount + lngWindowLength
               Else
-                'added, to track missing water year info
+                'track missing water year info
                 If Me.mdictMissingWY.Contains(lngWY2) = False Then
                   If Me.mParmSelection = enuParmSelections.psUseStage Then
                     Me.mdictMissingWY.Add(lngWY2, Nothing)
@@ -174,7 +171,7 @@ Partial Public Class QZData
                 newQZ.Q += myQZs(lngFN - 1).Q
                 curQCount = curQCount + lngWindowLength
               Else
-                'added, to track missing water year info
+                'track missing water year info
                 If Me.mParmSelection <> enuParmSelections.psUseStage Then
                   Me.mdictMissingWY.Add(lngWY2, Nothing)
                 End If
@@ -190,7 +187,7 @@ Partial Public Class QZData
                   newQZ.Z += myQZs(lngFN - 1).Z
                   curZCount = curZCount + lngWindowLength
                 Else
-                  'added, to track missing water year info
+                  'track missing water year info
                   If Me.mdictMissingWY.Contains(lngWY2) = False Then
                     If Me.mParmSelection = enuParmSelections.psUseStage Then
                       Me.mdictMissingWY.Add(lngWY2, Nothing)
@@ -258,14 +255,14 @@ Partial Public Class QZData
 
       ' The annual block follows all season blocks, with one value per calculated peak, or the
       ' single mean.
-      eltAverage = CType(meltDump.AppendChild(Me.meltDump.OwnerDocument.CreateElement("annual")), System.Xml.XmlElement)
+      eltAnnual = CType(meltDump.AppendChild(Me.meltDump.OwnerDocument.CreateElement("annual")), System.Xml.XmlElement)
 
       For lngWY = 1 To If(FindPeak, lngFN - 1, 1)
 
         ' The array holds calculated seasons only, so a peak takes the water year of its date.
         lngWY2 = If(FindPeak, GetWYFromQZ(myQZs(lngWY - 1)), lngWY + mlngWaterYearBounds(0) - 1)
 
-        eltValue = CType(eltAverage.AppendChild(eltAverage.OwnerDocument.CreateElement("value")), System.Xml.XmlElement)
+        eltValue = CType(eltAnnual.AppendChild(eltAnnual.OwnerDocument.CreateElement("value")), System.Xml.XmlElement)
         ' The annual value is dated the day after the season's last day.
         eltValue.SetAttribute("date", Helpers.Utils.DateTimeHelper.ToString(Me.mSeasonBounds(1).AsCalendarDate(lngWY2).AddDays(1)))
         eltValue.SetAttribute("wy", CStr(lngWY2))
@@ -282,7 +279,7 @@ Partial Public Class QZData
 
         If Me.mblnHasStageData = True Then
 
-          eltValue2 = CType(eltAverage.AppendChild(eltAverage.OwnerDocument.CreateElement("value2")), System.Xml.XmlElement)
+          eltValue2 = CType(eltAnnual.AppendChild(eltAnnual.OwnerDocument.CreateElement("value2")), System.Xml.XmlElement)
           eltValue2.SetAttribute("date", Helpers.Utils.DateTimeHelper.ToString(Me.mSeasonBounds(1).AsCalendarDate(lngWY2).AddDays(1)))
           eltValue2.SetAttribute("wy", CStr(lngWY2))
 
@@ -297,7 +294,7 @@ Partial Public Class QZData
           End If
         End If
 
-        eltAverage.AppendChild(Me.meltDump.OwnerDocument.CreateTextNode(System.Environment.NewLine))
+        eltAnnual.AppendChild(Me.meltDump.OwnerDocument.CreateTextNode(System.Environment.NewLine))
       Next
     End If
 
@@ -353,7 +350,7 @@ Partial Public Class QZData
     Dim lngWY As Integer
     Dim lngSeasonIndex(1) As Integer
     Dim newQZ As QZ
-    Dim arySeasonLength As Integer
+    Dim lngSeasonLength As Integer
     Dim myQZs() As QZ
     Dim lngFN As Integer
     Dim eltSeason As System.Xml.XmlElement
@@ -371,9 +368,6 @@ Partial Public Class QZData
 
     eltSeason = Nothing
     eltValue = Nothing
-
-    If Not IsNothing(meltDump) Then
-    End If
 
     Dim lngWY2 As Integer
 
@@ -394,25 +388,25 @@ Partial Public Class QZData
         'Even though this is the seasonal function, need to cover the case of a
         'one-day season for season covering parts of two water years.
 
-        arySeasonLength = lngSeasonIndex(1) - lngSeasonIndex(0) + 1
+        lngSeasonLength = lngSeasonIndex(1) - lngSeasonIndex(0) + 1
 
           If mblnOneDaySeason = True AndAlso lngSeasonIndex(1) = lngSeasonIndex(0) Then
               ' lngFN is the next free slot; the array grows by the season's day count so
               ' consecutive seasons lie end to end.
-              ReDim Preserve myQZs(lngFN + arySeasonLength - 1)
+              ReDim Preserve myQZs(lngFN + lngSeasonLength - 1)
 
               If Not IsNothing(meltDump) Then
                   QPSeasonDump(lngSeasonIndex, lngWY2, eltSeason)
               End If
 
-              For lngI As Integer = 1 To arySeasonLength
+              For lngI As Integer = 1 To lngSeasonLength
 
                   newQZ = New QZ
                   newQZ.StageMeaningful = Me.mblnHasStageData
-                  newQZ.Q = CDbl(Me.msngQ(lngSeasonIndex(0) + lngI - 1))
+                  newQZ.Q = Me.msngQ(lngSeasonIndex(0) + lngI - 1)
 
                   If Me.mblnHasStageData = True Then
-                      newQZ.Z = CDbl(Me.msngZ(lngSeasonIndex(0) + lngI - 1))
+                      newQZ.Z = Me.msngZ(lngSeasonIndex(0) + lngI - 1)
                   End If
 
                   newQZ.CalendarDate = System.DateTime.FromOADate(lngSeasonIndex(0) + lngI - 1)
@@ -435,24 +429,24 @@ Partial Public Class QZData
                   End If
               End If
 
-              lngFN = lngFN + arySeasonLength
+              lngFN = lngFN + lngSeasonLength
 
           ElseIf lngSeasonIndex(1) > lngSeasonIndex(0) - 1 Then
 
-              ReDim Preserve myQZs(lngFN + arySeasonLength - 1)
+              ReDim Preserve myQZs(lngFN + lngSeasonLength - 1)
 
               If Not IsNothing(meltDump) Then
                   QPSeasonDump(lngSeasonIndex, lngWY2, eltSeason)
               End If
 
-          For lngI As Integer = 1 To arySeasonLength
+          For lngI As Integer = 1 To lngSeasonLength
 
             newQZ = New QZ
             newQZ.StageMeaningful = Me.mblnHasStageData
-            newQZ.Q = CDbl(Me.msngQ(lngSeasonIndex(0) + lngI - 1))
+            newQZ.Q = Me.msngQ(lngSeasonIndex(0) + lngI - 1)
 
             If Me.mblnHasStageData = True Then
-              newQZ.Z = CDbl(Me.msngZ(lngSeasonIndex(0) + lngI - 1))
+              newQZ.Z = Me.msngZ(lngSeasonIndex(0) + lngI - 1)
             End If
 
             newQZ.CalendarDate = System.DateTime.FromOADate(lngSeasonIndex(0) + lngI - 1)
@@ -482,7 +476,7 @@ Partial Public Class QZData
                   End If
               End If
 
-              lngFN = lngFN + arySeasonLength
+              lngFN = lngFN + lngSeasonLength
 
           End If
 
@@ -556,9 +550,6 @@ Partial Public Class QZData
 
     eltVal = Nothing
     eltS = Nothing
-
-    If Not IsNothing(meltDump) Then
-    End If
 
     eltResults = Nothing
 
@@ -679,7 +670,7 @@ Partial Public Class QZData
             If myQZs(lngFN - 1).HasMissingDataQ = True OrElse _
                 (myQZs(lngFN - 1).HasMissingDataZ = True AndAlso _
                  Me.mblnHasStageData = True) Then
-              'added, to track missing water year info
+              'track missing water year info
               If Me.mdictMissingWY.Contains(lngWY2) = False Then
                 Me.mdictMissingWY.Add(lngWY2, Nothing)
               End If
