@@ -1,9 +1,7 @@
 Imports System.Xml
 Imports System.Windows.Forms
 Imports H5Assist
-Imports UpgradeHelpers.Helpers
 Imports System.Collections.Specialized
-Imports EFMEngine.LookupConstants
 
 #Region "Groups"
 
