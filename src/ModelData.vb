@@ -342,14 +342,11 @@ Partial Public Class ModelData : Implements IDisposable
     End Property
     Public ReadOnly Property Criterion(ByVal Name As String) As Criterion
         Get
-            Dim bFound As Boolean
             Dim oCrit As Criterion
             Criterion = Nothing
-            bFound = False
             For Each oCrit In mcolCriteria.Values
                 If oCrit.CriterionName = Name Then
                     Criterion = oCrit
-                    bFound = True
                     Exit For
                 End If
             Next
@@ -357,14 +354,11 @@ Partial Public Class ModelData : Implements IDisposable
     End Property
     Public ReadOnly Property ComboRel(ByVal Name As String) As ProjComboRel
         Get
-            Dim bFound As Boolean
             Dim oCombo As ProjComboRel
             ComboRel = Nothing
-            bFound = False
             For Each oCombo In mcolComboRelationships.Values
                 If oCombo.Name = Name Then
                     ComboRel = oCombo
-                    bFound = True
                     Exit For
                 End If
             Next
@@ -587,12 +581,9 @@ Partial Public Class ModelData : Implements IDisposable
         Dim strError As String = ""
         Dim eltModel As Xml.XmlElement
         Dim eltTI As Xml.XmlElement
-        Dim eltFL As Xml.XmlElement
         Dim eltCrit As Xml.XmlElement
         Dim oCrit As Criterion
-        Dim eltPT As Xml.XmlElement
         Dim oProjTag As ProjectTag
-        Dim eltGroup As Xml.XmlElement
         Dim oGroup As Group
         Dim eltCombo As Xml.XmlElement
         Dim oCombo As ProjComboRel
@@ -1025,7 +1016,6 @@ Partial Public Class ModelData : Implements IDisposable
         Dim oElt As Xml.XmlElement = Nothing 'output element
         Dim eltX As Xml.XmlElement 'extra node to add relevant details
         Dim getCulture As System.Globalization.CultureInfo = System.Globalization.CultureInfo.CreateSpecificCulture("en-US")
-        Dim bkgrndImgRaster As String = System.IO.Path.GetTempPath() & "efm_array_background.bmp"
         Dim docX As New Xml.XmlDocument
 
         With docX
@@ -1160,20 +1150,14 @@ Partial Public Class ModelData : Implements IDisposable
             Dim eltX As Xml.XmlElement
             Dim eltParent As Xml.XmlElement
             Dim oXML As Xml.XmlDocument
-            Dim eltTI As Xml.XmlElement
             Dim eltFL As Xml.XmlElement
-            Dim eltCrit As Xml.XmlElement
             Dim oCrit As Criterion
             Dim eltPT As Xml.XmlElement
             Dim oProjTag As ProjectTag
             Dim eltGroup As Xml.XmlElement
             Dim oGroup As Group
-            Dim eltCombo As Xml.XmlElement
             Dim oCombo As ProjComboRel
-            Dim eltParAttr As Xml.XmlElement
             Dim eltResults As Xml.XmlElement
-            Dim eltComboCrit As Xml.XmlElement
-            Dim oComboCrit As ProjComboRel
             Dim intIndex As Integer
             Dim intLayerID As Integer
             Dim oLayer As GeoQueryTag
