@@ -209,9 +209,7 @@ Partial Public Class ModelData : Implements IDisposable
         Get
             ' Returns the 1-based position of the first record flagged as reference, or 0 when
             ' none is.
-            Dim intNumRecs As Integer
-            intNumRecs = mTimeSeriesRecord.Count
-            For i = 1 To intNumRecs
+            For i = 1 To mTimeSeriesRecord.Count
                 If mTimeSeriesRecord(i - 1).IsReference Then
                     Return i
                 End If
@@ -220,9 +218,7 @@ Partial Public Class ModelData : Implements IDisposable
         End Get
         Set(ByVal Value As Integer)
             ' Given index of reference record, set all IsReference to false but Value
-            Dim intNumRecs As Integer
-            intNumRecs = mTimeSeriesRecord.Count
-            For i = 1 To intNumRecs
+            For i = 1 To mTimeSeriesRecord.Count
                 ' Marks only the record at Value as reference and clears all others. A Value of 0
                 ' or past the count leaves no reference record.
                 mTimeSeriesRecord(i - 1).IsReference = i = Value
@@ -1219,9 +1215,7 @@ Partial Public Class ModelData : Implements IDisposable
 
             'mstrInfo(5) is the 'Next File Location ID'
             With mTimeSeriesRecord
-                Dim intNUMREC As Integer
-                intNUMREC = mTimeSeriesRecord.Count()
-                For i = 1 To intNUMREC
+                For i = 1 To mTimeSeriesRecord.Count()
                     If mTimeSeriesRecord(i - 1).TSID = 0 Then
                         mTimeSeriesRecord(i - 1).TSID = GetNextTSID()
                     End If
@@ -1247,9 +1241,7 @@ Partial Public Class ModelData : Implements IDisposable
             AsXML.AppendChild(oXML.CreateTextNode(Environment.NewLine))
 
             With mTimeSeriesRecord
-                Dim intNUMREC As Integer
-                intNUMREC = mTimeSeriesRecord.Count()
-                For i = 1 To intNUMREC
+                For i = 1 To mTimeSeriesRecord.Count()
                     If mTimeSeriesRecord(i - 1).TSID = 0 Then
                         mTimeSeriesRecord(i - 1).TSID = GetNextTSID()
                     End If
@@ -1357,9 +1349,7 @@ Partial Public Class ModelData : Implements IDisposable
                             ' stays 0.
                             If (oCrit.GeoQueryTags(intLayerID).ID = 0) Then
                                 oLayer = oCrit.GeoQueryTags(intLayerID)
-                                Dim tempName = oLayer.Name
-                                intTestID = FindProjectTagID(tempName)
-                                oLayer.Name = tempName
+                                intTestID = FindProjectTagID(oLayer.Name)
                                 oCrit.GeoQueryTags(intLayerID).ID = intTestID
                             End If
 
@@ -1672,11 +1662,9 @@ Partial Public Class ModelData : Implements IDisposable
     Public Function GetMaxTSID() As Integer
         Dim iCurrTS As Integer	' iterator
         Dim iTest As Integer ' Temp variables
-        Dim iCount As Integer
 
         GetMaxTSID = 0
-        iCount = mTimeSeriesRecord.Count()
-        For iCurrTS = 1 To iCount
+        For iCurrTS = 1 To mTimeSeriesRecord.Count()
 
             iTest = mTimeSeriesRecord(iCurrTS - 1).TSID
 
