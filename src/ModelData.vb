@@ -27,8 +27,8 @@ Partial Public Class ModelData : Implements IDisposable
     Private _mcolRelationshipGroups As Specialized.OrderedDictionary = Nothing
     Private _mGeoEFM As GeoEFM = Nothing
     ''' <summary>
-    ''' Fixed en-US culture for reading missing-data values, so the decimal point in the file does
-    ''' not depend on the user's locale.
+    ''' Fixed en-US culture for the missing-data values read and written and for the run dates of
+    ''' the output files, so they do not depend on the user's locale.
     ''' </summary>
     Dim getCulture As System.Globalization.CultureInfo = System.Globalization.CultureInfo.CreateSpecificCulture("en-US")
     Public WorkingFolder As String = ""
@@ -1011,7 +1011,6 @@ Partial Public Class ModelData : Implements IDisposable
     Public Function NewResultOutputElt(ByVal RootElementName As String, Optional ByRef IsNetworkFile As Boolean = False, Optional ByVal strDataResultSS As String = "EFMstats.xsl") As Xml.XmlElement
         Dim oElt As Xml.XmlElement = Nothing 'output element
         Dim eltX As Xml.XmlElement 'extra node to add relevant details
-        Dim getCulture As System.Globalization.CultureInfo = System.Globalization.CultureInfo.CreateSpecificCulture("en-US")
         Dim docX As New Xml.XmlDocument
 
         With docX
@@ -1091,7 +1090,6 @@ Partial Public Class ModelData : Implements IDisposable
     Public Function NewSummaryDataOutputElt(ByVal RootElementName As String, ByRef ProjectName As String, Optional ByRef IsNetworkFile As Boolean = False, Optional ByVal strDataSummarySS As String = "datasummary.xsl") As Xml.XmlDocument
         Dim oElt As Xml.XmlElement 'output element
         Dim doc As Xml.XmlDocument = Nothing
-        Dim getCulture As System.Globalization.CultureInfo = System.Globalization.CultureInfo.CreateSpecificCulture("en-US")
 
 
         doc = New Xml.XmlDocument
