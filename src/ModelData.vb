@@ -602,7 +602,6 @@ Partial Public Class ModelData : Implements IDisposable
             ' The same number is raised for later read failures, so callers cannot tell the two
             ' apart by number.
             Err.Raise(vbObjectError + 7001, My.Application.Info.Title, strError)
-        Finally
         End Try
 
         eltModel = doc.DocumentElement
@@ -868,9 +867,6 @@ Partial Public Class ModelData : Implements IDisposable
             ' contents.
             strError = String.Format("{0}.", ModLanguage.EFM_RM.GetString("01281"))
             Err.Raise(vbObjectError + 7001, ModLanguage.EFM_RM.GetString("00029"), strError)
-        Finally
-            If Not IsNothing(ModLanguage.EFM_RM) Then
-            End If
         End Try
     End Sub
 
