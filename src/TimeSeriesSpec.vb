@@ -225,17 +225,14 @@ Public Class TimeSeriesSpec
         If Not elt.HasAttribute("Lookup") Then
             mblnLookup = False
         Else
-            Dim attribute = CBool(elt.GetAttribute("Lookup"))
-            mblnLookup = attribute
+            mblnLookup = CBool(elt.GetAttribute("Lookup"))
         End If
 
         If elt.HasAttribute("HandleOutOfRange0Or100") Then
-            Dim attribute = CBool(elt.GetAttribute("HandleOutOfRange0Or100"))
-            HandleOutOfRange0Or100 = attribute
+            HandleOutOfRange0Or100 = CBool(elt.GetAttribute("HandleOutOfRange0Or100"))
         End If
         If elt.HasAttribute("IsFlowDurationOption") Then
-            Dim attribute = CBool(elt.GetAttribute("IsFlowDurationOption"))
-            IsFlowDurationOption = attribute
+            IsFlowDurationOption = CBool(elt.GetAttribute("IsFlowDurationOption"))
         End If
 
         WaterYearFrom = elt.SelectSingleNode("WaterYearRange/WaterYearFrom").InnerText
@@ -258,7 +255,7 @@ Public Class TimeSeriesSpec
         xelt = CType(elt.SelectSingleNode("PriorCritID"), XmlElement)
         ' Val reads only leading digits, so text that does not start with a number gives 0
         ' rather than an error.
-        PriorCriterionNumber = CInt(Val((xelt.InnerText)))
+        PriorCriterionNumber = CInt(Val(xelt.InnerText))
         If IsNothing(elt.SelectSingleNode("LookupValue")) Then
             ' Files without the node load with the lookup value "1".
             LookupValue = 1
