@@ -5,13 +5,13 @@ Public Class MonthDay
     Private mintDay As Double
 
     ''' <summary>
-    ''' The values work out to -1, 0 and +1, the offset from the water year to the calendar year;
-    ''' AsCalendarYear applies them.
+    ''' The values are the offset from the water year to the calendar year; AsCalendarYear applies
+    ''' them.
     ''' </summary>
     Public Enum enuAsocWY
-        [prevYr] = 2 - 3
-        [currYr] = 2 - 2
-        [nextYr] = 2 - 1
+        prevYr = -1
+        currYr = 0
+        nextYr = 1
     End Enum
     Private mWYassn As enuAsocWY = enuAsocWY.prevYr
 
@@ -56,8 +56,8 @@ Public Class MonthDay
     End Property
 
     WriteOnly Property AssociatedWY() As enuAsocWY
-        Set(ByVal strWYvalue As enuAsocWY)
-            mWYassn = strWYvalue
+        Set(ByVal Value As enuAsocWY)
+            mWYassn = Value
         End Set
     End Property
 
