@@ -50,13 +50,13 @@ Public Class SubMenu
     End Function
 
     Public Function Clone() As Object Implements System.ICloneable.Clone
-        Dim clonedSubDomain As New SubMenu
-        clonedSubDomain.Name = Name
+        Dim clonedSubMenu As New SubMenu
+        clonedSubMenu.Name = Name
         For Each item In Items.Values
             ' Each item is cloned, so edits to the copy leave the original menu unchanged.
-            clonedSubDomain.Items.Add(item.Name, CType(item.Clone, MenuItem))
+            clonedSubMenu.Items.Add(item.Name, CType(item.Clone, MenuItem))
         Next
-        Return clonedSubDomain
+        Return clonedSubMenu
     End Function
 
 End Class
