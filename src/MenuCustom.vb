@@ -38,7 +38,6 @@ Public Class MenuCustom
     Public Function AsXML() As XmlElement
         Dim eltMenu As XmlElement = Nothing
         Dim xmldoc As New XmlDocument
-        Dim eltItem As XmlElement = Nothing
         Try
             eltMenu = xmldoc.CreateElement("CustomMenu")
             eltMenu.SetAttribute("name", Me.Name)
@@ -47,7 +46,7 @@ Public Class MenuCustom
                 ' node owned by another XmlDocument.
                 eltMenu.AppendChild(xmldoc.ImportNode(subMenu.AsXML(), True))
             Next
-        Catch [ex] As Exception
+        Catch ex As Exception
             Throw
         End Try
         Return eltMenu

@@ -29,8 +29,8 @@ Public Class MenuItem
             Me.Value = eltMenuitem.GetAttribute("value")
             ' Boolean.Parse ignores case and throws unless the text is true or false.
             Me.IsChecked = Boolean.Parse(eltMenuitem.GetAttribute("ischecked"))
-        Catch [ex] As Exception
-            Throw [ex]
+        Catch ex As Exception
+            Throw ex
         End Try
     End Sub
 
@@ -49,8 +49,8 @@ Public Class MenuItem
             eltItem.SetAttribute("text", Me.Text)
             eltItem.SetAttribute("value", Me.Value)
             eltItem.SetAttribute("ischecked", Me.IsChecked.ToString.ToLower)
-        Catch [ex] As Exception
-            Throw [ex]
+        Catch ex As Exception
+            Throw ex
         End Try
         Return eltItem
     End Function
