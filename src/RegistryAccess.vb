@@ -91,7 +91,6 @@ Public Class RegistryAccess
 
     Public Shared Sub DeleteCurrentLanguage()
 
-        Dim ProcessID As Integer = Process.GetCurrentProcess.Id
         ' Removes only the calling process's entry. Entries of other running instances are left
         ' alone.
         DeleteCurrentLangaugeRegistry(Process.GetCurrentProcess.Id)
