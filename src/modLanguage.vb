@@ -16,7 +16,7 @@ Module ModLanguage
 #Region "Declarations"
     Private strResourcesPath As String = $"{IO.Path.GetTempPath()}GARNEMEX-EFM"
     Private strDefaultLanguageFile As String = "EFMLanguage_GARNEMEX.txt"
-    Private strDefaultLanguageName As String = $"{"English (GARNEMEX)"}"
+    Private strDefaultLanguageName As String = "English (GARNEMEX)"
     Private strDefaultQuickStartGuide As String = "GARNEMEX-EFM Quick Start Guide.pdf"
     Private strDefaultDemoProject As String = "Rolling River.exe"
     ''' <summary>
@@ -86,7 +86,7 @@ Module ModLanguage
     End Sub
 
     ''' <summary>
-    ''' 'Sometimes for some reason the EFM_RM doesn't get set even though the Resource file was created
+    ''' Sometimes for some reason the EFM_RM doesn't get set even though the Resource file was created
     ''' </summary>
     Public Sub CheckSetEFM_RM()
         If IsNothing(EFM_RM) Then
@@ -247,7 +247,7 @@ Module ModLanguage
                         dicMissingResources.Add(strKey, dicDefResources(strKey))
                         ' A missing ID is written as its key in quotes, so "Btn_OK" shows as
                         ' "\"Btn_OK\""; the returned dictionary holds the default text instead.
-                        dicExistingResources.Add(strKey, $"{""""}{strKey}{""""}")
+                        dicExistingResources.Add(strKey, $"""{strKey}""")
                     End If
                 End If
             Next
@@ -267,7 +267,7 @@ Module ModLanguage
             'Add Resources
             For Each strKey In dicDefResources.Keys
                 ' A blank translated value is also replaced by the quoted key.
-                rw.AddResource(strKey, IIf(dicExistingResources(strKey).Trim.Length > 0, dicExistingResources(strKey), $"{""""}{strKey}{""""}"))
+                rw.AddResource(strKey, IIf(dicExistingResources(strKey).Trim.Length > 0, dicExistingResources(strKey), $"""{strKey}"""))
             Next
             rw.Close()
 
