@@ -71,7 +71,7 @@ Public Class clsLanguages
                 eltLanguage.SetAttribute("is_selected", LanguageTarget.IsSelected.ToString.ToLower)
                 eltLanguage.SetAttribute("is_associated", LanguageTarget.IsAssociated.ToString.ToLower)
                 eltLanguage.SetAttribute("is_default", LanguageTarget.IsDefault.ToString.ToLower)
-                eltLanguages.AppendChild(XMLDoc.ImportNode(CType(eltLanguage.CloneNode(True), Xml.XmlElement), True))
+                eltLanguages.AppendChild(XMLDoc.ImportNode(eltLanguage.CloneNode(True), True))
             Next
             Return eltLanguages
         Catch ex As Exception
@@ -137,14 +137,13 @@ Public Class GeoQueryTags
     '  key is the Name of the Tag contained in the collection
     Public ReadOnly Property GetByName(ByVal TagName As String) As GeoQueryTag
         Get
-            Dim oTag As GeoQueryTag = Nothing
             For I As Integer = 1 To mCol.Count
                 ' The first tag with this exact name wins. If none matches, the result is Nothing.
                 If mCol.Item(I - 1).Name = TagName Then
                     Return CType(mCol.Item(I - 1), GeoQueryTag)
                 End If
             Next
-            Return oTag
+            Return Nothing
         End Get
     End Property
 
@@ -155,7 +154,6 @@ Public Class GeoQueryTags
     Public Function FormTagsString() As String
 
         Dim sbTagsList As New System.Text.StringBuilder
-        sbTagsList = New System.Text.StringBuilder("")
 
         For I As Integer = 1 To mCol.Count
             ' Tags A, B, C give "A, B, C". With no tags the result is "".
