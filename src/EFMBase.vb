@@ -37,7 +37,7 @@ Public Class Group
             If Len(eltMember.Name) > 0 Then
                 ' GetAttribute returns an empty string when MemberID is missing, so such a
                 ' member is added with an empty ID.
-                strID = eltMember.GetAttribute("MemberID").ToString
+                strID = eltMember.GetAttribute("MemberID")
                 Me.AddMember(strType, strID)
             End If
         Next

@@ -23,7 +23,7 @@ Public Class ProjectTag
             If eltProjTag.HasAttribute("ID") AndAlso (IsNumeric(eltProjTag.GetAttribute("ID"))) Then
                 Me.ID = Convert.ToInt32(eltProjTag.GetAttribute("ID"))
             End If
-            Me.Name = eltProjTag.GetAttribute("Name").ToString
+            Me.Name = eltProjTag.GetAttribute("Name")
         End If
     End Sub
     ''' <summary>
@@ -145,7 +145,6 @@ Public Class GeoEFM
     ''' </summary>
     Private Function SearchString(ByRef strElementName As String, ByRef strValue As String) As String
         Dim strSearchString As String = String.Empty
-        strSearchString = ""
         Select Case strElementName
             Case "FlowRegime"
                 strSearchString = "//FlowRegimes/FlowRegime[Identifier='" & strValue & "']"
@@ -292,7 +291,7 @@ Public Class ProjComboRel
             If eltProjCR.HasAttribute("ID") AndAlso (IsNumeric(eltProjCR.GetAttribute("ID"))) Then
                 mID = Convert.ToInt32(eltProjCR.GetAttribute("ID"))
             End If
-            mProjComboRelName = eltProjCR.GetAttribute("Name").ToString
+            mProjComboRelName = eltProjCR.GetAttribute("Name")
 
             ' A ProjectPrimaryLayer child must exist; otherwise GetAttribute is called on Nothing.
             eltPrimaryLayer = CType(eltProjCR.SelectSingleNode("ProjectPrimaryLayer"), XmlElement)
@@ -303,8 +302,8 @@ Public Class ProjComboRel
             For i As Integer = 1 To eltLayers.Count
                 eltConnectLayer = CType(eltLayers.Item(i - 1), XmlElement)
                 If (eltConnectLayer.Name.Trim.Length > 0) Then
-                    strConnectLayer = eltConnectLayer.GetAttribute("Name").ToString
-                    strAction = eltConnectLayer.GetAttribute("Action").ToString
+                    strConnectLayer = eltConnectLayer.GetAttribute("Name")
+                    strAction = eltConnectLayer.GetAttribute("Action")
                     AddNewConnectedLayer(strConnectLayer, strAction)
                 End If
             Next
@@ -318,7 +317,6 @@ Public Class ProjComboRel
         Dim eltConnectedLayer As XmlElement
         Dim eltConnectedLayers As XmlElement
         Dim xmlDoc As XmlDocument
-        Dim intList As Integer
 
         Try
 
@@ -329,8 +327,7 @@ Public Class ProjComboRel
             eltPrimaryLayers = CType(eltProjectCR.AppendChild(xmlDoc.CreateElement("ProjectPrimaryLayer")), XmlElement)
             eltPrimaryLayers.SetAttribute("Name", mPrimaryLayer)
             eltConnectedLayers = CType(eltProjectCR.AppendChild(xmlDoc.CreateElement("ProjectConnectedLayers")), XmlElement)
-            intList = mcolConnectedLayers.Count
-            For i As Integer = 1 To intList
+            For i As Integer = 1 To mcolConnectedLayers.Count
                 eltConnectedLayer = CType(eltConnectedLayers.AppendChild(xmlDoc.CreateElement("ProjectConnectedLayer")), XmlElement)
                 eltConnectedLayer.SetAttribute("Name", mcolConnectedLayers(i - 1).Name)
                 eltConnectedLayer.SetAttribute("Action", mcolConnectedLayers(i - 1).Action)
