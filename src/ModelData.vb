@@ -437,7 +437,6 @@ Partial Public Class ModelData : Implements IDisposable
     End Property
     Public ReadOnly Property CriterionNames() As Specialized.OrderedDictionary
         Get
-            CriterionNames = Nothing
             CriterionNames = New Specialized.OrderedDictionary
             For Each o As Criterion In mcolCriteria.Values
                 ' Keys are new GUIDs, so the result can only be read by position or by value.
@@ -448,7 +447,6 @@ Partial Public Class ModelData : Implements IDisposable
     End Property
     Public ReadOnly Property ComboRelNames() As Specialized.OrderedDictionary
         Get
-            ComboRelNames = Nothing
             ComboRelNames = New Specialized.OrderedDictionary
             For Each o As ProjComboRel In mcolComboRelationships.Values
                 ComboRelNames.Add(Guid.NewGuid.ToString(), o.Name)
@@ -550,12 +548,10 @@ Partial Public Class ModelData : Implements IDisposable
         Next
     End Sub
     Public Function AddNewCriterion() As Criterion
-        AddNewCriterion = Nothing
         AddNewCriterion = New Criterion
         mcolCriteria.Add(Guid.NewGuid.ToString(), AddNewCriterion)
     End Function
     Public Function AddNewComboRel() As ProjComboRel
-        AddNewComboRel = Nothing
         AddNewComboRel = New ProjComboRel
         mcolComboRelationships.Add(Guid.NewGuid.ToString(), AddNewComboRel)
     End Function
@@ -1468,13 +1464,11 @@ Partial Public Class ModelData : Implements IDisposable
     End Sub
     Public Sub ComboDeleteLayers(ByVal Name As String)
         Dim oCombo As ProjComboRel
-        Dim i As Integer
         For Each oCombo In mcolComboRelationships.Values
-            i = oCombo.DeleteLayer(Name)
+            oCombo.DeleteLayer(Name)
         Next
     End Sub
     Public Function UnitsSpec() As Xml.XmlElement
-        UnitsSpec = Nothing
         Dim objXML As New Xml.XmlDocument
         UnitsSpec = objXML.CreateElement("units")
         With UnitsSpec
@@ -1491,7 +1485,6 @@ Partial Public Class ModelData : Implements IDisposable
     End Function
     Public Function MakeCurrentModelDoc(Optional ByVal strReportSS As String = "Report.xsl") As String
         Dim docTemp As New Xml.XmlDocument
-        Dim eltTemp As Xml.XmlElement
 
         With docTemp
             ' create nodes for xml declaration and stylesheet:
@@ -1518,7 +1511,7 @@ Partial Public Class ModelData : Implements IDisposable
             End If
             ' Only the EFMModel element is imported. The declaration and stylesheet of AsXML's own
             ' document are left behind, so this document's report stylesheet applies.
-            eltTemp = .AppendChild(docTemp.ImportNode(AsXML(False), True))
+            .AppendChild(docTemp.ImportNode(AsXML(False), True))
 
         End With
         ' Returns the text of the whole document; nothing is saved to disk.
@@ -1526,7 +1519,6 @@ Partial Public Class ModelData : Implements IDisposable
     End Function
 
     Public Function ProjectTagsClone() As Specialized.OrderedDictionary
-        ProjectTagsClone = Nothing
         ProjectTagsClone = New Specialized.OrderedDictionary
         If mcolProjectTags.Count > 0 Then
             For i = 1 To mcolProjectTags.Count
@@ -1538,7 +1530,6 @@ Partial Public Class ModelData : Implements IDisposable
         End If
     End Function
     Public Function FlowRegimeGroupsClone() As Specialized.OrderedDictionary
-        FlowRegimeGroupsClone = Nothing
         FlowRegimeGroupsClone = New Specialized.OrderedDictionary
         If mcolFlowRegimeGroups.Count > 0 Then
             For i = 1 To mcolFlowRegimeGroups.Count
@@ -1547,7 +1538,6 @@ Partial Public Class ModelData : Implements IDisposable
         End If
     End Function
     Public Function RelationshipGroupsClone() As Specialized.OrderedDictionary
-        RelationshipGroupsClone = Nothing
         RelationshipGroupsClone = New Specialized.OrderedDictionary
         If mcolRelationshipGroups.Count > 0 Then
             For i = 1 To mcolRelationshipGroups.Count
@@ -1641,7 +1631,6 @@ Partial Public Class ModelData : Implements IDisposable
         Next
     End Function
     Public Function AddNewProjectTag() As ProjectTag
-        AddNewProjectTag = Nothing
         AddNewProjectTag = New ProjectTag
         mcolProjectTags.Add(Guid.NewGuid.ToString(), AddNewProjectTag)
     End Function
