@@ -103,9 +103,6 @@ Public Class RegistryAccess
 
     Public Shared Function GetStringRegistryValue(ByVal key As String, ByVal defaultValue As String) As String
 
-        'To this point, the RegistryAccess Module had not been created to communicate directly with a registry key...There were friend subs in the Registery module.
-        'Registery was accessed directly from the Settings.vb code....This usage is correct and is recommend for any strings saved in the registry.
-
         'Returns the specified key from the application registry.
         'If the key is not found, then it returns defaultValue.
 
@@ -128,7 +125,6 @@ Public Class RegistryAccess
     Public Shared Sub SetStringRegistryValue(ByVal key As String, ByVal stringValue As String)
 
         'Sets the specified key value to stringValue.
-        'This is a simplified code to the complicated sub below.  It seems to work.
         Dim reqSoftware As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(SOFTWARE_KEY, True)
         ' Writers use CreateSubKey, which opens the key or makes it, so the company and
         ' application keys appear on a first write.
