@@ -1,9 +1,7 @@
 Imports System.Xml
 Imports System.Windows.Forms
 Imports H5Assist
-Imports UpgradeHelpers.Helpers
 Imports System.Collections.Specialized
-Imports EFMEngine.LookupConstants
 
 #Region "Groups"
 
@@ -39,7 +37,7 @@ Public Class Group
             If Len(eltMember.Name) > 0 Then
                 ' GetAttribute returns an empty string when MemberID is missing, so such a
                 ' member is added with an empty ID.
-                strID = eltMember.GetAttribute("MemberID").ToString
+                strID = eltMember.GetAttribute("MemberID")
                 Me.AddMember(strType, strID)
             End If
         Next

@@ -27,8 +27,8 @@ Partial Public Class ModelData : Implements IDisposable
     Private _mcolRelationshipGroups As Specialized.OrderedDictionary = Nothing
     Private _mGeoEFM As GeoEFM = Nothing
     ''' <summary>
-    ''' Fixed en-US culture for reading missing-data values, so the decimal point in the file does
-    ''' not depend on the user's locale.
+    ''' Fixed en-US culture for the missing-data values read and written and for the run dates of
+    ''' the output files, so they do not depend on the user's locale.
     ''' </summary>
     Dim getCulture As System.Globalization.CultureInfo = System.Globalization.CultureInfo.CreateSpecificCulture("en-US")
     Public WorkingFolder As String = ""
@@ -209,9 +209,7 @@ Partial Public Class ModelData : Implements IDisposable
         Get
             ' Returns the 1-based position of the first record flagged as reference, or 0 when
             ' none is.
-            Dim intNumRecs As Integer
-            intNumRecs = mTimeSeriesRecord.Count
-            For i = 1 To intNumRecs
+            For i = 1 To mTimeSeriesRecord.Count
                 If mTimeSeriesRecord(i - 1).IsReference Then
                     Return i
                 End If
@@ -220,9 +218,7 @@ Partial Public Class ModelData : Implements IDisposable
         End Get
         Set(ByVal Value As Integer)
             ' Given index of reference record, set all IsReference to false but Value
-            Dim intNumRecs As Integer
-            intNumRecs = mTimeSeriesRecord.Count
-            For i = 1 To intNumRecs
+            For i = 1 To mTimeSeriesRecord.Count
                 ' Marks only the record at Value as reference and clears all others. A Value of 0
                 ' or past the count leaves no reference record.
                 mTimeSeriesRecord(i - 1).IsReference = i = Value
@@ -342,14 +338,11 @@ Partial Public Class ModelData : Implements IDisposable
     End Property
     Public ReadOnly Property Criterion(ByVal Name As String) As Criterion
         Get
-            Dim bFound As Boolean
             Dim oCrit As Criterion
             Criterion = Nothing
-            bFound = False
             For Each oCrit In mcolCriteria.Values
                 If oCrit.CriterionName = Name Then
                     Criterion = oCrit
-                    bFound = True
                     Exit For
                 End If
             Next
@@ -357,14 +350,11 @@ Partial Public Class ModelData : Implements IDisposable
     End Property
     Public ReadOnly Property ComboRel(ByVal Name As String) As ProjComboRel
         Get
-            Dim bFound As Boolean
             Dim oCombo As ProjComboRel
             ComboRel = Nothing
-            bFound = False
             For Each oCombo In mcolComboRelationships.Values
                 If oCombo.Name = Name Then
                     ComboRel = oCombo
-                    bFound = True
                     Exit For
                 End If
             Next
@@ -447,7 +437,6 @@ Partial Public Class ModelData : Implements IDisposable
     End Property
     Public ReadOnly Property CriterionNames() As Specialized.OrderedDictionary
         Get
-            CriterionNames = Nothing
             CriterionNames = New Specialized.OrderedDictionary
             For Each o As Criterion In mcolCriteria.Values
                 ' Keys are new GUIDs, so the result can only be read by position or by value.
@@ -458,7 +447,6 @@ Partial Public Class ModelData : Implements IDisposable
     End Property
     Public ReadOnly Property ComboRelNames() As Specialized.OrderedDictionary
         Get
-            ComboRelNames = Nothing
             ComboRelNames = New Specialized.OrderedDictionary
             For Each o As ProjComboRel In mcolComboRelationships.Values
                 ComboRelNames.Add(Guid.NewGuid.ToString(), o.Name)
@@ -560,12 +548,10 @@ Partial Public Class ModelData : Implements IDisposable
         Next
     End Sub
     Public Function AddNewCriterion() As Criterion
-        AddNewCriterion = Nothing
         AddNewCriterion = New Criterion
         mcolCriteria.Add(Guid.NewGuid.ToString(), AddNewCriterion)
     End Function
     Public Function AddNewComboRel() As ProjComboRel
-        AddNewComboRel = Nothing
         AddNewComboRel = New ProjComboRel
         mcolComboRelationships.Add(Guid.NewGuid.ToString(), AddNewComboRel)
     End Function
@@ -587,12 +573,9 @@ Partial Public Class ModelData : Implements IDisposable
         Dim strError As String = ""
         Dim eltModel As Xml.XmlElement
         Dim eltTI As Xml.XmlElement
-        Dim eltFL As Xml.XmlElement
         Dim eltCrit As Xml.XmlElement
         Dim oCrit As Criterion
-        Dim eltPT As Xml.XmlElement
         Dim oProjTag As ProjectTag
-        Dim eltGroup As Xml.XmlElement
         Dim oGroup As Group
         Dim eltCombo As Xml.XmlElement
         Dim oCombo As ProjComboRel
@@ -615,7 +598,6 @@ Partial Public Class ModelData : Implements IDisposable
             ' The same number is raised for later read failures, so callers cannot tell the two
             ' apart by number.
             Err.Raise(vbObjectError + 7001, My.Application.Info.Title, strError)
-        Finally
         End Try
 
         eltModel = doc.DocumentElement
@@ -881,9 +863,6 @@ Partial Public Class ModelData : Implements IDisposable
             ' contents.
             strError = String.Format("{0}.", ModLanguage.EFM_RM.GetString("01281"))
             Err.Raise(vbObjectError + 7001, ModLanguage.EFM_RM.GetString("00029"), strError)
-        Finally
-            If Not IsNothing(ModLanguage.EFM_RM) Then
-            End If
         End Try
     End Sub
 
@@ -1024,8 +1003,6 @@ Partial Public Class ModelData : Implements IDisposable
     Public Function NewResultOutputElt(ByVal RootElementName As String, Optional ByRef IsNetworkFile As Boolean = False, Optional ByVal strDataResultSS As String = "EFMstats.xsl") As Xml.XmlElement
         Dim oElt As Xml.XmlElement = Nothing 'output element
         Dim eltX As Xml.XmlElement 'extra node to add relevant details
-        Dim getCulture As System.Globalization.CultureInfo = System.Globalization.CultureInfo.CreateSpecificCulture("en-US")
-        Dim bkgrndImgRaster As String = System.IO.Path.GetTempPath() & "efm_array_background.bmp"
         Dim docX As New Xml.XmlDocument
 
         With docX
@@ -1105,7 +1082,6 @@ Partial Public Class ModelData : Implements IDisposable
     Public Function NewSummaryDataOutputElt(ByVal RootElementName As String, ByRef ProjectName As String, Optional ByRef IsNetworkFile As Boolean = False, Optional ByVal strDataSummarySS As String = "datasummary.xsl") As Xml.XmlDocument
         Dim oElt As Xml.XmlElement 'output element
         Dim doc As Xml.XmlDocument = Nothing
-        Dim getCulture As System.Globalization.CultureInfo = System.Globalization.CultureInfo.CreateSpecificCulture("en-US")
 
 
         doc = New Xml.XmlDocument
@@ -1160,20 +1136,14 @@ Partial Public Class ModelData : Implements IDisposable
             Dim eltX As Xml.XmlElement
             Dim eltParent As Xml.XmlElement
             Dim oXML As Xml.XmlDocument
-            Dim eltTI As Xml.XmlElement
             Dim eltFL As Xml.XmlElement
-            Dim eltCrit As Xml.XmlElement
             Dim oCrit As Criterion
             Dim eltPT As Xml.XmlElement
             Dim oProjTag As ProjectTag
             Dim eltGroup As Xml.XmlElement
             Dim oGroup As Group
-            Dim eltCombo As Xml.XmlElement
             Dim oCombo As ProjComboRel
-            Dim eltParAttr As Xml.XmlElement
             Dim eltResults As Xml.XmlElement
-            Dim eltComboCrit As Xml.XmlElement
-            Dim oComboCrit As ProjComboRel
             Dim intIndex As Integer
             Dim intLayerID As Integer
             Dim oLayer As GeoQueryTag
@@ -1235,9 +1205,7 @@ Partial Public Class ModelData : Implements IDisposable
 
             'mstrInfo(5) is the 'Next File Location ID'
             With mTimeSeriesRecord
-                Dim intNUMREC As Integer
-                intNUMREC = mTimeSeriesRecord.Count()
-                For i = 1 To intNUMREC
+                For i = 1 To mTimeSeriesRecord.Count()
                     If mTimeSeriesRecord(i - 1).TSID = 0 Then
                         mTimeSeriesRecord(i - 1).TSID = GetNextTSID()
                     End If
@@ -1263,9 +1231,7 @@ Partial Public Class ModelData : Implements IDisposable
             AsXML.AppendChild(oXML.CreateTextNode(Environment.NewLine))
 
             With mTimeSeriesRecord
-                Dim intNUMREC As Integer
-                intNUMREC = mTimeSeriesRecord.Count()
-                For i = 1 To intNUMREC
+                For i = 1 To mTimeSeriesRecord.Count()
                     If mTimeSeriesRecord(i - 1).TSID = 0 Then
                         mTimeSeriesRecord(i - 1).TSID = GetNextTSID()
                     End If
@@ -1373,9 +1339,7 @@ Partial Public Class ModelData : Implements IDisposable
                             ' stays 0.
                             If (oCrit.GeoQueryTags(intLayerID).ID = 0) Then
                                 oLayer = oCrit.GeoQueryTags(intLayerID)
-                                Dim tempName = oLayer.Name
-                                intTestID = FindProjectTagID(tempName)
-                                oLayer.Name = tempName
+                                intTestID = FindProjectTagID(oLayer.Name)
                                 oCrit.GeoQueryTags(intLayerID).ID = intTestID
                             End If
 
@@ -1500,13 +1464,11 @@ Partial Public Class ModelData : Implements IDisposable
     End Sub
     Public Sub ComboDeleteLayers(ByVal Name As String)
         Dim oCombo As ProjComboRel
-        Dim i As Integer
         For Each oCombo In mcolComboRelationships.Values
-            i = oCombo.DeleteLayer(Name)
+            oCombo.DeleteLayer(Name)
         Next
     End Sub
     Public Function UnitsSpec() As Xml.XmlElement
-        UnitsSpec = Nothing
         Dim objXML As New Xml.XmlDocument
         UnitsSpec = objXML.CreateElement("units")
         With UnitsSpec
@@ -1523,7 +1485,6 @@ Partial Public Class ModelData : Implements IDisposable
     End Function
     Public Function MakeCurrentModelDoc(Optional ByVal strReportSS As String = "Report.xsl") As String
         Dim docTemp As New Xml.XmlDocument
-        Dim eltTemp As Xml.XmlElement
 
         With docTemp
             ' create nodes for xml declaration and stylesheet:
@@ -1550,7 +1511,7 @@ Partial Public Class ModelData : Implements IDisposable
             End If
             ' Only the EFMModel element is imported. The declaration and stylesheet of AsXML's own
             ' document are left behind, so this document's report stylesheet applies.
-            eltTemp = .AppendChild(docTemp.ImportNode(AsXML(False), True))
+            .AppendChild(docTemp.ImportNode(AsXML(False), True))
 
         End With
         ' Returns the text of the whole document; nothing is saved to disk.
@@ -1558,7 +1519,6 @@ Partial Public Class ModelData : Implements IDisposable
     End Function
 
     Public Function ProjectTagsClone() As Specialized.OrderedDictionary
-        ProjectTagsClone = Nothing
         ProjectTagsClone = New Specialized.OrderedDictionary
         If mcolProjectTags.Count > 0 Then
             For i = 1 To mcolProjectTags.Count
@@ -1570,7 +1530,6 @@ Partial Public Class ModelData : Implements IDisposable
         End If
     End Function
     Public Function FlowRegimeGroupsClone() As Specialized.OrderedDictionary
-        FlowRegimeGroupsClone = Nothing
         FlowRegimeGroupsClone = New Specialized.OrderedDictionary
         If mcolFlowRegimeGroups.Count > 0 Then
             For i = 1 To mcolFlowRegimeGroups.Count
@@ -1579,7 +1538,6 @@ Partial Public Class ModelData : Implements IDisposable
         End If
     End Function
     Public Function RelationshipGroupsClone() As Specialized.OrderedDictionary
-        RelationshipGroupsClone = Nothing
         RelationshipGroupsClone = New Specialized.OrderedDictionary
         If mcolRelationshipGroups.Count > 0 Then
             For i = 1 To mcolRelationshipGroups.Count
@@ -1673,7 +1631,6 @@ Partial Public Class ModelData : Implements IDisposable
         Next
     End Function
     Public Function AddNewProjectTag() As ProjectTag
-        AddNewProjectTag = Nothing
         AddNewProjectTag = New ProjectTag
         mcolProjectTags.Add(Guid.NewGuid.ToString(), AddNewProjectTag)
     End Function
@@ -1688,11 +1645,9 @@ Partial Public Class ModelData : Implements IDisposable
     Public Function GetMaxTSID() As Integer
         Dim iCurrTS As Integer	' iterator
         Dim iTest As Integer ' Temp variables
-        Dim iCount As Integer
 
         GetMaxTSID = 0
-        iCount = mTimeSeriesRecord.Count()
-        For iCurrTS = 1 To iCount
+        For iCurrTS = 1 To mTimeSeriesRecord.Count()
 
             iTest = mTimeSeriesRecord(iCurrTS - 1).TSID
 
