@@ -35,10 +35,6 @@ Partial Public Class ModelData : Implements IDisposable
     Public PlottingPositionMethodFF As QZData.enuPlotPosns
     Public PlottingPositionMethodFD As QZData.enuPlotPosns
     Public ArraysFormat As QZData.enuArraysFormat
-    ''' <summary>The arrays output as DSS records; the same number as QZData.enuArraysFormat.afDSS.</summary>
-    Public Enum enmRMDSSType
-        xRMDSS = EFMEngine.QZData.enuArraysFormat.afDSS
-    End Enum
     Private _mdictMissingDataIdentifiers As IDictionary = Nothing
     Public Sub ReleaseLanguageLock()
         'Make sure the default language isn't locked by anything.

@@ -326,8 +326,8 @@ Public Class EcoValueTests
     End Sub
 
     ''' <summary>
-    ''' SUMMATION records need WriteCompArray and an arrays format with DSS (afDSS, the same number
-    ''' as ModelData.enmRMDSSType.xRMDSS, or afBoth), and are not written for a paired data set
+    ''' SUMMATION records need WriteCompArray and an arrays format with DSS (afDSS or afBoth),
+    ''' and are not written for a paired data set
     ''' that reports its totals only; the total is worked out all the same.
     ''' </summary>
     <Theory>
